@@ -1,0 +1,84 @@
+Namespace Classes
+  ''' <summary>
+  ''' Type of action configured in an event
+  ''' </summary>
+  <Serializable()> _
+  Public Enum ACTION_TYPE As Integer
+    ACTION_DEVICE = 1
+    ACTION_TIMER = 2
+    ACTION_COUNTER = 3
+    ACTION_PHONE = 4
+    ACTION_SPEAK = 5
+    ACTION_WAVE_FILE = 6
+    ACTION_SEND_EMAIL = 7
+    ACTION_WAIT = 8
+    ACTION_RUN_EVENT = 9
+    ACTION_SCRIPT = 10
+    ACTION_EMAIL_COMMAND = 11
+    ACTION_LAUNCH_APP = 12
+    ACTION_GLOBAL_ACTIONS = 13
+    ACTION_CANCEL_EVENT = 14
+    ACTION_REMOVE_DELAYED_DV = 15
+    ACTION_REMOVE_DELAYED_EV = 16
+    ACTION_CHANGE_AUDIO = 17
+    ACTION_RECORD_VIDEO = 18
+    ''' <summary>
+    ''' No member has 19 through 27.
+    ''' </summary>
+    ACTION_END_EVENT = 28
+    ACTION_NOTIFICATION = 29
+    ACTION_PLUGIN = 99
+  End Enum
+
+  ''' <summary>
+  ''' Miscelaneous constants used for every action
+  ''' </summary>
+  <Serializable()> _
+  Public Enum PHONE_ACTION_VALUES As Integer
+    ''' <summary>
+    ''' Counts from 0: NO_ACTION 0 through RING_INTERNAL_PHONES 4.
+    ''' </summary>
+    NO_ACTION
+    SET_RINGS_TO_ANSWER
+    SET_DEFAULT_GREETING
+    DIAL_NUMBER
+    RING_INTERNAL_PHONES
+  End Enum
+
+  ''' <summary>
+  ''' Values for rest of bytes for action phone
+  ''' </summary>
+  <Serializable()> _
+  Public Enum PH_ACTION As Integer
+    ''' <summary>
+    ''' Every value from 1 to 14 fits in the single ID byte that each layout below begins with.
+    ''' </summary>
+    RINGS_E = 1         '1 byte ID +Rings + '\0' + '\0'
+    RINGS = 2           '1 byte ID +Rings '\0'!
+    RINGS_LINE = 3      '1 byte ID + Line +Rings + '\0' + '\0'
+    GREETING_E = 4      '1 byte ID +Greeting + '\0' +  '\0'
+    GREETING = 5        '1 bytes ID +Greeting + '\0'!
+    DIAL_E = 6          '1 byte ID_ + « + Dial_Number + '\0'  + '\0'
+    DIAL = 7            '1 byte ID_ + « + Dial_Number + '\0'
+    SPEAK = 8           '1 byte ID_ + « + Speak_String + '\0'
+    DIAL_LINE = 9       '1 byte ID + Line + «+ Dial_Number + '\0'
+    RING_E = 10         '1 byte ID + Ext. + '\0' + '\0'
+    '11 byte ID + Rings + '\0'
+    RING_MAX_TIME = 11
+    'Speak string
+    RING_SPEAK = 12
+    'Turn on the internal phones
+    RING_ON = 13
+    'Turn off the internal phones
+    RING_OFF = 14
+  End Enum
+
+  Public Enum Reminder_Type As Integer
+    ''' <summary>
+    ''' Starts at 1, so an unset value of 0 names no reminder type.
+    ''' </summary>
+    Speaker = 1
+    Email = 2
+    Phone = 3
+  End Enum
+End Namespace

@@ -1,0 +1,214 @@
+Imports System.Web
+Imports Scheduler
+Imports Newtonsoft
+Imports System.Drawing.Image
+Imports System.Drawing.Color
+Imports HomeSeerAPI
+Imports System.Linq
+
+Namespace SyvoNia
+Partial Public Class Web_UI_BootstrapDefault
+    Inherits Scheduler.PageBuilderAndMenu.clsPageBuilder
+
+    Private Sub SetupUsers(ByRef state As StateObject, ByVal querystring As String)
+        Dim parts As System.Collections.Specialized.NameValueCollection = Nothing
+        parts = HttpUtility.ParseQueryString(querystring)
+        Dim action As String
+        action = parts.Item("action")
+        Try
+            Select Case action
+                Case "cancel"
+                    pageCommands.Add("REFRESH", "TRUE")
+                Case "save_settings"
+                    Dim myKey As String
+                    Dim myValue As String
+                    For x As Integer = 0 To parts.Count - 1
+                        myKey = HttpUtility.UrlDecode(parts.GetKey(x))
+                        myValue = HttpUtility.UrlDecode(parts(myKey).Trim)
+
+                        If SettingsManager.checkIsVar(myKey) Then
+                            If myValue = "on" Then myValue = "True"
+                            SettingsManager.setVar("Settings", myKey, myValue, True, "")
+                        End If
+                    Next
+                    pageCommands.Add("REFRESH", "TRUE")
+                Case "checkbox_click"
+                Case "save_pw", "add_user", "delete_user", "toggle_event_access", "toggle_counters_access", "toggle_log_access", "toggle_camera_access", "toggle_device_control", "toggle_pluginmanagement", "toggle_dashboard_access", "set_user_admin", "set_user_normal", "set_user_guest", "set_user_local"
+                    Dim index As Integer = Convert.ToInt32(parts.Item("index"))
+                    Dim user As Users = UserList.GetByIndex(index)
+                    If Not user Is Nothing Then
+                        Select Case action
+                            Case "save_pw"
+                                Dim password As String = "password" & index
+                                Dim new_pw As String = parts.Item(password)
+                                If Not new_pw = "" Then
+                                    If Not user Is Nothing Then
+                                        user.password = new_pw
+
+                                    End If
+                                End If
+                            Case "add_user"
+                                Dim username As String = parts.Item("username")
+
+
+                                If StringIsNullOrEmpty(username) Or StringIsNullOrEmpty(parts.Item("password")) Then
+                                    pageCommands.Add("popwarningmessage", "Missing user or password!")
+                                    Exit Select
+                                End If
+
+                                For Each kvp As DictionaryEntry In UserList
+                                    If CType(kvp.Value, Users).username.ToLower = username.ToLower Then
+                                        pageCommands.Add("popwarningmessage", "User already exists!")
+                                        Exit Sub
+                                    End If
+                                Next
+
+                                Dim newUser As New Users
+                                newUser.username = username
+                                newUser.password = parts.Item("password")
+                                newUser.Rights = 2
+
+                                AddUser(newUser)
+                            Case "delete_user"
+                                If (user.Rights And USER_RIGHTS.ADMIN) Then
+                                    If CheckLastUserRights(USER_RIGHTS.ADMIN) Then
+                                        pageCommands.Add("popwarningmessage", "Cannot delete the last ADMIN user!")
+                                        Exit Sub
+                                    End If
+                                End If
+
+                                If (user.Rights And USER_RIGHTS.LOCAL) Then
+                                    If CheckLastUserRights(USER_RIGHTS.LOCAL) Then
+                                        pageCommands.Add("popwarningmessage", "Cannot delete the last LOCAL user!")
+                                        Exit Sub
+                                    End If
+                                End If
+
+                                UserList.RemoveAt(index)
+                            Case "toggle_event_access"
+                                If (user.Rights And USER_RIGHTS.ADMIN) Then
+                                    pageCommands.Add("popwarningmessage", "Cannot change access for admin user!")
+                                    Exit Select
+                                End If
+                                If user.page_access And USER_PAGE_ACCESS.EVENTS Then
+                                    user.page_access = user.page_access And Not USER_PAGE_ACCESS.EVENTS
+                                Else
+                                    user.page_access = user.page_access Or USER_PAGE_ACCESS.EVENTS
+                                End If
+                            Case "toggle_counters_access"
+                                If (user.Rights And USER_RIGHTS.ADMIN) Then
+                                    pageCommands.Add("popwarningmessage", "Cannot change access for admin user!")
+                                    Exit Select
+                                End If
+                                If user.page_access And USER_PAGE_ACCESS.STATUS_COUNTERS Then
+                                    user.page_access = user.page_access And Not USER_PAGE_ACCESS.STATUS_COUNTERS
+                                Else
+                                    user.page_access = user.page_access Or USER_PAGE_ACCESS.STATUS_COUNTERS
+                                End If
+                            Case "toggle_log_access"
+                                If (user.Rights And USER_RIGHTS.ADMIN) Then
+                                    pageCommands.Add("popwarningmessage", "Cannot change access for admin user!")
+                                    Exit Select
+                                End If
+                                If user.page_access And USER_PAGE_ACCESS.EVENT_LOG Then
+                                    user.page_access = user.page_access And Not USER_PAGE_ACCESS.EVENT_LOG
+                                Else
+                                    user.page_access = user.page_access Or USER_PAGE_ACCESS.EVENT_LOG
+                                End If
+                            Case "toggle_camera_access"
+                                If (user.Rights And USER_RIGHTS.ADMIN) Then
+                                    pageCommands.Add("popwarningmessage", "Cannot change access for admin user!")
+                                    Exit Select
+                                End If
+                                If user.page_access And USER_PAGE_ACCESS.CAMERAS Then
+                                    user.page_access = user.page_access And Not USER_PAGE_ACCESS.CAMERAS
+                                Else
+                                    user.page_access = user.page_access Or USER_PAGE_ACCESS.CAMERAS
+                                End If
+
+                            Case "toggle_device_control"
+                                If (user.Rights And USER_RIGHTS.ADMIN) Then
+                                    pageCommands.Add("popwarningmessage", "Cannot change access for admin user!")
+                                    Exit Select
+                                End If
+                                If user.page_access And USER_PAGE_ACCESS.DEVICES Then
+                                    user.page_access = user.page_access And Not USER_PAGE_ACCESS.DEVICES
+                                Else
+                                    user.page_access = user.page_access Or USER_PAGE_ACCESS.DEVICES
+                                End If
+                            Case "toggle_pluginmanagement"
+                                If (user.Rights And USER_RIGHTS.ADMIN) Then
+                                    pageCommands.Add("popwarningmessage", "Cannot change access for admin user!")
+                                    Exit Select
+                                End If
+                                If user.page_access And USER_PAGE_ACCESS.PLUGINS Then
+                                    user.page_access = user.page_access And Not USER_PAGE_ACCESS.PLUGINS
+                                Else
+                                    user.page_access = user.page_access Or USER_PAGE_ACCESS.PLUGINS
+                                End If
+                            Case "toggle_dashboard_access"
+                                If (user.Rights And USER_RIGHTS.ADMIN) Then
+                                    pageCommands.Add("popwarningmessage", "Cannot change access for admin user!")
+                                    Exit Select
+                                End If
+                                If user.page_access And USER_PAGE_ACCESS.DASHBOARD Then
+                                    user.page_access = user.page_access And Not USER_PAGE_ACCESS.DASHBOARD
+                                Else
+                                    user.page_access = user.page_access Or USER_PAGE_ACCESS.DASHBOARD
+                                End If
+                            Case "set_user_admin"
+                                If (user.Rights And USER_RIGHTS.ADMIN) Then Exit Select
+
+                                user.Rights = user.Rights Or USER_RIGHTS.ADMIN
+                                user.Rights = user.Rights And Not USER_RIGHTS.NORMAL
+                                user.Rights = user.Rights And Not USER_RIGHTS.GUEST
+
+                            Case "set_user_normal"
+                                If (user.Rights And USER_RIGHTS.NORMAL) Then Exit Select
+
+                                If (user.Rights And USER_RIGHTS.ADMIN And CheckLastUserRights(USER_RIGHTS.ADMIN)) Then
+                                    pageCommands.Add("popwarningmessage", "Cannot delete the last ADMIN user!")
+                                    Exit Select
+                                End If
+
+                                user.Rights = user.Rights Or USER_RIGHTS.NORMAL
+                                user.Rights = user.Rights And Not USER_RIGHTS.ADMIN
+                                user.Rights = user.Rights And Not USER_RIGHTS.GUEST
+
+                            Case "set_user_guest"
+                                If (user.Rights And USER_RIGHTS.GUEST) Then Exit Select
+                                If (user.Rights And USER_RIGHTS.ADMIN And CheckLastUserRights(USER_RIGHTS.ADMIN)) Then
+                                    pageCommands.Add("popwarningmessage", "Cannot delete the last ADMIN user!")
+                                    Exit Select
+                                End If
+
+                                user.Rights = user.Rights Or USER_RIGHTS.GUEST
+                                user.Rights = user.Rights And Not USER_RIGHTS.ADMIN
+                                user.Rights = user.Rights And Not USER_RIGHTS.NORMAL
+                            Case "set_user_local"
+                                If (user.Rights And USER_RIGHTS.LOCAL) Then Exit Select
+
+                                If (user.Rights And USER_RIGHTS.ADMIN) Then
+                                    For Each kvp As DictionaryEntry In UserList
+                                        CType(kvp.Value, Users).Rights = CType(kvp.Value, Users).Rights And Not USER_RIGHTS.LOCAL
+                                    Next
+                                    user.Rights = user.Rights Or USER_RIGHTS.LOCAL
+                                Else
+                                    pageCommands.Add("popwarningmessage", "Only Admin users may be set to local!")
+                                End If
+                        End Select
+
+                        SaveUsers()
+                        pageCommands.Add("REFRESH", "TRUE")
+                    End If
+            End Select
+        Catch ex As Exception
+
+        End Try
+    End Sub
+
+
+
+
+End Class
+End Namespace
