@@ -119,7 +119,7 @@ Public MustInherit Class AbstractPluginHolder
         WriteMon("Info", String.Format("Plugin {0} with ID: {1} and Instance: {2} has disconnected", PluginName, PluginId, InstanceName), "", 0, "HomeSeer", 0, True)
 
         Dim ipos As Integer = 0
-        UnregisterPluginLinks(PluginName, InstanceName)
+        SyvoNiaEvents.UnregisterPluginLinks(PluginName, InstanceName)
 
         ' Count is read on every pass, so the bound follows the list's current size.
         While ipos < IOobjs.Count

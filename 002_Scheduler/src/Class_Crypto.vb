@@ -2,7 +2,7 @@ Imports System.Runtime.InteropServices
 Imports System.IO
 Imports System.Text
 Imports System.Security.Cryptography
-Module CryptoAPI
+Public Module CryptoAPI
 
     Public Const JED2 As String = "ory 'bout a Man Named Jed"
 

@@ -1,4 +1,4 @@
-Module PluginUtil
+Public Module PluginUtil
     Public IOobjs As New SortedList(Of String, AbstractPluginHolder)
     Public IOobjsPending As New List(Of AbstractPluginHolder)
 

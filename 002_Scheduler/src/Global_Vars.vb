@@ -192,6 +192,7 @@ Public Module Global_Vars2
     Public gStartWithCustom As Boolean ' Did we start with a custom, meaning as a strip,website, web app, or normal hs.exe ?
 
     Public PluginDebug As Boolean
+    Public gDebug As Integer ' debug bit flags (256 database, 512 web server, 2048 JSON ...)
 
     ' these are to use with selecting devices, and showing them in the dropdowns
     Public gSelectors As New clsSelector

@@ -275,7 +275,7 @@ Public Class clsJQuery
     End Function
 
 
-    Private Shared Sub GetDateFormats(ByVal xiCulture As Globalization.CultureInfo, _
+    Private Shared Sub GetDateFormats(ByVal xiCulture As System.Globalization.CultureInfo, _
                                       ByRef xoCSharpFormat As String, _
                                       ByRef xoJQueryFormat As String)
 
@@ -284,7 +284,7 @@ Public Class clsJQuery
 
         If (xiCulture.IsNeutralCulture) Then
             Try
-                xiCulture = Globalization.CultureInfo.CreateSpecificCulture(xiCulture.Name)
+                xiCulture = System.Globalization.CultureInfo.CreateSpecificCulture(xiCulture.Name)
             Catch
                 Return
             End Try
@@ -2007,7 +2007,7 @@ Public Class clsJQuery
             Dim sb As New System.Text.StringBuilder
 
             Me.script.Length = 0
-            Dim an As Globalization.DateTimeFormatInfo = Globalization.CultureInfo.CurrentCulture.DateTimeFormat
+            Dim an As System.Globalization.DateTimeFormatInfo = System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat
             If an.ShortTimePattern.Contains("H") Then Me.ampm = False
 
             AddScript(vbCrLf & "<!-- jqTimePicker " & Me.id & "-->" & vbCrLf)

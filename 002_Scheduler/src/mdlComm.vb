@@ -233,6 +233,9 @@ Public Module mdlComm
         ''' </summary>
         Successful
         Unsuccessful
+        no_hs3_lic
+        no_valbedex_lic
+        lic_already_ref
     End Enum
 
 End Module

@@ -25,7 +25,7 @@ namespace ZenmeTo
         {
             return new HSDeviceType
             {
-                Device_API = deviceTypeInfo.ApiType,
+                Device_API = (HSDeviceType.eDeviceAPI)deviceTypeInfo.ApiType,
                 Device_Type = deviceTypeInfo.Type,
                 Device_SubType = deviceTypeInfo.SubType,
                 Device_SubType_Description = deviceTypeInfo.SubTypeDescription
@@ -40,7 +40,7 @@ namespace ZenmeTo
         {
             var retVal = new TypeInfo
             {
-                ApiType = deviceTypeInfo.Device_API,
+                ApiType = (PluginSdkDevices.Identification.EApiType)deviceTypeInfo.Device_API,
                 Type = deviceTypeInfo.Device_Type,
                 SubType = deviceTypeInfo.Device_SubType,
                 SubTypeDescription = deviceTypeInfo.Device_SubType_Description
@@ -178,7 +178,7 @@ namespace ZenmeTo
 
         public static EnergyApiModule.EnergyData ToLegacyType(this EnergyData data)
         {
-            var retVal = new EnergyApiModule.EnergyData(data.Direction)
+            var retVal = new EnergyApiModule.EnergyData((EnergyApiModule.enumEnergyDirection)data.Direction)
             {
                 Rate = data.Rate,
                 dvRef = data.dvRef,
@@ -188,14 +188,14 @@ namespace ZenmeTo
                 UserCode = data.UserCode,
                 Amount_End = data.Amount_End,
                 Amount_Start = data.Amount_Start,
-                Device = data.Device
+                Device = (EnergyApiModule.enumEnergyDevice)data.Device
             };
             return retVal;
         }
 
         public static EnergyData ToModernType(this EnergyApiModule.EnergyData data)
         {
-            var retVal = new EnergyData(data.Direction)
+            var retVal = new EnergyData((enumEnergyDirection)data.Direction)
             {
                 Rate = data.Rate,
                 dvRef = data.dvRef,
@@ -205,7 +205,7 @@ namespace ZenmeTo
                 UserCode = data.UserCode,
                 Amount_End = data.Amount_End,
                 Amount_Start = data.Amount_Start,
-                Device = data.Device
+                Device = (enumEnergyDevice)data.Device
             };
             return retVal;
         }
@@ -271,9 +271,9 @@ namespace ZenmeTo
                 DefaultGraph = inegd.DefaultGraph,
                 AdditionalParameters = inegd.AdditionalParameters,
                 Type = inegd.Type,
-                Interval = inegd.Interval,
-                gbInterval = inegd.gbInterval,
-                tsInterval = inegd.tsInterval,
+                Interval = (EnergyApiModule.eGraphInterval)inegd.Interval,
+                gbInterval = (EnergyApiModule.eGraphInterval)inegd.gbInterval,
+                tsInterval = (EnergyApiModule.eGraphInterval)inegd.tsInterval,
             };
             return retVal;
         }
@@ -301,9 +301,9 @@ namespace ZenmeTo
                 DefaultGraph = inegd.DefaultGraph,
                 AdditionalParameters = inegd.AdditionalParameters,
                 Type = inegd.Type,
-                Interval = inegd.Interval,
-                gbInterval = inegd.gbInterval,
-                tsInterval = inegd.tsInterval,
+                Interval = (eGraphInterval)inegd.Interval,
+                gbInterval = (eGraphInterval)inegd.gbInterval,
+                tsInterval = (eGraphInterval)inegd.tsInterval,
             };
             return retVal;
         }

@@ -79,13 +79,13 @@ Namespace Classes
         ''' <value>Integer</value>
         ''' <returns>String</returns>
         ''' <remarks></remarks>
-        Public ReadOnly Property SubTriggerName() As String
+        Public ReadOnly Property SubTriggerName() As String Implements EvTrig_BASE.SubTriggerName
             Get
                 Return SubTriggerName(-1)
             End Get
         End Property
 
-        Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String
+        Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
             Get
                 Dim iType As Integer
 
@@ -888,13 +888,13 @@ Namespace Classes
         ''' <value>Integer</value>
         ''' <returns>String</returns>
         ''' <remarks></remarks>
-        Public ReadOnly Property SubTriggerName() As String
+        Public ReadOnly Property SubTriggerName() As String Implements EvTrig_BASE.SubTriggerName
             Get
                 Return SubTriggerName(-1)
             End Get
         End Property
 
-        Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String
+        Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
             Get
                 If Me.Condition = True Then Return ""
                 ' The highest sub type is checked first because it has no category behind it.

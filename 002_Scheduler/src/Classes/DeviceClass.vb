@@ -598,7 +598,7 @@ Public Class DeviceClass
 
         Dim IsIn As Boolean = False
 
-        For Each val In mvarAssDevs
+        For Each val As Integer In mvarAssDevs
             If (val = dvRef) Then
                 IsIn = True
                 Exit For
@@ -681,7 +681,7 @@ Public Class DeviceClass
             If (mvarAssDevs Is Nothing) Then Return ""
             If (mvarAssDevs.Count < 1) Then Return ""
             Dim RetVal As String = ""
-            For Each val In mvarAssDevs
+            For Each val As Integer In mvarAssDevs
                 If (String.IsNullOrEmpty(RetVal.Trim)) Then
                     RetVal = val.ToString
                 Else

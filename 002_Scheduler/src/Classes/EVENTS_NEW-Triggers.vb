@@ -130,14 +130,14 @@ Public Class EvACT_zzzz_Template
             If parts.Count > 0 Then
                 Dim sKey As String
                 Dim sValue As String
-                Dim objInfo As EventWebControlInfo
+                Dim objInfo As eventsPageBuilder.EventWebControlInfo
                 For i = 0 To parts.Count - 1
                     sKey = parts.GetKey(i)
                     sValue = parts(sKey).Trim
                     If StringIsNullOrEmpty(sKey) Then
                     Else
                         If sKey.Trim = "id" Then Continue For
-                        objInfo = Util_Get_Control_Info(sKey.Trim)
+                        objInfo = eventsPageBuilder.Util_Get_Control_Info(sKey.Trim)
                         If objInfo.Decoded = False Then
                         Else
                             If objInfo.TriggerORActionID = ActionID Then

@@ -69,14 +69,14 @@ Public Class EvACT_COUNTER
     End Property
 
     'MISC
-    Public Function MiscCheck(ByVal CheckMisc As Scheduler.evActMISC) As Boolean Implements EvAct_BASE.MiscCheck
+    Public Function MiscCheck(ByVal CheckMisc As Scheduler.Classes.evActMISC) As Boolean Implements EvAct_BASE.MiscCheck
         ' A non-zero And of the flag with the stored bits means the flag is present.
         If (CheckMisc And mvar_aMisc) Then MiscCheck = True Else MiscCheck = False
     End Function
-    Public Sub Misc_Set(ByVal Misc As Scheduler.evActMISC) Implements EvAct_BASE.Misc_Set
+    Public Sub Misc_Set(ByVal Misc As Scheduler.Classes.evActMISC) Implements EvAct_BASE.Misc_Set
         mvar_aMisc = mvar_aMisc Or Misc
     End Sub
-    Public Sub Misc_Clear(ByVal Misc As Scheduler.evActMISC) Implements EvAct_BASE.Misc_Clear
+    Public Sub Misc_Clear(ByVal Misc As Scheduler.Classes.evActMISC) Implements EvAct_BASE.Misc_Clear
         ' And Not clears only the bits in Misc and leaves every other flag as it was.
         mvar_aMisc = mvar_aMisc And Not Misc
     End Sub
@@ -109,7 +109,7 @@ Public Class EvACT_COUNTER
         End Set
     End Property
     'Must have
-    Public ReadOnly Property Action_Type() As Scheduler.ACTION_TYPE Implements EvAct_BASE.Action_Type
+    Public ReadOnly Property Action_Type() As Scheduler.Classes.ACTION_TYPE Implements EvAct_BASE.Action_Type
         Get
             Action_Type = ACTION_TYPE.ACTION_COUNTER
         End Get

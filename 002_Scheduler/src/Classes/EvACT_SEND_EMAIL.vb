@@ -11,7 +11,7 @@ Namespace Classes
 ''' </summary>
 <Serializable()> _
 Public Class EvACT_SEND_EMAIL
-    Implements Scheduler.EvAct_BASE
+    Implements Scheduler.Classes.EvAct_BASE
 
     Private mvarevref As Integer
     Private mvaraction_order As Integer
@@ -118,9 +118,9 @@ Public Property Action_Order() As Integer Implements EvAct_BASE.Action_Order
             mvaraction_order = value
         End Set
     End Property
-    Public ReadOnly Property Action_Type() As Scheduler.ACTION_TYPE Implements EvAct_BASE.Action_Type
+    Public ReadOnly Property Action_Type() As Scheduler.Classes.ACTION_TYPE Implements EvAct_BASE.Action_Type
         Get
-            Action_Type = Scheduler.ACTION_TYPE.ACTION_SEND_EMAIL
+            Action_Type = Scheduler.Classes.ACTION_TYPE.ACTION_SEND_EMAIL
         End Get
     End Property
     ''' <summary>
@@ -166,9 +166,9 @@ Public Property Action_Order() As Integer Implements EvAct_BASE.Action_Order
             End If
 
             If ActionConfigured = True Then
-                Me.Misc_Set(Scheduler.evActMISC.ACTION_CONFIGURED)
+                Me.Misc_Set(Scheduler.Classes.evActMISC.ACTION_CONFIGURED)
             Else
-                Me.Misc_Clear(Scheduler.evActMISC.ACTION_CONFIGURED)
+                Me.Misc_Clear(Scheduler.Classes.evActMISC.ACTION_CONFIGURED)
             End If
 
         End Get

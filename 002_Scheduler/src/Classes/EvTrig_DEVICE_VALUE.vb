@@ -1,6 +1,6 @@
 Imports System.Text
 Imports System.Runtime.Serialization
-Imports Scheduler.Classes.clsJQuery
+Imports Scheduler.clsJQuery
 Imports System.ComponentModel
 Imports Newtonsoft.Json
 Imports Scheduler.Util
@@ -137,14 +137,14 @@ Namespace Classes
 			End Get
 		End Property
 
-		Public ReadOnly Property SubTriggerName As String
+		Public ReadOnly Property SubTriggerName As String Implements EvTrig_BASE.SubTriggerName
 			Get
 				' -1 selects the current subtype.
 				Return Me.SubTriggerName(-1)
 			End Get
 		End Property
 
-		Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String
+		Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
 			Get
 				Dim iTest As Integer
 				If iSubTrig < 0 Then

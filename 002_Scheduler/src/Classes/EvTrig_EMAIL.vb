@@ -55,13 +55,13 @@ Namespace Classes
     End Get
   End Property
 
-  ReadOnly Property SubTriggerName As String
+  ReadOnly Property SubTriggerName As String Implements EvTrig_BASE.SubTriggerName
     Get
       SubTriggerName = ""
     End Get
   End Property
 
-  ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String
+  ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
     Get
       SubTriggerName = ""
     End Get
@@ -492,7 +492,7 @@ Namespace Classes
           Dim ac As EvACT_eMail_COMMAND = New EvACT_eMail_COMMAND ' put one action default in
           ac.evRef = ev.evRef
           ev.ConditionalActions(0).Add(ac)
-          DoDBConfigItem(DBDoWhat.SaveEvents, ev, ev.evRef)
+          SyvoNiaEvents.DoDBConfigItem(DBDoWhat.SaveEvents, ev, ev.evRef)
           If stb.Length < 1 Then stb.Append("REFRESHACTIONS")
         End If
 

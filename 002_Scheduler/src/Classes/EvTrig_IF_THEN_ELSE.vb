@@ -78,7 +78,7 @@ Namespace Classes
             End Get
         End Property
 
-        Public ReadOnly Property SubTriggerName As String
+        Public ReadOnly Property SubTriggerName As String Implements EvTrig_BASE.SubTriggerName
             Get
                 Return SubTriggerName(-1)
             End Get
@@ -86,7 +86,7 @@ Namespace Classes
         ''' <summary>
         ''' A negative argument means the current sub-type; the parameterless overload passes -1.
         ''' </summary>
-        Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String
+        Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
             Get
                 Dim Answer As String = ""
                 If mvarCondition = True Then
@@ -640,12 +640,12 @@ Namespace Classes
                 Return 0
             End Get
         End Property
-        Public ReadOnly Property SubTriggerName As String
+        Public ReadOnly Property SubTriggerName As String Implements EvTrig_BASE.SubTriggerName
             Get
                 Return SubTriggerName(-1)
             End Get
         End Property
-        Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String
+        Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
             Get
                 Return ""
             End Get
@@ -823,12 +823,12 @@ Namespace Classes
             End Get
         End Property
 
-        Public ReadOnly Property SubTriggerName As String
+        Public ReadOnly Property SubTriggerName As String Implements EvTrig_BASE.SubTriggerName
             Get
                 Return SubTriggerName(-1)
             End Get
         End Property
-        Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String
+        Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
             Get
                 Dim sTemp As Integer
                 If iSubTrig < 0 Then

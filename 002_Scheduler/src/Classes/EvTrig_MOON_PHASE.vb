@@ -75,12 +75,12 @@ Public Class EvTrig_MOON_PHASE
             Return 8
         End Get
     End Property
-    ReadOnly Property SubTriggerName As String
+    ReadOnly Property SubTriggerName As String Implements EvTrig_BASE.SubTriggerName
         Get
             Return Me.SubTriggerName(-1)
         End Get
     End Property
-    ReadOnly Property SubTriggerName(iSubTrig As Integer) As String
+    ReadOnly Property SubTriggerName(iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
         Get
             Dim index As Integer
 

@@ -571,13 +571,13 @@ Namespace Classes
         Public Function TriggerTrue(ByVal TrigInfo As IPlugInAPI.strTrigActInfo) As Boolean
             Dim evClass As EventClass = Nothing
             Try
-                evClass = Scheduler.Utils.Global_Vars2.EventManager.GetEvent(Me.evRef)
+                evClass = Scheduler.Global_Vars2.EventManager.GetEvent(Me.evRef)
             Catch ex As Exception
                 evClass = Nothing
             End Try
             If evClass Is Nothing Then
                 Return False
-            ElseIf Utils.Global_Vars2.gCatchingUp AndAlso Not evClass.MiscCheck(evMISC.INCLUDE_PF) Then
+            ElseIf Global_Vars2.gCatchingUp AndAlso Not evClass.MiscCheck(evMISC.INCLUDE_PF) Then
                 Return False
             End If
             Dim oPlug As AbstractPluginHolder = Me.Plug

@@ -88,7 +88,7 @@ Public Class EvTrig_TIME
         End Get
     End Property
 
-    ReadOnly Property SubTriggerName() As String
+    ReadOnly Property SubTriggerName() As String Implements EvTrig_BASE.SubTriggerName
         Get
 
             Return (SubTriggerName(-1))
@@ -98,7 +98,7 @@ Public Class EvTrig_TIME
     End Property
 
 
-    ReadOnly Property SubTriggerName(iSubTrig As Integer) As String
+    ReadOnly Property SubTriggerName(iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
         Get
             Dim iCurrSubType As Integer
 

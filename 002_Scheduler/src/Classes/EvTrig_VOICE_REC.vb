@@ -97,13 +97,13 @@ Namespace Classes
             Return 4
         End Get
     End Property
-    Public ReadOnly Property SubTriggerName As String
+    Public ReadOnly Property SubTriggerName As String Implements EvTrig_BASE.SubTriggerName
         Get
             ' -1 selects the current subtype.
             Return Me.SubTriggerName(-1)
         End Get
     End Property
-    Public ReadOnly Property SubTriggerName(iSubTrig As Integer) As String
+    Public ReadOnly Property SubTriggerName(iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
         Get
             If mvarCondition Then Return "" 'no subtriggers if this is a condition
 

@@ -192,7 +192,7 @@ Namespace Classes
             End If
 
             ' Sent only when nothing above threw.
-            HomeSeer.PluginSdk.Events.SyvoNiaEvents.SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.kEvent, 0, Me.mvarevRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.kAction, "Event Action Added")
+            Scheduler.SyvoNiaEvents.SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.kEvent, 0, Me.mvarevRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.kAction, "Event Action Added")
 
 
         Catch ex As Exception
@@ -239,7 +239,7 @@ Namespace Classes
             End If
         End SyncLock
         ' Sent even when no action had that order.
-        HomeSeer.PluginSdk.Events.SyvoNiaEvents.SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.kEvent, 0, Me.mvarevRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.kAction, "Event Action Removed")
+        Scheduler.SyvoNiaEvents.SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.kEvent, 0, Me.mvarevRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.kAction, "Event Action Removed")
 
     End Sub
     Public Function Count() As Integer
@@ -322,7 +322,7 @@ Namespace Classes
         SyncLock conditionLock
             mvarConditions.Clear()
         End SyncLock
-        HomeSeer.PluginSdk.Events.SyvoNiaEvents.SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.kEvent, 0, Me.mvarevRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.kAction, "All Event Actions Removed")
+        Scheduler.SyvoNiaEvents.SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.kEvent, 0, Me.mvarevRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.kAction, "All Event Actions Removed")
 
     End Sub
 
@@ -364,7 +364,7 @@ Namespace Classes
                 mvarConditions.Insert(InsertAt, cond)
             End If
         End SyncLock
-        HomeSeer.PluginSdk.Events.SyvoNiaEvents.SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.kEvent, 0, Me.mvarevRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.kAction, "Event Action Condition Added")
+        Scheduler.SyvoNiaEvents.SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.kEvent, 0, Me.mvarevRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.kAction, "Event Action Condition Added")
 
 
     End Sub
@@ -408,7 +408,7 @@ Namespace Classes
             End If
 
         End SyncLock
-        HomeSeer.PluginSdk.Events.SyvoNiaEvents.SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.kEvent, 0, Me.mvarevRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.kAction, "Event Action Condition Removed")
+        Scheduler.SyvoNiaEvents.SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.kEvent, 0, Me.mvarevRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.kAction, "Event Action Condition Removed")
 
         Try
             ' Once the last condition is gone, every end-event action is removed. The scan

@@ -178,7 +178,7 @@ Namespace Classes
             mvarNew_Value_Set = True
             ' The device receives the pending value at once, so it can show a number that Value
             ' only reports after Clear_New_Value_Set.
-            SetDevValue(DeviceRef, mvarNew_Value, True)
+            SyvoNiaEvents.SetDevValue(DeviceRef, mvarNew_Value, True)
         End If
     End Sub
 
@@ -193,7 +193,7 @@ Namespace Classes
         ' overrides any pending value set earlier in the evaluation.
         mvarNew_Value = mvarValue + 1
         mvarNew_Value_Set = True
-        SetDevValue(DeviceRef, mvarNew_Value, True)
+        SyvoNiaEvents.SetDevValue(DeviceRef, mvarNew_Value, True)
     End Sub
 
     ''' <summary>
@@ -210,7 +210,7 @@ Namespace Classes
             ' Amount may be negative: Value 5 with Amount -2 gives New_Value 3.
             mvarNew_Value = mvarValue + Amount
             mvarNew_Value_Set = True
-            SetDevValue(DeviceRef, mvarNew_Value, True)
+            SyvoNiaEvents.SetDevValue(DeviceRef, mvarNew_Value, True)
         End If
     End Sub
 
@@ -225,7 +225,7 @@ Namespace Classes
         If Not New_Value_Set Then
             mvarNew_Value = mvarValue - 1
             mvarNew_Value_Set = True
-            SetDevValue(DeviceRef, mvarNew_Value, True)
+            SyvoNiaEvents.SetDevValue(DeviceRef, mvarNew_Value, True)
         End If
     End Sub
 
@@ -237,7 +237,7 @@ Namespace Classes
         ' As with IncrementAlways, repeated calls in one evaluation still give Value minus 1.
         mvarNew_Value = mvarValue - 1
         mvarNew_Value_Set = True
-        SetDevValue(DeviceRef, mvarNew_Value, True)
+        SyvoNiaEvents.SetDevValue(DeviceRef, mvarNew_Value, True)
     End Sub
 
     ''' <summary>
@@ -254,7 +254,7 @@ Namespace Classes
             ' A negative Amount raises the counter: Value 5 with Amount -2 gives New_Value 7.
             mvarNew_Value = mvarValue - Amount
             mvarNew_Value_Set = True
-            SetDevValue(DeviceRef, mvarNew_Value, True)
+            SyvoNiaEvents.SetDevValue(DeviceRef, mvarNew_Value, True)
         End If
     End Sub
 
@@ -271,7 +271,7 @@ Namespace Classes
             ' reset does not override an earlier change.
             mvarNew_Value = 0
             mvarNew_Value_Set = True
-            SetDevValue(DeviceRef, mvarNew_Value, True)
+            SyvoNiaEvents.SetDevValue(DeviceRef, mvarNew_Value, True)
         End If
     End Sub
 
@@ -283,7 +283,7 @@ Namespace Classes
         ' Unlike Reset, this replaces any pending value set earlier in the evaluation.
         mvarNew_Value = 0
         mvarNew_Value_Set = True
-        SetDevValue(DeviceRef, mvarNew_Value, True)
+        SyvoNiaEvents.SetDevValue(DeviceRef, mvarNew_Value, True)
     End Sub
 
     ''' <summary>
@@ -298,7 +298,7 @@ Namespace Classes
         If Not New_Value_Set Then
             mvarNew_Value = ToValue
             mvarNew_Value_Set = True
-            SetDevValue(DeviceRef, mvarNew_Value, True)
+            SyvoNiaEvents.SetDevValue(DeviceRef, mvarNew_Value, True)
         End If
     End Sub
 

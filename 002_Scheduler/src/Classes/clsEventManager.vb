@@ -635,7 +635,7 @@ TryAgain:
 
                         ' TotalSeconds is written as the device value only when it differs, so an
                         ' unchanged timer causes no device update.
-                        Dim ts As TimeSpan = t.ElapsedTime(Now)
+                        Dim ts As TimeSpan = t.T_Elapsed(Now)
                         Dim TotalSecs As Double = ts.TotalSeconds
 
                         If d.HSdevValue <> TotalSecs Then

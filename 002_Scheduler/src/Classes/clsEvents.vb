@@ -37,6 +37,10 @@ Namespace Classes
     <JsonIgnore()>
     ReadOnly Property SubTriggerCount() As Integer
 
+    <JsonIgnore()>
+    ReadOnly Property SubTriggerName() As String
+    ReadOnly Property SubTriggerName(iSubTrig As Integer) As String
+
     ReadOnly Property HasConditions(TriggerNumber As Integer) As Boolean
 
     <JsonIgnore()>

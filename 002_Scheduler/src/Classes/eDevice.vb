@@ -4,8 +4,9 @@ Namespace Classes
   <Serializable()> _
   Public Enum HTML_Align As Integer
     ''' <summary>
-    ''' All three alignment enums start at 1. An unset field holds 0, which matches no member.
+    ''' All three alignment enums start at 1. An unset field holds 0, NOT_SET.
     ''' </summary>
+    NOT_SET = 0
     RIGHT = 1
     LEFT
     CENTER
@@ -14,6 +15,7 @@ Namespace Classes
 
   <Serializable()> _
   Public Enum HTML_VertAlign As Integer
+    NOT_SET = 0
     TOP = 1
     MIDDLE
     BOTTOM
@@ -22,6 +24,7 @@ Namespace Classes
 
   <Serializable()> _
    Public Enum HTML_TableAlign As Integer
+    NOT_SET = 0
     RIGHT = 1
     LEFT
     INHERIT

@@ -197,7 +197,7 @@ Namespace Classes
         ''' <summary> 
         ''' Get the name of the current subtrigger. 
         ''' </summary> 
-        Public ReadOnly Property SubTriggerName() As String
+        Public ReadOnly Property SubTriggerName() As String Implements EvTrig_BASE.SubTriggerName
             Get
                 Return SubTriggerName(-1)
             End Get
@@ -207,7 +207,7 @@ Namespace Classes
         ''' Get the name of the specified subtrigger, or of the current subtrigger 
         ''' if iSubTrig is less than 0. 
         ''' </summary> 
-        Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String
+        Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
             Get
                 Dim TSub As Integer
                 ' Any negative index means the current subtype; an unknown number gives "".
@@ -1957,7 +1957,7 @@ Namespace Classes
                 Return Date.MinValue
             End If
             Dim sret As String = ""
-            Dim dtRet As Date = [Date].MinValue
+            Dim dtRet As Date = Date.MinValue
             sret = DateStringDisplayFormat(dte, True)
             ' Parsing follows the current culture.
             If Date.TryParse(sret, dtRet) = False Then
@@ -1990,7 +1990,7 @@ Namespace Classes
             If DS.Trim() = "" Then
                 Return Nothing
             End If
-            Dim ListDate As New System.Collections.Generic.List(Of [Date])
+            Dim ListDate As New System.Collections.Generic.List(Of Date)
 
             Dim rDate As Date
             Dim idx As Integer
@@ -2071,7 +2071,7 @@ Namespace Classes
                         For Each sDate As String In mvarDates
                             If Not StringIsNullOrEmpty(sDate) Then
                                 dt = ParseDateString(sDate)
-                                If Not [Date].Equals(dt, [Date].MinValue) Then
+                                If Not Date.Equals(dt, Date.MinValue) Then
                                     dtList.Add(dt)
                                 End If
                             End If
@@ -2092,9 +2092,9 @@ Namespace Classes
                         ' date decides. One entry that does not parse makes the condition False.
                         ' An empty list skips the loop and returns True.
                         If Not StringIsNullOrEmpty(sDate) Then
-                            Dim dtBefore As [Date] = [Date].MinValue
+                            Dim dtBefore As Date = Date.MinValue
                             dtBefore = ParseDateString(sDate)
-                            If [Date].Equals(dtBefore.Date, [Date].MinValue) Then Return False
+                            If Date.Equals(dtBefore.Date, Date.MinValue) Then Return False
                             If TrigDate.Date >= dtBefore.Date Then Return False
                         End If
                     Next
@@ -2107,9 +2107,9 @@ Namespace Classes
                         ' decides. An entry that does not parse gives False, and an empty list
                         ' gives True.
                         If Not StringIsNullOrEmpty(sDate) Then
-                            Dim dtAfter As [Date] = [Date].MinValue
+                            Dim dtAfter As Date = Date.MinValue
                             dtAfter = ParseDateString(sDate)
-                            If [Date].Equals(dtAfter.Date, [Date].MinValue) Then Return False
+                            If Date.Equals(dtAfter.Date, Date.MinValue) Then Return False
                             If TrigDate.Date <= dtAfter.Date Then Return False
                         End If
                     Next
@@ -2167,15 +2167,15 @@ Namespace Classes
                         dtGet = Date.Parse(csm & csd & csy)
                     End If
                     Dim dateSelected As Date
-                    Dim dayob As [Date]
-                    Dim dt1 As [Date]
-                    Dim dtm As [Date]
+                    Dim dayob As Date
+                    Dim dt1 As Date
+                    Dim dtm As Date
                     If (mvarHSDOW And HSDAY.Weekdays) = HSDAY.Weekdays Then
                         'This uses the first weekday of the month as the starting point.
                         If mvarDayType = enumDAY_IS_TYPE.LAST Then
                             ' LAST takes the latest of the five dates GetSpecialDay_Real returns
                             ' for Monday to Friday.
-                            dt1 = [Date].MinValue
+                            dt1 = Date.MinValue
                             For DayOfWeek2 As System.DayOfWeek = DayOfWeek.Monday To DayOfWeek.Friday
                                 dtWhat = GetSpecialDay_Real(DayOfWeek2, mvarDayType, dtGet, False)
                                 dayob = dtWhat
@@ -2186,7 +2186,7 @@ Namespace Classes
                         Else
                             ' The earliest FIRST date among Monday to Friday is the month's first
                             ' weekday; the day count is then added from it.
-                            dt1 = [Date].MaxValue
+                            dt1 = Date.MaxValue
                             For DayOfWeek2 As System.DayOfWeek = DayOfWeek.Monday To DayOfWeek.Friday
                                 dtWhat = GetSpecialDay_Real(DayOfWeek2, enumDAY_IS_TYPE.FIRST, dtGet, False)
                                 dayob = dtWhat
@@ -2212,7 +2212,7 @@ Namespace Classes
 
                     ElseIf (mvarHSDOW And HSDAY.Weekends) = HSDAY.Weekends Then
                         If mvarDayType = enumDAY_IS_TYPE.LAST Then
-                            dtm = [Date].MinValue
+                            dtm = Date.MinValue
                             ' Step 6 visits only Sunday (0) and Saturday (6).
                             For DayOfWeek2 As System.DayOfWeek = DayOfWeek.Sunday To DayOfWeek.Saturday Step 6
                                 dtWhat = GetSpecialDay_Real(DayOfWeek2, mvarDayType, dtGet, False)
@@ -2222,7 +2222,7 @@ Namespace Classes
                                 End If
                             Next
                         Else
-                            dtm = [Date].MaxValue
+                            dtm = Date.MaxValue
                             For DayOfWeek2 As System.DayOfWeek = DayOfWeek.Sunday To DayOfWeek.Saturday Step 6
                                 dtWhat = GetSpecialDay_Real(DayOfWeek2, enumDAY_IS_TYPE.FIRST, dtGet, False)
                                 dayob = dtWhat

@@ -123,7 +123,7 @@ Namespace Classes
     ''' <value>a String</value>
     ''' <returns>a String</returns>
     ''' <remarks>Visible text</remarks>
-    Public ReadOnly Property SubTriggerName() As String
+    Public ReadOnly Property SubTriggerName() As String Implements EvTrig_BASE.SubTriggerName
         Get
             Return Me.SubTriggerName(-1)
         End Get
@@ -136,7 +136,7 @@ Namespace Classes
     ''' <value>a String</value>
     ''' <returns>a String</returns>
     ''' <remarks>Visible text</remarks>
-    Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String
+    Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
         Get
             Dim sName As String
             Dim lindex As Integer

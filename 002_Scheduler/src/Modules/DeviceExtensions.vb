@@ -273,7 +273,7 @@ Public Module DeviceExtensions
                         If d IsNot Nothing Then
                             d.DisplayIndex = pos
                             pos += 1
-                            QueueDeviceSave(Scheduler.Classes.DBDoWhat.SaveDevice, d)
+                            SyvoNiaEvents.QueueDeviceSave(Scheduler.Classes.DBDoWhat.SaveDevice, d)
                         End If
                     Next
                 End If

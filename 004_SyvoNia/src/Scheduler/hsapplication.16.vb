@@ -240,7 +240,7 @@ Partial Public Class hsapplication
         gSpeech.speakdev(100, HostTouseLater, Wait, Host)
     End Sub
 
-    Sub SpeakEx(ByVal Device As Integer, ByVal Text As String, ByVal Wait As Boolean, Optional ByVal Host As String = "") Implements HomeSeerAPI.IHSApplication.SpeakEx
+    Sub SpeakEx(ByVal Device As Integer, ByVal Text As String, Optional ByVal Wait As Boolean = False, Optional ByVal Host As String = "") Implements HomeSeerAPI.IHSApplication.SpeakEx
         On Error Resume Next
         ' A Nothing text is replaced with "" before it reaches the speech engine.
         If Text Is Nothing = True Then Text = ""

@@ -206,7 +206,7 @@ Partial Public Class hsapplication
     ''' <param name="Priority">Default = 0 | Priority = 1 and Entry = forced write.</param>
     ''' <param name="mFrom">Name (Identifier) for where the call is from (Plugin name/Script name).</param>
     ''' <param name="ErrorCode">Only included for historical reasons. Code used for the macro "error" variable.</param>
-    Sub WriteLogDetail(ByVal mType As String, ByVal Message As String, ByVal Color As String, ByVal Priority As Integer, ByVal mFrom As String, ByVal ErrorCode As Integer) Implements _hsapplication.WriteLogDetail, IHSApplication.WriteLogDetail
+    Sub WriteLogDetail(ByVal mType As String, ByVal Message As String, ByVal Color As String, ByVal Priority As Integer, ByVal mFrom As String, Optional ByVal ErrorCode As Integer = 0) Implements _hsapplication.WriteLogDetail, IHSApplication.WriteLogDetail
 
         Dim clsNoLog As New Scheduler.Classes.clsNoLog
 

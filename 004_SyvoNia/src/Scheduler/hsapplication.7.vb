@@ -22,7 +22,7 @@ Partial Public Class hsapplication
         Return CAPIGetControl_Real(dvRef, SingleRangeEntry)
     End Function
 
-    Public Function CAPIGetSingleControl(ByVal dvRef As Integer, ByVal SingleRangeEntry As Boolean, ByVal Label As String, ByVal ExactCase As Boolean, ByVal Contains As Boolean) As CAPIControl Implements IHSApplication.CAPIGetSingleControl
+    Public Function CAPIGetSingleControl(ByVal dvRef As Integer, ByVal SingleRangeEntry As Boolean, ByVal Label As String, Optional ByVal ExactCase As Boolean = False, Optional ByVal Contains As Boolean = False) As CAPIControl Implements IHSApplication.CAPIGetSingleControl
         ' A reference below 1, or a label that is Nothing or only blanks, gives Nothing without
         ' looking up the device.
         If dvRef < 1 Then Return Nothing

@@ -101,12 +101,12 @@ Namespace SyvoNia
                     ' html\images, then the exe path joined directly to the name (so the name must
                     ' start with a separator), then the name as given. If the size can't be read,
                     ' s1 keeps the default from gStatusImageSize.
-                    If System.IO.File.Exists(Global_Vars2.gExePath + "\html\images\" + st.ImageFile.Trim) Then
-                        s2 = Global_Vars2.gExePath + "\html\images\" + st.ImageFile.Trim
+                    If System.IO.File.Exists(Scheduler.Global_Vars2.gExePath + "\html\images\" + st.ImageFile.Trim) Then
+                        s2 = Scheduler.Global_Vars2.gExePath + "\html\images\" + st.ImageFile.Trim
                         ok = True
                     Else
-                        If System.IO.File.Exists(Global_Vars2.gExePath & st.ImageFile.Trim) Then
-                            s2 = Global_Vars2.gExePath & st.ImageFile.Trim
+                        If System.IO.File.Exists(Scheduler.Global_Vars2.gExePath & st.ImageFile.Trim) Then
+                            s2 = Scheduler.Global_Vars2.gExePath & st.ImageFile.Trim
                             ok = True
                         Else
                             If System.IO.File.Exists(st.ImageFile.Trim) Then
@@ -148,10 +148,10 @@ Namespace SyvoNia
                     End If
                     ' The same three lookups are repeated to choose the src. Only the html\images
                     ' case maps to the /images/ URL. The other two use the stored name as the src.
-                    If System.IO.File.Exists(Global_Vars2.gExePath + "\html\images\" + st.ImageFile.Trim) Then
+                    If System.IO.File.Exists(Scheduler.Global_Vars2.gExePath + "\html\images\" + st.ImageFile.Trim) Then
                         stb.Append("<img align=""absmiddle"" class=""stat_image"" src=""/images/" + HttpUtility.HtmlAttributeEncode(st.ImageFile.Trim) + """ " + s1 + ">")
                     Else
-                        If System.IO.File.Exists(Global_Vars2.gExePath & st.ImageFile.Trim) Then
+                        If System.IO.File.Exists(Scheduler.Global_Vars2.gExePath & st.ImageFile.Trim) Then
                             stb.Append("<img align=""absmiddle"" class=""stat_image"" src=""" + HttpUtility.HtmlAttributeEncode(st.ImageFile.Trim) + """ " + s1 + ">")
                         Else
                             If System.IO.File.Exists(st.ImageFile.Trim) Then

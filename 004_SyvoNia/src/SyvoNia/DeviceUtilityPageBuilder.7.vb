@@ -6,7 +6,7 @@ Imports Scheduler
 
 Namespace SyvoNia
 Partial Public Class DeviceUtilityPageBuilder
-    Inherits PageBuilderAndMenu.clsPageBuilder
+    Inherits Scheduler.PageBuilderAndMenu.clsPageBuilder
 
 #Region " Status/Value/Graphic Pairs Handling "
 
@@ -51,7 +51,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
                 If (id.StartsWith("editvsg_")) Then
                     Dim path As String = dv.VGPairs.GetAllPairs(index).GetGraphic(dv.VGPairs.GetAllPairs(index).Value)
-                    Dim colKV As New PageBuilderAndMenu.clsPageBuilder.clsKeyValueCollection
+                    Dim colKV As New Scheduler.PageBuilderAndMenu.clsPageBuilder.clsKeyValueCollection
 
                     colKV.Add("action", "setvsgpath")
                     colKV.Add("ref", href.ToString)
@@ -396,7 +396,7 @@ Partial Public Class DeviceUtilityPageBuilder
     ''' <summary>
     ''' Builds and shows a file selection dialog to allow the user to select graphics files
     ''' </summary>
-    Private Function BuildAndShowFileSelectionDialogStatusGraphics(ByVal path As String, ByVal dialogDIV As String, ByVal page As String, ByVal values As PageBuilderAndMenu.clsPageBuilder.clsKeyValueCollection, ByVal size_width As String, ByVal size_height As String, ByVal enablesizing As Boolean) As String
+    Private Function BuildAndShowFileSelectionDialogStatusGraphics(ByVal path As String, ByVal dialogDIV As String, ByVal page As String, ByVal values As Scheduler.PageBuilderAndMenu.clsPageBuilder.clsKeyValueCollection, ByVal size_width As String, ByVal size_height As String, ByVal enablesizing As Boolean) As String
         Dim stb As New StringBuilder
         stb.Append("<script>" & vbCrLf)
         stb.Append("$(function() {" & vbCrLf)
@@ -414,7 +414,7 @@ Partial Public Class DeviceUtilityPageBuilder
         ' After this line path is never empty, so the preview block below always renders.
         If path = "" Then path = "/"
 
-        Dim colKV As PageBuilderAndMenu.clsPageBuilder.clsKeyValue = Nothing
+        Dim colKV As Scheduler.PageBuilderAndMenu.clsPageBuilder.clsKeyValue = Nothing
         If values IsNot Nothing Then
             For Each colKV In values.col
                 ' Hidden fields carry action, ref and index back, so that submitting the dialog

@@ -25,7 +25,7 @@ Partial Module Global_UtilsVALBEDEX
             ' Nothing, but it may be partial or empty.
             event_groups = New List(Of String)
             Try
-                Dim Map = Global_Vars2.EventManager.GetAllEvGroups()
+                Dim Map = Scheduler.Global_Vars2.EventManager.GetAllEvGroups()
 
                 For Each g As EventGroup In Map
                     event_groups.Add(g.Group)
@@ -40,7 +40,7 @@ Partial Module Global_UtilsVALBEDEX
             ' Nothing when the group doesn't exist or the lookup throws.
             event_group = Nothing
             Try
-                event_group = Global_Vars2.EventManager.GetEvGroup(groupref)
+                event_group = Scheduler.Global_Vars2.EventManager.GetEvGroup(groupref)
             Catch ex As Exception
 
             End Try
@@ -56,7 +56,7 @@ Partial Module Global_UtilsVALBEDEX
             Try
                 Dim Ev As EventClass = Nothing
 
-                Ev = Global_Vars2.EventManager.GetEvent(ref)
+                Ev = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If Ev Is Nothing = False Then Return Ev.GetEventActions
 
             Catch ex As Exception
@@ -71,7 +71,7 @@ Partial Module Global_UtilsVALBEDEX
         Public Shared Function event_actions_for_group(ByVal ref As Integer, ByVal groupIndex As Integer) As EvAct_BASE()
             ' returns all actions of an if/when group of the event
             Try
-                Dim Ev As EventClass = Global_Vars2.EventManager.GetEvent(ref)
+                Dim Ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If Ev IsNot Nothing Then
                     Return Ev.ConditionalActions(groupIndex).GetAll
                 End If
@@ -85,7 +85,7 @@ Partial Module Global_UtilsVALBEDEX
         Public Shared Function event_conditions_for_group(ByVal ref As Integer, ByVal groupIndex As Integer) As List(Of EvTrig_BASE)
             ' returns all conditions in an if/when group
             Try
-                Dim Ev As EventClass = Global_Vars2.EventManager.GetEvent(ref)
+                Dim Ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If Ev IsNot Nothing Then
                     Return Ev.ConditionalActions(groupIndex).GetAllConditions()
                 End If
@@ -101,7 +101,7 @@ Partial Module Global_UtilsVALBEDEX
             Try
                 ' A missing group raises NullReferenceException here, and the Catch turns that
                 ' into Nothing.
-                Return Global_Vars2.EventManager.GetEvGroup(ref).GlobalActions.GetAll
+                Return Scheduler.Global_Vars2.EventManager.GetEvGroup(ref).GlobalActions.GetAll
             Catch ex As Exception
 
             End Try
@@ -111,7 +111,7 @@ Partial Module Global_UtilsVALBEDEX
         Public Shared Function group_conditions(ByVal ref As Integer) As EvTrig_BASE()
             ' returns global conditions of the event group
             Try
-                Dim grp As EventGroup = Global_Vars2.EventManager.GetEvGroup(ref)
+                Dim grp As EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(ref)
                 If grp Is Nothing = False Then
                     Return grp.GlobalConditions.GetAll()
                 End If
@@ -125,7 +125,7 @@ Partial Module Global_UtilsVALBEDEX
             ' returns all triggers of the event
             Try
                 Dim Ev As EventClass = Nothing
-                Ev = Global_Vars2.EventManager.GetEvent(ref)
+                Ev = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If Ev Is Nothing = False Then
                     Return Ev.Triggers.GetAll
                 End If
@@ -139,7 +139,7 @@ Partial Module Global_UtilsVALBEDEX
             Try
                 Dim Ev As EventClass = Nothing
                 Dim trig As EvTrig_BASE
-                Ev = Global_Vars2.EventManager.GetEvent(ref)
+                Ev = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If Ev Is Nothing = False Then
                     trig = Ev.Triggers.GetOne(index, groupid)
                     If Not trig Is Nothing Then
@@ -164,7 +164,7 @@ Partial Module Global_UtilsVALBEDEX
 
         Public Shared Function event_action_format(ByVal ref As Integer, ByVal order As Integer, ByVal groupIndex As Integer) As String
             Try
-                Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ref)
+                Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If ev Is Nothing Then Return ""
                 For Each ac As EvAct_BASE In ev.ConditionalActions(groupIndex).GetAll
                     ' Actions are matched on Action_Order, not on their position in the list. The
@@ -182,7 +182,7 @@ Partial Module Global_UtilsVALBEDEX
         Public Shared Function group_action_format(ByVal ref As Integer, ByVal order As Integer) As String
             Try
                 ' A missing group or action throws on dereference and ends up as "".
-                Dim act = Global_Vars2.EventManager.GetEvGroup(ref).GlobalActions.GetOne(order)
+                Dim act = Scheduler.Global_Vars2.EventManager.GetEvGroup(ref).GlobalActions.GetOne(order)
                 Return act.FormatUIBS
             Catch ex As Exception
                 Return ""
@@ -193,7 +193,7 @@ Partial Module Global_UtilsVALBEDEX
         Public Shared Function gcond_format(ByVal ref As Integer, ByVal index As Integer, groupindex As Integer) As String
             Try
 
-                Dim eg = Global_Vars2.EventManager.GetEvGroup(ref)
+                Dim eg = Scheduler.Global_Vars2.EventManager.GetEvGroup(ref)
                 If eg Is Nothing = False Then
                     ' A Nothing condition throws on FormatUI, so the method returns "", the same
                     ' as for a missing group.
@@ -209,7 +209,7 @@ Partial Module Global_UtilsVALBEDEX
         Public Shared Function event_trigger_format(ByVal ref As Integer, ByVal index As Integer, groupindex As Integer) As String
             Try
 
-                Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ref)
+                Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If Not ev Is Nothing Then
                     Dim trig As EvTrig_BASE = ev.Triggers.GetOne(index, groupindex)
                     Return "<span>" & trig.FormatUI & "</span>"
@@ -223,7 +223,7 @@ Partial Module Global_UtilsVALBEDEX
         Public Shared Function action_condition_format(ByVal ref As Integer, ByVal index As Integer, groupIndex As Integer) As String
             Try
 
-                Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ref)
+                Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If Not ev Is Nothing Then
                     Dim trig = ev.ConditionalActions(groupIndex).GetOneCondition(index)
                     Return "<span>" & trig.FormatUI & "</span>"
@@ -237,7 +237,7 @@ Partial Module Global_UtilsVALBEDEX
             Try
                 Dim evGroup As EventGroup = Nothing
 
-                evGroup = Global_Vars2.EventManager.GetEvGroup(GroupRef)
+                evGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(GroupRef)
 
                 If evGroup Is Nothing = False Then
                     ' False for a missing group, an empty GlobalConditions list, or any exception.
@@ -255,7 +255,7 @@ Partial Module Global_UtilsVALBEDEX
             Try
                 Dim evGroup As EventGroup = Nothing
 
-                evGroup = Global_Vars2.EventManager.GetEvGroup(GroupRef)
+                evGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(GroupRef)
 
                 If evGroup Is Nothing = False Then
                     ' False for a missing group, an empty GlobalActions list, or any exception.
@@ -273,7 +273,7 @@ Partial Module Global_UtilsVALBEDEX
         Public Shared Function trig_if_edit(ByVal ref As Integer, ByVal index As Integer, groupindex As Integer) As Boolean
 
             Try
-                Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ref)
+                Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If Not ev Is Nothing Then
                     Dim trig As EvTrig_BASE = ev.Triggers.GetOne(index, groupindex)
                     If Not trig Is Nothing Then
@@ -304,7 +304,7 @@ Partial Module Global_UtilsVALBEDEX
         ' indicates that condition is edited (if statement editing)
         Public Shared Function cond_if_edit(ByVal ref As Integer, ByVal index As Integer, ByVal groupIndex As Integer) As Boolean
             Try
-                Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ref)
+                Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If Not ev Is Nothing Then
                     Dim cond = ev.ConditionalActions(groupIndex).GetOneCondition(index)
                     If Not cond Is Nothing Then
@@ -328,7 +328,7 @@ Partial Module Global_UtilsVALBEDEX
 
         Public Shared Function gcond_if_edit(ByVal ref As Integer, ByVal index As Integer, groupindex As Integer) As Boolean
             Try
-                Dim eg = Global_Vars2.EventManager.GetEvGroup(ref)
+                Dim eg = Scheduler.Global_Vars2.EventManager.GetEvGroup(ref)
                 If eg Is Nothing = False Then
                     Dim cond As EvTrig_BASE = eg.GlobalConditions.GetOne(index, groupindex)
                     If Not cond Is Nothing Then
@@ -348,7 +348,7 @@ Partial Module Global_UtilsVALBEDEX
         Public Shared Function is_trig_jui_plugin(ByVal ref As Integer, ByVal index As Integer, groupindex As Integer) As Boolean
             Try
 
-                Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ref)
+                Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If Not ev Is Nothing Then
                     Dim tr As EvTrig_BASE = ev.Triggers.GetOne(index, groupindex)
                     If Not tr Is Nothing Then
@@ -372,7 +372,7 @@ Partial Module Global_UtilsVALBEDEX
         Public Shared Function is_group_condition_jui_plugin(ByVal ref As Integer, ByVal index As Integer, groupIndex As Integer) As Boolean
             Try
 
-                Dim eg = Global_Vars2.EventManager.GetEvGroup(ref)
+                Dim eg = Scheduler.Global_Vars2.EventManager.GetEvGroup(ref)
                 If Not eg Is Nothing Then
                     Dim tr As EvTrig_BASE = eg.GlobalConditions.GetOne(index, groupIndex)
                     If Not tr Is Nothing Then
@@ -393,7 +393,7 @@ Partial Module Global_UtilsVALBEDEX
         Public Shared Function is_action_condition_jui_plugin(ByVal ref As Integer, ByVal index As Integer, groupIndex As Integer) As Boolean
             Try
 
-                Dim Ev As EventClass = Global_Vars2.EventManager.GetEvent(ref)
+                Dim Ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If Not Ev Is Nothing Then
                     Dim tr As EvTrig_BASE = Ev.ConditionalActions(groupIndex).GetOneCondition(index)
                     If Not tr Is Nothing Then
@@ -415,7 +415,7 @@ Partial Module Global_UtilsVALBEDEX
         Public Shared Function is_act_jui_plugin(ByVal ref As Integer, ByVal index As Integer, groupIndex As Integer) As Boolean
             Try
 
-                Dim Ev As EventClass = Global_Vars2.EventManager.GetEvent(ref)
+                Dim Ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If Not Ev Is Nothing Then
                     Dim ac As EvAct_BASE = Ev.ConditionalActions(groupIndex).GetOne(index)
                     If Not ac Is Nothing Then
@@ -439,7 +439,7 @@ Partial Module Global_UtilsVALBEDEX
             Try
 
                 ' A missing group throws here, and the Catch returns False.
-                Dim gac As EvAct_BASE = Global_Vars2.EventManager.GetEvGroup(ref).GlobalActions.GetOne(index)
+                Dim gac As EvAct_BASE = Scheduler.Global_Vars2.EventManager.GetEvGroup(ref).GlobalActions.GetOne(index)
                 If Not gac Is Nothing Then
                     If gac.Action_Type = ACTION_TYPE.plugin Then
                         Dim pa As EvACT_PLUGIN = gac
@@ -525,7 +525,7 @@ Partial Module Global_UtilsVALBEDEX
                 ' The result is converted to EvTrig_DATE_DAY, so a trigger of any other class
                 ' throws here and the method returns False. grpcond and actcond are passed
                 ' unchanged to GetTrigger.
-                Dim trig As EvTrig_DATE_DAY = Global_Vars2.EventManager.GetTrigger(ref, index, groupid, grpcond, actcond)
+                Dim trig As EvTrig_DATE_DAY = Scheduler.Global_Vars2.EventManager.GetTrigger(ref, index, groupid, grpcond, actcond)
                 If trig IsNot Nothing Then
                     Dim dow As Integer = trig.GetDOW
                     Select Case day
@@ -563,7 +563,7 @@ Partial Module Global_UtilsVALBEDEX
 
         Public Shared Function trigger_get_dates(ByVal ref As Integer, ByVal index As Integer, ByVal groupid As Integer, ByVal grpcond As Boolean, ByVal actcond As Boolean) As List(Of String)
             Try
-                Dim trig As EvTrig_DATE_DAY = Global_Vars2.EventManager.GetTrigger(ref, index, groupid, grpcond, actcond)
+                Dim trig As EvTrig_DATE_DAY = Scheduler.Global_Vars2.EventManager.GetTrigger(ref, index, groupid, grpcond, actcond)
                 If trig IsNot Nothing Then
                     ' Returns an empty list, never Nothing, when the trigger is missing, isn't an
                     ' EvTrig_DATE_DAY, or the lookup throws.
@@ -579,7 +579,7 @@ Partial Module Global_UtilsVALBEDEX
         ''' </summary>
         Public Shared Sub trigger_set_condition(ByVal ref As Integer, ByVal index As Integer, ByVal groupid As Integer, ByVal condition As Boolean)
             Try
-                Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ref)
+                Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If Not ev Is Nothing Then
                     Dim trig As EvTrig_BASE = ev.Triggers.GetOne(index, groupid)
                     If trig IsNot Nothing Then
@@ -598,7 +598,7 @@ Partial Module Global_UtilsVALBEDEX
 
         Public Shared Function trigger_list(ByVal ref As Integer, ByVal index As Integer, ByVal groupid As Integer, ByVal iscondition As Boolean) As List(Of NameValue)
             Try
-                Dim Ev As EventClass = Global_Vars2.EventManager.GetEvent(ref)
+                Dim Ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If Not Ev Is Nothing Then
                     Dim trig As EvTrig_BASE = Ev.Triggers.GetOne(index, groupid)
                     If Not trig Is Nothing Then
@@ -615,7 +615,7 @@ Partial Module Global_UtilsVALBEDEX
         Public Shared Function global_condition_list(ByVal ref As Integer, ByVal index As Integer, groupindex As Integer) As List(Of NameValue)
             Try
 
-                Dim gcond As EvTrig_BASE = Global_Vars2.EventManager.GetEvGroup(ref).GlobalConditions.GetOne(index, groupindex)
+                Dim gcond As EvTrig_BASE = Scheduler.Global_Vars2.EventManager.GetEvGroup(ref).GlobalConditions.GetOne(index, groupindex)
                 ' ttInvalid is passed as the type when no condition is found, so the If never
                 ' dereferences Nothing. A missing group throws and yields an empty list.
                 Return GetFullTriggerList(If(gcond Is Nothing, TRIGGER_TYPE.ttInvalid, gcond.TriggerType), gcond, True, False)
@@ -627,7 +627,7 @@ Partial Module Global_UtilsVALBEDEX
         Public Shared Function action_condition_list(ByVal ref As Integer, ByVal index As Integer, ByVal groupIndex As Integer) As List(Of NameValue)
             Try
 
-                Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ref)
+                Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If Not ev Is Nothing Then
                     Dim trig As EvTrig_BASE = ev.ConditionalActions(groupIndex).GetOneCondition(index)
                     If Not trig Is Nothing Then

@@ -486,7 +486,7 @@ Partial Module Global_UtilsVALBEDEX
             End Set
         End Property
 
-        Public Function backup_folder() As String
+        Public Shared Function backup_folder() As String
             Return BackupManager.BackupFolder(False)
         End Function
 

@@ -147,7 +147,7 @@ Partial Module Global_UtilsVALBEDEX
         ''' <param name="page">The page name to look up, e.g. "devices" or "setup_general"</param>
         ''' <returns>The corresponding URL, such as "devices.html", or an empty string if the page
         ''' name is unrecognized.</returns>
-        Public Function gethsurl([page] As String) As String
+        Public Shared Function gethsurl([page] As String) As String
             Try
                 ' A null page throws here and falls through to the empty-string result, the same
                 ' as an unknown name.

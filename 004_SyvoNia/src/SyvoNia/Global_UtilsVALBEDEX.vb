@@ -41,7 +41,7 @@ Partial Module Global_UtilsVALBEDEX
             Try
                 ' This writes back to the shared setting. An empty or missing sheet is reset to
                 ' "style.css" for every later caller, not only this one.
-                If Global_Vars.gStyleSheetFile = "" Or Not IO.File.Exists(FixPath(Global_Vars2.gExePath & "\html\" & Global_Vars.gStyleSheetFile)) Then Global_Vars.gStyleSheetFile = "style.css"
+                If Global_Vars.gStyleSheetFile = "" Or Not IO.File.Exists(FixPath(Scheduler.Global_Vars2.gExePath & "\html\" & Global_Vars.gStyleSheetFile)) Then Global_Vars.gStyleSheetFile = "style.css"
                 Return Global_Vars.gStyleSheetFile
             Catch ex As Exception
 
@@ -50,7 +50,7 @@ Partial Module Global_UtilsVALBEDEX
         Public Shared Function stylesheetlist() As List(Of String)
             Dim slist As New List(Of String)
             Try
-                Dim d As New IO.DirectoryInfo(FixPath(Global_Vars2.gExePath & "\html"))
+                Dim d As New IO.DirectoryInfo(FixPath(Scheduler.Global_Vars2.gExePath & "\html"))
                 Dim f As IO.FileInfo
                 ' The pattern also matches "style.css" itself. With a three-letter extension, the
                 ' search also returns longer extensions that start with it, such as ".cssx".

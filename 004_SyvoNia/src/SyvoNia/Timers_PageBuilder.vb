@@ -49,6 +49,9 @@ Public Module PageBuilderAndMenu
             Dim FilesPage As New filesPageBuilder("_files")
             FilesPage.internal = True
 
+            Dim SetupPage As New WebUISetup(WebUISetup.PAGE_NAME)
+            Dim LogPage As New Web_UI_Log(Web_UI_Log.PAGE_NAME)
+
         End Sub
     End Class
 End Module

@@ -184,7 +184,7 @@ UnLockHit:
     ''' Both overrides only forward to the base page builder.
     ''' </summary>
     Public Class confPageBuilder
-        Inherits PageBuilderAndMenu.clsPageBuilder
+        Inherits Scheduler.PageBuilderAndMenu.clsPageBuilder
         Public Sub New(pagename As String)
             MyBase.New(pagename)
         End Sub

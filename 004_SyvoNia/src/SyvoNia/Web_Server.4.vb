@@ -50,13 +50,13 @@ Partial Class Web_Server
 
 
         ' Does our current link pag name match a registered page 
-        Dim pp As PageBuilderAndMenu.clsPageBuilder
+        Dim pp As Scheduler.PageBuilderAndMenu.clsPageBuilder
         ' Every .html name is served by the page registered as "default". Any other link is looked
         ' up whole, slash and query included.
         If combinedstring.EndsWith(".html") Then
-            pp = PageBuilderAndMenu.clsPageBuilder.findRegisteredPage("default")
+            pp = Scheduler.PageBuilderAndMenu.clsPageBuilder.findRegisteredPage("default")
         Else
-            pp = PageBuilderAndMenu.clsPageBuilder.findRegisteredPage(lnk.ToLower())
+            pp = Scheduler.PageBuilderAndMenu.clsPageBuilder.findRegisteredPage(lnk.ToLower())
         End If
 
 

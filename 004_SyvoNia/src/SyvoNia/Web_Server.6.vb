@@ -51,7 +51,7 @@ Partial Friend Class Web_Server
                         If CheckUserAccess(1) Then
                             'show access violation page
                             temp_st &= "<p><b>Guests are not authorized to access this feature</b></p>"
-                            Dim pb As New PageBuilderAndMenu.clsPageBuilder("temp")
+                            Dim pb As New Scheduler.PageBuilderAndMenu.clsPageBuilder("temp")
                             pb.reset()
                             pb.AddBody(pb.AddTitleBar(rl.wpdObj.page_title) & temp_st)
                             tcpsend_data(state, pb.BuildPage, "text/html")
@@ -85,7 +85,7 @@ Partial Friend Class Web_Server
                                 If (Scheduler.Global_Vars2.gDebug And 512) = 512 Then
                                     fDEBUG_SERVER("tcpserver_Read->Adding header/footer and sending to client " & lnk)
                                 End If
-                                Dim tpb As New PageBuilderAndMenu.clsPageBuilder("temp")
+                                Dim tpb As New Scheduler.PageBuilderAndMenu.clsPageBuilder("temp")
                                 tpb.reset()
                                 tpb.AddBody(tpb.AddTitleBar(rl.wpdObj.page_title) & temp_st)
                                 tcpsend_data(state, tpb.BuildPage, "text/html")

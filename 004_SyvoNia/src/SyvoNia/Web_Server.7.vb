@@ -278,7 +278,7 @@ Partial Class Web_Server
             Exit Sub
         End If
         Dim PageName As String = sTEmp.Substring(1)
-        Dim Page As PageBuilderAndMenu.clsPageBuilder = Nothing
+        Dim Page As Scheduler.PageBuilderAndMenu.clsPageBuilder = Nothing
 
         'This is to add the ability to ref an html page directly within HS
         'Basically we add these pages dynamically and set a name to reference
@@ -289,7 +289,7 @@ Partial Class Web_Server
         End If
 
 
-        Page = PageBuilderAndMenu.clsPageBuilder.findRegisteredPage(PageName)
+        Page = Scheduler.PageBuilderAndMenu.clsPageBuilder.findRegisteredPage(PageName)
 
         If Not Page Is Nothing Then
             Page.PageUserName = state.UserName
@@ -552,7 +552,7 @@ Partial Class Web_Server
                             If (gDebug And 512) = 512 Then
                                 fDEBUG_SERVER("tcp_post->(ConfLinks)Returning plug-in PagePut data: " & ipagename)
                             End If
-                            Dim tmp_page As New PageBuilderAndMenu.clsPageBuilder("temp")
+                            Dim tmp_page As New Scheduler.PageBuilderAndMenu.clsPageBuilder("temp")
                             tmp_page.reset()
                             tmp_page.AddBody(tmp_page.AddTitleBar(wpd.wpdObj.page_title, "", False) & tPage)
                             tcpsend_data(state, tmp_page.BuildPage(), "text/html")
@@ -570,7 +570,7 @@ Partial Class Web_Server
                                 If (gDebug And 512) = 512 Then
                                     fDEBUG_SERVER("tcp_post->(ConfLinks)Empty PagePut Return, Returning plug-in GenPage data COOKED: " & ipagename)
                                 End If
-                                Dim tmp_page As New PageBuilderAndMenu.clsPageBuilder("temp")
+                                Dim tmp_page As New Scheduler.PageBuilderAndMenu.clsPageBuilder("temp")
                                 tmp_page.reset()
                                 tmp_page.AddBody(tmp_page.AddTitleBar(wpd.wpdObj.page_title, "", False) & tmpPage)
                                 tcpsend_data(state, tmp_page.BuildPage(), "text/html")

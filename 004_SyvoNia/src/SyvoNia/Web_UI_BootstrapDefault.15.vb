@@ -33,7 +33,7 @@ Imports Scheduler.Util
 
 Namespace SyvoNia
     Partial Public Class Web_UI_BootstrapDefault
-        Inherits PageBuilderAndMenu.clsPageBuilder
+        Inherits Scheduler.PageBuilderAndMenu.clsPageBuilder
 
         ' UI STUFF
         ''' <summary>

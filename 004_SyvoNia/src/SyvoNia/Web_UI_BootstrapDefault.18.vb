@@ -23,7 +23,7 @@ Imports ZenmeTo
 Namespace SyvoNia
     Partial Public Class Web_UI_BootstrapDefault
 
-        Inherits PageBuilderAndMenu.clsPageBuilder
+        Inherits Scheduler.PageBuilderAndMenu.clsPageBuilder
 
 
 #Region "Dashboard Post"

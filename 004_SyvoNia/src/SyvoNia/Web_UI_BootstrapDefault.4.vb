@@ -4,7 +4,7 @@ Imports Scheduler.Classes
 
 Namespace SyvoNia
 Partial Public Class Web_UI_BootstrapDefault
-    Inherits PageBuilderAndMenu.clsPageBuilder
+    Inherits Scheduler.PageBuilderAndMenu.clsPageBuilder
 #Region "Event Page Functions"
 
     Private Sub EventPost(ByRef state As StateObject, querystring As String)
@@ -62,17 +62,17 @@ Partial Public Class Web_UI_BootstrapDefault
         Select Case action
             Case "copy_event"
                 Try
-                    Dim eve1 As EventClass = Global_Vars2.EventManager.GetEvent(ev_ref)
+                    Dim eve1 As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref)
                     Dim eve2 As New EventClass
                     CopyEventClass(eve2, eve1)
-                    Global_Vars2.EventManager.AddEvent(eve2, True)
+                    Scheduler.Global_Vars2.EventManager.AddEvent(eve2, True)
                     pageCommands.Add("newpage", "events.html?ref=" & eve2.evRef.ToString & "&subpage=event.html&editname_from_copy=true&source=event&sourceref=" & eve1.evRef.ToString)
                 Catch ex As Exception
                 End Try
             Case "delete_event"
                 Try
-                    Global_Vars2.EventManager.GetEvent(ev_ref)
-                    Global_Vars2.EventManager.RemoveEvent(ev_ref)
+                    Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref)
+                    Scheduler.Global_Vars2.EventManager.RemoveEvent(ev_ref)
                 Catch ex As Exception
                 End Try
                 pageCommands.Add("newpage", "events.html")
@@ -83,7 +83,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 End Try
             Case "save_options"
                 Try
-                    Dim eve As EventClass = Global_Vars2.EventManager.GetEvent(ev_ref)
+                    Dim eve As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref)
                     If Not eve Is Nothing Then
                         If StringIsNullOrEmpty(nvc("advanced")) Then
                             eve.Misc_Clear(evMISC.AllowWhileRunning)
@@ -152,14 +152,14 @@ Partial Public Class Web_UI_BootstrapDefault
                 pageCommands.Add("REFRESH", "TRUE")
             Case "enable_event"
                 Try
-                    Global_Vars2.EventManager.GetEvent(ev_ref).Misc_Clear(evMISC.Disabled)
+                    Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).Misc_Clear(evMISC.Disabled)
                     update_events = True
                     pageCommands.Add("REFRESH", "TRUE")
                 Catch ex As Exception
                 End Try
             Case "disable_event"
                 Try
-                    Global_Vars2.EventManager.GetEvent(ev_ref).Misc_Set(evMISC.Disabled)
+                    Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).Misc_Set(evMISC.Disabled)
                     update_events = True
                     pageCommands.Add("REFRESH", "TRUE")
                 Catch ex As Exception
@@ -179,10 +179,10 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Dim x_act As EvACT_PLAYAUDIOFILE
                     If grpact Then
-                        x_act = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                        x_act = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
                     Else
                         Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                        x_act = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                        x_act = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
                     End If
 
 
@@ -216,10 +216,10 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Dim x_act As EvACT_TIMER
                     If grpact Then
-                        x_act = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                        x_act = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
                     Else
                         Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                        x_act = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                        x_act = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
                     End If
 
                     Dim timer_action As String = nvc("timer_action")
@@ -248,10 +248,10 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Dim x_act As EvACT_COUNTER
                     If grpact Then
-                        x_act = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                        x_act = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
                     Else
                         Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                        x_act = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                        x_act = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
                     End If
 
                     Dim counter_action As String = nvc("counter_action")
@@ -284,7 +284,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     Catch ex As Exception
 
                     End Try
-                    Dim ev_trig As EvTrig_DEVICE_VALUE = Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
+                    Dim ev_trig As EvTrig_DEVICE_VALUE = Scheduler.Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
                     If ev_trig Is Nothing Then Exit Try
                     val = nvc("checked")
                     If StringIsNullOrEmpty(val) Then Exit Try
@@ -319,7 +319,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     Catch ex As Exception
 
                     End Try
-                    Dim ev_trig As EvTrig_DEVICE_VALUE = Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
+                    Dim ev_trig As EvTrig_DEVICE_VALUE = Scheduler.Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
                     If ev_trig Is Nothing Then Exit Try
                     ev_trig.ProcessPostDeviceValue(nvc("value"))
                     If trig_actioncond Then
@@ -346,7 +346,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     Catch ex As Exception
 
                     End Try
-                    Dim ev_trig As EvTrig_DEVICE_VALUE = Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
+                    Dim ev_trig As EvTrig_DEVICE_VALUE = Scheduler.Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
                     If ev_trig Is Nothing Then Exit Try
                     ev_trig.ProcessPostDeviceValue(nvc("value"))
                     If trig_actioncond Then
@@ -373,7 +373,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     Catch ex As Exception
 
                     End Try
-                    Dim ev_trig As EvTrig_DATE_DAY = Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
+                    Dim ev_trig As EvTrig_DATE_DAY = Scheduler.Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
                     Dim day As String = nvc("day")
                     Dim is_checked As String = nvc("checked")
                     If ev_trig Is Nothing Then Exit Try
@@ -406,7 +406,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     Catch ex As Exception
 
                     End Try
-                    Dim ev_trig As EvTrig_DATE_DAY = Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
+                    Dim ev_trig As EvTrig_DATE_DAY = Scheduler.Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
                     If ev_trig Is Nothing Then Exit Try
 
                     If StringIsNullOrEmpty(nvc("date")) Then Exit Try
@@ -435,7 +435,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     Catch ex As Exception
 
                     End Try
-                    Dim ev_trig As EvTrig_DATE_DAY = Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
+                    Dim ev_trig As EvTrig_DATE_DAY = Scheduler.Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
                     If ev_trig Is Nothing Then Exit Try
                     If StringIsNullOrEmpty(nvc("date")) Then Exit Try
                     ev_trig.DeleteDateFromList(nvc("date"))
@@ -461,10 +461,10 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Dim dv_act As EvACT_DEVICE
                     If grpact Then
-                        dv_act = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                        dv_act = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
                     Else
                         Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                        dv_act = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                        dv_act = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
                     End If
 
                     If dv_act Is Nothing Then Exit Try
@@ -493,10 +493,10 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Dim dv_act As EvACT_DEVICE
                     If grpact Then
-                        dv_act = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                        dv_act = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
                     Else
                         Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                        dv_act = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                        dv_act = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
                     End If
 
                     If Not dv_act Is Nothing AndAlso dv_act.devices.Contains("K" & dv_value.ToString) Then
@@ -520,10 +520,10 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Dim rem_del_act As EvACT_REM_DEL_DEVICE
                     If grpact Then
-                        rem_del_act = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                        rem_del_act = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
                     Else
                         Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                        rem_del_act = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                        rem_del_act = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
                     End If
 
 
@@ -549,10 +549,10 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Dim rem_del_act As EvACT_REM_DEL_DEVICE
                     If grpact Then
-                        rem_del_act = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                        rem_del_act = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
                     Else
                         Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                        rem_del_act = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                        rem_del_act = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
                     End If
 
 
@@ -583,10 +583,10 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Dim dv_act As EvACT_DEVICE
                     If grpact Then
-                        dv_act = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                        dv_act = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
                     Else
                         Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                        dv_act = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                        dv_act = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
                     End If
 
                     If Not dv_act Is Nothing Then
@@ -622,7 +622,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     Catch ex As Exception
 
                     End Try
-                    Dim ev_trig As EvTrig_DEVICE_VALUE = Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
+                    Dim ev_trig As EvTrig_DEVICE_VALUE = Scheduler.Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
                     If ev_trig Is Nothing Then Exit Try
                     ev_trig.ProcessPostSelectDevice(nvc("value"))
                     If trig_actioncond Then
@@ -646,10 +646,10 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Dim dv_act As EvACT_SCRIPT
                     If grpact Then
-                        dv_act = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                        dv_act = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
                     Else
                         Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                        dv_act = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                        dv_act = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
                     End If
 
                     If dv_act Is Nothing Then Exit Try
@@ -677,7 +677,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Try
                     Dim n_note As String = nvc("event_note")
                     If Not n_note Is Nothing Then
-                        Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ev_ref)
+                        Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref)
                         If Not ev Is Nothing Then
                             ev.UserNote = n_note
                             update_events = True
@@ -693,7 +693,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
             Case "edit_name"
                 Try
-                    Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ev_ref)
+                    Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref)
                     If Not StringIsNullOrEmpty(nvc("group_reassign")) Then
                         Dim new_grp_str As String = nvc("group_reassign")
 
@@ -703,20 +703,20 @@ Partial Public Class Web_UI_BootstrapDefault
                                 Dim old_grp_ref As Integer = ev.EvGroup.Ref
                                 Dim new_event_group As EventGroup = Nothing
                                 Try
-                                    new_event_group = Global_Vars2.EventManager.GetEvGroup(new_grp_str)
+                                    new_event_group = Scheduler.Global_Vars2.EventManager.GetEvGroup(new_grp_str)
                                 Catch ex As Exception
                                     new_event_group = Nothing
                                 End Try
                                 If Not new_event_group Is Nothing Then
                                     ev.SetEvGroup = new_event_group.Ref
-                                    Global_Vars2.EventManager.EvGroupChangeCheck(ev, old_group)
+                                    Scheduler.Global_Vars2.EventManager.EvGroupChangeCheck(ev, old_group)
                                 Else
                                     new_event_group = New EventGroup
                                     new_event_group.Group = new_grp_str.Trim
-                                    Global_Vars2.EventManager.AddGroup(new_event_group)
+                                    Scheduler.Global_Vars2.EventManager.AddGroup(new_event_group)
                                     ev.SetEvGroup = new_event_group.Ref
-                                    If Not Global_Vars2.EventManager Is Nothing Then
-                                        Global_Vars2.EventManager.EvGroupChangeCheck(ev, old_group) 'since this checks config and removes from serialized list if necassary
+                                    If Not Scheduler.Global_Vars2.EventManager Is Nothing Then
+                                        Scheduler.Global_Vars2.EventManager.EvGroupChangeCheck(ev, old_group) 'since this checks config and removes from serialized list if necassary
                                     End If
                                 End If
                             End If
@@ -726,14 +726,14 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Dim new_name As String = nvc("neweventname")
                     If Not ev Is Nothing AndAlso ev.Name <> new_name Then 'it's a rename
-                        Dim new_ev As EventClass = Global_Vars2.EventManager.GetEvent(new_name)
+                        Dim new_ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(new_name)
                         If Not new_ev Is Nothing Then
                             'Rename error message
                             pageCommands.Add("popwarningmessage", "Event name is in use, please choose a different name.")
                             pageCommands.Add("newpage", "events.html?ref=" & ev.evRef.ToString & "&subpage=event.html&editname=true")
                             Exit Sub
                         Else
-                            Global_Vars2.EventManager.RenameName(ev_ref, ev.Name, new_name)
+                            Scheduler.Global_Vars2.EventManager.RenameName(ev_ref, ev.Name, new_name)
                         End If
                     End If
                     pageCommands.Add("newpage", "events.html?ref=" & ev.evRef.ToString & "&subpage=event.html")
@@ -742,16 +742,16 @@ Partial Public Class Web_UI_BootstrapDefault
                 update_events = True
             Case "cancel_edit_name"
                 Try
-                    Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ev_ref)
+                    Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref)
                     pageCommands.Add("newpage", "events.html?ref=" & ev.evRef.ToString & "&subpage=event.html")
                 Catch ex As Exception
                 End Try
             Case "cancel_edit_name_from_copy"
                 Try
-                    Dim cur_event_group_ref As Integer = Global_Vars2.EventManager.GetEvent(ev_ref).EvGroup.Ref
+                    Dim cur_event_group_ref As Integer = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).EvGroup.Ref
                     Dim source As String = nvc("source")
                     Dim sourceref As String = nvc("sourceref")
-                    Global_Vars2.EventManager.RemoveEvent(ev_ref)
+                    Scheduler.Global_Vars2.EventManager.RemoveEvent(ev_ref)
 
                     Select Case source
                         Case "event"
@@ -777,7 +777,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             Dim ev_trig As EvTrig_BASE = Nothing
                             If group_index = 0 And trig_index = 0 Then
                                 If trig_grpaction Then
-                                    Dim ev_grp As EventGroup = Global_Vars2.EventManager.GetEvGroup(ev_ref)
+                                    Dim ev_grp As EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref)
                                     If ev_grp.GlobalConditions.CountInGroup(0) > 1 Then
                                         ev_trig = ev_grp.GlobalConditions.GetOne(0, 0)
                                         If ev_trig IsNot Nothing Then
@@ -787,7 +787,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                         End If
                                     End If
                                 Else
-                                    Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ev_ref)
+                                    Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref)
                                     If ev.Triggers.CountInGroup(0) > 1 Then
                                         ev_trig = ev.Triggers.GetOne(0, 0)
                                         If ev_trig IsNot Nothing Then
@@ -799,7 +799,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                 End If
                             ElseIf group_index = 0 And trig_index <> 0 Then
                                 If trig_grpaction Then
-                                    Dim ev_grp As EventGroup = Global_Vars2.EventManager.GetEvGroup(ev_ref)
+                                    Dim ev_grp As EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref)
                                     ev_trig = ev_grp.GlobalConditions.GetOne(trig_index, 0)
                                     If ev_trig IsNot Nothing Then
                                         ev_grp.GlobalConditions.RemoveAt(trig_index, 0)
@@ -807,18 +807,18 @@ Partial Public Class Web_UI_BootstrapDefault
                                         ev_grp.GlobalConditions.Add(ev_trig, 0)
                                     End If
                                 Else
-                                    ev_trig = Global_Vars2.EventManager.GetEvent(ev_ref).Triggers.GetOne(trig_index, 0)
+                                    ev_trig = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).Triggers.GetOne(trig_index, 0)
                                     If ev_trig IsNot Nothing Then
-                                        Global_Vars2.EventManager.GetEvent(ev_ref).Triggers.RemoveAt(trig_index, 0)
-                                        ev_trig.TriggerGroupID = Global_Vars2.EventManager.GetEvent(ev_ref).Triggers.GetNextEmptyGroup()
-                                        Global_Vars2.EventManager.GetEvent(ev_ref).Triggers.Add(ev_trig, 0)
+                                        Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).Triggers.RemoveAt(trig_index, 0)
+                                        ev_trig.TriggerGroupID = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).Triggers.GetNextEmptyGroup()
+                                        Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).Triggers.Add(ev_trig, 0)
                                     End If
                                 End If
                             ElseIf group_index <> 0 And trig_index = 0 Then
                                 'nothing to do
                             ElseIf group_index <> 0 And trig_index <> 0 Then
                                 If trig_grpaction Then
-                                    Dim ev_grp As EventGroup = Global_Vars2.EventManager.GetEvGroup(ev_ref)
+                                    Dim ev_grp As EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref)
                                     ev_trig = If(ev_grp IsNot Nothing, ev_grp.GlobalConditions.GetOne(trig_index, CShort(group_index)), Nothing)
                                     If ev_trig IsNot Nothing Then
                                         ev_grp.GlobalConditions.RemoveAt(trig_index, CShort(group_index))
@@ -826,7 +826,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                         ev_grp.GlobalConditions.Add(ev_trig, 0)
                                     End If
                                 Else
-                                    Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ev_ref)
+                                    Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref)
                                     ev_trig = If(ev IsNot Nothing, ev.Triggers.GetOne(trig_index, CShort(group_index)), Nothing)
                                     If ev_trig IsNot Nothing Then
                                         ev.Triggers.RemoveAt(trig_index, CShort(group_index))
@@ -839,7 +839,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             Dim ev_trig2 As EvTrig_BASE = Nothing
                             If group_index = 0 And trig_index = 0 Then
                                 If trig_grpaction Then
-                                    Dim ev_grp As EventGroup = Global_Vars2.EventManager.GetEvGroup(ev_ref)
+                                    Dim ev_grp As EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref)
                                     If ev_grp.GlobalConditions.CountInGroup(0) > 1 Then
                                         ev_trig2 = ev_grp.GlobalConditions.GetOne(0, 0)
                                         If ev_trig2 IsNot Nothing Then
@@ -848,11 +848,11 @@ Partial Public Class Web_UI_BootstrapDefault
                                         End If
                                     End If
                                 Else
-                                    If Global_Vars2.EventManager.GetEvent(ev_ref).Triggers.CountInGroup(0) > 1 Then
-                                        ev_trig2 = Global_Vars2.EventManager.GetEvent(ev_ref).Triggers.GetOne(0, 0)
+                                    If Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).Triggers.CountInGroup(0) > 1 Then
+                                        ev_trig2 = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).Triggers.GetOne(0, 0)
                                         If ev_trig2 IsNot Nothing Then
-                                            Global_Vars2.EventManager.GetEvent(ev_ref).Triggers.RemoveAt(0, 0)
-                                            Global_Vars2.EventManager.GetEvent(ev_ref).Triggers.Add(ev_trig2, 1)
+                                            Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).Triggers.RemoveAt(0, 0)
+                                            Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).Triggers.Add(ev_trig2, 1)
                                         End If
                                     End If
                                 End If
@@ -860,7 +860,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                 'nothing to do
                             ElseIf group_index <> 0 And trig_index = 0 Then
                                 If trig_grpaction Then
-                                    Dim ev_grp As EventGroup = Global_Vars2.EventManager.GetEvGroup(ev_ref)
+                                    Dim ev_grp As EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref)
                                     If ev_grp.GlobalConditions.CountInGroup(CShort(group_index)) > 1 Then
                                         ev_trig2 = ev_grp.GlobalConditions.GetOne(0, CShort(group_index))
                                         If ev_trig2 IsNot Nothing Then
@@ -884,7 +884,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                         End If
                                     End If
                                 Else
-                                    Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ev_ref)
+                                    Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref)
                                     ev_trig2 = If(ev IsNot Nothing, ev.Triggers.GetOne(0, CShort(group_index)), Nothing)
                                     If ev_trig2 Is Nothing Then
                                     Else
@@ -907,7 +907,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Catch ex As Exception
                 End Try
             Case "run_event"
-                Dim eve As EventClass = Global_Vars2.EventManager.GetEvent(ev_ref)
+                Dim eve As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref)
                 If eve Is Nothing Then Exit Select
 
                 WriteMon("Event", "Event " & EventName(eve.evRef) & " triggered by the event page 'Run' button.", "", 0, "HomeSeer", 0, True, 0, 0)
@@ -933,7 +933,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Catch ex As Exception
 
                 End Try
-                Dim ev_trig As EvTrig_BASE = Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
+                Dim ev_trig As EvTrig_BASE = Scheduler.Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
                 If Not ev_trig Is Nothing Then
                     If ev_trig.GetType Is GetType(EvTrig_DEVICE_VALUE) And sub_trig_index = 2 And ev_trig.Condition = False Then
                         pageCommands.Add("popwarningmessage", "This trigger is no longer supported, use ""has been/for exactly""")
@@ -970,7 +970,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 End Try
 
                 If trig_grpaction Then
-                    Dim eg As EventGroup = Global_Vars2.EventManager.GetEvGroup(ev_ref)
+                    Dim eg As EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref)
                     If Not eg Is Nothing Then
                         If group_index < 0 Then group_index = 0 'catch for error
                         If trig_index < 0 Then trig_index = 0
@@ -980,7 +980,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         eg.GlobalConditions.Add(tnew, trig_index + 1)
                     End If
                 Else
-                    Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ev_ref)
+                    Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref)
                     If Not ev Is Nothing Then
                         Dim tn2 As New EvTrig_TIME
                         tn2.Misc_Set(evTrigMISC.Configuring)
@@ -1018,7 +1018,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Try
                     If trig_grpaction Then
                         Dim tmp_trigger As EvTrig_BASE = Nothing
-                        Dim ev_grp As EventGroup = Global_Vars2.EventManager.GetEvGroup(ev_ref)
+                        Dim ev_grp As EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref)
                         Try
                             tmp_trigger = ev_grp.GlobalConditions.GetOne(trig_index, CShort(group_index))
                         Catch ex As Exception
@@ -1026,7 +1026,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         End Try
                         If Not tmp_trigger Is Nothing Then ev_grp.GlobalConditions.RemoveAt(trig_index, CShort(group_index))
                     Else
-                        Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ev_ref)
+                        Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref)
                         If Not ev Is Nothing Then
                             If trig_actioncond Then
                                 ev.ConditionalActions(group_index).RemoveConditionAt(trig_index)
@@ -1074,7 +1074,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             Dim trig_grpaction As Boolean = False
                             Dim trig_actioncond As Boolean = False
 
-                            Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ci.EvRef)
+                            Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ci.EvRef)
                             If Not ev Is Nothing Then
                                 If ci.TrigActGroup = eventsPageBuilder.enumTAG.ActionCondition Then
                                     ev_trig = ev.ConditionalActions(ci.EventTriggerGroupID).GetOneCondition(ci.TriggerORActionID)
@@ -1083,7 +1083,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                     ev_trig = ev.Triggers.GetOne(ci.TriggerORActionID, CShort(ci.EventTriggerGroupID))
                                 End If
                             Else
-                                Dim evGrp As EventGroup = Global_Vars2.EventManager.GetEvGroup(ci.EvRef)
+                                Dim evGrp As EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(ci.EvRef)
                                 If Not evGrp Is Nothing Then
                                     ev_trig = evGrp.GlobalConditions.GetOne(ci.TriggerORActionID, CShort(ci.EventTriggerGroupID))
                                     trig_grpaction = True
@@ -1156,10 +1156,10 @@ Partial Public Class Web_UI_BootstrapDefault
 
                 Dim e_trig As EvTrig_BASE
                 If trig_grpaction Then
-                    ev_grp = Global_Vars2.EventManager.GetEvGroup(ev_ref)
+                    ev_grp = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref)
                     e_trig = ev_grp.GlobalConditions.GetOne(trig_index, CShort(group_index))
                 Else
-                    ev = Global_Vars2.EventManager.GetEvent(ev_ref)
+                    ev = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref)
                     If trig_actioncond Then
                         e_trig = ev.ConditionalActions(group_index).GetOneCondition(trig_index)
                     Else
@@ -1188,7 +1188,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         End If
                     End If
                     'New trigger
-                    e_trig = Global_Vars2.EventManager.CreateTrigger(trig_val)
+                    e_trig = Scheduler.Global_Vars2.EventManager.CreateTrigger(trig_val)
                     If e_trig.TriggerType = TRIGGER_TYPE.RECURRING_TRIG Then ev.Misc_Set(evMISC.NoLog)
                     e_trig.Misc_Set(evTrigMISC.Configuring)
                     e_trig.Misc_Clear(evTrigMISC.CloneMainGroup)
@@ -1248,10 +1248,10 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Dim act As EvAct_BASE
                     If grpact Then
-                        act = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                        act = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
                     Else
                         Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                        act = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                        act = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
                     End If
 
                     act.Misc_Clear(evActMISC.Disabled)
@@ -1272,10 +1272,10 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Dim act As EvAct_BASE
                     If grpact Then
-                        act = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                        act = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
                     Else
                         Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                        act = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                        act = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
                     End If
 
                     act.Misc_Set(evActMISC.Disabled)
@@ -1296,16 +1296,16 @@ Partial Public Class Web_UI_BootstrapDefault
 
 
                     If grpact Then
-                        Dim ev_grp As EvAct_BASE = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
-                        Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Remove(act_index)
+                        Dim ev_grp As EvAct_BASE = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                        Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Remove(act_index)
                         ev_grp.Action_Order = act_index - 1
-                        Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Add(ev_grp)
+                        Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Add(ev_grp)
                     Else
                         Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                        Dim ev_grp As EvAct_BASE = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
-                        Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Remove(act_index)
+                        Dim ev_grp As EvAct_BASE = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                        Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Remove(act_index)
                         ev_grp.Action_Order = act_index - 1
-                        Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Add(ev_grp)
+                        Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Add(ev_grp)
                     End If
                     UpdateActionDIV(state, ev_ref, grpact)
                     update_events = True
@@ -1323,16 +1323,16 @@ Partial Public Class Web_UI_BootstrapDefault
                     End Try
 
                     If grpact Then
-                        Dim ev_grp As EvAct_BASE = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
-                        Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Remove(act_index)
+                        Dim ev_grp As EvAct_BASE = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                        Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Remove(act_index)
                         ev_grp.Action_Order = act_index + 1
-                        Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Add(ev_grp)
+                        Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Add(ev_grp)
                     Else
                         Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                        Dim ev_grp As EvAct_BASE = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
-                        Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Remove(act_index)
+                        Dim ev_grp As EvAct_BASE = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                        Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Remove(act_index)
                         ev_grp.Action_Order = act_index + 1
-                        Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Add(ev_grp)
+                        Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Add(ev_grp)
                     End If
                     UpdateActionDIV(state, ev_ref, grpact)
                     update_events = True
@@ -1353,13 +1353,13 @@ Partial Public Class Web_UI_BootstrapDefault
                     act_new.Misc_Set(evActMISC.Configuring)
 
                     If grpact Then
-                        Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Add(act_new)
-                        Dim evg As EventGroup = Global_Vars2.EventManager.GetEvGroup(ev_ref)
+                        Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Add(act_new)
+                        Dim evg As EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref)
                         If Not evg Is Nothing Then evg.GlobalActions.RenumberActions(-1)
                     Else
                         Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                        Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Add(act_new)
-                        Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ev_ref)
+                        Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Add(act_new)
+                        Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref)
                         If Not ev Is Nothing Then ev.ConditionalActions(grp_index).RenumberActions(-1)
                     End If
 
@@ -1381,23 +1381,23 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Dim act_del As EvAct_BASE = Nothing
                     If grpact Then
-                        act_del = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
-                        Dim count As Integer = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Count
+                        act_del = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                        Dim count As Integer = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Count
                     Else
                         Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                        act_del = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
-                        Dim count As Integer = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Count
+                        act_del = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                        Dim count As Integer = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Count
                     End If
 
                     If Not act_del Is Nothing Then
                         If grpact Then
-                            Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Remove(act_index)
-                            Dim evg As EventGroup = Global_Vars2.EventManager.GetEvGroup(ev_ref)
+                            Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Remove(act_index)
+                            Dim evg As EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref)
                             If Not evg Is Nothing Then evg.GlobalActions.RenumberActions(-1)
                         Else
                             Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                            Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Remove(act_index)
-                            Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(ev_ref)
+                            Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Remove(act_index)
+                            Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref)
                             If Not ev Is Nothing Then ev.ConditionalActions(grp_index).RenumberActions(-1)
                         End If
                     End If
@@ -1410,7 +1410,7 @@ Partial Public Class Web_UI_BootstrapDefault
             Case "add_action_group"
                 Try
                     Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                    Global_Vars2.EventManager.GetEvent(ev_ref).AddConditionalActionGroup(grp_index + 1)
+                    Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).AddConditionalActionGroup(grp_index + 1)
                     UpdateActionDIV(state, ev_ref, False)
                     update_events = True
                 Catch ex As Exception
@@ -1419,7 +1419,7 @@ Partial Public Class Web_UI_BootstrapDefault
             Case "delete_action_group"
                 Try
                     Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                    Global_Vars2.EventManager.GetEvent(ev_ref).RemoveConditionalActionGroup(grp_index)
+                    Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).RemoveConditionalActionGroup(grp_index)
                     UpdateActionDIV(state, ev_ref, False)
                     update_events = True
                 Catch ex As Exception
@@ -1428,7 +1428,7 @@ Partial Public Class Web_UI_BootstrapDefault
             Case "move_action_group_up", "move_action_group_down"
                 Try
                     Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                    Global_Vars2.EventManager.GetEvent(ev_ref).MoveConditionalActionGroup(grp_index, action = "move_action_group_up")
+                    Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).MoveConditionalActionGroup(grp_index, action = "move_action_group_up")
                     UpdateActionDIV(state, ev_ref, False)
                     update_events = True
                 Catch ex As Exception
@@ -1437,7 +1437,7 @@ Partial Public Class Web_UI_BootstrapDefault
             Case "disable_action_group", "enable_action_group"
                 Try
                     Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                    Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Disabled = (action = "disable_action_group")
+                    Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Disabled = (action = "disable_action_group")
                     UpdateActionDIV(state, ev_ref, False)
                     update_events = True
                 Catch ex As Exception
@@ -1479,10 +1479,10 @@ Partial Public Class Web_UI_BootstrapDefault
                         Dim act As EvAct_BASE
                         Dim act_type As ACTION_TYPE
                         If grpact Then
-                            act = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                            act = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
                         Else
                             Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                            act = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                            act = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
                         End If
 
                         act_type = val_in
@@ -1491,7 +1491,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                         ' it's new
                         If act Is Nothing Then
-                            act = Global_Vars2.EventManager.CreateAction(act_type)
+                            act = Scheduler.Global_Vars2.EventManager.CreateAction(act_type)
                             If Not act Is Nothing Then
                                 act.Action_Order = 0
                                 If act_type <> ACTION_TYPE.CONTROL_MEDIA_DEVICE Then
@@ -1511,10 +1511,10 @@ Partial Public Class Web_UI_BootstrapDefault
                                     x_act.mvarAI.evRef = ev_ref
                                 End If
                                 If grpact Then
-                                    Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Add(act)
+                                    Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Add(act)
                                 Else
                                     Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                                    Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Add(act)
+                                    Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Add(act)
                                 End If
                             End If
                             UpdateActionDIV(state, ev_ref, grpact)
@@ -1540,13 +1540,13 @@ Partial Public Class Web_UI_BootstrapDefault
                             If clear_it = True Then
                                 Dim act_order As Integer = act.Action_Order
                                 If grpact Then
-                                    Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Remove(act_index)
+                                    Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Remove(act_index)
                                 Else
                                     Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                                    Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Remove(act_index)
+                                    Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Remove(act_index)
                                 End If
                                 'New action
-                                act = Global_Vars2.EventManager.CreateAction(act_type)
+                                act = Scheduler.Global_Vars2.EventManager.CreateAction(act_type)
 
                                 If Not act Is Nothing Then
                                     act.Action_Order = act_order
@@ -1567,10 +1567,10 @@ Partial Public Class Web_UI_BootstrapDefault
                                     End If
                                     act.Misc_Set(evActMISC.Configuring)
                                     If grpact Then
-                                        Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Add(act)
+                                        Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.Add(act)
                                     Else
                                         Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                                        Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Add(act)
+                                        Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).Add(act)
                                     End If
                                 End If
 
@@ -1598,9 +1598,9 @@ Partial Public Class Web_UI_BootstrapDefault
                 If postback Then
                     Try
                         If ci.Decoded Then
-                            eve = Global_Vars2.EventManager.GetEvent(ci.EvRef)
+                            eve = Scheduler.Global_Vars2.EventManager.GetEvent(ci.EvRef)
                             If eve Is Nothing Then
-                                Dim evGrp As EventGroup = Global_Vars2.EventManager.GetEvGroup(ci.EvRef)
+                                Dim evGrp As EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(ci.EvRef)
                                 If Not evGrp Is Nothing Then
                                     Dim plugAct As EvACT_PLUGIN = evGrp.GlobalActions.GetOne(ci.TriggerORActionID)
                                     If Not plugAct Is Nothing Then
@@ -1637,7 +1637,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     Catch ex As Exception
 
                     End Try
-                    Dim ev_trig As EvTrig_BASE = Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
+                    Dim ev_trig As EvTrig_BASE = Scheduler.Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
                     If Not ev_trig Is Nothing Then
                         If ev_trig.Misc(evTrigMISC.Configuring) = True Then
                             If ev_trig.TriggerType = TRIGGER_TYPE.TIME_TRIG Then
@@ -1913,10 +1913,10 @@ Partial Public Class Web_UI_BootstrapDefault
                     End Try
                     Dim act As EvAct_BASE
                     If grpact Then
-                        act = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                        act = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
                     Else
                         Dim grp_index As Integer = Convert.ToInt32(nvc("groupindex"))
-                        act = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                        act = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
                     End If
 
                     If Not act Is Nothing Then
@@ -2318,7 +2318,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     Catch ex As Exception
 
                     End Try
-                    Dim ev_trig As EvTrig_PLUGIN = Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
+                    Dim ev_trig As EvTrig_PLUGIN = Scheduler.Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
                     If Not ev_trig Is Nothing Then
                         Dim sResult As String = ev_trig.ProcessPostUI(querystring, trig_index)
                         If Not sResult = "" Then
@@ -2350,7 +2350,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     Catch ex As Exception
 
                     End Try
-                    Dim ev_trig As EvTrig_PLUGIN = Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
+                    Dim ev_trig As EvTrig_PLUGIN = Scheduler.Global_Vars2.EventManager.GetTrigger(ev_ref, trig_index, group_index, trig_grpaction, trig_actioncond)
                     If Not ev_trig Is Nothing Then
                         Dim sResult As String = ev_trig.ProcessPostUI(querystring, trig_index)
                         If Not sResult = "" Then
@@ -2382,9 +2382,9 @@ Partial Public Class Web_UI_BootstrapDefault
                     End Try
                     Dim ev_act As EvACT_PLUGIN = Nothing
                     If grpact Then
-                        ev_act = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                        ev_act = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
                     Else
-                        ev_act = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                        ev_act = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
                     End If
                     If Not ev_act Is Nothing Then
                         Dim sResult As String = ev_act.ProcessPostUI(querystring, act_index)
@@ -2409,9 +2409,9 @@ Partial Public Class Web_UI_BootstrapDefault
                     End Try
                     Dim ev_act As EvACT_PLUGIN = Nothing
                     If grpact Then
-                        ev_act = Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
+                        ev_act = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev_ref).GlobalActions.GetOne(act_index)
                     Else
-                        ev_act = Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
+                        ev_act = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref).ConditionalActions(grp_index).GetOne(act_index)
                     End If
                     If Not ev_act Is Nothing Then
                         Dim sResult As String = ev_act.ProcessPostUI(querystring, act_index)

@@ -23,7 +23,7 @@ Imports PageBuilderAndMenu = Scheduler.PageBuilderAndMenu
 
 Namespace SyvoNia
 Partial Public Class Web_UI_BootstrapDefault
-    Inherits PageBuilderAndMenu.clsPageBuilder
+    Inherits Scheduler.PageBuilderAndMenu.clsPageBuilder
 
     ''' <summary>
     ''' Handles one bulk-edit post for the session named by the "sessionlocal" header. The first

@@ -122,16 +122,16 @@ Namespace SyvoNia
 
                     Dim fName As String = ""
                     SyncLock camlock
-                        If Not Global_Vars2.HST_Server Is Nothing Then
+                        If Not Scheduler.Global_Vars2.HST_Server Is Nothing Then
                             'get the snapshot from the Foscam camera
-                            If Not Global_Vars2.HST_Server.FoscamAccess Is Nothing Then
+                            If Not Scheduler.Global_Vars2.HST_Server.FoscamAccess Is Nothing Then
                                 Try
-                                    If Global_Vars2.HST_Server.FoscamAccess.CamList.Count > 0 Then
+                                    If Scheduler.Global_Vars2.HST_Server.FoscamAccess.CamList.Count > 0 Then
                                         Dim de As DictionaryEntry
                                         Dim CD As Scheduler.HSPI_HSTOUCH.FoscamFinder.CamDesc
                                         Dim d() As Byte
 
-                                        For Each de In Global_Vars2.HST_Server.FoscamAccess.CamList
+                                        For Each de In Scheduler.Global_Vars2.HST_Server.FoscamAccess.CamList
                                             CD = CType(de.Value, Scheduler.HSPI_HSTOUCH.FoscamFinder.CamDesc)
                                             If CD.CamMAC = cam_ID Or CD.CamMAC & "_0" = cam_ID Or CD.CamMAC & "_1" = cam_ID Then 'this is our camera
                                                 fName = cam_ID & ".jpg"
@@ -149,7 +149,7 @@ Namespace SyvoNia
                                                 Else
                                                     Dim w As Scheduler.HSPI_HSTOUCH.HSTServer.MyWebDownloadFile
                                                     w = New Scheduler.HSPI_HSTOUCH.HSTServer.MyWebDownloadFile
-                                                    Dim scc As String = Global_Vars2.HST_Server.FoscamAccess.GetURL(CD, channel)
+                                                    Dim scc As String = Scheduler.Global_Vars2.HST_Server.FoscamAccess.GetURL(CD, channel)
 
                                                     d = w.DownloadData(scc)
                                                 End If
@@ -169,7 +169,7 @@ Namespace SyvoNia
                                     'get the camera to update
                                     Dim de2 As DictionaryEntry
 
-                                    For Each de2 In Global_Vars2.HST_Server.ManualCameraAccess.CamList
+                                    For Each de2 In Scheduler.Global_Vars2.HST_Server.ManualCameraAccess.CamList
                                         Dim kk As Scheduler.HSPI_HSTOUCH.ManualCamera.CamDescManual = CType(de2.Value, Scheduler.HSPI_HSTOUCH.ManualCamera.CamDescManual)
 
                                         If kk.CamID = cam_ID Then
@@ -180,7 +180,7 @@ Namespace SyvoNia
                                             Else
                                                 Dim w As Scheduler.HSPI_HSTOUCH.HSTServer.MyWebDownloadFile
                                                 w = New Scheduler.HSPI_HSTOUCH.HSTServer.MyWebDownloadFile
-                                                Dim scc As String = Global_Vars2.HST_Server.ManualCameraAccess.GetURL(kk.CamName)
+                                                Dim scc As String = Scheduler.Global_Vars2.HST_Server.ManualCameraAccess.GetURL(kk.CamName)
 
                                                 d = w.DownloadData(scc)
                                             End If

@@ -6,7 +6,7 @@ Imports Global_UtilsVALBEDEX
 
 Namespace SyvoNia
 Partial Public Class Web_UI_BootstrapDefault
-    Inherits PageBuilderAndMenu.clsPageBuilder
+    Inherits Scheduler.PageBuilderAndMenu.clsPageBuilder
 
 #Region "POST"
     Private Sub LogPost(ByRef state As StateObject, ByVal querystring As String)

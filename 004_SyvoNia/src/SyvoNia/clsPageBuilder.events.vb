@@ -185,7 +185,7 @@ Partial Public Class eventsPageBuilder
                                         Try
                                             ' An unknown ref, or a lookup that throws, ends in an
                                             ' empty reply rather than an error.
-                                            theEvent = Global_Vars2.EventManager.GetEvent(theFuncRef)
+                                            theEvent = Scheduler.Global_Vars2.EventManager.GetEvent(theFuncRef)
                                         Catch ex As Exception
                                             theEvent = Nothing
                                         End Try
@@ -217,7 +217,7 @@ Partial Public Class eventsPageBuilder
                                     Else
                                         theEvent = Nothing
                                         Try
-                                            theEvent = Global_Vars2.EventManager.GetEvent(intEventRef)
+                                            theEvent = Scheduler.Global_Vars2.EventManager.GetEvent(intEventRef)
                                         Catch ex As Exception
                                             theEvent = Nothing
                                         End Try
@@ -299,9 +299,9 @@ Partial Public Class eventsPageBuilder
             Try
 
                 'If no events in the database, we create a new one
-                If Global_Vars2.EventManager.Count() < 1 Then Call Util_CreateNewEvent()
+                If Scheduler.Global_Vars2.EventManager.Count() < 1 Then Call Util_CreateNewEvent()
 
-                Dim colEV As List(Of List(Of EventClass)) = Global_Vars2.EventManager.EventsbyGroup(True, True, state.UserName)
+                Dim colEV As List(Of List(Of EventClass)) = Scheduler.Global_Vars2.EventManager.EventsbyGroup(True, True, state.UserName)
                 Dim countEV As Integer = Util_GetPage_EventCount(colEV)
 
                 'table to hold dlg content for creating new groups/events, and changing event orders
@@ -368,7 +368,7 @@ Handler_Exit:
             ' Taken once and cleared before use, so a later reload does not reopen the same group.
             If NewEventRef > 0 Then
 
-                eFunc = Global_Vars2.EventManager.GetEvent(NewEventRef)
+                eFunc = Scheduler.Global_Vars2.EventManager.GetEvent(NewEventRef)
                 NewEventRef = -1
 
                 If Not eFunc Is Nothing AndAlso Not eFunc.EvGroup Is Nothing Then
@@ -488,7 +488,7 @@ Handler_Exit:
                         stb.Append(TabGroup.Build)
                         stb.Append(DivEnd)
 
-                        lsEF = Global_Vars2.EventManager.GetEvents(strgr.Ref, "All Types")
+                        lsEF = Scheduler.Global_Vars2.EventManager.GetEvents(strgr.Ref, "All Types")
                         For Each eFunc In lsEF
                             ' One "bm<evRef>" anchor per event in the group, so the page can
                             ' scroll to a given event.

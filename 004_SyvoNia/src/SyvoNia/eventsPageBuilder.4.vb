@@ -3,7 +3,7 @@ Imports Scheduler.Classes
 
 Namespace SyvoNia
 Partial Public Class eventsPageBuilder
-    Inherits PageBuilderAndMenu.clsPageBuilder
+    Inherits Scheduler.PageBuilderAndMenu.clsPageBuilder
 
 #Region "Post Back Processing"
 

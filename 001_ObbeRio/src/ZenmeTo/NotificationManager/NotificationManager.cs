@@ -117,7 +117,7 @@ namespace ZenmeTo.NotificationManager
                     cd.icon = "<i class='fal fa-ad'></i>";
                     break;
 
-                case NotificationCategory.Updates:
+                case NotificationCategory.Update:
                     cd.Description = "Updates";
                     cd.icon = "<i class='far fa-cloud-download-alt'></i>";
                     break;
@@ -207,7 +207,7 @@ namespace ZenmeTo.NotificationManager
         /// <summary>
         /// Creates a notification after checking for duplicates
         /// </summary>
-        public void AddNotification(NotificationCategory category, string title, string message, bool allow_duplicate)
+        public void AddNotification(NotificationCategory category, string title, string message, bool allow_duplicate = false)
         {
             try
             {

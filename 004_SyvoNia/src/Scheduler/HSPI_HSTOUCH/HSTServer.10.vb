@@ -93,7 +93,7 @@ Partial Public Class HSTServer
 
                                         If cam.CamName.ToLower() = nameOnly Then
                                             If cam.CamHasMJPEGStream Then
-                                                ImgData = cam.GetMJPEGImage("json")
+                                                ImgData = cam.GetMJPEGImage("json", 0, 0)
                                             Else
 
                                                 Dim wdf As MyWebDownloadFile = New MyWebDownloadFile()
@@ -119,7 +119,7 @@ Partial Public Class HSTServer
 
                                     If cam.CamName.ToLower() = camNAme.ToLower() Then
                                         If cam.CamHasMJPEGStream Then
-                                            ImgData = cam.GetMJPEGImage("json")
+                                            ImgData = cam.GetMJPEGImage("json", 0, 0)
                                         Else
 
                                             Dim wdf As MyWebDownloadFile = New MyWebDownloadFile()

@@ -8,7 +8,7 @@ namespace ObbeRio.Model.Control
     /// </summary>
     [JsonObject]
     [Serializable]
-    public class ControlPair
+    public partial class ControlPair
     {
         /// <summary>
         /// Used by Json.NET. Properties absent from the JSON keep their defaults, so Range and

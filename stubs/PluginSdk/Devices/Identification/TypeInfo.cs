@@ -1,0 +1,136 @@
+// Stands in for the SDK's HomeSeer.PluginSdk.Devices.Identification: TypeInfo and the type enums (members the callers name).
+using System;
+
+namespace HomeSeer.PluginSdk.Devices.Identification
+{
+    /// <summary>What kind of device or feature something is: the API it belongs to, its type and subtype.</summary>
+    [Serializable]
+    public class TypeInfo
+    {
+        public EApiType ApiType { get; set; } = EApiType.NotSpecified;
+        public int Type { get; set; }
+        public int SubType { get; set; }
+        public string SubTypeDescription { get; set; } = "";
+        public string Summary { get; set; } = "";
+    }
+
+    /// <summary>The numbers below 512 are those of the legacy API's device APIs, which callers cast to and from.</summary>
+    [Serializable]
+    public enum EApiType
+    {
+        NotSpecified = 0,
+        Plug_In = 4,
+        Generic = 256,
+        Device = 512,
+        Feature = 1024
+    }
+
+    /// <summary>Where a device stands in its family: a device owning features, or a feature of one device.</summary>
+    [Serializable]
+    public enum ERelationship
+    {
+        NotSet = 0,
+        Device = 2,
+        Feature = 4
+    }
+
+    /// <summary>The Type of a Generic-API device.</summary>
+    [Serializable]
+    public enum EDeviceType
+    {
+        Generic = 0
+    }
+
+    [Serializable]
+    public enum EFeatureType
+    {
+        Generic = 0,
+        Energy = 1,
+        Media = 2,
+        Thermostat = 3,
+        ThermostatControl = 4,
+        ThermostatStatus = 5,
+        ThermModeControl = ThermostatControl,
+        ThermModeStatus = ThermostatStatus
+    }
+
+    [Serializable]
+    public enum EThermostatControlFeatureSubType
+    {
+        Mode = 0,
+        FanMode = 1,
+        HoldMode = 2,
+        HeatingSetpoint = 3,
+        CoolingSetpoint = 4,
+        SetpointHeat = HeatingSetpoint,
+        SetpointCool = CoolingSetpoint,
+        SetpointAuto = 5
+    }
+
+    [Serializable]
+    public enum EThermostatStatusFeatureSubType
+    {
+        Mode = 0,
+        CurrentFanStatus = 1
+    }
+
+    [Serializable]
+    public enum EMediaFeatureSubType
+    {
+        Generic = 0
+    }
+
+    [Serializable]
+    public enum EEnergyFeatureSubType
+    {
+        Generic = 0,
+        Watts = 1
+    }
+
+    /// <summary>Plug-in device types that old devices of other APIs are mapped to.</summary>
+    [Serializable]
+    public enum EPluginApiType
+    {
+        GeneralIO = 1,
+        SMS = 2,
+        Visonic = 3,
+        X10 = 4
+    }
+
+    [Serializable]
+    public enum EGeneralIOType
+    {
+        InputBoolean = 1,
+        InputString = 2,
+        InputRange = 3,
+        Relay = 4,
+        OutputBoolean = 5
+    }
+
+    [Serializable]
+    public enum EVisonicType
+    {
+        Smoke = 1,
+        Motion = 2,
+        Tamper = 3,
+        MiniDoor = 4,
+        Fob = 5,
+        Remote = 6,
+        Siren = 7,
+        TempAlert = 8
+    }
+
+    [Serializable]
+    public enum EVisonicTemperatureType
+    {
+        ExternalPanel = 1,
+        MotionCurrent = 2,
+        MotionMinimum = 3,
+        MotionMaximum = 4,
+        ExternalWireless = 5,
+        WirelessCurrent = 6,
+        WirelessMinimum = 7,
+        WirelessMaximum = 8,
+        PanelCurrent = 9
+    }
+}
