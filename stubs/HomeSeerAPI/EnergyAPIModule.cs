@@ -4,7 +4,7 @@ using System;
 namespace HomeSeerAPI
 {
     /// <summary>The legacy energy records. C# callers name it EnergyAPIModule (001 aliases it as EnergyApiModule).</summary>
-    public static class EnergyAPIModule
+    public static partial class EnergyAPIModule
     {
         [Serializable]
         public enum enumEnergyDirection { Consumed = 1, Consumer = Consumed, Produced = 2, Producer = Produced }

@@ -186,9 +186,9 @@ Partial Public Class hsapplication
 			If Not ev Is Nothing Then
 				' An event that is already suspended returns here, so it causes no voice rebuild
 				' and no database write.
-				If ev.MiscCheck(evMISC.evmSuspendEvent) = False Then
+				If ev.MiscCheck(evMISC.DISABLED) = False Then
 					Changed = True
-					ev.Misc_Set(evMISC.evmSuspendEvent)
+					ev.Misc_Set(evMISC.DISABLED)
 				Else
 					Exit Sub
 				End If
@@ -204,7 +204,7 @@ Partial Public Class hsapplication
 			If ev.HasVoiceTrigger Then
 				gSpeech.CreateVoiceCommands()
 			End If
-			DoDBConfigItem(DBDoWhat.UpDate, ev, ev.evRef)
+			DoDBConfigItem(DBDoWhat.SaveEvents, ev, ev.evRef)
 		End If
 
 	End Sub
@@ -216,8 +216,8 @@ Partial Public Class hsapplication
 		' Unlike DisableEvent, this sets the flag and writes to the database even when the event
 		' is already suspended.
 		If Not ev Is Nothing Then
-			ev.Misc_Set(evMISC.evmSuspendEvent)
-			DoDBConfigItem(DBDoWhat.UpDate, ev, 0)
+			ev.Misc_Set(evMISC.DISABLED)
+			DoDBConfigItem(DBDoWhat.SaveEvents, ev, 0)
 			If ev.HasVoiceTrigger Then
 				gSpeech.CreateVoiceCommands()
 			End If
@@ -244,9 +244,9 @@ Partial Public Class hsapplication
 
 			If Not ev Is Nothing Then
 				' An event that is not suspended returns here without a database write.
-				If ev.MiscCheck(evMISC.evmSuspendEvent) = True Then
+				If ev.MiscCheck(evMISC.DISABLED) = True Then
 					Changed = True
-					ev.Misc_Clear(evMISC.evmSuspendEvent)
+					ev.Misc_Clear(evMISC.DISABLED)
 				Else
 					Exit Sub
 				End If
@@ -261,7 +261,7 @@ Partial Public Class hsapplication
 			If ev.HasVoiceTrigger Then
 				gSpeech.CreateVoiceCommands()
 			End If
-			DoDBConfigItem(DBDoWhat.UpDate, ev, ev.evRef)
+			DoDBConfigItem(DBDoWhat.SaveEvents, ev, ev.evRef)
 		End If
 
 	End Sub
@@ -271,11 +271,11 @@ Partial Public Class hsapplication
 
 		' This clears the flag and writes even when the event is already enabled.
 		If Not ev Is Nothing Then
-			ev.Misc_Clear(evMISC.evmSuspendEvent)
+			ev.Misc_Clear(evMISC.DISABLED)
 			If ev.HasVoiceTrigger Then
 				gSpeech.CreateVoiceCommands()
 			End If
-			DoDBConfigItem(DBDoWhat.UpDate, ev, 0)
+			DoDBConfigItem(DBDoWhat.SaveEvents, ev, 0)
 		End If
 	End Sub
 	Public Function EncryptString(ByVal sToEncrypt As String, ByVal sPassword As String) As String Implements IHSApplication.EncryptString, _hsapplication.EncryptString
@@ -346,7 +346,7 @@ Partial Public Class hsapplication
 		' clear.
 		If evt Is Nothing Then Return False
 
-		Return Not evt.MiscCheck(evMISC.evmSuspendEvent)
+		Return Not evt.MiscCheck(evMISC.DISABLED)
 	End Function
 	Public Function EventExists(ByVal event_name As String) As Boolean Implements IHSApplication.EventExists, _hsapplication.EventExists
 		' Returns true if the specified event exists
@@ -399,7 +399,7 @@ Partial Public Class hsapplication
 			Return False
 		Else
 			' True means the no-log flag is set. A bad reference or a missing event gives False.
-			Return evt.MiscCheck(evMISC.evmNoLog)
+			Return evt.MiscCheck(evMISC.EVNO_LOG)
 		End If
 	End Function
 	Public Function EventSetTimeTrigger(ByVal evRef As Integer, ByVal DT As Date) As Boolean Implements IHSApplication.EventSetTimeTrigger, HomeSeer.PluginSdk.IHsController.EventSetTimeTrigger, _hsapplication.EventSetTimeTrigger
@@ -434,11 +434,11 @@ Partial Public Class hsapplication
 				If TempTrigger Is Nothing Then
 					Exit Do
 				Else
-					If TempTrigger.TriggerType = TRIGGER_TYPE.TimeOfDay Then
+					If TempTrigger.TriggerType = TRIGGER_TYPE.TYPE_TIME Then
 						ev.Triggers.RemoveAt(0, 0)
-					ElseIf TempTrigger.TriggerType = TRIGGER_TYPE.TimeDelay Then
+					ElseIf TempTrigger.TriggerType = TRIGGER_TYPE.TYPE_RECURRING Then
 						ev.Triggers.RemoveAt(0, 0)
-					ElseIf TempTrigger.TriggerType = TRIGGER_TYPE.DateTime And bakdt Then
+					ElseIf TempTrigger.TriggerType = TRIGGER_TYPE.TYPE_DATE_DAY And bakdt Then
 						ev.Triggers.RemoveAt(0, 0)
 					Else
 						Exit Do
@@ -463,7 +463,7 @@ Partial Public Class hsapplication
 
 			If bakdt Then ' add in the date as well, for given by date
 				Dim ttd As EvTrig_DATE_DAY
-				ttd = CType(EventManager.CreateTrigger(TRIGGER_TYPE.DateTime), EvTrig_DATE_DAY)
+				ttd = CType(EventManager.CreateTrigger(TRIGGER_TYPE.TYPE_DATE_DAY), EvTrig_DATE_DAY)
 				ttd.TriggerSubType = 1
 				ttd.Condition = True
 				' Only the calendar day of DT goes into the date condition, and its time of day is

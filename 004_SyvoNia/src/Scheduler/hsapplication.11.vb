@@ -28,7 +28,7 @@ Imports HomeSeerAPI.Speak.Objects
 Imports HomeSeerAPI.Speak
 Imports SyvoNia
 Imports ZenmeTo
-Imports Newtonsoft = HomeSeer.PluginSdk.Utils.Json
+'Imports Newtonsoft = HomeSeer.PluginSdk.Utils.Json
 Imports PelvaLia.HomeSeerAPI
 Imports PelvaLia.hs.Classes
 Imports System.Security.Cryptography
@@ -73,9 +73,9 @@ Partial Public Class hsapplication
                 otrig = uEvent.Triggers.GetOne(0, 0)
                 If otrig Is Nothing Then Exit Do
 
-                If otrig.TriggerType = TRIGGER_TYPE.eRecurringInterval Then
+                If otrig.TriggerType = TRIGGER_TYPE.TYPE_RECURRING Then
                     uEvent.Triggers.RemoveAt(0, 0)
-                ElseIf otrig.TriggerType = TRIGGER_TYPE.ePeriod_Repetition Then
+                ElseIf otrig.TriggerType = TRIGGER_TYPE.TYPE_TIME Then
                     uEvent.Triggers.RemoveAt(0, 0)
                 Else
                     Exit Do
@@ -139,9 +139,9 @@ Partial Public Class hsapplication
                 otrig = uEvent.Triggers.GetOne(0, 0)
                 If otrig Is Nothing Then Exit Do
 
-                If otrig.TriggerType = TRIGGER_TYPE.eVoice_Recognition Then
+                If otrig.TriggerType = TRIGGER_TYPE.TYPE_VOICE_REC Then
                     uEvent.Triggers.RemoveAt(0, 0)
-                ElseIf otrig.TriggerType = TRIGGER_TYPE.ePeriod_Repetition Then
+                ElseIf otrig.TriggerType = TRIGGER_TYPE.TYPE_TIME Then
                     uEvent.Triggers.RemoveAt(0, 0)
                 Else
                     Exit Do

@@ -201,11 +201,11 @@ Partial Public Class hsapplication : Inherits ScsService
     End Function
 
     Public Function GetDeviceEnumerator() As Object Implements IHSApplication.GetDeviceEnumerator
-        Return DV_Request(DeviceList_Request.Hs_enumerator, "")
+        Return DV_Request(DeviceList_Request.Get_Enumerator, "")
     End Function
 
     Public Function GetDeviceEnumeratorUser(ByVal user As String) As Object Implements IHSApplication.GetDeviceEnumeratorUser
-        Return DV_Request(DeviceList_Request.Ws_enumerator, user)
+        Return DV_Request(DeviceList_Request.Get_Enumerator_User, user)
     End Function
 
     Public Function GetNextVirtualCode() As String Implements IHSApplication.GetNextVirtualCode
@@ -448,18 +448,18 @@ Partial Public Class hsapplication : Inherits ScsService
         Optional ByVal BodyOnLoadOnly As Boolean = False) As String Implements IHSApplication.GetPageHeader
 
         ' The current user's name is trimmed and lower-cased before it goes to the title bar.
-        Dim s As String = confPage.AddTitleBar(title, gCurrentUserObj.username.Trim.ToLower, True, extra_meta, NoHeader, HeadContentOnly, BodyContentOnly, BodyOnLoadOnly)
+        Dim s As String = SyvoNia.Web_Server.confPage.AddTitleBar(title, gCurrentUserObj.username.Trim.ToLower, True, extra_meta, NoHeader, HeadContentOnly, BodyContentOnly, BodyOnLoadOnly)
 
         ' jQuery and the common scripts are added only when the caller asks for head content.
         ' Otherwise the caller's page is expected to supply them.
         If HeadContentOnly = True Then
-            s &= confPage.AddJqIncludes()
+            s &= SyvoNia.Web_Server.confPage.AddJqIncludes()
             s &= clsJQuery.AddCommonJavaScript()
         End If
 
         ' The menu bar is left out for head-only output, because it is body markup.
         If ExcludeNavLinks = False And HeadContentOnly = False Then
-            s &= confPage.AddMenuBar()
+            s &= SyvoNia.Web_Server.confPage.AddMenuBar()
         End If
         Return s
     End Function
@@ -469,13 +469,13 @@ Partial Public Class hsapplication : Inherits ScsService
         Optional ByVal HeadContentOnly As Boolean = False, Optional ByVal BodyContentOnly As Boolean = False,
       Optional ByVal BodyOnLoadOnly As Boolean = False) As String Implements IHSApplication.GetPageHeaderRaw
 
-        Dim s As String = confPage.AddTitleBar(title, gCurrentUserObj.username.Trim.ToLower, True, extra_meta, NoHeader, HeadContentOnly, BodyContentOnly, BodyOnLoadOnly)
+        Dim s As String = SyvoNia.Web_Server.confPage.AddTitleBar(title, gCurrentUserObj.username.Trim.ToLower, True, extra_meta, NoHeader, HeadContentOnly, BodyContentOnly, BodyOnLoadOnly)
         ' Unlike GetPageHeader, this always wraps the output in its own html, head and body tags,
         ' with the jQuery includes in the head. The caller closes the tags, for example with
         ' GetPageFooter.
-        Dim str As String = "<html><head>" & confPage.headers.ToString
+        Dim str As String = "<html><head>" & SyvoNia.Web_Server.confPage.headers.ToString
 
-        str &= confPage.AddJqIncludes()
+        str &= SyvoNia.Web_Server.confPage.AddJqIncludes()
         str &= clsJQuery.AddCommonJavaScript()
 
         str &= "</head>"
@@ -485,7 +485,7 @@ Partial Public Class hsapplication : Inherits ScsService
         ' The same menu-bar rule as GetPageHeader applies. With HeadContentOnly the body holds
         ' only the title bar.
         If ExcludeNavLinks = False And HeadContentOnly = False Then
-            str &= confPage.AddMenuBar()
+            str &= SyvoNia.Web_Server.confPage.AddMenuBar()
         End If
 
         Return str

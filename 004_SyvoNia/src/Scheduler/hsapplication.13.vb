@@ -49,7 +49,7 @@ Namespace Scheduler
             ' DoEvents keeps the message queue serviced during the wait, so other UI handlers can
             ' run before this call returns. The 10 ms sleep keeps the loop from spinning a core.
             Do
-                Global_Utils.Application.DoEvents()
+                SyvoNia.Global_Utils.Application.DoEvents()
                 Thread.Sleep(10)
             Loop Until h.Done = True
             GetURL = h.rval
@@ -85,7 +85,7 @@ Namespace Scheduler
             ' The wait works the same way as in GetURL: it pumps messages until Finished is set,
             ' with no timeout of its own.
             Do
-                Global_Utils.Application.DoEvents()
+                SyvoNia.Global_Utils.Application.DoEvents()
                 Thread.Sleep(10)
             Loop While wr.Finished = False
 

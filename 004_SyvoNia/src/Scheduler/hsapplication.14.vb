@@ -122,7 +122,7 @@ Partial Public Class hsapplication
         ' while ten failed adds end the loop with loopcount at 10.
         For loopcount = 0 To 9
             NewHSD.HSRef = GenDevRef()
-            If DV_Request(DeviceList_Request.Add_Only, NewHSD) Then Exit For
+            If DV_Request(DeviceList_Request.Add_Device, NewHSD) Then Exit For
         Next
         If loopcount >= 10 Then
             WriteMon("Error", "NewDeviceEx failed to create and add a new device.", "", 0, "HomeSeer", 0, True, 0, 0)
@@ -130,7 +130,7 @@ Partial Public Class hsapplication
         End If
 
         ' The device is written to the database only after it has been added to the device list.
-        DoDBConfigItem(DBDoWhat.DBDeviceWrite, NewHSD, 0)
+        SyvoNia.AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, NewHSD, 0)
         Return NewHSD
     End Function
     Public Function NewDeviceRef(ByVal Name As String) As Integer Implements _hsapplication.NewDeviceRef, IHSApplication.NewDeviceRef
@@ -151,7 +151,7 @@ Partial Public Class hsapplication
 
         ' Unknown refs and lookup errors are ignored without logging.
         If Not ev Is Nothing Then
-            ev.Misc_Set(evMISC.DeleteAfterTrigger)
+            ev.Misc_Set(evMISC.DEL_AFTER_TRIG)
         End If
     End Sub
     Public Sub DeleteAfterTrigger_Clear(ByVal evRef As Integer) Implements IHSApplication.DeleteAfterTrigger_Clear, _hsapplication.DeleteAfterTrigger_Clear, IHsController.DeleteAfterTrigger_Clear
@@ -164,7 +164,7 @@ Partial Public Class hsapplication
         End Try
 
         If Not ev Is Nothing Then
-            ev.Misc_Clear(evMISC.DeleteAfterTrigger)
+            ev.Misc_Clear(evMISC.DEL_AFTER_TRIG)
         End If
     End Sub
 
@@ -419,7 +419,7 @@ Partial Public Class hsapplication
         ' Errors are skipped, so a failure returns whatever has been gathered so far.
         On Error Resume Next
 
-        Zip.RecurseDirectories(SourceDir, dirs)
+        SyvoNia.Zip.RecurseDirectories(SourceDir, dirs)
         ' A result array with a single slot is treated as no files found.
         If UBound(dirs) = 0 Then Return ""
         For i = 0 To UBound(dirs)
@@ -440,7 +440,7 @@ Partial Public Class hsapplication
         Dim i As Integer
         On Error Resume Next
 
-        Zip.RecurseDirectories(SourceDir, dirs)
+        SyvoNia.Zip.RecurseDirectories(SourceDir, dirs)
         If UBound(dirs) = 0 Then Return Nothing
         For i = 0 To dirs.Length - 1
             retval.Add(dirs(i))

@@ -72,9 +72,9 @@ Namespace Scheduler
 			If func Is Nothing Then func = ""
 			Try
 				If gStatusChangeCBScript Is Nothing Then
-					gStatusChangeCBScript = New List(Of Global_Vars2.StatusChangeItem)
+					gStatusChangeCBScript = New List(Of SyvoNia.Global_Vars2.StatusChangeItem)
 				End If
-				Dim gSCI As New Global_Vars2.StatusChangeItem
+				Dim gSCI As New SyvoNia.Global_Vars2.StatusChangeItem
 				gSCI.script = script
 				gSCI.func = func
 				gStatusChangeCBScript.Add(gSCI)
@@ -179,7 +179,7 @@ Namespace Scheduler
 
 		Public Sub SaveEventsDevices() Implements HomeSeerAPI.IHSApplication.SaveEventsDevices
 			gSpeech.CreateVoiceCommands()
-			DoDBConfigItem(Classes.DBDoWhat.SaveConfigItem, gConfigFilename, 0)
+			DoDBConfigItem(Classes.DBDoWhat.SaveEverything, gConfigFilename, 0)
 		End Sub
 
 		Public Sub SaveINISetting(ByVal section As String, ByVal key As String, ByVal Value As String, ByVal FileName As String) Implements HomeSeerAPI.IHSApplication.SaveINISetting, IHsController.SaveINISetting
@@ -271,7 +271,7 @@ Namespace Scheduler
 		End Sub
 
 		Private Sub cbthread()
-			Dim ce As Global_Vars2.StatusChangeItem
+			Dim ce As SyvoNia.Global_Vars2.StatusChangeItem
 			Try
 				' When ShuttingDown is set, the loop exits and entries still in the queue are not
 				' delivered.

@@ -220,7 +220,7 @@ Partial Public Class hsapplication
 
     Public Sub ShutDown() Implements HomeSeerAPI.IHSApplication.ShutDown
         WriteMon("System", "Application shutdown request from external interface." & GetSource)
-        gPISC_Ref.ShutDown(False)
+        gPISC_Ref.ShutDown(False, False)
     End Sub
 
     Public ReadOnly Property ShuttingDown As Boolean Implements HomeSeerAPI.IHSApplication.ShuttingDown
@@ -237,14 +237,14 @@ Partial Public Class hsapplication
         HostTouseLater = Text
 
         ' Plain Speak always uses device 100. Use SpeakEx to choose the device.
-        gSpeech.speakdev(100, HostTouseLater, Wait, Host)
+        gSpeech.speakdev(100, HostTouseLater, Wait, Host, True, False)
     End Sub
 
     Sub SpeakEx(ByVal Device As Integer, ByVal Text As String, Optional ByVal Wait As Boolean = False, Optional ByVal Host As String = "") Implements HomeSeerAPI.IHSApplication.SpeakEx
         On Error Resume Next
         ' A Nothing text is replaced with "" before it reaches the speech engine.
         If Text Is Nothing = True Then Text = ""
-        gSpeech.speakdev(Device, Text, Wait, Host)
+        gSpeech.speakdev(Device, Text, Wait, Host, True, False)
     End Sub
 
     Sub SpeakProxy(ByVal Device As Integer, ByVal Text As String, ByVal Wait As Boolean, Optional ByVal Host As String = "") Implements HomeSeerAPI.IHSApplication.SpeakProxy
@@ -388,7 +388,7 @@ Partial Public Class hsapplication
 nextitem:
             While True
                 If gStatusChangeCBScript.Count < 1 Then Exit Sub
-                Dim item As Global_Vars2.StatusChangeItem
+                Dim item As SyvoNia.Global_Vars2.StatusChangeItem
                 For i = 0 To gStatusChangeCBScript.Count - 1
                     item = gStatusChangeCBScript(i)
                     ' Entries whose script is Nothing or blank are dropped on every call, whatever
@@ -501,7 +501,7 @@ nextitem:
             ' At this point za.Finished is False, because the line above exits when it is True.
             If (zt.ThreadState = System.Threading.ThreadState.Running) Or (zt.ThreadState = System.Threading.ThreadState.WaitSleepJoin) Or (za.Finished = False) Or (System.Math.Abs(DateDiff(DateInterval.Minute, t1, Now)) > 10) Then
                 ' Pumps pending Windows messages while the unzip thread runs, instead of sleeping.
-                Global_Utils.Application.DoEvents()
+                SyvoNia.Global_Utils.Application.DoEvents()
 
             Else
                 Exit Do

@@ -111,7 +111,7 @@ Partial Public Class hsapplication
 
 	Sub WindowsLogoffSystem() Implements _hsapplication.WindowsLogoffSystem, IHSApplication.WindowsLogoffSystem
 
-		Org.Mentalis.Utilities.WindowsController.ExitWindows(Org.Mentalis.Utilities.RestartOptions.LogOff, True)
+		SyvoNia.Org.Mentalis.Utilities.WindowsController.ExitWindows(SyvoNia.Org.Mentalis.Utilities.RestartOptions.LogOff, True)
 
 	End Sub
 
@@ -122,7 +122,7 @@ Partial Public Class hsapplication
 		Call WriteMon("Warning", "System is being shut down by external API. (script or plugin)")
 
 
-		Org.Mentalis.Utilities.WindowsController.ExitWindows(Org.Mentalis.Utilities.RestartOptions.ShutDown, True)
+		SyvoNia.Org.Mentalis.Utilities.WindowsController.ExitWindows(SyvoNia.Org.Mentalis.Utilities.RestartOptions.ShutDown, True)
 
 		' The plugin shutdown signal is sent only after the Windows shutdown request returns.
 		gPISC_Ref.SignalShutdown()
@@ -135,7 +135,7 @@ Partial Public Class hsapplication
 		' Windows.
 		Call WriteMon("Warning", "System is being rebooted by external API. (script or plugin)")
 
-		Org.Mentalis.Utilities.WindowsController.ExitWindows(Org.Mentalis.Utilities.RestartOptions.Reboot, True)
+		SyvoNia.Org.Mentalis.Utilities.WindowsController.ExitWindows(SyvoNia.Org.Mentalis.Utilities.RestartOptions.Reboot, True)
 
 		' The plugin shutdown signal follows the reboot request, in the same order as shutdown.
 		gPISC_Ref.SignalShutdown()
@@ -425,7 +425,7 @@ Partial Public Class hsapplication
                 'remove the existing run script action if it exists
                 For Each sAction As EvAct_BASE In x.ConditionalActions(0).GetAll()
                     If Not sAction Is Nothing Then
-                        If sAction.Action_Type = ACTION_TYPE.EVENTAC_RUNSCRIPT Then
+                        If sAction.Action_Type = ACTION_TYPE.ACTION_SCRIPT Then
                             x.ConditionalActions(0).Remove(sAction.Action_Order)
                             ' Stops after one removal, so at most one existing run-script action
                             ' is replaced per call.

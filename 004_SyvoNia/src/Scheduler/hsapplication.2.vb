@@ -381,7 +381,7 @@ Partial Public Class hsapplication
 	''' Applies property changes to a device and saves it. An unknown ref returns Nothing, while a
 	''' feature ref throws.
 	''' </summary>
-	Function UpdateDeviceByRef(devRef As Integer, changes As Dictionary(Of EProperty, Object)) As HomeSeer.PluginSdk.Devices.HsDevice Implements _
+	Function UpdateDeviceByRef(devRef As Integer, changes As Dictionary(Of HomeSeer.PluginSdk.Devices.EProperty, Object)) As HomeSeer.PluginSdk.Devices.HsDevice Implements _
 		HomeSeer.PluginSdk.IHsController.UpdateDeviceByRef, _
 		_hsapplication.UpdateDeviceByRef
 		Dim d As DeviceClass = Nothing
@@ -450,7 +450,7 @@ Partial Public Class hsapplication
 
 								' need to temporarily save the DisplayPriority onto the feature
 								If fl IsNot Nothing Then fl.SetPropertyByType(EProperty.FeaturePriority, x)
-								DoDBConfigItem(DBDoWhat.UpdateExisting, fl, fl.HSRef)
+								SyvoNia.AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, fl, fl.HSRef)
 							Catch ex As Exception
 								If PluginDebug Then _
 									WriteMon(ELogType.Debug, "Plugin",
@@ -472,7 +472,7 @@ Partial Public Class hsapplication
 		' Value-only update keeps the old timestamp.
 		If doUpdateLastChange Then d.HSLast_Change = DateTime.Now
 		' The device is saved on every call, even when no property changed.
-		DoDBConfigItem(DBDoWhat.UpdateExisting, d, d.HSRef)
+		SyvoNia.AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, d, d.HSRef)
 
 		Return Util.Devices.Converters.ToModernDevice(d)
 	End Function

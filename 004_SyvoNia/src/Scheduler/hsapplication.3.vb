@@ -56,7 +56,7 @@ Partial Public Class hsapplication
         If statusChanged Then
             dv.HSLast_Change = DateTime.Now
         End If
-        Database_Utils.DoDBConfigItem(DBDoWhat.DBSave, dv, dv.HSRef)
+        Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, dv, dv.HSRef)
         Return Converters.ToModernFeature(dv)
     End Function
 
@@ -98,7 +98,7 @@ Partial Public Class hsapplication
                     feature?.SetPropertyByType(CType(41, EProperty), index)
                     ' A ref with no feature reaches the catch through the null HSRef access. It is
                     ' only logged, and the remaining features are still ranked.
-                    Database_Utils.DoDBConfigItem(DBDoWhat.DBSave, feature, feature.HSRef)
+                    Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, feature, feature.HSRef)
                 Catch ex As Exception
                     If Global_Vars2.PluginDebug Then
                         SyvoNia.Global_Utils.WriteMon(ELogType.Debug, "Plugin", String.Format("Error while updating device {0} property {1} : No feature found with ref at index {2}", devOrFeatRef, prop, index))
@@ -112,7 +112,7 @@ Partial Public Class hsapplication
             End If
         End If
         ' The parent is saved after its features in both branches.
-        Database_Utils.DoDBConfigItem(DBDoWhat.DBSave, dv, dv.HSRef)
+        Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, dv, dv.HSRef)
     End Sub
 
     Public Function UpdateFeatureValueByRef(devRef As Integer, value As Double) As Boolean Implements IHsController.UpdateFeatureValueByRef
@@ -132,7 +132,7 @@ Partial Public Class hsapplication
         End If
         ' The value is applied before the save, so the saved record holds the new value.
         SyvoNia.Global_Utils.SetDevValue(dv, value, True)
-        Database_Utils.DoDBConfigItem(DBDoWhat.DBSave, dv, dv.HSRef)
+        Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, dv, dv.HSRef)
         Return True
     End Function
 
@@ -151,7 +151,7 @@ Partial Public Class hsapplication
                 dv.NewDevString = value
                 dv.ChangedValueORString = True
                 SyvoNia.Global_Utils.CommitDeviceStatusNow()
-                Database_Utils.DoDBConfigItem(DBDoWhat.DBSave, dv, dv.HSRef)
+                Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, dv, dv.HSRef)
                 Return True
             End If
         Catch ex As Exception

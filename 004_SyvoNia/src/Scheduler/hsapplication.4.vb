@@ -44,7 +44,7 @@ Partial Public Class hsapplication
         devClass.VSPairs.SetValue(ZenmeTo.Devices.Util.Controls.ToLegacyVsPair(statusControl))
         ' Persists the whole device after the in-memory change, so the stored config matches the
         ' updated VSPairs.
-        AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.DBAddSet, devClass, devClass.HSRef)
+        AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, devClass, devClass.HSRef)
     End Sub
 
     ''' <summary>
@@ -62,7 +62,7 @@ Partial Public Class hsapplication
         If devClass Is Nothing Then Return False
 
         'Remove control
-        AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.DBAddSet, devClass, devClass.HSRef)
+        AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, devClass, devClass.HSRef)
         Return devClass.VSPairs.ClearValue(value)
     End Function
 
@@ -78,7 +78,7 @@ Partial Public Class hsapplication
 
         ' Removes every status control, then saves the emptied list.
         devClass.VSPairs.ClearAll()
-        AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.DBAddSet, devClass, devClass.HSRef)
+        AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, devClass, devClass.HSRef)
     End Sub
 
     ''' <summary>
@@ -158,7 +158,7 @@ Partial Public Class hsapplication
 
         'Add control
         devClass.VGPairs.SetValue(ZenmeTo.Devices.Util.Graphics.ToLegacyVgPair(statusGraphic))
-        AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.DBAddSet, devClass, devClass.HSRef)
+        AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, devClass, devClass.HSRef)
     End Sub
 
     ''' <summary>
@@ -176,7 +176,7 @@ Partial Public Class hsapplication
         If devClass Is Nothing Then Return False
 
         'Remove control
-        AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.DBAddSet, devClass, devClass.HSRef)
+        AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, devClass, devClass.HSRef)
         Return devClass.VGPairs.ClearValue(value)
     End Function
 
@@ -192,7 +192,7 @@ Partial Public Class hsapplication
 
         ' Removes every status graphic, then saves the emptied list.
         devClass.VGPairs.ClearAll()
-        AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.DBAddSet, devClass, devClass.HSRef)
+        AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, devClass, devClass.HSRef)
     End Sub
 #End Region
 
@@ -291,23 +291,23 @@ Partial Public Class hsapplication
     End Function
 
     Public Function GetEventGroupById(GroupRef As Integer) As HomeSeer.PluginSdk.Events.EventGroupData Implements HomeSeer.PluginSdk.IHsController.GetEventGroupById
-        Return Global_Utils.Event_Group_Info_Real(GroupRef)
+        Return SyvoNia.Global_Utils.Event_Group_Info_Real(GroupRef)
     End Function
 
     Public Function GetAllEventGroups() As List(Of HomeSeer.PluginSdk.Events.EventGroupData) Implements HomeSeer.PluginSdk.IHsController.GetAllEventGroups
-        Return Global_Utils.Event_Group_Info_All_Real()
+        Return SyvoNia.Global_Utils.Event_Group_Info_All_Real()
     End Function
 
     Public Function GetEventByRef(eventRef As Integer) As HomeSeer.PluginSdk.Events.EventData Implements HomeSeer.PluginSdk.IHsController.GetEventByRef
-        Return Global_Utils.Event_Info_Real(eventRef)
+        Return SyvoNia.Global_Utils.Event_Info_Real(eventRef)
     End Function
 
     Public Function GetAllEvents() As List(Of HomeSeer.PluginSdk.Events.EventData) Implements HomeSeer.PluginSdk.IHsController.GetAllEvents
-        Return Global_Utils.Event_Info_All_Real()
+        Return SyvoNia.Global_Utils.Event_Info_All_Real()
     End Function
 
     Public Function GetEventsByGroup(GroupId As Integer) As List(Of HomeSeer.PluginSdk.Events.EventData) Implements HomeSeer.PluginSdk.IHsController.GetEventsByGroup
-        Return Global_Utils.Event_Info_Group_Real(GroupId)
+        Return SyvoNia.Global_Utils.Event_Info_Group_Real(GroupId)
     End Function
 
     Public Function AddDeviceActionToEvent(evRef As Integer, CC As HomeSeer.PluginSdk.Devices.Controls.ControlEvent) As String Implements HomeSeer.PluginSdk.IHsController.AddDeviceActionToEvent

@@ -181,7 +181,7 @@ Partial Public Class hsapplication
         ' Each of L, L2 and L3 gets its own new SortedList here; SetLocationsList fills them, and
         ' only L and L2 are read below.
         Dim L, L2, L3 As New SortedList
-        Global_Utils.SetLocationsList(L, L2, L3, "Any", False)
+        SyvoNia.Global_Utils.SetLocationsList(L, L2, L3, "Any", False)
         If bLocationFirst Then
             ' bLocationFirst decides which list counts as first: when it is False, the first
             ' location list comes from L2 and the second from L. The values are copied into a new
@@ -194,7 +194,7 @@ Partial Public Class hsapplication
     End Function
     Public Function GetSecondLocationList() As List(Of String) Implements IHsController.GetSecondLocationList
         Dim L, L2, L3 As New SortedList
-        Global_Utils.SetLocationsList(L, L2, L3, "Any", False)
+        SyvoNia.Global_Utils.SetLocationsList(L, L2, L3, "Any", False)
         If bLocationFirst Then
             Return New List(Of String)(L2.GetValueList().Cast(Of String)())
         Else

@@ -20,6 +20,7 @@ Imports HomeSeer.Jui.Types
 Imports HomeSeer.Jui.Views
 Imports SyvoNia
 Imports PageBuilderAndMenu
+Imports LogEntry = HomeSeerAPI.LogEntry
 
 
 Namespace Scheduler
@@ -35,7 +36,7 @@ Partial Public Class hsapplication
     ''' <param name="id"></param>
     ''' <returns></returns>
     Function GetCategoryImageById(id As String) As String Implements IHsController.GetCategoryImageById, _hsapplication.GetCategoryImageById
-        Dim groups = Global_Vars2.gCategories
+        Dim groups = SyvoNia.Global_Vars2.gCategories
         ' Nothing is returned when there is no category manager or no category with this GUID.
         Dim cat As clsCategoryManager.category = groups?.GetCategoryByGUID(id)
         Return cat?.image
@@ -47,7 +48,7 @@ Partial Public Class hsapplication
     ''' <param name="id">The GUID that identifies this category.</param>
     ''' <returns></returns>
     Function GetRefsByCategoryId(id As String) As List(Of Integer) Implements IHsController.GetRefsByCategoryId, _hsapplication.GetRefsByCategoryId
-        Dim groups = Global_Vars2.gCategories
+        Dim groups = SyvoNia.Global_Vars2.gCategories
         ' Nothing is returned, not an empty list, when there is no category manager, no such
         ' category, or no include list.
         If groups Is Nothing Then Return Nothing
@@ -67,7 +68,7 @@ Partial Public Class hsapplication
     ''' <param name="image">The URL of the new image.</param>
     ''' <remarks></remarks>
     Sub SetImageForCategoryById(id As String, image As String) Implements IHsController.SetImageForCategoryById, _hsapplication.SetImageForCategoryById
-        Dim groups = Global_Vars2.gCategories
+        Dim groups = SyvoNia.Global_Vars2.gCategories
         ' The manager method takes the image first and the GUID second, the reverse of this
         ' method's parameters.
         groups?.SetImageForCategoryByGUID(image, id)
@@ -80,7 +81,7 @@ Partial Public Class hsapplication
     ''' <param name="name">The name of the category.</param>
     ''' <remarks></remarks>
     Sub SetNameForCategoryById(id As String, name As String) Implements IHsController.SetNameForCategoryById, _hsapplication.SetNameForCategoryById
-        Dim groups = Global_Vars2.gCategories
+        Dim groups = SyvoNia.Global_Vars2.gCategories
         ' The manager method takes the name first and the GUID second.
         groups?.SetNameForCategoryByGUID(name, id)
     End Sub
@@ -92,7 +93,7 @@ Partial Public Class hsapplication
     ''' <param name="devRefs">The list of Refs to assign to this group.</param>
     ''' <remarks></remarks>
     Sub SetRefsForCategoryById(id As String, devRefs As List(Of Integer)) Implements IHsController.SetRefsForCategoryById, _hsapplication.SetRefsForCategoryById
-        Dim groups = Global_Vars2.gCategories
+        Dim groups = SyvoNia.Global_Vars2.gCategories
         ' The manager method takes the refs first and the GUID second.
         groups?.SetRefsForCategoryByGUID(devRefs, id)
     End Sub
@@ -105,7 +106,7 @@ Partial Public Class hsapplication
     ''' <returns>Returns the list of refs in the group.</returns>
     ''' <remarks></remarks>
     Function AddRefToCategory(id As String, devRef As Integer) As List(Of Integer) Implements IHsController.AddRefToCategory, _hsapplication.AddRefToCategory
-        Dim groups = Global_Vars2.gCategories
+        Dim groups = SyvoNia.Global_Vars2.gCategories
         ' Without a category manager nothing is added, and the returned list is Nothing.
         groups?.AddCategoryToDeviceByGUID(devRef, id)
         Return GetRefsByCategoryId(id)
@@ -123,7 +124,7 @@ Partial Public Class hsapplication
         ' before the failure stay added, and the current list is still returned.
         Try
             For Each devRef As Integer In devRefs
-                Dim groups = Global_Vars2.gCategories
+                Dim groups = SyvoNia.Global_Vars2.gCategories
                 groups?.AddCategoryToDeviceByGUID(devRef, id)
             Next
         Catch objException As Exception
@@ -140,7 +141,7 @@ Partial Public Class hsapplication
     ''' <remarks></remarks>
     Public Function RemoveRefFromCategory(id As String, devRef As Integer) As List(Of Integer) _
         Implements IHsController.RemoveRefFromCategory, _hsapplication.RemoveRefFromCategory
-        Dim groups = Global_Vars2.gCategories
+        Dim groups = SyvoNia.Global_Vars2.gCategories
         groups?.RemoveCategoryFromDeviceByGUID(devRef, id)
         Return GetRefsByCategoryId(id)
     End Function
@@ -154,7 +155,7 @@ Partial Public Class hsapplication
     ''' <remarks></remarks>
     Function RemoveRefsFromCategory(id As String, devRefs As List(Of Integer)) As List(Of Integer) _
         Implements IHsController.RemoveRefsFromCategory, _hsapplication.RemoveRefsFromCategory
-        Dim groups = Global_Vars2.gCategories
+        Dim groups = SyvoNia.Global_Vars2.gCategories
         If groups IsNot Nothing Then
             ' Unlike AddRefsToCategory, a Nothing devRefs list throws here, because nothing
             ' catches it.
@@ -171,7 +172,7 @@ Partial Public Class hsapplication
     ''' <param name="id">The GUID that identifies the category to be deleted.</param>
     ''' <remarks></remarks>
     Sub DeleteCategoryById(id As String) Implements IHsController.DeleteCategoryById, _hsapplication.DeleteCategoryById
-        Dim groups = Global_Vars2.gCategories
+        Dim groups = SyvoNia.Global_Vars2.gCategories
         groups?.DeleteCategoryUsingGUID(id)
     End Sub
 
@@ -181,25 +182,25 @@ Partial Public Class hsapplication
     ''' This Private member, like the variable and email members below, can be reached only through
     ''' IHsController.
     ''' </summary>
-    Private Function DecryptString(text As String, password As String,
+    Private Function DecryptStringHsController(text As String, password As String,
                            Optional keyModifier As String = "") As String _
         Implements IHsController.DecryptString
         Return CryptoAPI.DecryptData(text, password, keyModifier, "")
     End Function
 
-    Private Function CreateVar(name As String) As String Implements IHsController.CreateVar
+    Private Function CreateVarHsController(name As String) As String Implements IHsController.CreateVar
         Return CreateVar_Real(name)
     End Function
 
-    Private Sub DeleteVar(name As String) Implements IHsController.DeleteVar
+    Private Sub DeleteVarHsController(name As String) Implements IHsController.DeleteVar
         DeleteVar_Real(name)
     End Sub
 
-    Private Function GetVar(name As String) As Object Implements IHsController.GetVar
+    Private Function GetVarHsController(name As String) As Object Implements IHsController.GetVar
         Return GetVar_Real(name)
     End Function
 
-    Private Function SaveVar(name As String, obj As Object) As String Implements IHsController.SaveVar
+    Private Function SaveVarHsController(name As String, obj As Object) As String Implements IHsController.SaveVar
         Return SaveVar_Real(name, obj)
     End Function
 
@@ -254,7 +255,7 @@ Partial Public Class hsapplication
             Dim proxy = client.GetClientProxy(Of IAllRemoteAPI)()
             ' The client proxy is how the server calls back into the plug-in. It is stored
             ' together with the connection and its address.
-            Global_Vars2.gHSPI.AddExePlugin(PluginName, InstanceName, proxy, client, client.ipaddress)
+            SyvoNia.Global_Vars2.gHSPI.AddExePlugin(PluginName, InstanceName, proxy, client, client.ipaddress)
 
             If InstanceName <> "" Then
                 WriteMon("Info",

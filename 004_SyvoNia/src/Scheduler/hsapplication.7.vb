@@ -140,7 +140,7 @@ Partial Public Class hsapplication
         evt.ClearAllConditionalActionGroups()
         ' The event is saved after clearing so the empty action groups are kept in the database
         ' and not only in memory.
-        DoDBConfigItem(Classes.DBDoWhat.SAVEEVENT, evt, 0)
+        DoDBConfigItem(Classes.DBDoWhat.SaveEvents, evt, 0)
         ClearActions = True
     End Function
 
@@ -391,7 +391,7 @@ Partial Public Class hsapplication
             If (evt Is Nothing) Then
                 evt = EventManager.GetEvent(evname)
                 If Not (evt Is Nothing) Then
-                    DoDBConfigItem(Classes.DBDoWhat.DELETEEVENT, evt, evt.evRef)
+                    DoDBConfigItem(Classes.DBDoWhat.DeleteEvent, evt, evt.evRef)
                     Ref = evt.evRef
                     EventManager.RemoveEvent(evt.evRef)
                 End If
@@ -399,7 +399,7 @@ Partial Public Class hsapplication
                 Ref = evt.evRef
                 ' The database record is deleted before the event leaves the event manager, using
                 ' the reference taken from the event.
-                DoDBConfigItem(Classes.DBDoWhat.DELETEEVENT, evt, evt.evRef)
+                DoDBConfigItem(Classes.DBDoWhat.DeleteEvent, evt, evt.evRef)
                 EventManager.RemoveEvent(evt.evRef)
             End If
         Catch ex As Exception
@@ -413,7 +413,7 @@ Partial Public Class hsapplication
         Try
             ' Only the reference is given to the database delete, with no event object. Errors
             ' from either step are discarded, so the caller cannot tell whether the event existed.
-            DoDBConfigItem(Classes.DBDoWhat.DELETEEVENT, Nothing, evRef)
+            DoDBConfigItem(Classes.DBDoWhat.DeleteEvent, Nothing, evRef)
             EventManager.RemoveEvent(evRef)
         Catch ex As Exception
         End Try
@@ -428,7 +428,7 @@ Partial Public Class hsapplication
 ' sub therefore returns only after a full pass finds no device for this plug-in and instance, or
 ' the list is empty. Each removal costs another walk over the list.
 Rescan:
-            Dim enumDevs As Classes.clsDeviceEnumeration = DV_Request(Classes.DeviceList_Request.Get_All_Devices, "")
+            Dim enumDevs As Classes.clsDeviceEnumeration = DV_Request(Classes.DeviceList_Request.Get_Enumerator, "")
 
             Do While enumDevs.Finished = False
                 dv = enumDevs.GetNext
@@ -476,7 +476,7 @@ Rescan:
         If String.IsNullOrEmpty(Address.Trim) Then Return -1
         Dim dv As Classes.DeviceClass = Nothing
         Dim enumDevs As Classes.clsDeviceEnumeration = Nothing
-        enumDevs = DV_Request(Classes.DeviceList_Request.Get_All_Devices, "")
+        enumDevs = DV_Request(Classes.DeviceList_Request.Get_Enumerator, "")
         If (enumDevs Is Nothing) Then
             Return -1
         End If

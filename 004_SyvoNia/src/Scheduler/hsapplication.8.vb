@@ -27,7 +27,7 @@ Partial Public Class hsapplication
 		Dim List As clsDeviceEnumeration = Nothing
 		' The first device in enumeration order whose trimmed address matches is returned, so
 		' later devices with the same address are never reported.
-		List = DV_Request(DeviceList_Request.DeviceObjectList, "")
+		List = DV_Request(DeviceList_Request.Get_Enumerator, "")
 		If (List Is Nothing) Then Return -1
 		Do Until List.Finished
 			dv = List.GetNext
@@ -83,7 +83,7 @@ Partial Public Class hsapplication
 		Catch ex As Exception
 			Numeric = 0
 		End Try
-		List = DV_Request(DeviceList_Request.DeviceObjectList, "")
+		List = DV_Request(DeviceList_Request.Get_Enumerator, "")
 		If (List Is Nothing) Then Return -1
 		Do Until List.Finished
 			dv = List.GetNext
@@ -553,7 +553,7 @@ Partial Public Class hsapplication
 			dv.ButtonScripts = hs
 			' The table is assigned back to the device before the configuration write, so the
 			' stored record includes the new button.
-			DoDBConfigItem(DBDoWhat.Write, dv, dv.HSRef)
+			DoDBConfigItem(DBDoWhat.SaveDevice, dv, dv.HSRef)
 			Return True
 		Catch ex As Exception
 			' Any failure inside the Try is logged with the device name and reported as False

@@ -50,7 +50,7 @@ Partial Public Class hsapplication
             ' The table is assigned back to the device before the update call so that the saved
             ' configuration includes the removal.
             dv.ButtonScripts = ButtonScripts
-            SyvoNia.AlvoTra.Database_Utils.DoDBConfigItem(Scheduler.Classes.DBDoWhat.Update, dv, dv.HSRef)
+            SyvoNia.AlvoTra.Database_Utils.DoDBConfigItem(Scheduler.Classes.DBDoWhat.SaveDevice, dv, dv.HSRef)
 
             Return True
         Catch ex As Exception
@@ -80,7 +80,7 @@ Partial Public Class hsapplication
             ButtonScripts = New Hashtable
             dv.ButtonScripts = ButtonScripts
 
-            SyvoNia.AlvoTra.Database_Utils.DoDBConfigItem(Scheduler.Classes.DBDoWhat.Update, dv, dv.HSRef)
+            SyvoNia.AlvoTra.Database_Utils.DoDBConfigItem(Scheduler.Classes.DBDoWhat.SaveDevice, dv, dv.HSRef)
 
             Exit Sub
         Catch ex As Exception
@@ -192,7 +192,7 @@ Partial Public Class hsapplication
             ButtonScripts.Add(Value.ToString, sc)
 
             dv.ButtonScripts = ButtonScripts
-            SyvoNia.AlvoTra.Database_Utils.DoDBConfigItem(Scheduler.Classes.DBDoWhat.Update, dv, dv.HSRef)
+            SyvoNia.AlvoTra.Database_Utils.DoDBConfigItem(Scheduler.Classes.DBDoWhat.SaveDevice, dv, dv.HSRef)
 
             Return True
         Catch ex As Exception

@@ -150,10 +150,10 @@ Partial Public Class hsapplication
             Dim p As Classes.clsPlugInfo = gHSPI.GetCLSPlugin(pluginId)
             If p IsNot Nothing Then ws.plugInName = p.PluginName
             ' One entry is kept per plugin, so a second call replaces the earlier link.
-            If Web_Server.gRegDeviceIncLinks.ContainsKey(pluginId) Then
-                Web_Server.gRegDeviceIncLinks(pluginId) = ws
+            If SyvoNia.Web_Server.gRegDeviceIncLinks.ContainsKey(pluginId) Then
+                SyvoNia.Web_Server.gRegDeviceIncLinks(pluginId) = ws
             Else
-                Web_Server.gRegDeviceIncLinks.Add(pluginId, ws)
+                SyvoNia.Web_Server.gRegDeviceIncLinks.Add(pluginId, ws)
             End If
             ' also automatically register as a feature page
             Me.RegisterFeaturePage(pluginId, pageFilename, linkText)
@@ -164,8 +164,8 @@ Partial Public Class hsapplication
 
     Public Sub UnregisterDeviceIncPage(ByVal pluginId As String) Implements IHsController.UnregisterDeviceIncPage
         Try
-            If Web_Server.gRegDeviceIncLinks.ContainsKey(pluginId) Then
-                Web_Server.gRegDeviceIncLinks.Remove(pluginId)
+            If SyvoNia.Web_Server.gRegDeviceIncLinks.ContainsKey(pluginId) Then
+                SyvoNia.Web_Server.gRegDeviceIncLinks.Remove(pluginId)
             End If
         Catch ex As Exception
 
@@ -184,7 +184,7 @@ Partial Public Class hsapplication
         Dim locations As New SortedList
         Dim locations2 As New SortedList
         Dim locs3 As New SortedList
-        SetLocationsList(locations, locations2, locs3)
+        SetLocationsList(locations, locations2, locs3, "Any", False)
         Return locations
     End Function
 
@@ -192,7 +192,7 @@ Partial Public Class hsapplication
         Dim locations As New SortedList
         Dim locations2 As New SortedList
         Dim locs3 As New SortedList
-        SetLocationsList(locations, locations2, locs3)
+        SetLocationsList(locations, locations2, locs3, "Any", False)
         Return locations2
     End Function
 
@@ -304,13 +304,13 @@ Partial Public Class hsapplication
 
             ' Each feature is saved as soon as its properties are set; the parent is saved only
             ' after its family set is complete.
-            Database_Utils.DoDBConfigItem(Classes.DBDoWhat.DB_UPD_Device, featdev, featdev.HSRef)
+            Database_Utils.DoDBConfigItem(Classes.DBDoWhat.SaveDevice, featdev, featdev.HSRef)
 
         Next
         'add each feature to this device's family
         dv.SetPropertyByType(EProperty.AssociatedDevices_New, familydevrefs)
 
-        Database_Utils.DoDBConfigItem(Classes.DBDoWhat.DB_UPD_Device, dv, dv.HSRef)
+        Database_Utils.DoDBConfigItem(Classes.DBDoWhat.SaveDevice, dv, dv.HSRef)
         ' Change events are raised after all database writes, parent first, then each feature.
         SetConfigChangeEvent(EConfigChangeTarget.Device, 0, dv.HSRef, EConfigChangeAction.Added, "Device Added")
         For Each fdevref As Integer In familydevrefs
@@ -355,9 +355,9 @@ Partial Public Class hsapplication
         ' one VSPair 3.
         featdev.SetPropertyByType(EProperty.AssociatedDevices_VSPair, fam.HSAssociatedDevices_Count)
 
-        Database_Utils.DoDBConfigItem(Classes.DBDoWhat.DB_UPD_Device, featdev, featdev.HSRef)
+        Database_Utils.DoDBConfigItem(Classes.DBDoWhat.SaveDevice, featdev, featdev.HSRef)
         ' The parent is saved too, because its association list gained the new feature.
-        Database_Utils.DoDBConfigItem(Classes.DBDoWhat.DB_UPD_Device, fam, fam.HSRef)
+        Database_Utils.DoDBConfigItem(Classes.DBDoWhat.SaveDevice, fam, fam.HSRef)
         SetConfigChangeEvent(EConfigChangeTarget.Device, 0, featdev.HSRef, EConfigChangeAction.Added, "Feature Added")
         Return featdev.HSRef
     End Function

@@ -96,8 +96,8 @@ Public Class ConnectionInfo
 
     Public Sub RegisterHS()
         Try
-            Dim message As New TunnelMessage
-            message.Command = TunnelCommand.REGISTERHOMESEER
+            Dim message As New NewTunnelMessage
+            message.Command = ETunnelCommand.RegisterHS
             Dim host As String = Global_Vars.gWebPageTitle
             Dim serverip As String = ""
             Dim curip As New System.Net.IPHostEntry
@@ -255,7 +255,7 @@ ProcessBytes:
     End Sub
 
     Public Sub ProcessTunnelData(ByVal bytes As Byte(), ByVal info As ConnectionInfo)
-        Dim message As New TunnelMessage
+        Dim message As New NewTunnelMessage
         Try
             Dim ms As New MemoryStream(bytes)
             ms.Position = 0 ' set the pointer in the stream to read back the data.
@@ -280,9 +280,9 @@ ProcessBytes:
                 End If
                 LastReadTime = DateTime.Now
                 Select Case message.Command
-                    Case TunnelCommand.GETSTATUS, CType(15, TunnelCommand)
+                    Case ETunnelCommand.NULL, CType(15, ETunnelCommand)
 
-                    Case TunnelCommand.JSONRESPONSE
+                    Case ETunnelCommand.JSONResponse
                         Try
                             Dim js As String = System.Text.Encoding.UTF8.GetString(message.Data)
                             Dim jsonsettings As New JsonSerializerSettings
@@ -306,7 +306,7 @@ ProcessBytes:
                             WriteMon(ELogType.Error, "HomeSeer", "Error handling JSON response from MyHS: " + ex.Message)
                         End Try
 
-                    Case TunnelCommand.FILEUPLOADACK
+                    Case ETunnelCommand.FileAck
                         Try
                             Dim js As String = System.Text.Encoding.UTF8.GetString(message.Data)
                             Dim jsonsettings As New JsonSerializerSettings
@@ -318,12 +318,12 @@ ProcessBytes:
 
                         Catch ex As Exception
                         End Try
-                    Case TunnelCommand.REPORTHOMESEER
+                    Case ETunnelCommand.Ack
                         RegisterHS()
                         WriteMon("Info", "System connected to MyHS Service successfully with license ID " + GetLicenseID("valbedex").ToString + ".")
                         info.WaitingForAck = False
                         RegisteredLicenseOK = True
-                    Case TunnelCommand.CREATELOGIN
+                    Case ETunnelCommand.CreateHSTouchUser
 
                         Dim user As String = ""
                         Dim pass As String = ""
@@ -351,7 +351,7 @@ ProcessBytes:
                         End If
 
 
-                    Case TunnelCommand.CLOSEHSTOUCHCONNECTION
+                    Case ETunnelCommand.CloseConnectionHSTouch
                         Try
 
                             If _HSTouchServerClients.ContainsKey(message.ID) Then
@@ -373,7 +373,7 @@ ProcessBytes:
 
                         End Try
 
-                    Case TunnelCommand.STARTHSTOUCHCONNECTION
+                    Case ETunnelCommand.OpenConnectionHStouch
                         id = message.ID
                         Try
                             Dim conn = New WebServerConnectionInfo
@@ -389,14 +389,14 @@ ProcessBytes:
                             _HSTouchServerClients.TryAdd(message.ID, conn)
                             st.BeginRead(conn.Buffer, 0, conn.Buffer.Length, New AsyncCallback(AddressOf DoReadData), conn) 'Start listening for more data
                         Catch ex As Exception
-                            Dim rt2 As New TunnelMessage
-                            rt2.Command = TunnelCommand.DOHSTOUCHCOMMAND
+                            Dim rt2 As New NewTunnelMessage
+                            rt2.Command = ETunnelCommand.DataHSTouch
                             rt2.Data = System.Text.Encoding.UTF8.GetBytes("Error connecting to HSTouch Server, is HSTouch enabled in HomeSeer?")
                             rt2.ID = message.ID
                             StreamMessage(rt2)
                         End Try
 
-                    Case TunnelCommand.SENDHSTOUCHDATA
+                    Case ETunnelCommand.DataHSTouch
                         Try
                             Dim conn As WebServerConnectionInfo = _HSTouchServerClients(message.ID)
                             If Not conn Is Nothing Then
@@ -408,15 +408,15 @@ ProcessBytes:
                                 End If
                             End If
                         Catch ex As Exception
-                            Dim rt2 As New TunnelMessage
-                            rt2.Command = TunnelCommand.DOHSTOUCHCOMMAND
+                            Dim rt2 As New NewTunnelMessage
+                            rt2.Command = ETunnelCommand.DataHSTouch
                             rt2.Data = System.Text.Encoding.UTF8.GetBytes("Error connecting to HSTouch Server, is HSTouch enabled in HomeSeer?")
                             rt2.ID = message.ID
                             StreamMessage(rt2)
                         End Try
 
 
-                    Case TunnelCommand.CLOSEWEBCONNECTION
+                    Case ETunnelCommand.CloseConnection
                         Try
 
                             If _HSWebServerClients.ContainsKey(message.ID) Then
@@ -437,7 +437,7 @@ ProcessBytes:
                         Catch ex As Exception
 
                         End Try
-                    Case TunnelCommand.STARTWEBCONNECTION
+                    Case ETunnelCommand.OpenConnection
                         id = message.ID
                         Try
                             Dim conn = New WebServerConnectionInfo
@@ -462,7 +462,7 @@ ProcessBytes:
                             Console.WriteLine("Error connecting to HS Web Server:" + ex.Message)
                         End Try
 
-                    Case TunnelCommand.DOHSWEBCOMMAND
+                    Case ETunnelCommand.Data
                         Dim str As String = ""
 
                         str = System.Text.Encoding.UTF8.GetString(message.Data)
@@ -564,7 +564,7 @@ ProcessBytes:
         End Try
     End Sub
 
-    Public Sub StreamMessage(ByVal message As TunnelMessage)
+    Public Sub StreamMessage(ByVal message As NewTunnelMessage)
 
         SyncLock _StreamLock
             Try
@@ -836,8 +836,8 @@ ProcessBytes:
                     WriteMon(ELogType.Debug, "HomeSeer", "Devices: " + str)
                 End If
 
-                Dim message As New TunnelMessage
-                message.Command = TunnelCommand.DEVICECHANGEVOICE
+                Dim message As New NewTunnelMessage
+                message.Command = ETunnelCommand.DeviceChangeVoice
                 message.Data = System.Text.Encoding.UTF8.GetBytes(sendstr)
                 Try
                     StreamMessage(message)
@@ -858,8 +858,8 @@ ProcessBytes:
 
 
         If dv.dvMISC_Check(2048) Then
-            Dim message As New TunnelMessage
-            message.Command = TunnelCommand.REPORTDEVICECHANGE
+            Dim message As New NewTunnelMessage
+            message.Command = ETunnelCommand.DeviceChange
             message.Data = System.Text.Encoding.UTF8.GetBytes(dv.HSRef.ToString + "," + newval.ToString + "," + oldval.ToString)
             If (gDebug And 16384) = 16384 Then
                 WriteMon("DEBUG MYHS", "Sending device change notification to MyHS for device: " + dv.HSRef.ToString + "," + newval.ToString + "," + oldval.ToString)
@@ -887,8 +887,8 @@ ProcessBytes:
         Try
             Dim timer As New Stopwatch
             timer.Start()
-            Dim message As New TunnelMessage
-            message.Command = TunnelCommand.FILEUPLOAD
+            Dim message As New NewTunnelMessage
+            message.Command = ETunnelCommand.AppendFile
             Dim settings As New JsonSerializerSettings
             Dim f As New file_upload
             f.FileName = IO.Path.GetFileName(fname)
@@ -1058,8 +1058,8 @@ ProcessBytes:
     Public Sub SubscriptionRequest(ByVal wait As Boolean)
         Try
             SubscriptionReturn = Nothing
-            Dim message As New TunnelMessage
-            message.Command = TunnelCommand.JSONREQUEST
+            Dim message As New NewTunnelMessage
+            message.Command = ETunnelCommand.JSONRequest
             JSONRequestID += 1
             message.ID = JSONRequestID      'response correlation
             Dim settings As New JsonSerializerSettings
@@ -1086,8 +1086,8 @@ ProcessBytes:
     Public Function BackupFilesListRequest() As BackupFilesList
         Try
             BackupFilesListReturn = Nothing
-            Dim message As New TunnelMessage
-            message.Command = TunnelCommand.JSONREQUEST
+            Dim message As New NewTunnelMessage
+            message.Command = ETunnelCommand.JSONRequest
             JSONRequestID += 1
             message.ID = JSONRequestID      'response correlation
             Dim settings As New JsonSerializerSettings
@@ -1118,8 +1118,8 @@ ProcessBytes:
     Public Function BackupFilePrepRequest(filename As String) As eBackupFilePrepResponse
         Try
             BackupFilePrepReturn = Nothing
-            Dim message As New TunnelMessage
-            message.Command = TunnelCommand.JSONREQUEST
+            Dim message As New NewTunnelMessage
+            message.Command = ETunnelCommand.JSONRequest
             JSONRequestID += 1
             message.ID = JSONRequestID      'response correlation
             Dim settings As New JsonSerializerSettings
@@ -1156,18 +1156,18 @@ ProcessBytes:
             ' Determine how many bytes were read.
             If Not conn.Stream.CanRead Then Exit Sub
             conn.LastReadLength = conn.Stream.EndRead(result)
-            Dim message As New TunnelMessage
+            Dim message As New NewTunnelMessage
             If conn.LastReadLength > 0 Then
 
                 Dim bindata(conn.LastReadLength - 1) As Byte
                 Array.Copy(conn.Buffer, bindata, conn.LastReadLength)
 
                 ' send date out of tunnel spout
-                message = New TunnelMessage
+                message = New NewTunnelMessage
                 If conn.IsHSTouch Then
-                    message.Command = TunnelCommand.SENDHSTOUCHDATA
+                    message.Command = ETunnelCommand.DataHSTouch
                 Else
-                    message.Command = TunnelCommand.DOHSWEBCOMMAND
+                    message.Command = ETunnelCommand.Data
                 End If
                 message.ID = conn.id
                 message.Data = bindata
@@ -1183,11 +1183,11 @@ ProcessBytes:
             ' client disconnected
             conn.Client.Close()
             ' send close to the other side
-            message = New TunnelMessage
+            message = New NewTunnelMessage
             If conn.IsHSTouch Then
-                message.Command = TunnelCommand.CLOSEHSTOUCHCONNECTION
+                message.Command = ETunnelCommand.CloseConnectionHSTouch
             Else
-                message.Command = TunnelCommand.CLOSEWEBCONNECTION
+                message.Command = ETunnelCommand.CloseConnection
             End If
             message.ID = conn.id
             Try
@@ -1285,7 +1285,7 @@ read:       Try
     Private NotInheritable Class TunnelMessageBinder
         Inherits System.Runtime.Serialization.SerializationBinder
 
-        Private Shared ReadOnly KnownTypes As Dictionary(Of String, Type) = CollectTypes(GetType(TunnelMessage), New Dictionary(Of String, Type))
+        Private Shared ReadOnly KnownTypes As Dictionary(Of String, Type) = CollectTypes(GetType(NewTunnelMessage), New Dictionary(Of String, Type))
 
         Private Shared Function CollectTypes(ByVal t As Type, ByVal found As Dictionary(Of String, Type)) As Dictionary(Of String, Type)
             If t Is Nothing OrElse t.FullName Is Nothing OrElse found.ContainsKey(t.FullName) Then Return found

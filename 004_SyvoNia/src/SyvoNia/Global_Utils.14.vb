@@ -343,6 +343,11 @@ Partial Module Global_Utils
         Return SearchResults
     End Function
 
+    ''' <summary>Adds a field label ("Name, ") to the places a search result was found in, once each.</summary>
+    Private Sub SearchWhereFrom(ByVal sr As SearchResult, ByVal where As String)
+        If Not sr.WhereFrom.Contains(where) Then sr.WhereFrom &= where
+    End Sub
+
     ''' <summary>For searching functions that may be searched without knowing if content is regExpression, CaseSensitive or 
     ''' not.  Thus, we ensure that regEx, if present, correctly matches regardless of CaseSensitive.</summary>
     Private Function SearchUtil(ByVal LookFor As String, ByVal LookIn As String, Optional ByVal CaseSensitive As Boolean = False, Optional ByVal RegExpression As Boolean = False) As Boolean

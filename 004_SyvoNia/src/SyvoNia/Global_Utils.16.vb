@@ -21,16 +21,6 @@ Imports System.Management
 Namespace SyvoNia
 Partial Module Global_Utils
 
-    Public ReleaseNotesURLBeta As String
-    Public UpdateAvailable As String
-    Public UpdateAvailableBeta As String
-    Public UpdateFile As String
-    Public UpdateFileBeta As String
-    Public UpdateFileURL As String
-    Public UpdateFileURLBeta As String
-    Public UpdateFileMD5SUM As String
-    Public ServerFileName As String
-    Public ServerFileNameBeta As String
 
     Private Function EnergyGetTotalValueForRoot(dvroot As DeviceClass, subtype As Identification.EEnergyFeatureSubType) As Double
         Dim TotalValue As Double = 0.0

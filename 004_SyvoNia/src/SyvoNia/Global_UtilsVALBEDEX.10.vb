@@ -162,17 +162,17 @@ Partial Module Global_UtilsVALBEDEX
 
 
                 ' With no registered links of either kind the result is an empty list.
-                If (gRegLinks.Count > 0 Or (Not gRegConfLinks Is Nothing AndAlso gRegConfLinks.Count > 0)) Then
+                If (Web_Server.gRegLinks.Count > 0 Or (Not gRegConfLinks Is Nothing AndAlso gRegConfLinks.Count > 0)) Then
 
-                    For x As Integer = 0 To gRegLinks.Count - 1
+                    For x As Integer = 0 To Web_Server.gRegLinks.Count - 1
 
                         Try
 
-                            If gRegLinks(x) Is Nothing Then Continue For
+                            If Web_Server.gRegLinks(x) Is Nothing Then Continue For
 
                             Try
 
-                                plugin_name = gRegLinks(x).wpdObj.plugInName.Trim 'instanced name!
+                                plugin_name = Web_Server.gRegLinks(x).wpdObj.plugInName.Trim 'instanced name!
 
                             Catch ex As Exception
                                 plugin_name = ""
@@ -184,7 +184,7 @@ Partial Module Global_UtilsVALBEDEX
 
                             Try
                                 ' A plugin without an id is identified by its instanced name.
-                                plug_id = gRegLinks(x).wpdObj.PluginID
+                                plug_id = Web_Server.gRegLinks(x).wpdObj.PluginID
                                 If plug_id = "" Then
                                     plug_id = plugin_name
                                 End If
@@ -193,13 +193,13 @@ Partial Module Global_UtilsVALBEDEX
                             End Try
 
                             Try
-                                menu_text = gRegLinks(x).wpdObj.linktext
+                                menu_text = Web_Server.gRegLinks(x).wpdObj.linktext
                             Catch ex As Exception
-                                menu_text = "(No Link Text for " & gRegLinks(x).wpdObj.plugInName & ")"
+                                menu_text = "(No Link Text for " & Web_Server.gRegLinks(x).wpdObj.plugInName & ")"
                             End Try
 
                             Try
-                                link = gRegLinks(x).wpdObj.link
+                                link = Web_Server.gRegLinks(x).wpdObj.link
                             Catch ex As Exception
                                 link = ""
                             End Try
@@ -221,8 +221,8 @@ Partial Module Global_UtilsVALBEDEX
                                 link = "/" & link
                             End If
 
-                            If gRegLinks(x).wpdObj.plugInInstance.Trim <> "" Then
-                                link &= "?instance=" & gRegLinks(x).wpdObj.plugInInstance.Trim
+                            If Web_Server.gRegLinks(x).wpdObj.plugInInstance.Trim <> "" Then
+                                link &= "?instance=" & Web_Server.gRegLinks(x).wpdObj.plugInInstance.Trim
                             End If
 
 
@@ -248,7 +248,7 @@ Partial Module Global_UtilsVALBEDEX
                             Try
                                 ' Pages of type 0 go to the front of the plugin's submenu; all
                                 ' others follow in registration order.
-                                If gRegLinks(x).wpdObj.JUIPageType = 0 Then
+                                If Web_Server.gRegLinks(x).wpdObj.JUIPageType = 0 Then
                                     subMenuList.Insert(0, submenu_item)
                                 Else
                                     subMenuList.Add(submenu_item)

@@ -14,7 +14,6 @@ Imports Scheduler.Enums
 Imports Scriban
 Imports Scriban.Runtime
 
-Imports Logs = System.Collections.Generic.List(Of Scheduler.clsjQGridItem)
 Imports RowData = System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, String))
 Imports LogRows = System.Collections.Generic.List(Of System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, String)))
 Imports LogColumns = System.Collections.Generic.List(Of string)

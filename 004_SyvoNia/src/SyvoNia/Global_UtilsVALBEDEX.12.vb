@@ -15,7 +15,7 @@ Partial Module Global_UtilsVALBEDEX
         ''' Shared members are one copy for the whole process, so every page request reads and
         ''' writes the same values.
         ''' </summary>
-        Public Shared Property timers_counters_selected_tab As String
+        Public Shared Property timers_counters_selected_tab As String = "timers"
 #Region "Setup"
         ''' <summary>
         ''' If any lookup throws, no value is assigned, so the function returns Nothing rather than
@@ -286,17 +286,6 @@ Partial Module Global_UtilsVALBEDEX
         End Function
 #End Region
 #Region "Timers and Counters"
-        Public Class timer_item
-            Public timername As String
-            Public id As String
-            Public running As Boolean
-            Public elapsed As String
-        End Class
-        Public Class counter_item
-            Public countername As String
-            Public id As String
-            Public value As Integer
-        End Class
         Public Shared Function timers() As List(Of timer_item)
             Dim tmp As New List(Of timer_item)
             Try
@@ -486,7 +475,7 @@ Partial Module Global_UtilsVALBEDEX
         Public Shared Function end_index() As Integer
             Return EndIndex
         End Function
-        Public Shared Property total_log_entries_last_div_update As Integer
+        Public Shared Property total_log_entries_last_div_update As Integer = -1
 #End Region
     End Class
 End Module

@@ -159,7 +159,7 @@ Partial Module Global_UtilsVALBEDEX
 
         End Function
 
-        Public Shared Property camera_id As String
+        Public Shared Property camera_id As String = ""
 
         Shared Function camera_id_to_name(id As String) As String
             Try
@@ -190,7 +190,7 @@ Partial Module Global_UtilsVALBEDEX
             Return ""
         End Function
 
-        Public Shared Property camera_name As String
+        Public Shared Property camera_name As String = ""
 
         Shared Function camera_supports_panning(camid As String) As Boolean
             Try
@@ -251,8 +251,6 @@ Partial Module Global_UtilsVALBEDEX
             Return cams
 
         End Function
-
-        Public Shared Property selected_plugin_search As String
 
         Shared Function selected_plugin_list() As String
             Try

@@ -555,7 +555,7 @@ Partial Module Global_UtilsVALBEDEX
         ''' A Nothing value compares equal to "" in Visual Basic, so an unset search counts as no
         ''' search.
         ''' </summary>
-        Public Shared Property selected_plugin_search As String
+        Public Shared Property selected_plugin_search As String = ""
 
         ''' <summary>
         ''' Returns the HTML attribute text "checked" for a set bit. A ref that is not a whole

@@ -44,10 +44,6 @@ Partial Friend Module Global_UtilsVALBEDEX
             Public SubTrigger As Integer
         End Structure
 
-        Private Structure thread_parms
-            Public evref As Integer
-
-        End Structure
         ''' <summary>
         ''' event_reference_action is 2.
         ''' </summary>

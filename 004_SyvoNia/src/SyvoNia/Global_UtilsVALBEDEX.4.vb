@@ -23,9 +23,6 @@ Imports Newtonsoft.Json
 Namespace SyvoNia
 Partial Module Global_UtilsVALBEDEX
     Partial Public NotInheritable Class functions
-        Public Shared SessionsList As ConcurrentDictionary(Of String, SessionItem)
-        Public Shared FiltersList As ConcurrentDictionary(Of String, filterssave)
-        Public Const CONST_LOG_PAGE_SIZE As Integer = 1000
 
         Public Shared Function locations() As String()
             Try
@@ -225,10 +222,6 @@ Partial Module Global_UtilsVALBEDEX
 
         End Function
 
-        ''' <summary>
-        ''' Maps event ref to the devices that event uses, with one item per device per event.
-        ''' </summary>
-        Private Shared DevicesInEventsCache As Dictionary(Of Integer, List(Of event_cache_item))   ' list of devices found in events
 
         ''' <summary>
         ''' Each call starts another monitor loop.
@@ -259,8 +252,6 @@ Partial Module Global_UtilsVALBEDEX
             End Try
         End Sub
 
-        Public Shared DeviceInEventsCacheNeedsRebuild As Boolean
-        Private Shared CacheIsBuilding As Boolean
 
         Private Shared Sub DevicesInEventsCacheRebuild()
             Try

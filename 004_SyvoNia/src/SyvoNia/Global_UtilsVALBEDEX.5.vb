@@ -106,7 +106,7 @@ Partial Module Global_UtilsVALBEDEX
         ''' Returns the shared registry itself, so changes made by a caller apply to every page.
         ''' </summary>
         Public Shared Function device_inc_pages() As Dictionary(Of String, WebPageDesc)
-            Return gRegDeviceIncLinks
+            Return Web_Server.gRegDeviceIncLinks
         End Function
 
         ''' <summary>

@@ -110,6 +110,7 @@ Partial Module Global_UtilsVALBEDEX
 
         Private Shared _user As String = ""
 
+#If False Then ' second copy of search_result_item: the callers use the one in Utils_Monitor.vb
         Public Class search_result_item
             Public command As String
             Public text As String
@@ -122,6 +123,7 @@ Partial Module Global_UtilsVALBEDEX
             End Sub
 
         End Class
+#End If
 
         Private Shared _state As StateObject
 
@@ -174,12 +176,10 @@ Partial Module Global_UtilsVALBEDEX
 
         Public Shared _video_to_play As String = ""
         Private Shared recordings As List(Of HSPI_HSTOUCH.FoscamFinder.FileDesc)
-        Private Shared _timers_counters_selected_tab As String = "timers"
 
 #Region "Logs"
         Private Shared _StartIndex As Integer
         Private Shared EndIndex As Integer
-        Private Shared _total_log_entries_last_div_update As Integer = -1
 
         ' Put a hard limit on the max number of log entries requested by the browser and served.
         ' Protects a lot of our resources when serving log entries to the client.
@@ -188,9 +188,6 @@ Partial Module Global_UtilsVALBEDEX
 
 #End Region
 
-        Private Shared _camera_id As String = ""
-        Private Shared _camera_name As String = ""
-        Private Shared _selected_plugin_search As String = ""
 
         Public Shared last_updater_download_time As Date
 
@@ -220,10 +217,12 @@ Partial Module Global_UtilsVALBEDEX
         ''' </summary>
         Private Shared last_request As DateTime = DateAndTime.Now.AddDays(-1)
 
+#If False Then ' second copy of download_cache_entry: the callers use the one in Utils_Monitor.vb
         Structure download_cache_entry
             Public data As String
             Public timestamp As Date
         End Structure
+#End If
         ''' <summary>
         ''' A plain Dictionary is not thread-safe, so every read and write should hold
         ''' download_cache_lock.

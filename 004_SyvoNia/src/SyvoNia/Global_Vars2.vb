@@ -242,6 +242,29 @@ Module Global_Vars2
     Friend Const DEBUG_MYHS As Integer = &H4000
     Friend Const DEBUG_WEBHOOK As Integer = &H8000
 
+    ''' <summary>
+    ''' The same gDebug bits under the names the fDEBUG_* routines and the web server test.
+    ''' </summary>
+    Friend Enum DebugCode As Integer
+        SCRIPTS = DEBUG_SCRIPTS
+        EVENTS = DEBUG_EVENTS
+        CONDITIONS = DEBUG_CONDITIONS
+        STATUS_CHANGES = DEBUG_STATUS_CHANGE
+        TRACE = DEBUG_TRACE
+        THREADPOOL = DEBUG_THREADPOOL
+        PLUGINS = DEBUG_PI_CALLS
+        DATABASE = DEBUG_DATABASE
+        SERVER = DEBUG_SERVER
+        VR = DEBUG_VR
+        EMAIL = DEBUG_EMAIL
+    End Enum
+    Friend Enum DebugSwitch As Integer
+        TRACE_SERVER = DEBUG_SERVER
+    End Enum
+    Friend Enum DebugType As Integer
+        DEBUG_IPBlock = DEBUG_SERVER
+    End Enum
+
     Friend Const MAX_EVENTS_TO_QUEUE As Integer = 5000 'Limit total events to avoid thrashing the CPU
 
     Friend Const SPEAKER_INTERFACE_VERSION As Integer = 10

@@ -117,8 +117,8 @@ Public Class MYHS_Client
         Try
             Dim info As WebServerConnectionInfo = ConnectionInfo._HSWebServerClients(id)
             If info IsNot Nothing Then
-                Dim tm As TunnelMessage = New TunnelMessage
-                tm.Command = TunnelCommand.tcDisconnectSession
+                Dim tm As NewTunnelMessage = New NewTunnelMessage
+                tm.Command = ETunnelCommand.CloseConnection
                 tm.ID = info.id
                 info.info.StreamMessage(tm)
             End If
@@ -135,7 +135,7 @@ Public Class MYHS_Client
             Dim info As WebServerConnectionInfo = ConnectionInfo._HSWebServerClients(id)
             If info Is Nothing = False Then
 
-                Dim tm As TunnelMessage = New TunnelMessage
+                Dim tm As NewTunnelMessage = New NewTunnelMessage
                 tm.Command = 3
                 tm.ID = info.id
                 tm.Data = bData
@@ -164,7 +164,7 @@ Public Class MYHS_Client
 
                             If lInfo.Client IsNot Nothing Then
                                 If lInfo.Client.Connected = False Then
-                                    Dim tm As TunnelMessage = New TunnelMessage
+                                    Dim tm As NewTunnelMessage = New NewTunnelMessage
                                     tm.Command = 2
                                     tm.ID = id
                                     info.StreamMessage(tm)

@@ -28,9 +28,9 @@ Public Class Web_UI_Log
     ''' "Filter (Enabled)".
     ''' </summary>
     Private Function FilterSet() As Boolean
-        If Log_Date_Start.Year = AppStartDateTime.Year And Log_Date_Start.Month = AppStartDateTime.Month And Log_Date_Start.Day = AppStartDateTime.Day And _
-            Log_Date_Start.Hour = AppStartDateTime.Hour And Log_Date_Start.Minute = AppStartDateTime.Minute And Log_Date_Start.Second = AppStartDateTime.Second _
-            And Log_Time_Start_HR = AppStartDateTime.Hour And Log_Time_End_HR = 23 And Log_Time_Start_MN = AppStartDateTime.Minute And Log_Time_End_MN = 59 And Log_Priority = 0 _
+        If Log_Date_Start.Year = SC_Main.AppStartDateTime.Year And Log_Date_Start.Month = SC_Main.AppStartDateTime.Month And Log_Date_Start.Day = SC_Main.AppStartDateTime.Day And _
+            Log_Date_Start.Hour = SC_Main.AppStartDateTime.Hour And Log_Date_Start.Minute = SC_Main.AppStartDateTime.Minute And Log_Date_Start.Second = SC_Main.AppStartDateTime.Second _
+            And Log_Time_Start_HR = SC_Main.AppStartDateTime.Hour And Log_Time_End_HR = 23 And Log_Time_Start_MN = SC_Main.AppStartDateTime.Minute And Log_Time_End_MN = 59 And Log_Priority = 0 _
             And Log_Show_NoPri = True And Log_Type = "" And Log_ErrorCode = 0 And Log_ErrorCode_ShowAll = Nothing And Log_From = "" And Log_Date_End > Now And Log_Entry_Text = "" Then
             Return False ' Default filter selected
         Else
@@ -211,7 +211,7 @@ Public Class Web_UI_Log
                 ' 3/5 14:30:12.
                 If Log_Time_Start_HR >= 0 Then Log_Date_Start = New Date(Log_Date_Start.Year, Log_Date_Start.Month, Log_Date_Start.Day, Log_Time_Start_HR, Log_Date_Start.Minute, 0)
                 If Log_Time_Start_MN >= 0 Then Log_Date_Start = New Date(Log_Date_Start.Year, Log_Date_Start.Month, Log_Date_Start.Day, Log_Date_Start.Hour, Log_Time_Start_MN, 0)
-                Log_Date_Start = Log_Date_Start.AddSeconds(AppStartDateTime.Second)
+                Log_Date_Start = Log_Date_Start.AddSeconds(SC_Main.AppStartDateTime.Second)
             End If
             ' The end boundary keeps zero seconds. It does not get the AppStartDateTime.Second
             ' adjustment that the start boundary gets.

@@ -118,7 +118,7 @@ Public Class ClientConnection
         Try
             ' Logged before closing because RemoteIPAddress and RemotePort read MyTCPClient. Once
             ' it is Nothing they return IPAddress.None and 0.
-            Global_Vars2.hsiface.WriteLog("HSTouch Server", "Client " & Name.Trim() & " (" & RemoteIPAddress.ToString & "/" & RemotePort.ToString & ") has raised LineDisconnected or was forced closed.")
+            SyvoNia.Global_Vars2.hsiface.WriteLog("HSTouch Server", "Client " & Name.Trim() & " (" & RemoteIPAddress.ToString & "/" & RemotePort.ToString & ") has raised LineDisconnected or was forced closed.")
         Catch ex As Exception
 
         End Try
@@ -172,13 +172,13 @@ Public Class ClientConnection
                             ' Also locked by EndRead in StreamReceiver, so a write and the end of
                             ' a read never overlap.
                             SyncLock _Stream
-                                Dim outStream() As Byte = Global_Utils.StringToBytes(Data)
+                                Dim outStream() As Byte = SyvoNia.Global_Utils.StringToBytes(Data)
                                 _Stream.Write(outStream, 0, outStream.Length)
                                 _Stream.Flush()
                                 Exit Do
                             End SyncLock
                         Else
-                            Global_Vars2.hsiface.WriteLog("HSTouch Server ERROR", "Unable to send data to client.  The client " & RemoteIPAddress.ToString & "/" & RemotePort.ToString & " is disconnected.")
+                            SyvoNia.Global_Vars2.hsiface.WriteLog("HSTouch Server ERROR", "Unable to send data to client.  The client " & RemoteIPAddress.ToString & "/" & RemotePort.ToString & " is disconnected.")
                             Disconnect()
                             Return False
                         End If
@@ -191,7 +191,7 @@ Public Class ClientConnection
                         System.Threading.Thread.Sleep(100)
                         BytesSent += 100
                         If BytesSent >= 20000 Then
-                            Global_Vars2.hsiface.WriteLog("IFACE_NAME", "Error sending data to client, timeout with WouldBlock error")
+                            SyvoNia.Global_Vars2.hsiface.WriteLog("IFACE_NAME", "Error sending data to client, timeout with WouldBlock error")
                             Return False
                         End If
                     Else
@@ -232,7 +232,7 @@ Public Class ClientConnection
             ' Zero bytes means the peer closed the stream. It is also zero when EndRead threw,
             ' because that exception is swallowed above.
             If bytesRead = 0 Then
-                Global_Utils.WriteMon("HSTouch Server Warning", "Client dropped connection " & RemoteIPAddress.ToString & "/" & RemotePort, "", 0, "BravoBex", 0, True, 0, 0)
+                SyvoNia.Global_Utils.WriteMon("HSTouch Server Warning", "Client dropped connection " & RemoteIPAddress.ToString & "/" & RemotePort, "", 0, "BravoBex", 0, True, 0, 0)
                 Try
                     Disconnect()
                 Catch ex As Exception
@@ -255,8 +255,8 @@ Public Class ClientConnection
             WriteDebug("Client dropped connection unexpectedly " & RemoteIPAddress.ToString & "/" & RemotePort & " " & ex.Message)
             Disconnect()
         Catch ex As Exception
-            If Not Global_Vars2.gInShutDown Then
-                Global_Utils.WriteMon("HSTouch Server ERROR", "Error receiving data from client " & RemoteIPAddress.ToString & "/" & RemotePort & " " & ex.Message, "", 0, "BravoBex", 0, True, 0, 0)
+            If Not SyvoNia.Global_Vars2.gInShutDown Then
+                SyvoNia.Global_Utils.WriteMon("HSTouch Server ERROR", "Error receiving data from client " & RemoteIPAddress.ToString & "/" & RemotePort & " " & ex.Message, "", 0, "BravoBex", 0, True, 0, 0)
             End If
         End Try
 
@@ -335,7 +335,7 @@ Public Class ClientConnection
                     RaiseEvent LineReceived(Me, CmdData)
                 Next
             Catch ex As Exception
-                Global_Vars2.hsiface.WriteLog("HSTouch Server ERROR", "Exception in OnLineReceived line  : " & ex.Message)
+                SyvoNia.Global_Vars2.hsiface.WriteLog("HSTouch Server ERROR", "Exception in OnLineReceived line  : " & ex.Message)
             End Try
         End With
     End Sub

@@ -42,7 +42,7 @@ Partial Public Class HSTServer
                             Dim rootTypeInfo As Devices.Identification.TypeInfo = PluginLegacyTypeUtil.ToModernType(dev.HSDeviceType)
                             'look for all therm device control/status items
                             If CInt(rootTypeInfo.ApiType) = 512 And rootTypeInfo.Type = 8 Then
-                                Dim ExtraData As PlugExtraData.clsPlugExtraData = dev.PlugExtraData_Get(Nothing)
+                                Dim ExtraData As HomeSeerAPI.PlugExtraData.clsPlugExtraData = dev.PlugExtraData_Get(Nothing)
                                 If ExtraData Is Nothing Then Continue For
                                 Dim ThermNumberObject = ExtraData.GetNamed("thermNumber1")
                                 If ThermNumberObject Is Nothing Then Continue For
@@ -51,7 +51,7 @@ Partial Public Class HSTServer
 
                             End If
                             If dev.DeviceType_Get(Nothing).Device_API = (DeviceTypeInfo_m.DeviceTypeInfo.eDeviceAPI.Thermostat) Then
-                                Dim ExtraData As PlugExtraData.clsPlugExtraData = dev.PlugExtraData_Get(Nothing)
+                                Dim ExtraData As HomeSeerAPI.PlugExtraData.clsPlugExtraData = dev.PlugExtraData_Get(Nothing)
                                 If ExtraData Is Nothing = False Then
                                     Dim ThermNumberObject = ExtraData.GetNamed("thermNumber1")
                                     If ThermNumberObject Is Nothing = False Then
@@ -114,10 +114,10 @@ Partial Public Class HSTServer
                                 nRet &= dev.Location(Nothing) & Chr(3)
                                 Dim MustSaveThermNumber As Boolean = False
                                 Dim MyThermNumber As Integer = 0
-                                Dim ExtraData As PlugExtraData.clsPlugExtraData = dev.PlugExtraData_Get(Nothing)
+                                Dim ExtraData As HomeSeerAPI.PlugExtraData.clsPlugExtraData = dev.PlugExtraData_Get(Nothing)
                                 ' A thermostat with no extra data gets a fresh container so its
                                 ' number can still be stored.
-                                If ExtraData Is Nothing Then ExtraData = New PlugExtraData.clsPlugExtraData
+                                If ExtraData Is Nothing Then ExtraData = New HomeSeerAPI.PlugExtraData.clsPlugExtraData
                                 Dim ThermNumberObject = ExtraData.GetNamed("thermNumber1")
                                 If ThermNumberObject Is Nothing Then
                                     ' New numbers follow the first pass. If any thermostat already

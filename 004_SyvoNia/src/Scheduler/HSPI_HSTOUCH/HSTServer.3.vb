@@ -463,7 +463,7 @@ Partial Public Class HSTServer
 	End Sub
 
 	Protected Sub EnergyCommand_GetGraphTypes(Command_Args As Command_Data)
-		Dim outVal As New Text.StringBuilder
+		Dim outVal As New System.Text.StringBuilder
 		Try
 			Dim graphReferences As SortedList(Of Integer, String) = SyvoNia.Global_Vars2.hsiface.Energy_GetGraphDataIDs()
 			If Not graphReferences Is Nothing AndAlso graphReferences.Count > 0 Then
@@ -484,7 +484,7 @@ Partial Public Class HSTServer
 	End Sub
 
 	Protected Sub EnergyCommand_GetAvailableEnergyDevices(Command_Args As Command_Data)
-		Dim outVal As New Text.StringBuilder
+		Dim outVal As New System.Text.StringBuilder
 		Try
 			Dim energyReferences As SortedList(Of Integer, String) = SyvoNia.Global_Vars2.hsiface.Energy_GetEnergyRefs(True)
 			If Not energyReferences Is Nothing AndAlso energyReferences.Count > 0 Then
@@ -502,7 +502,7 @@ Partial Public Class HSTServer
 	End Sub
 
 	Protected Sub EnergyCommand_GetAll(ByVal Command_Args As Command_Data)
-		Dim outVal As New Text.StringBuilder
+		Dim outVal As New System.Text.StringBuilder
 		Dim deviceEnumerator As Classes.clsDeviceEnumeration = GetDeviceEnumerator(Command_Args.sender.user)
 		' In this case only the monitor log is written, and no reply is sent to the client.
 		If deviceEnumerator Is Nothing Then

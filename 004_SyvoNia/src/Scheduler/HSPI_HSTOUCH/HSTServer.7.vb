@@ -532,7 +532,7 @@ Partial Public Class HSTServer
         Catch ex As Exception
             ' Unexpected failures are written to the monitor log and are also sent to the panel as
             ' ERROR-3 with the exception message.
-            Global_Utils.WriteMon("HSTouch Server ERROR", "Exception in MusicCommand_PlayerPlayList line  : " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
+            SyvoNia.Global_Utils.WriteMon("HSTouch Server ERROR", "Exception in MusicCommand_PlayerPlayList line  : " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
             Command_Args.sender.SendData(Command_Args.id & "|ERROR-3, " & ex.Message & Chr(2))
         End Try
 

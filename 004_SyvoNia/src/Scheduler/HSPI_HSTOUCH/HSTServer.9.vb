@@ -83,7 +83,7 @@ Partial Public Class HSTServer
         Dim rstring As String = "ok"
         ' A value of -1 marks a failed rights lookup. Visitors and Guests are refused even when
         ' the password is valid.
-        If URight = -1 Or URight = Util.UserRight.Visitor Or URight = Util.UserRight.Guests Then
+        If URight = -1 Or URight = Util.UserRight.User_Guest_Local Or URight = Util.UserRight.User_Guest Then
             Command_Args.sender.SendData(Command_Args.id & "|INVALID LEVEL" & Chr(2))
             Exit Sub
         End If
@@ -146,7 +146,7 @@ Partial Public Class HSTServer
             URight = -1
         End Try
         Dim rstring As String = "ok"
-        If URight = -1 Or URight = Util.UserRight.Visitor Or URight = Util.UserRight.Guests Then
+        If URight = -1 Or URight = Util.UserRight.User_Guest_Local Or URight = Util.UserRight.User_Guest Then
             Command_Args.sender.SendData(Command_Args.id & "|INVALID LEVEL" & Chr(2))
             Exit Sub
         End If

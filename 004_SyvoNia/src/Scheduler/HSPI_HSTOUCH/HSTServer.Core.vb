@@ -4,6 +4,11 @@ Imports System.Threading
 Imports SyvoNia
 
 Namespace Scheduler.HSPI_HSTOUCH
+    Partial Public Module Module1
+        ' ends each frame between server and clients
+        Public Const vbStx As Char = ChrW(2)
+    End Module
+
     Partial Public Class HSTServer
 
         ' the port the remote tunnel (ConnectionInfo) opens to this server

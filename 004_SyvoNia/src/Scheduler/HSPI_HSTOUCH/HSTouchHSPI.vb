@@ -32,7 +32,7 @@ Namespace Scheduler.HSPI_HSTOUCH
         ''' return Nothing, the same as a method that itself returns Nothing, so renaming a public
         ''' method breaks callers that pass its name as text.
         ''' </summary>
-        Function PluginFunction(proc As String, parms As Object()) As Object
+        Function PluginFunction(proc As String, parms As Object()) As Object Implements IPlugInAPI.PluginFunction
             Try
                 Dim mi As MethodInfo = Me.GetType.GetMethod(proc)
 
@@ -53,7 +53,7 @@ Namespace Scheduler.HSPI_HSTOUCH
         ''' argument, such as ActionName, need an index, so reading them here with none also yields
         ''' Nothing.
         ''' </summary>
-        Function PluginPropertyGet(proc As String, parms As Object()) As Object
+        Function PluginPropertyGet(proc As String, parms As Object()) As Object Implements IPlugInAPI.PluginPropertyGet
             Try
                 Dim pi As PropertyInfo = Me.GetType.GetProperty(proc)
                 If pi Is Nothing Then Return Nothing
@@ -68,7 +68,7 @@ Namespace Scheduler.HSPI_HSTOUCH
         ''' throw, and a ReadOnly property cannot be set, yet the caller sees no difference from a
         ''' successful set.
         ''' </summary>
-        Sub PluginPropertySet(proc As String, value As Object)
+        Sub PluginPropertySet(proc As String, value As Object) Implements IPlugInAPI.PluginPropertySet
             Try
                 Me.GetType.GetProperty(proc).SetValue(Me, value, Nothing)
             Catch ex As Exception
@@ -117,14 +117,14 @@ Namespace Scheduler.HSPI_HSTOUCH
             End Set
         End Property
 
-        Function AccessLevel() As Integer
+        Function AccessLevel() As Integer Implements IPlugInAPI.AccessLevel
             Return 1
         End Function
 
         ''' <summary>
         ''' The setter discards the value, and advanced mode is always reported off.
         ''' </summary>
-        Property ActionAdvancedMode As Boolean
+        Property ActionAdvancedMode As Boolean Implements IPlugInAPI.ActionAdvancedMode
             Get
                 Return False
             End Get
@@ -138,7 +138,7 @@ Namespace Scheduler.HSPI_HSTOUCH
         ''' posted values under those names, and the loop below finds them with InStr on
         ''' "&lt;field&gt;-" &amp; UID, so the sUnique suffix need not match between calls.
         ''' </summary>
-        Function ActionBuildUI(ByVal sUnique As String, ByVal ActInfo As IPlugInAPI.strTrigActInfo) As String
+        Function ActionBuildUI(ByVal sUnique As String, ByVal ActInfo As IPlugInAPI.strTrigActInfo) As String Implements IPlugInAPI.ActionBuildUI
             Dim UID As String = ActInfo.UID
             action = New Util.action
             Dim consObj As New Object
@@ -329,7 +329,7 @@ Namespace Scheduler.HSPI_HSTOUCH
         ''' Returns False when there is no data or it cannot be read. Otherwise it returns True only
         ''' if the fields the stored type needs are non-empty.
         ''' </summary>
-        Function ActionConfigured(ByVal ActInfo As IPlugInAPI.strTrigActInfo) As Boolean
+        Function ActionConfigured(ByVal ActInfo As IPlugInAPI.strTrigActInfo) As Boolean Implements IPlugInAPI.ActionConfigured
             'this function is called by homeseer when it does a save from the device config page in the homeseer UI
             'it gets called once for each (curls might have more than one) action that is currently configured for that device
 
@@ -431,11 +431,11 @@ Namespace Scheduler.HSPI_HSTOUCH
             Return data_present
         End Function
 
-        Function ActionCount() As Integer
+        Function ActionCount() As Integer Implements IPlugInAPI.ActionCount
             Return 1
         End Function
 
-        Function ActionFormatUI(ByVal ActInfo As IPlugInAPI.strTrigActInfo) As String
+        Function ActionFormatUI(ByVal ActInfo As IPlugInAPI.strTrigActInfo) As String Implements IPlugInAPI.ActionFormatUI
             Dim stb As New Text.StringBuilder 'return value
 
             Dim name_to_use As String
@@ -520,7 +520,7 @@ Namespace Scheduler.HSPI_HSTOUCH
             Return stb.ToString
         End Function
 
-        ReadOnly Property ActionName(ByVal ActionNumber As Integer) As String
+        ReadOnly Property ActionName(ByVal ActionNumber As Integer) As String Implements IPlugInAPI.ActionName
             Get
                 Return "HSTouch Actions"
             End Get
@@ -530,7 +530,7 @@ Namespace Scheduler.HSPI_HSTOUCH
         ''' Turns the posted controls into stored action data in DataOut. An empty sResult means
         ''' success, and every failure path puts its message there instead.
         ''' </summary>
-        Function ActionProcessPostUI(ByVal PostData As System.Collections.Specialized.NameValueCollection, ByVal ActInfo As IPlugInAPI.strTrigActInfo) As IPlugInAPI.strMultiReturn
+        Function ActionProcessPostUI(ByVal PostData As System.Collections.Specialized.NameValueCollection, ByVal ActInfo As IPlugInAPI.strTrigActInfo) As IPlugInAPI.strMultiReturn Implements IPlugInAPI.ActionProcessPostUI
             'PostData Contains the name:value pairs of the controls displayed with ActionBuildUI()
             'the values are collected and serialized to ActInfo.DataOut
 
@@ -653,11 +653,11 @@ Namespace Scheduler.HSPI_HSTOUCH
             Return stuff
         End Function
 
-        Function Capabilities() As Integer
+        Function Capabilities() As Integer Implements IPlugInAPI.Capabilities
             Return Enums.eCapabilities.CA_IO
         End Function
 
-        Property Condition(ByVal TrigInfo As IPlugInAPI.strTrigActInfo) As Boolean
+        Property Condition(ByVal TrigInfo As IPlugInAPI.strTrigActInfo) As Boolean Implements IPlugInAPI.Condition
             Get
                 Return False
             End Get
@@ -666,20 +666,20 @@ Namespace Scheduler.HSPI_HSTOUCH
             End Set
         End Property
 
-        Function ConfigDevice(ByVal ref As Integer, ByVal user As String, ByVal userRights As Integer, ByVal newDevice As Boolean) As String
+        Function ConfigDevice(ByVal ref As Integer, ByVal user As String, ByVal userRights As Integer, ByVal newDevice As Boolean) As String Implements IPlugInAPI.ConfigDevice
             Return ""
         End Function
 
-        Function ConfigDevicePost(ByVal ref As Integer, ByVal data As String, ByVal user As String, ByVal userRights As Integer) As Enums.ConfigDevicePostReturn
+        Function ConfigDevicePost(ByVal ref As Integer, ByVal data As String, ByVal user As String, ByVal userRights As Integer) As Enums.ConfigDevicePostReturn Implements IPlugInAPI.ConfigDevicePost
             Return Enums.ConfigDevicePostReturn.CallbackOnce
         End Function
 
-        Function GenPage(ByVal link As String) As String
+        Function GenPage(ByVal link As String) As String Implements IPlugInAPI.GenPage
 
             Return ""
         End Function
 
-        Function GetPagePlugin(ByVal page As String, ByVal user As String, ByVal userRights As Integer, ByVal queryString As String) As String
+        Function GetPagePlugin(ByVal page As String, ByVal user As String, ByVal userRights As Integer, ByVal queryString As String) As String Implements IPlugInAPI.GetPagePlugin
 
             Return ""
         End Function
@@ -701,7 +701,7 @@ Namespace Scheduler.HSPI_HSTOUCH
             close_screen
         End Enum
 
-        Function HandleAction(ByVal ActInfo As IPlugInAPI.strTrigActInfo) As Boolean
+        Function HandleAction(ByVal ActInfo As IPlugInAPI.strTrigActInfo) As Boolean Implements IPlugInAPI.HandleAction
             'this is a command for this interface to perform the action given us by the server
             'we take the dataIn and build a HSTouchAction object
 
@@ -786,13 +786,13 @@ Namespace Scheduler.HSPI_HSTOUCH
             Return True
         End Function
 
-        ReadOnly Property HasConditions(ByVal TriggerNumber As Integer) As Boolean
+        ReadOnly Property HasConditions(ByVal TriggerNumber As Integer) As Boolean Implements IPlugInAPI.HasConditions
             Get
                 Return False
             End Get
         End Property
 
-        ReadOnly Property HasTriggers As Boolean
+        ReadOnly Property HasTriggers As Boolean Implements IPlugInAPI.HasTriggers
             Get
                 Return False 'means cannot be used as an event trigger
             End Get
@@ -804,7 +804,7 @@ Namespace Scheduler.HSPI_HSTOUCH
             End Get
         End Property
 
-        Sub HSEvent(ByVal EventType As Enums.HSEvent, ByVal parms() As Object)
+        Sub HSEvent(ByVal EventType As Enums.HSEvent, ByVal parms() As Object) Implements IPlugInAPI.HSEvent
 
             Try
                 ' Every event type is forwarded with its parms to the server's queue. Any failure
@@ -815,7 +815,7 @@ Namespace Scheduler.HSPI_HSTOUCH
 
         End Sub
 
-        Function InitIO(ByVal port As String) As String
+        Function InitIO(ByVal port As String) As String Implements IPlugInAPI.InitIO
             'This will never get called, since this interface is not a com port interface
         End Function
 
@@ -823,108 +823,108 @@ Namespace Scheduler.HSPI_HSTOUCH
             Return ""
         End Function
 
-        Function InterfaceStatus() As IPlugInAPI.strInterfaceStatus
+        Function InterfaceStatus() As IPlugInAPI.strInterfaceStatus Implements IPlugInAPI.InterfaceStatus
             Return New IPlugInAPI.strInterfaceStatus With {.intStatus = IPlugInAPI.enumInterfaceStatus.OK}
         End Function
 
-        ReadOnly Property Name As String
+        ReadOnly Property Name As String Implements IPlugInAPI.Name
             Get
                 Return "HSTouch Server"
             End Get
         End Property
 
-        Function PagePut(ByVal data As String) As String
+        Function PagePut(ByVal data As String) As String Implements IPlugInAPI.PagePut
             Dim stat As String = ""
 
             Return stat
         End Function
 
-        Function PollDevice(ByVal dvref As Integer) As IPlugInAPI.PollResultInfo
+        Function PollDevice(ByVal dvref As Integer) As IPlugInAPI.PollResultInfo Implements IPlugInAPI.PollDevice
             'This function will only get called for com port interfaces that have the CA_COM_POLL flag set in the Capabilities() function
             Dim info As New IPlugInAPI.PollResultInfo
             Return info
         End Function
 
-        Function PostBackProc(ByVal page As String, ByVal data As String, ByVal user As String, ByVal userRights As Integer) As String
+        Function PostBackProc(ByVal page As String, ByVal data As String, ByVal user As String, ByVal userRights As Integer) As String Implements IPlugInAPI.PostBackProc
             Return ""
         End Function
 
-        Function RaisesGenericCallbacks() As Boolean
+        Function RaisesGenericCallbacks() As Boolean Implements IPlugInAPI.RaisesGenericCallbacks
             Return False
         End Function
 
-        Sub SetIOMulti(colSend As List(Of CAPI.CAPIControl))
+        Sub SetIOMulti(colSend As List(Of CAPI.CAPIControl)) Implements IPlugInAPI.SetIOMulti
             'we never get this, as we told the server that we were not a com port interface
         End Sub
 
-        Sub ShutdownIO()
+        Sub ShutdownIO() Implements IPlugInAPI.ShutdownIO
             'we never get this, as we told the server that we were not a com port interface
         End Sub
 
 
-        ReadOnly Property SubTriggerCount(ByVal TriggerNumber As Integer) As Integer
+        ReadOnly Property SubTriggerCount(ByVal TriggerNumber As Integer) As Integer Implements IPlugInAPI.SubTriggerCount
             Get
                 Return 0
             End Get
         End Property
 
-        ReadOnly Property SubTriggerName(ByVal TriggerNumber As Integer, ByVal SubTriggerNumber As Integer) As String
+        ReadOnly Property SubTriggerName(ByVal TriggerNumber As Integer, ByVal SubTriggerNumber As Integer) As String Implements IPlugInAPI.SubTriggerName
             Get
                 Return ""
             End Get
         End Property
 
-        Function SupportsAddDevice() As Boolean
+        Function SupportsAddDevice() As Boolean Implements IPlugInAPI.SupportsAddDevice
             Return False
         End Function
 
-        Function SupportsConfigDevice() As Boolean
+        Function SupportsConfigDevice() As Boolean Implements IPlugInAPI.SupportsConfigDevice
             Return False
         End Function
 
-        Function SupportsConfigDeviceAll() As Boolean
+        Function SupportsConfigDeviceAll() As Boolean Implements IPlugInAPI.SupportsConfigDeviceAll
             Return False
         End Function
 
-        Function SupportsMultipleInstances() As Boolean
+        Function SupportsMultipleInstances() As Boolean Implements IPlugInAPI.SupportsMultipleInstances
             Return False
         End Function
 
-        Function TriggerBuildUI(sUnique As String, TrigInfo As IPlugInAPI.strTrigActInfo) As String
+        Function TriggerBuildUI(sUnique As String, TrigInfo As IPlugInAPI.strTrigActInfo) As String Implements IPlugInAPI.TriggerBuildUI
             Return ""
         End Function
 
-        ReadOnly Property TriggerConfigured(ByVal TrigInfo As IPlugInAPI.strTrigActInfo) As Boolean
+        ReadOnly Property TriggerConfigured(ByVal TrigInfo As IPlugInAPI.strTrigActInfo) As Boolean Implements IPlugInAPI.TriggerConfigured
             Get
                 Return True
             End Get
         End Property
 
-        ReadOnly Property TriggerCount As Integer
+        ReadOnly Property TriggerCount As Integer Implements IPlugInAPI.TriggerCount
             Get
                 Return 0
             End Get
         End Property
 
-        Function TriggerFormatUI(TrigInfo As IPlugInAPI.strTrigActInfo) As String
+        Function TriggerFormatUI(TrigInfo As IPlugInAPI.strTrigActInfo) As String Implements IPlugInAPI.TriggerFormatUI
             Return ""
         End Function
 
-        ReadOnly Property TriggerName(ByVal TriggerNumber As Integer) As String
+        ReadOnly Property TriggerName(ByVal TriggerNumber As Integer) As String Implements IPlugInAPI.TriggerName
             Get
                 Return ""
             End Get
         End Property
 
-        Function TriggerProcessPostUI(ByVal PostData As System.Collections.Specialized.NameValueCollection, ByVal TrigInfoIN As IPlugInAPI.strTrigActInfo) As IPlugInAPI.strMultiReturn
+        Function TriggerProcessPostUI(ByVal PostData As System.Collections.Specialized.NameValueCollection, ByVal TrigInfoIN As IPlugInAPI.strTrigActInfo) As IPlugInAPI.strMultiReturn Implements IPlugInAPI.TriggerProcessPostUI
             Return New IPlugInAPI.strMultiReturn
         End Function
 
-        Function TriggerTrue(ByVal TrigInfo As IPlugInAPI.strTrigActInfo) As Boolean
+        Function TriggerTrue(ByVal TrigInfo As IPlugInAPI.strTrigActInfo) As Boolean Implements IPlugInAPI.TriggerTrue
             Return True
         End Function
 
-        Function ActionReferencesDevice(ActInfo As IPlugInAPI.strTrigActInfo, dvRef As Integer) As Boolean
+        Function ActionReferencesDevice(ActInfo As IPlugInAPI.strTrigActInfo, dvRef As Integer) As Boolean Implements IPlugInAPI.ActionReferencesDevice
             Return False
         End Function
 
@@ -933,16 +933,244 @@ Namespace Scheduler.HSPI_HSTOUCH
             Return Nothing
         End Function
 
-        Function TriggerReferencesDevice(TrigInfo As IPlugInAPI.strTrigActInfo, dvRef As Integer) As Boolean
+        Function TriggerReferencesDevice(TrigInfo As IPlugInAPI.strTrigActInfo, dvRef As Integer) As Boolean Implements IPlugInAPI.TriggerReferencesDevice
             Return False
         End Function
 
-        Function SupportsMultipleInstancesSingleEXE() As Boolean
+        Function SupportsMultipleInstancesSingleEXE() As Boolean Implements IPlugInAPI.SupportsMultipleInstancesSingleEXE
             Return False
         End Function
 
-        Sub SpeakIn(device As Integer, txt As String, w As Boolean, host As String)
+        Sub SpeakIn(device As Integer, txt As String, w As Boolean, host As String) Implements IPlugInAPI.SpeakIn
         End Sub
+
+#End Region
+
+#Region "Media API"
+        ''' <summary>
+        ''' IAllRemoteAPI holds the media player calls too. The touch server plays nothing itself,
+        ''' so its library is empty and its player stays stopped.
+        ''' </summary>
+        Sub SetPlugin(plugin_name As String, plugin_instance As String) Implements IMediaAPI_HS.SetPlugin
+        End Sub
+
+        Function CurrentlyPlaying() As Lib_Entry_Key Implements IMediaAPI_HS.CurrentlyPlaying
+            Return New Lib_Entry_Key
+        End Function
+
+        Function CurrentPlayList() As Lib_Entry_Key() Implements IMediaAPI_HS.CurrentPlayList
+            Return Nothing
+        End Function
+
+        Function CurrentPlayListAdd(TrackKeys As Lib_Entry_Key()) As Boolean Implements IMediaAPI_HS.CurrentPlayListAdd
+            Return False
+        End Function
+
+        Sub CurrentPlayListClear() Implements IMediaAPI_HS.CurrentPlayListClear
+        End Sub
+
+        Function CurrentPlayListCount() As Integer Implements IMediaAPI_HS.CurrentPlayListCount
+            Return 0
+        End Function
+
+        Function CurrentPlayListRange(Start As Integer, Count As Integer) As Lib_Entry_Key() Implements IMediaAPI_HS.CurrentPlayListRange
+            Return Nothing
+        End Function
+
+        Function CurrentPlayListSet(TrackKeys As Lib_Entry_Key()) As Boolean Implements IMediaAPI_HS.CurrentPlayListSet
+            Return False
+        End Function
+
+        Function LibGetAlbums(artist As String, genre As String, Lib_Type As UShort) As String() Implements IMediaAPI_HS.LibGetAlbums
+            Return Nothing
+        End Function
+
+        Function LibGetArtists(album As String, genre As String, Lib_Type As UShort) As String() Implements IMediaAPI_HS.LibGetArtists
+            Return Nothing
+        End Function
+
+        Function LibGetEntry(Key As Lib_Entry_Key) As Lib_Entry Implements IMediaAPI_HS.LibGetEntry
+            Return Nothing
+        End Function
+
+        Function LibGetGenres(Lib_Type As UShort) As String() Implements IMediaAPI_HS.LibGetGenres
+            Return Nothing
+        End Function
+
+        Function LibGetLibrary() As Lib_Entry() Implements IMediaAPI_HS.LibGetLibrary
+            Return Nothing
+        End Function
+
+        Function LibGetLibrarybyLibType(Lib_Type As UShort) As Lib_Entry() Implements IMediaAPI_HS.LibGetLibrarybyLibType
+            Return Nothing
+        End Function
+
+        Function LibGetLibraryCount() As Integer Implements IMediaAPI_HS.LibGetLibraryCount
+            Return 0
+        End Function
+
+        Function LibGetLibraryCountbyEntryType(EntryType As eLib_Media_Type) As Integer Implements IMediaAPI_HS.LibGetLibraryCountbyEntryType
+            Return 0
+        End Function
+
+        Function LibGetLibraryCountbyLibType(Lib_Type As UShort) As Integer Implements IMediaAPI_HS.LibGetLibraryCountbyLibType
+            Return 0
+        End Function
+
+        Function LibGetLibraryCountbyType(Lib_Type As UShort, EntryType As eLib_Media_Type) As Integer Implements IMediaAPI_HS.LibGetLibraryCountbyType
+            Return 0
+        End Function
+
+        Function LibGetLibraryRange(Start As Integer, Count As Integer) As Lib_Entry() Implements IMediaAPI_HS.LibGetLibraryRange
+            Return Nothing
+        End Function
+
+        Function LibGetLibraryRangebyEntryType(Start As Integer, Count As Integer, EntryType As eLib_Media_Type) As Lib_Entry() Implements IMediaAPI_HS.LibGetLibraryRangebyEntryType
+            Return Nothing
+        End Function
+
+        Function LibGetLibraryRangebyLibType(Start As Integer, Count As Integer, LibType As UShort) As Lib_Entry() Implements IMediaAPI_HS.LibGetLibraryRangebyLibType
+            Return Nothing
+        End Function
+
+        Function LibGetLibraryRangebyType(Start As Integer, Count As Integer, LibType As UShort, EntryType As eLib_Media_Type) As Lib_Entry() Implements IMediaAPI_HS.LibGetLibraryRangebyType
+            Return Nothing
+        End Function
+
+        Function LibGetLibraryTypes() As Lib_Type() Implements IMediaAPI_HS.LibGetLibraryTypes
+            Return Nothing
+        End Function
+
+        Function LibGetPlaylists(Optional Lib_Type As UShort = 0) As Playlist_Entry() Implements IMediaAPI_HS.LibGetPlaylists
+            Return Nothing
+        End Function
+
+        Function LibGetPlaylistTracks(Playlist As Playlist_Entry) As Lib_Entry() Implements IMediaAPI_HS.LibGetPlaylistTracks
+            Return Nothing
+        End Function
+
+        Function LibGetTracks(artist As String, album As String, genre As String, Lib_Type As UShort) As Lib_Entry_Key() Implements IMediaAPI_HS.LibGetTracks
+            Return Nothing
+        End Function
+
+        ReadOnly Property LibLoading As Boolean Implements IMediaAPI_HS.LibLoading
+            Get
+                Return False
+            End Get
+        End Property
+
+        Sub Play(Key As Lib_Entry_Key) Implements IMediaAPI_HS.Play
+        End Sub
+
+        Sub PlayGenre(GenreName As String, Lib_Type As UShort, EntryType As eLib_Media_Type) Implements IMediaAPI_HS.PlayGenre
+        End Sub
+
+        Sub PlayGenreAt(GenreName As String, Lib_Type As UShort, EntryType As eLib_Media_Type, Start_Track As Lib_Entry_Key) Implements IMediaAPI_HS.PlayGenreAt
+        End Sub
+
+        Function Playlist_Add(Playlist As Playlist_Entry) As Boolean Implements IMediaAPI_HS.Playlist_Add
+            Return False
+        End Function
+
+        Function Playlist_Add_Track(Playlist As Playlist_Entry, TrackKey As Lib_Entry_Key) As Boolean Implements IMediaAPI_HS.Playlist_Add_Track
+            Return False
+        End Function
+
+        Function Playlist_Add_Tracks(Playlist As Playlist_Entry, TrackKeys As Lib_Entry_Key()) As Boolean Implements IMediaAPI_HS.Playlist_Add_Tracks
+            Return False
+        End Function
+
+        Function Playlist_Delete(Playlist As Playlist_Entry) As Boolean Implements IMediaAPI_HS.Playlist_Delete
+            Return False
+        End Function
+
+        Function Playlist_Delete_Track(Playlist As Playlist_Entry, TrackKey As Lib_Entry_Key) As Boolean Implements IMediaAPI_HS.Playlist_Delete_Track
+            Return False
+        End Function
+
+        Function Playlist_Delete_Tracks(Playlist As Playlist_Entry, TrackKeys As Lib_Entry_Key()) As Boolean Implements IMediaAPI_HS.Playlist_Delete_Tracks
+            Return False
+        End Function
+
+        Sub PlayPlaylist(Playlist As Playlist_Entry) Implements IMediaAPI_HS.PlayPlaylist
+        End Sub
+
+        Sub PlayPlaylistAt(Playlist As Playlist_Entry, Start_Key As Lib_Entry_Key) Implements IMediaAPI_HS.PlayPlaylistAt
+        End Sub
+
+        Sub PlayMatch(MatchInfo As Play_Match_Info) Implements IMediaAPI_HS.PlayMatch
+        End Sub
+
+        Function GetMatch(QData As Query_Object) As Response_Object Implements IMediaAPI_HS.GetMatch
+            Return Nothing
+        End Function
+
+        Function Playlist_Add_Matched_Tracks(Playlist As Playlist_Entry, MatchInfo As Play_Match_Info) As Boolean Implements IMediaAPI_HS.Playlist_Add_Matched_Tracks
+            Return False
+        End Function
+
+        Sub Pause() Implements IMediaAPI_HS.Pause
+        End Sub
+
+        Sub AdjustVolume(Amount As Integer, Optional Direction As eVolumeDirection = eVolumeDirection.Both) Implements IMediaAPI_HS.AdjustVolume
+        End Sub
+
+        Sub Halt() Implements IMediaAPI_HS.Halt
+        End Sub
+
+        Sub Mute(Mode As mute_modes) Implements IMediaAPI_HS.Mute
+        End Sub
+
+        ReadOnly Property Muted As mute_modes Implements IMediaAPI_HS.Muted
+            Get
+                Return mute_modes.eUnMuted
+            End Get
+        End Property
+
+        ReadOnly Property PlayerPosition As Integer Implements IMediaAPI_HS.PlayerPosition
+            Get
+                Return 0
+            End Get
+        End Property
+
+        Sub Repeat(Mode As repeat_modes) Implements IMediaAPI_HS.Repeat
+        End Sub
+
+        ReadOnly Property Repeating As repeat_modes Implements IMediaAPI_HS.Repeating
+            Get
+                Return repeat_modes.eNoRepeat
+            End Get
+        End Property
+
+        Sub SelectTrack(TrackKey As Integer, Optional PlaylistKey As Integer = -1) Implements IMediaAPI_HS.SelectTrack
+        End Sub
+
+        Sub Shuffle(Mode As shuffle_modes) Implements IMediaAPI_HS.Shuffle
+        End Sub
+
+        ReadOnly Property Shuffled As shuffle_modes Implements IMediaAPI_HS.Shuffled
+            Get
+                Return shuffle_modes.eUnShuffled
+            End Get
+        End Property
+
+        Sub SkipTracks(SkipValue As Integer) Implements IMediaAPI_HS.SkipTracks
+        End Sub
+
+        Sub SkipToTrack(TrackName As String) Implements IMediaAPI_HS.SkipToTrack
+        End Sub
+
+        ReadOnly Property State As HomeSeerAPI.player_state_values Implements IMediaAPI_HS.State
+            Get
+                Return HomeSeerAPI.player_state_values.stopped
+            End Get
+        End Property
+
+        ReadOnly Property Volume As Integer Implements IMediaAPI_HS.Volume
+            Get
+                Return 0
+            End Get
+        End Property
 
 #End Region
     End Class

@@ -749,7 +749,7 @@ Namespace Scheduler.HSPI_HSTOUCH
             Console.WriteLine("GetScripts")
             Try
                 Try
-                    scriptdirs = My.Computer.FileSystem.GetFiles(Scheduler.Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\scripts\"), FileIO.SearchOption.SearchTopLevelOnly, extens)
+                    scriptdirs = Global.My.Computer.FileSystem.GetFiles(Scheduler.Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\scripts\"), FileIO.SearchOption.SearchTopLevelOnly, extens)
                 Catch ex As Exception
 
                 End Try

@@ -10,11 +10,6 @@ Namespace SyvoNia.AlvoTra
     Friend Partial Class EnergyDatabase
 
         ''' <summary>
-        ''' Serialises SetDefaultGraph and GetGraphStat on this instance.
-        ''' </summary>
-        Private DBLock As Object
-
-        ''' <summary>
         ''' Creates the default graph data sets and graphs in the Energy database
         ''' </summary>
         Public Sub SaveDefaultGraphData(ByRef aConn As SQLiteConnection)
