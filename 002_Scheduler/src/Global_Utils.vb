@@ -3223,7 +3223,7 @@ Cheers:
     ''' come from digit, the position within the cycle, kept within 0 to 29. On failure CurCycle is
     ''' -1 and both dates are MinValue.
     ''' </summary>
-    Friend Sub Moon_Real(ByVal dtStart As Date, ByRef NMoon As Date, ByRef FMoon As Date, ByRef CurCycle As Integer, ByRef Desc As String)
+    Public Sub Moon_Real(ByVal dtStart As Date, ByRef NMoon As Date, ByRef FMoon As Date, ByRef CurCycle As Integer, ByRef Desc As String)
 
         Dim dStart As Date = CType(dtStart.ToLongDateString, Date)
         Dim retStr As String = ""

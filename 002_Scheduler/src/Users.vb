@@ -48,6 +48,9 @@ Public Class Users
         CONTROL = Device_Control
         Plugin_Management = 32
         Dashboard_Access = 64
+        VIEW_EVENTS = Event_Access
+        VIEW_COUNTERSTIMERS = Counters_Access
+        VIEW_LOG = Log_Access
     End Enum
 
     Public Enum ePageAccess As Integer

@@ -212,6 +212,12 @@ Public Class clsRegister
         ''' working.
         ''' </summary>
         HS4ZEES2_PIHUB = 10 'No longer in use, sold as VALBEDEX Standard
+        Standard = HS4STANDARD
+        ESTANDARD = HS4STANDARD
+        EPROFESSIONAL = HS4PRO
+        PROFESSIONAL_STD = HS4STANDARD
+        EXPRESSPLUS_STD = HS4ZEES2_PIHUB
+        EMEDIACENTER = 11
     End Enum
 
     ''' <summary> Sends User Information to the registration server </summary>
@@ -351,6 +357,10 @@ Public Class clsRegister
         fail_hs3_lic_needed = 2
         fail_valbedex_lic_needed = 3
         fail_generic = 4
+        WrongUserPass = fail_generic
+        SuccessAndNeedsUserInfo = success
+        Upgraded = 5
+        UpgradedLF = 6
     End Enum
 
     ''' <summary>

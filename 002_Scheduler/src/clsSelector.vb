@@ -431,6 +431,8 @@ nextentry:
     Public Enum D_or_E
         _Device = 1
         _Event = 2
+        Device = _Device
+        Events = _Event
     End Enum
 
     Public Enum eSelector

@@ -128,6 +128,9 @@ Public Module mdlComm
         myHS_Add_System_To_Subscription
         myHS_Replace_Primary_System
         myHS_CheckLogin
+        register = HomeSeer_Registration
+        createmyhsuser = myHS_Create_Account
+        gethsioplugindata = 10
     End Enum
 
     ''' <summary>

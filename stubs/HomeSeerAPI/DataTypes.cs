@@ -28,7 +28,7 @@ namespace HomeSeerAPI
 
     /// <summary>A web page link a plug-in registers (menu link, config link, help link).</summary>
     [Serializable]
-    public class WebPageDesc
+    public partial class WebPageDesc
     {
         public string link = "";
         public string linktext = "";

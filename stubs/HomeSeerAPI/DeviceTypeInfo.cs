@@ -5,7 +5,7 @@ namespace HomeSeerAPI.DeviceTypeInfo_m
 {
     /// <summary>Which API a device belongs to, its type and subtype within that API.</summary>
     [Serializable]
-    public class DeviceTypeInfo
+    public partial class DeviceTypeInfo
     {
         [Serializable]
         public enum eDeviceAPI

@@ -6,7 +6,7 @@ namespace HomeSeerAPI.PlugExtraData
 {
     /// <summary>Named items (key -> object, keys unique, case-sensitive) and unnamed items (a list) a plug-in keeps on a device.</summary>
     [Serializable]
-    public class clsPlugExtraData
+    public partial class clsPlugExtraData
     {
         private readonly Dictionary<string, object> mNamed = new Dictionary<string, object>();
         private readonly List<object> mUnNamed = new List<object>();

@@ -53,6 +53,7 @@ namespace Limilabs.Mail
         bool IsHtml { get; }
         MimeText HtmlData { get; }
         MimeText TextData { get; }
+        string TextDataString { get; }
         string GetTextFromHtml();
     }
 
@@ -83,6 +84,7 @@ namespace Limilabs.Mail
         public bool IsHtml { get { return m.HtmlBody != null; } }
         public MimeText HtmlData { get { return m.HtmlBody == null ? null : new MimeText { Text = m.HtmlBody }; } }
         public MimeText TextData { get { return m.TextBody == null ? null : new MimeText { Text = m.TextBody }; } }
+        public string TextDataString { get { return m.TextBody ?? ""; } }
 
         public string GetTextFromHtml()
         {

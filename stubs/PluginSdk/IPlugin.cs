@@ -9,7 +9,7 @@ using HomeSeer.PluginSdk.Events;
 namespace HomeSeer.PluginSdk
 {
     /// <summary>A plug-in as the server sees it over the plug-in connection.</summary>
-    public interface IPlugin
+    public partial interface IPlugin
     {
         string Id { get; }
         string Name { get; }

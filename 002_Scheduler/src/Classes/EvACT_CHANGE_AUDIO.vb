@@ -22,6 +22,10 @@ Public Class EvACT_CHANGE_AUDIO
         RESUME_AUDIO = 2
         MUTE_AUDIO = 3
         UNMUTE_AUDIO = 4
+        mute = MUTE_AUDIO
+        unmute = UNMUTE_AUDIO
+        pause = PAUSE_AUDIO
+        unpause = RESUME_AUDIO
     End Enum
     Dim mvarevref As Integer
     Dim mvaraction_order As Integer

@@ -23,6 +23,7 @@ Namespace Classes
         Enum enumFrom
             Phone = 1
             Microphone = 2
+            RecogThread = Microphone
         End Enum
         Public VRFrom As enumFrom
 

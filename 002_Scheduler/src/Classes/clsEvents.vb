@@ -93,6 +93,26 @@ Namespace Classes
     z_evTrigMISC_Unused_H200000 = &H200000
     z_evTrigMISC_Unused_H400000 = &H400000
     z_evTrigMISC_Unused_H800000 = &H800000
+    trigmNewItem = NEW_TRIGGER
+    Configuring = EDIT_TRIGGER
+    A_EditInUI_TRIG = EDIT_TRIGGER
+    CloneMainGroup = &H4
+    Cond_Exclude = &H8
+    EVENT_TRIG_NOTPOSTBACKED = &H10
+    EVENT_TRIG_REALLY_REMOVE = &H20
+    EVENT_TRIG_REFRESHED_EDITOR = &H40
+    Ignore = &H100
+    In_Use = &H200
+    MiscCheckAll = &H400
+    MiscSelected = &H1000000
+    NoVRConfirm = &H2000000
+    ShowUIError = &H4000000
+    TriggerActionOpen = &H8000000
+    TriggerIfReference = &H10000000
+    WhenTrue = &H20000000
+    showAdvanced = &H40000000
+    showEventBuilder = &H800000
+    ShowError = ShowUIError
   End Enum
 
   ''' <summary>
@@ -119,6 +139,59 @@ Namespace Classes
     TYPE_PLUGIN = 22
     TYPE_NOTIFICATION = 23
     TYPE_GLOBAL_CONDITIONS = 24
+    TIME = TYPE_TIME
+    TIME_TRIG = TYPE_TIME
+    TimeOfDay = TYPE_TIME
+    TriggerTime = TYPE_TIME
+    eTimer = TYPE_TIME
+    Relative = TYPE_TIME
+    DATE_DAY = TYPE_DATE_DAY
+    DATE_TRIG = TYPE_DATE_DAY
+    Trig_DATE_DAY = TYPE_DATE_DAY
+    Device = TYPE_VALUE_CHANGE
+    DEVICE_VALUE_TRIG = TYPE_VALUE_CHANGE
+    Device_Value_Is = TYPE_VALUE_CHANGE
+    State_Change = TYPE_VALUE_CHANGE
+    eTrigger_Device = TYPE_VALUE_CHANGE
+    RECURRING = TYPE_RECURRING
+    RECURRING_TRIG = TYPE_RECURRING
+    et_Recurring = TYPE_RECURRING
+    COUNTER = TYPE_COUNTER
+    COUNTER_TRIG = TYPE_COUNTER
+    TIMER = TYPE_TIMER
+    TIMER_TRIG = TYPE_TIMER
+    VOICE_REC = TYPE_VOICE_REC
+    VOICE_RECOGNITION = TYPE_VOICE_REC
+    VOICE_RECOG_TRIG = TYPE_VOICE_REC
+    trigVoiceRecog = TYPE_VOICE_REC
+    EMAIL_TRIG = TYPE_POP_MAIL
+    Received_Email = TYPE_POP_MAIL
+    eMail_Received = TYPE_POP_MAIL
+    Manual = TYPE_MANUAL
+    Phone = TYPE_PHONE
+    PLUGIN = TYPE_PLUGIN
+    PLUGIN_TRIG = TYPE_PLUGIN
+    PLUGIN_TRIGGER = TYPE_PLUGIN
+    Plug_In = TYPE_PLUGIN
+    EventPlugIn = TYPE_PLUGIN
+    TriggerPlugIn = TYPE_PLUGIN
+    pi_Trigger = TYPE_PLUGIN
+    ttPlugin = TYPE_PLUGIN
+    et_Plugin = TYPE_PLUGIN
+    notification_queue = TYPE_NOTIFICATION
+    Global_Cond = TYPE_GLOBAL_CONDITIONS
+    eTagGlobal = TYPE_GLOBAL_CONDITIONS
+    CONTROL = 100
+    X10 = 101
+    dDEVICE = 102
+    [INTERFACE] = 103
+    THERMOSTAT = 104
+    Device_Value_Is_Delta = 105
+    TriggerJavaScript = 106
+    ET_MISC_CHECK = 107
+    IF_THEN_TEST = 108
+    undefined = 0
+    ttInvalid = undefined
   End Enum
 
   ''' <summary>
@@ -211,6 +284,57 @@ Namespace Classes
     ADVANCED_OPTIONS = &H400
     GOOGLE_DISCOVERY_ENABLED = &H800
     AMAZON_DISCOVERY_ENABLED = &H1000
+    DeleteAfterTrig = DEL_AFTER_TRIG
+    DeleteAfterRun = DEL_AFTER_TRIG
+    ace_Delete_After_Trigger = DEL_AFTER_TRIG
+    IsDisabled = DISABLED
+    MiscDisabled = DISABLED
+    evMisc_Disabled = DISABLED
+    DisabledEvent_MISC = DISABLED
+    VoiceCommand = VOICE_COMMAND
+    VoiceCmdEnabled = VOICE_COMMAND
+    EnableVoiceCommand = VOICE_COMMAND
+    HasVoiceCommand = VOICE_COMMAND
+    ace_VoiceCommand = VOICE_COMMAND
+    DoNotLogTrig = EVNO_LOG
+    NoLog = EVNO_LOG
+    Execute_NoLog = EVNO_LOG
+    DelayedEvent = DELAYED_ACTION
+    IncludeInPowerFail = INCLUDE_PF
+    IgnorePF = INCLUDE_PF
+    ace_OR_IsPreferred = INCLUDE_PF
+    PriorityEvent = PRIORITY_EVENT
+    Priority = PRIORITY_EVENT
+    ace_Priority = PRIORITY_EVENT
+    SecurityEvent = SECURITY
+    IgnoreSecurity = SECURITY
+    Admin_Can_Edit = SECURITY
+    ShowAdvanced = ADVANCED_OPTIONS
+    AdvMode = ADVANCED_OPTIONS
+    GoogleDiscovery = GOOGLE_DISCOVERY_ENABLED
+    Cloud_Google_Enabled = GOOGLE_DISCOVERY_ENABLED
+    IsGoogleEnabled = GOOGLE_DISCOVERY_ENABLED
+    AlexaDiscovery = AMAZON_DISCOVERY_ENABLED
+    Cloud_Amazon_Enabled = AMAZON_DISCOVERY_ENABLED
+    IsEchoEnabled = AMAZON_DISCOVERY_ENABLED
+    AllowWhileRunning = &H2000
+    AutoRemove = &H4000
+    DELAY_ABS_DATE = &H8000
+    DELAY_DUR_SEC = &H10000
+    [DIM] = &H20000
+    DisableAllSubEvents = &H40000
+    ExecAtStartup = &H80000
+    FutureEvents = &H100000
+    HasConditions = &H200000
+    IsRunning = &H400000
+    IsTrigger_MISC = &H800000
+    MiscDisableNow = &H1000000
+    NO_EXECUTION = &H2000000
+    NeedsStatus = &H4000000
+    Slow_To_Top_Row = &H8000000
+    Temporary = &H10000000
+    TriggerDisabled = &H20000000
+    ace_EcoMode = &H40000000
   End Enum
 
     ''' <summary>
@@ -250,6 +374,17 @@ Namespace Classes
     z_evActionMISC_Unused_H200000 = &H200000
     z_evActionMISC_Unused_H400000 = &H400000
     z_evActionMISC_Unused_H800000 = &H800000
+    EditMode_ACT = EDIT_ACTION
+    Configuring = EDIT_ACTION
+    DisableOnExecute = DISABLED
+    A_EditInUI_ACT = &H1000000
+    Autosave = &H2000000
+    DataIN = &H4000000
+    DataOUT = &H8000000
+    EnableNever_ACT = &H10000000
+    FoldOut_ACT = &H20000000
+    THEN_EVENT = &H40000000
+    Repeat_Delay_Satisfied = &H800000
   End Enum
 
 End Namespace

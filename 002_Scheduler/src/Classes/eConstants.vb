@@ -7,6 +7,8 @@ Public Enum Device_Constants As Integer
     FIRST_HC = Asc("A")
     MAX_DEVICE_CODES = 999    'Max device codes as defined in state RS232 IO manual
     MAX_HOUSE_CODES = 26      'Default max number of used house codes
+    dv_Letter_MAX = MAX_HOUSE_CODES
+    dv_Unit_MAX = MAX_DEVICE_CODES
 End Enum
 
 <Serializable()> _
@@ -26,6 +28,44 @@ Public Enum DBDoWhat As Integer
     DeleteCounter = 12
     DeleteTimer = 13
     Vacuum = 14
+    DBSaveEverything = SaveEverything
+    DBUpdateDevices = SaveDevice
+    DBUpdateEvents = SaveEvents
+    DBUpdateEventGroup = SaveEventGroup
+    DBUpdateCounters = SaveCounter
+    DBUpdateTimers = SaveTimer
+    DBDeleteItem = DeleteEvent
+    DBDeleteEventGroup = DeleteEventGroup
+    DBSaveItem = 15
+    DBUpdateItem = 16
+    DBdeleteAllItems = 17
+    DBUpdateTimes = 18
+    DBResetCounters = 19
+    DBResetTimer = 20
+    kDevUpdate = SaveDevice
+    eUpdate = SaveDevice
+    DB_Update = SaveDevice
+    DevicesFull = SaveDevice
+    Update_Device_In_DB = SaveDevice
+    DeleteRecord = SaveDevice
+    SaveEvent = SaveEvents
+    EventSingle = SaveEvents
+    EventsFull = SaveEvents
+    add_modify = SaveEvents
+    Update = SaveEvents
+    Add_Item = SaveEvents
+    DBUpdateORadd = SaveEvents
+    CreateNewEvent = SaveEvents
+    ConfiguredTemporaryEvent = SaveEvents
+    EventGroupSingle = SaveEventGroup
+    Update_Item = SaveEventGroup
+    EventDelete = DeleteEvent
+    delete = DeleteEvent
+    Delete_Item = DeleteEvent
+    DBDelete = DeleteEvent
+    RemovedTemporaryEvents = DeleteEvent
+    EventGroupDelete = DeleteEventGroup
+    WRITETHISDB = SaveEverything
 End Enum
 
 'Constants used to perform action to the main device tables
@@ -35,6 +75,24 @@ Public Enum DeviceList_Request
     Delete_Device
     Get_Enumerator_User
     z_Clear_Device_List = 99
+    ALLDEVICES_DATA = Get_Enumerator
+    All = Get_Enumerator
+    AllDevices = Get_Enumerator
+    DEVICES = Get_Enumerator
+    GetDevices = Get_Enumerator
+    Get_All_Devices = Get_Enumerator
+    LIST_ALL = Get_Enumerator
+    AddNewDevice = Add_Device
+    NewDevice = Add_Device
+    eCreateDevice = Add_Device
+    kAdd = Add_Device
+    RemoveDevice = Delete_Device
+    DeleteAll = z_Clear_Device_List
+    LDV_Complete_Refresh = 100
+    LDV_Load_Phase_1 = 101
+    Dev_Type_Subset_Request = 102
+    Reporting_Devices = 103
+    Voice_Allow = 104
 End Enum
 
 <Serializable()> _
@@ -80,6 +138,8 @@ Public Enum DEVICE_COMMAND
     ''' value. A member added after it would be 25.
     ''' </summary>
     z_HIGHEST_ENUM = 24
+    INC = Value_Increment
+    DEC = Value_Decrement
 End Enum
 
 <Serializable()> _
@@ -89,6 +149,10 @@ Public Enum DEVICE_COMMAND_SETTING As Integer
     RELATIVE
     DEGREE
     PERCENT
+    ABS = ABSOLUTE
+    REL = RELATIVE
+    UNIT_PCT = PERCENT
+    UNIT_TEMP = DEGREE
 End Enum
 
 End Namespace

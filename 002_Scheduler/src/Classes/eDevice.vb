@@ -11,6 +11,10 @@ Namespace Classes
     LEFT
     CENTER
     JUSTIFY
+    NotSet = NOT_SET
+    None = NOT_SET
+    ALIGN_LEFT = LEFT
+    ALIGN_CENTER = CENTER
   End Enum
 
   <Serializable()> _
@@ -20,6 +24,7 @@ Namespace Classes
     MIDDLE
     BOTTOM
     BASELINE
+    NotSet = NOT_SET
   End Enum
 
   <Serializable()> _
@@ -28,6 +33,7 @@ Namespace Classes
     RIGHT = 1
     LEFT
     INHERIT
+    NotSet = NOT_SET
   End Enum
 
 End Namespace

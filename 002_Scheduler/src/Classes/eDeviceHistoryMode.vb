@@ -9,6 +9,11 @@ Namespace Classes
     ''' Both is 3, which equals Value Or [String] (1 Or 2).
     ''' </summary>
     Both = 3
+    Disabled = None
+    Graph = Value
+    Status = [String]
+    StatusAndGraph = Both
+    value_and_status = Both
   End Enum
 
 End Namespace

@@ -101,7 +101,7 @@ Namespace HSPI_HSTOUCH
                 End Set
             End Property
 
-            Default Public ReadOnly Property Keys(index As Integer) As Object
+            Default Public Overloads ReadOnly Property Keys(index As Integer) As Object
                 Get
                     Dim i As Integer
                     Dim Key As String = Nothing

@@ -379,7 +379,7 @@ ReEnumerate:
         If StartDate > EndDate Then
             log = Nothing
         Else
-            log = GetLogDetail_Real(StartDate, EndDate, "", "", False, -1, -1, True, -1, True).ToLegacyType
+            log = ToLegacyType(GetLogDetail_Real(StartDate, EndDate, "", "", False, -1, -1, True, -1, True))
         End If
         Return log
     End Function
@@ -396,7 +396,7 @@ ReEnumerate:
     Public Overloads Function GetLog_Date_Text(StartDate As Date, EndDate As Date, mType As String, mEntry As String,
                                                mEntry_RegEx As Boolean) As LogEntry() _
         Implements IHSApplication.GetLog_Date_Text, _hsapplication.GetLog_Date_Text
-        Return GetLogDetail_Real(StartDate, EndDate, mType, mEntry, mEntry_RegEx, -1, -1, True, -1, True).ToLegacyType
+        Return ToLegacyType(GetLogDetail_Real(StartDate, EndDate, mType, mEntry, mEntry_RegEx, -1, -1, True, -1, True))
     End Function
 
     ''' <summary>
@@ -412,7 +412,7 @@ ReEnumerate:
                                                    Priority_End As Integer,
                                                    Show_No_Priority As Boolean) As LogEntry() _
         Implements IHSApplication.GetLog_Date_Priority, _hsapplication.GetLog_Date_Priority
-        Return GetLogDetail_Real(StartDate, EndDate, "", "", False, Priority_Start, Priority_End, Show_No_Priority, -1, True).ToLegacyType
+        Return ToLegacyType(GetLogDetail_Real(StartDate, EndDate, "", "", False, Priority_Start, Priority_End, Show_No_Priority, -1, True))
     End Function
 
     ''' <summary>
@@ -426,7 +426,7 @@ ReEnumerate:
         As LogEntry() Implements IHSApplication.GetLog_Date_ErrorCode, _hsapplication.GetLog_Date_ErrorCode
         ' ShowAllErrorCode is False here so that ErrorCode filters the result. The text and
         ' priority arguments match the ones GetLog_Date uses.
-        Return GetLogDetail_Real(StartDate, EndDate, "", "", False, -1, -1, True, ErrorCode, False).ToLegacyType
+        Return ToLegacyType(GetLogDetail_Real(StartDate, EndDate, "", "", False, -1, -1, True, ErrorCode, False))
     End Function
 
     ''' <summary>
@@ -448,8 +448,8 @@ ReEnumerate:
                                                 Priority_End As Integer, Show_No_Priority As Boolean, ErrorCode As Integer,
                                                 ShowAllErrorCode As Boolean) As LogEntry() _
         Implements IHSApplication.GetLog_FullFilter, _hsapplication.GetLog_FullFilter
-        Return GetLogDetail_Real(StartDate, EndDate, mType, mEntry, mEntry_RegEx, Priority_Start, Priority_End,
-                                 Show_No_Priority, ErrorCode, ShowAllErrorCode).ToLegacyType
+        Return ToLegacyType(GetLogDetail_Real(StartDate, EndDate, mType, mEntry, mEntry_RegEx, Priority_Start, Priority_End,
+                                 Show_No_Priority, ErrorCode, ShowAllErrorCode))
     End Function
 
     ''' <summary>

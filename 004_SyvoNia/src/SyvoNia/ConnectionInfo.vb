@@ -118,11 +118,11 @@ Public Class ConnectionInfo
             If bind.Contains(".") Then serverip = bind
 
             Dim data As String = ""
-            data += GetLicenseID("valbedex").ToString
+            data += clsRegister.GetLicenseID("valbedex").ToString
             data += "|" + serverip + ":" + Global_Vars.gWebSvrPort.ToString
             data += "|" + host
             data += "|" + PluginSetting.GetList
-            data += "|" + GetHSEditionString() + " Edition " + Scheduler.Global_Vars.EXEVersion
+            data += "|" + clsRegister.GetHSEditionString() + " Edition " + Scheduler.Global_Vars.EXEVersion
             data += "|" + offset.Hours.ToString
             If Global_Vars.gHideFeaturesBar = True Or Global_Vars.gDetailedLog = True Or Global_Vars.gStartPluginsInBackground = True Or Global_Vars.gDisableFindService = True Or Global_Vars.gDisableWindowsUpdates = True Or Global_Vars.gServerAddressBind <> "" Or Global_Vars.gWebSvrSSLEnabled Then
                 data &= "|gHideFeaturesBar=" + Global_Vars.gHideFeaturesBar.ToString
@@ -320,7 +320,7 @@ ProcessBytes:
                         End Try
                     Case ETunnelCommand.Ack
                         RegisterHS()
-                        WriteMon("Info", "System connected to MyHS Service successfully with license ID " + GetLicenseID("valbedex").ToString + ".")
+                        WriteMon("Info", "System connected to MyHS Service successfully with license ID " + clsRegister.GetLicenseID("valbedex").ToString + ".")
                         info.WaitingForAck = False
                         RegisteredLicenseOK = True
                     Case ETunnelCommand.CreateHSTouchUser
@@ -625,8 +625,8 @@ ProcessBytes:
 
             DC.All = True
 
-            DC.License = GetLicenseID("valbedex").ToString
-            Dim en As clsDeviceEnumeration = Scheduler.Global_Utils.DV_Request(DeviceList_Request.All_Devices, "")
+            DC.License = clsRegister.GetLicenseID("valbedex").ToString
+            Dim en As clsDeviceEnumeration = Scheduler.Global_Utils.DV_Request(DeviceList_Request.Get_Enumerator, "")
 
 
             Dim dv As DeviceClass
@@ -706,7 +706,7 @@ ProcessBytes:
 
 
                 Dim item As New TunnelCommands.DeviceChangeListItem
-                DC.License = GetLicenseID("valbedex").ToString
+                DC.License = clsRegister.GetLicenseID("valbedex").ToString
                 DC.All = False
 
                 item.ref = dv.HSRef
@@ -1000,7 +1000,7 @@ ProcessBytes:
             Threading.Thread.Sleep(30000)
 
 
-            If GetLicenseID("valbedex") <> 0 Then
+            If clsRegister.GetLicenseID("valbedex") <> 0 Then
                 If RegisteredLicenseOK = True And ErrorConnecting = False Then
                     Try
 

@@ -230,7 +230,7 @@ End Module
                     pts(3) = pts(0)
 
                     ' The head is filled with the line's color rather than drawn with the pen.
-                    Using tBrush As New SolidBrush(_line._color)
+                    Using tBrush As New SolidBrush(_line.Color)
                         g.FillPolygon(tBrush, pts)
                     End Using
 

@@ -69,7 +69,7 @@ Namespace AlvoTra
 			' The lock is on the passed array, not on this table. A duplicate key partway through
 			' throws and leaves earlier items added.
 			SyncLock items
-				For Each Item In items
+				For Each Item As Tuple(Of Object, Object) In items
 					MyBase.Add(Item.Item1, Item.Item2)
 				Next
 			End SyncLock

@@ -284,7 +284,7 @@ Namespace SyvoNia
             sb.Append("""ref"":" & dvRef.ToString(Database_Utils.P))
             sb.Append(",""name"":" & JsonConvert.ToString(DeviceName(dvRef)))
             sb.Append(",""mode"":" & CInt(mode).ToString(Database_Utils.P))
-            sb.Append(",""discrete"":" & If(Status.HasDiscreteStates(dv, eHistoryMode.Changes), "true", "false"))
+            sb.Append(",""discrete"":" & If(Status.HasDiscreteStates(dv), "true", "false"))
             sb.Append(",""sgkey"":" & JsonConvert.ToString(Status.StatusShapeKey(dv)))
             sb.Append(",""start"":" & startTs.ToString(Database_Utils.P))
             sb.Append(",""end"":" & endTs.ToString(Database_Utils.P))

@@ -994,7 +994,7 @@ Partial Public Class DeviceUtilityPageBuilder
 							If dv.HSInterface <> "" Then
 								Dim sb As New StringBuilder
 								sb.Append(FormStart("devactionsdialog", "controlform", "post"))
-								sb.Append(AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Delete device", "Ok", -1, -1, False))
+								sb.Append(clsJQuery.AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Delete device", "Ok", -1, -1, False))
 								sb.Append("<input  name='action' value='dev_delete_confirmed' type='hidden'>")
 								sb.Append("<input  name='ref' value='" & dvRef & "' type='hidden'>")
 								sb.Append("You are about to delete a device owned by a plug-in,<br>the plug-in may have its own interface to delete its devices.<br>If you are sure that it is safe to manually delete this device,<br>click OK.")
@@ -1021,7 +1021,7 @@ Partial Public Class DeviceUtilityPageBuilder
 							sb.Append("<input name='action' value='newcategory' type='hidden'>")
 							sb.Append("<input name='ref' value='" & collection("ref") & "' type='hidden'>")
 							sb.Append(FormTextBox("Category:", "category", "", 40))
-							sb.Append(AddDialog("textinputdialog", "", 0, True, PAGE_NAME, "", "New Category", "Submit", -1, -1, False))
+							sb.Append(clsJQuery.AddDialog("textinputdialog", "", 0, True, PAGE_NAME, "", "New Category", "Submit", -1, -1, False))
 							sb.Append(FormEnd())
 
 							divToUpdate.Add("textinputdialog", sb.ToString)
@@ -1034,7 +1034,7 @@ Partial Public Class DeviceUtilityPageBuilder
 							sb.Append("<input name='action' value='newlocation2' type='hidden'>")
 							sb.Append("<input name='ref' value='" & collection("ref") & "' type='hidden'>")
 							sb.Append(FormTextBox(gLocLabel2 & ":", "location2", "", 40))
-							sb.Append(AddDialog("textinputdialog", "", 0, True, PAGE_NAME, "", "Set Location", "Submit", -1, -1, False))
+							sb.Append(clsJQuery.AddDialog("textinputdialog", "", 0, True, PAGE_NAME, "", "Set Location", "Submit", -1, -1, False))
 							sb.Append(FormEnd())
 
 							divToUpdate.Add("textinputdialog", sb.ToString)
@@ -1047,7 +1047,7 @@ Partial Public Class DeviceUtilityPageBuilder
 							sb.Append("<input name='action' value='newlocation' type='hidden'>")
 							sb.Append("<input name='ref' value='" & collection("ref") & "' type='hidden'>")
 							sb.Append(FormTextBox(gLocLabel & ":", "location", "", 40))
-							sb.Append(AddDialog("textinputdialog", "", 0, True, PAGE_NAME, "", "Set Location", "Submit", -1, -1, False))
+							sb.Append(clsJQuery.AddDialog("textinputdialog", "", 0, True, PAGE_NAME, "", "Set Location", "Submit", -1, -1, False))
 							sb.Append(FormEnd())
 
 							divToUpdate.Add("textinputdialog", sb.ToString)
@@ -1212,7 +1212,7 @@ Partial Public Class DeviceUtilityPageBuilder
 								sb.Append(multiselect.Build)
 
 								sb.Append("<input  name='action' value='PROCESS_CATEGORY' type='hidden'>")
-								sb.Append(AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Change Category", "Submit",, , True, True))
+								sb.Append(clsJQuery.AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Change Category", "Submit",, , True, True))
 								sb.Append(FormEnd())
 
 								divToUpdate.Add("dyndialog", sb.ToString)
@@ -1232,7 +1232,7 @@ Partial Public Class DeviceUtilityPageBuilder
 								sb.Append(multiselect.Build)
 
 								sb.Append("<input  name='action' value='PROCESS_ACCESS' type='hidden'>")
-								sb.Append(AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Change User Access", "Submit",, , True, True))
+								sb.Append(clsJQuery.AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Change User Access", "Submit",, , True, True))
 								sb.Append(FormEnd())
 
 								divToUpdate.Add("dyndialog", sb.ToString)
@@ -1240,7 +1240,7 @@ Partial Public Class DeviceUtilityPageBuilder
 								pageCommands.Add("opendialog", "dyndialog")
 							Case "MOVE"
 								sb.Append(FormStart("devactionsdialog", "controlform", "post"))
-								sb.Append(AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Change " & gLocLabel & " for " & checkedDevices.Count.ToString & " device(s)", "Submit", , , True, True))
+								sb.Append(clsJQuery.AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Change " & gLocLabel & " for " & checkedDevices.Count.ToString & " device(s)", "Submit", , , True, True))
 								sb.Append("<input  name='action' value='PROCESS_MOVE' type='hidden'>")
 
 								sb.Append("Select an existing " & gLocLabel & " or enter a new " & gLocLabel & ":<br><br>")
@@ -1268,7 +1268,7 @@ Partial Public Class DeviceUtilityPageBuilder
 								pageCommands.Add("opendialog", "dyndialog")
 							Case "MOVE2"
 								sb.Append(FormStart("devactionsdialog", "controlform", "post"))
-								sb.Append(AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Change " & gLocLabel2 & " for " & checkedDevices.Count.ToString & " device(s)", "Submit", , , True, True))
+								sb.Append(clsJQuery.AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Change " & gLocLabel2 & " for " & checkedDevices.Count.ToString & " device(s)", "Submit", , , True, True))
 								sb.Append("<input  name='action' value='PROCESS_MOVE2' type='hidden'>")
 
 								sb.Append("Select an existing " & gLocLabel2 & " or enter a new " & gLocLabel2 & ":<br><br>")
@@ -1290,7 +1290,7 @@ Partial Public Class DeviceUtilityPageBuilder
 								pageCommands.Add("opendialog", "dyndialog")
 							Case "HIDE"
 								sb.Append(FormStart("devactionsdialog", "controlform", "post"))
-								sb.Append(AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Hide selected device(s)", "Ok", , , False, True))
+								sb.Append(clsJQuery.AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Hide selected device(s)", "Ok", , , False, True))
 								sb.Append("<input  name='action' value='PROCESS_HIDE' type='hidden'>")
 								sb.Append("Click Ok to mark all selected devices as hidden.")
 								sb.Append(FormEnd())
@@ -1298,7 +1298,7 @@ Partial Public Class DeviceUtilityPageBuilder
 								pageCommands.Add("opendialog", "dyndialog")
 							Case "HIDE_MOBILE"
 								sb.Append(FormStart("devactionsdialog", "controlform", "post"))
-								sb.Append(AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Hide selected device(s) from mobile", "Ok", , , False, True))
+								sb.Append(clsJQuery.AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Hide selected device(s) from mobile", "Ok", , , False, True))
 								sb.Append("<input  name='action' value='PROCESS_HIDE_MOBILE' type='hidden'>")
 								sb.Append("Click Ok to hide all selected devices from mobile views.")
 								sb.Append(FormEnd())
@@ -1306,7 +1306,7 @@ Partial Public Class DeviceUtilityPageBuilder
 								pageCommands.Add("opendialog", "dyndialog")
 							Case "UNHIDE"
 								sb.Append(FormStart("devactionsdialog", "controlform", "post"))
-								sb.Append(AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "UnHide selected device(s)", "Ok", , , False, True))
+								sb.Append(clsJQuery.AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "UnHide selected device(s)", "Ok", , , False, True))
 								sb.Append("<input  name='action' value='PROCESS_UNHIDE' type='hidden'>")
 								sb.Append("Click Ok to unmark all selected devices as hidden.")
 								sb.Append(FormEnd())
@@ -1314,7 +1314,7 @@ Partial Public Class DeviceUtilityPageBuilder
 								pageCommands.Add("opendialog", "dyndialog")
 							Case "UNHIDE_MOBILE"
 								sb.Append(FormStart("devactionsdialog", "controlform", "post"))
-								sb.Append(AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "UnHide selected device(s) from Mobile", "Ok", , , False, True))
+								sb.Append(clsJQuery.AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "UnHide selected device(s) from Mobile", "Ok", , , False, True))
 								sb.Append("<input  name='action' value='PROCESS_UNHIDE_MOBILE' type='hidden'>")
 								sb.Append("Click Ok to show all selected devices in mobile views.")
 								sb.Append(FormEnd())
@@ -1322,7 +1322,7 @@ Partial Public Class DeviceUtilityPageBuilder
 								pageCommands.Add("opendialog", "dyndialog")
 							Case "COPY"
 								sb.Append(FormStart("devactionsdialog", "controlform", "post"))
-								sb.Append(AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Copy " & checkedDevices.Count.ToString & " device(s)", "Submit", , , False, True))
+								sb.Append(clsJQuery.AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Copy " & checkedDevices.Count.ToString & " device(s)", "Submit", , , False, True))
 								sb.Append("<input  name='action' value='PROCESS_COPY' type='hidden'>")
 
 								sb.Append("Select an existing location to copy to or enter a new location:<br><br>")
@@ -1351,7 +1351,7 @@ Partial Public Class DeviceUtilityPageBuilder
 								pageCommands.Add("opendialog", "dyndialog")
 							Case "DELETE"
 								sb.Append(FormStart("devactionsdialog", "controlform", "post"))
-								sb.Append(AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Delete selected device(s)", "Ok",,, False, True))
+								sb.Append(clsJQuery.AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Delete selected device(s)", "Ok",,, False, True))
 								sb.Append("<input  name='action' value='PROCESS_DELETE' type='hidden'>")
 								sb.Append("Click Ok to delete all selected devices.")
 								sb.Append(FormEnd())
@@ -1359,7 +1359,7 @@ Partial Public Class DeviceUtilityPageBuilder
 								pageCommands.Add("opendialog", "dyndialog")
 							Case "DVREF"
 								sb.Append(FormStart("devactionsdialog", "controlform", "post"))
-								sb.Append(AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "View event references", "Ok", , , False, True))
+								sb.Append(clsJQuery.AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "View event references", "Ok", , , False, True))
 								sb.Append("<input  name='action' value='PROCESS_DVREF' type='hidden'>")
 								sb.Append("Click Ok to view events that reference the selected devices.")
 								sb.Append(FormEnd())
@@ -1367,7 +1367,7 @@ Partial Public Class DeviceUtilityPageBuilder
 								pageCommands.Add("opendialog", "dyndialog")
 							Case "ENABLEV"
 								sb.Append(FormStart("devactionsdialog", "controlform", "post"))
-								sb.Append(AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Enable selected device(s) for voice control", "Ok", , , False, True))
+								sb.Append(clsJQuery.AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Enable selected device(s) for voice control", "Ok", , , False, True))
 								sb.Append("<input  name='action' value='PROCESS_ENABLEV' type='hidden'>")
 								sb.Append("Click Ok to enable all selected devices as controllable by voice.")
 								sb.Append(FormEnd())
@@ -1375,7 +1375,7 @@ Partial Public Class DeviceUtilityPageBuilder
 								pageCommands.Add("opendialog", "dyndialog")
 							Case "DISABLEV"
 								sb.Append(FormStart("devactionsdialog", "controlform", "post"))
-								sb.Append(AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Disable selected device(s) for voice control", "Ok", , , False, True))
+								sb.Append(clsJQuery.AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Disable selected device(s) for voice control", "Ok", , , False, True))
 								sb.Append("<input  name='action' value='PROCESS_DISABLEV' type='hidden'>")
 								sb.Append("Click Ok to disable all selected devices are being controllable by voice.")
 								sb.Append(FormEnd())
@@ -1404,7 +1404,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
 							sb.Append(FormTextArea("", "notetext", dv.HSUserNote, 8, 40, False))
 
-							sb.Append(AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Edit Note", "Submit", , , False, False))
+							sb.Append(clsJQuery.AddDialog("dyndialog", "", 0, True, PAGE_NAME, "", "Edit Note", "Submit", , , False, False))
 							sb.Append(FormEnd())
 
 							divToUpdate.Add("dyndialog", sb.ToString)

@@ -48,7 +48,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
         Dim imgfile As String = ""
         Dim imgfile1 As String = ""
-        Call GetDeviceImagePaths(dv, imgfile, imgfile1)
+        Call GetDeviceImagePaths(dv, imgfile, imgfile1, False, False)
 
         If (IO.File.Exists(imgfile)) Then
             ' The image is shown only when its file exists on disk. Removing the html folder path
@@ -68,7 +68,7 @@ Partial Public Class DeviceUtilityPageBuilder
         w.Append("Category:")
         w.Append("</td>")
         w.Append(Web_UI_Util.HTML_StartCell("tablecell", , HTML_Align.Right))
-        Dim catList As New clsJQuery.jqMultiSelect("categoryselect", PAGE_NAME)
+        Dim catList As New clsJQuery.jqMultiSelect("categoryselect", PAGE_NAME, True)
         catList.label = "Manage Categories"
         catList.width = 150
 
@@ -334,7 +334,7 @@ Partial Public Class DeviceUtilityPageBuilder
         w.Append("</td>")
         w.Append(Web_UI_Util.HTML_StartCell("tablecell", , HTML_Align.Right))
 
-        Dim userlist As New clsJQuery.jqMultiSelect("userselect", PAGE_NAME)
+        Dim userlist As New clsJQuery.jqMultiSelect("userselect", PAGE_NAME, True)
         userlist.label = "Select Users"
 
         Dim sSelUsers As String

@@ -106,7 +106,7 @@ Partial Public Class DeviceUtilityPageBuilder
             ' set the device name
             dv.HSName = "New Device"
 
-            dv.MISC_Set(hs, HomeSeerAPI.Enums.dvMISC.SHOW_IN_MAIN)
+            dv.MISC_Set(hsiface, HomeSeerAPI.Enums.dvMISC.SHOW_IN_MAIN)
             SyncLock Scheduler.Global_Lists.DeviceListSync.SyncRoot
                 ' Key is "K" plus the ref, the same form used for the lookup in the Else branch.
                 Scheduler.Global_Lists.DeviceListSync.Add("K" & dv.HSRef.ToString, dv)

@@ -345,9 +345,9 @@ Namespace SyvoNia
                 For Each i As Integer In dv.HSAssociatedDevices
                     If i >= 1 Then
                         If String.IsNullOrEmpty(s.Trim) Then
-                            s = Global_Utils.DeviceName(i) & " (" & i.ToString & ")"
+                            s = Scheduler.Global_Utils.DeviceName(i) & " (" & i.ToString & ")"
                         Else
-                            s &= ", " & Global_Utils.DeviceName(i) & " (" & i.ToString & ")"
+                            s &= ", " & Scheduler.Global_Utils.DeviceName(i) & " (" & i.ToString & ")"
                         End If
                     End If
                 Next

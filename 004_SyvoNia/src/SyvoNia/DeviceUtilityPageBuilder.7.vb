@@ -69,21 +69,21 @@ Partial Public Class DeviceUtilityPageBuilder
                         ' The clear call must match the pair's ControlStatus, because a
                         ' status-only pair and a control-only pair can share one value.
                         Select Case dv.VSPairs.GetAllPairs(index).ControlStatus
-                            Case VSVGPairs.ePairStatusControl.Both
+                            Case ePairStatusControl.Both
                                 dv.VSPairs.ClearBothOnlyValue(dv.VSPairs.GetAllPairs(index).Value)
-                            Case VSVGPairs.ePairStatusControl.Control
+                            Case ePairStatusControl.Control
                                 dv.VSPairs.ClearControlOnlyValue(dv.VSPairs.GetAllPairs(index).Value)
-                            Case VSVGPairs.ePairStatusControl.Status
+                            Case ePairStatusControl.Status
                                 dv.VSPairs.ClearStatusOnlyValue(dv.VSPairs.GetAllPairs(index).Value)
                         End Select
 
                     Else
                         Select Case dv.VSPairs.GetAllPairs(index).ControlStatus
-                            Case VSVGPairs.ePairStatusControl.Both
+                            Case ePairStatusControl.Both
                                 dv.VSPairs.ClearBothOnlyValue(dv.VSPairs.GetAllPairs(index).RangeStart)
-                            Case VSVGPairs.ePairStatusControl.Control
+                            Case ePairStatusControl.Control
                                 dv.VSPairs.ClearControlOnlyValue(dv.VSPairs.GetAllPairs(index).RangeStart)
-                            Case VSVGPairs.ePairStatusControl.Status
+                            Case ePairStatusControl.Status
                                 dv.VSPairs.ClearStatusOnlyValue(dv.VSPairs.GetAllPairs(index).RangeStart)
                         End Select
                     End If

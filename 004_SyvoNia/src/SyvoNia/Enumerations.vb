@@ -295,6 +295,9 @@ Friend Enum eResponseType
     ''' Error
     ''' </summary>
     [ERROR] = 22
+    NONE = NO_RESULT
+    HSEVENT_SUCCESS = 23
+    HSEVENT_FAILED = 24
 End Enum
 
 #End Region

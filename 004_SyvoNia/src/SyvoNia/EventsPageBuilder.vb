@@ -71,19 +71,19 @@ Partial Public Class eventsPageBuilder
                         ' the last. With 4 triggers, indexes 1 and 2 get one; with 2 triggers,
                         ' none do.
                         If tIndex > 0 And tIndex <> (TrigCount - 1) Then   ' Add an accept div
-                            str.Append(clsJQuery.DivStart("DivTrigDragAccept" + tUI, "DivTrigDragClass", False, True, ".DivTrigDragClass"))
+                            str.Append(clsJQuery.DivStart("DivTrigDragAccept" + tUI, "DivTrigDragClass", False, True, ".DivTrigDragClass", "", "Events"))
                             str.Append(clsJQuery.DivEnd())
                         End If
 
                         ' Does not seem to need any indexes or information...?
-                        str.Append(clsJQuery.DivStart("DivTrigDrag" + tUI, "DivTrigDragClass", IIf(tIndex = 0, False, True), IIf(tIndex = 0, False, True), ".DivTrigDragClass"))
+                        str.Append(clsJQuery.DivStart("DivTrigDrag" + tUI, "DivTrigDragClass", IIf(tIndex = 0, False, True), IIf(tIndex = 0, False, True), ".DivTrigDragClass", "", "Events"))
 
-                        str.Append(FormStart("EventTrigForm" + tUI, "ETF" + tUI) + vbCrLf)
+                        str.Append(FormStart("EventTrigForm" + tUI, "ETF" + tUI, "post") + vbCrLf)
                         str.Append(HTML_StartTable(0, 0, 100) + vbCrLf)
 
                         Dim LastOne As Boolean = IIf(tIndex = (TrigCount - 1), True, False)
 
-                        str.Append(DivStart("DivTrigger" + tUI) + vbCrLf)
+                        str.Append(DivStart("DivTrigger" + tUI, "") + vbCrLf)
                         ' AdvancedMode goes in as ForceEdit, so when advanced mode is on, every
                         ' trigger row renders in edit mode whatever its configured state.
                         str.Append(Content_SingleEvent_Triggers_SingleTriggerRow(ev, TrigData, tUI, tIndex, tGroup, LastOne, AdvancedMode))

@@ -263,7 +263,7 @@ Module Exec
                         End Try
 
                         Try
-                            If Not d.HSDeviceType Is Nothing AndAlso d.HSDeviceType.Device_API = DeviceTypeInfo.eDeviceAPI.Script AndAlso d.HSDeviceType.Device_Type <> 0 Then
+                            If Not d.HSDeviceType Is Nothing AndAlso d.HSDeviceType.Device_API = DeviceTypeInfo_m.DeviceTypeInfo.eDeviceAPI.Script AndAlso d.HSDeviceType.Device_Type <> 0 Then
                                 ' script device
                                 If Not d.HSScriptName Is Nothing AndAlso Not String.IsNullOrEmpty(d.HSScriptName.Trim) Then
                                     colScripts.Add(cc)
@@ -341,7 +341,7 @@ Module Exec
                         End If
 
                         Try
-                            If Not d.HSDeviceType Is Nothing AndAlso d.HSDeviceType.Device_API = DeviceTypeInfo.eDeviceAPI.Script AndAlso d.HSDeviceType.Device_Type <> 0 Then
+                            If Not d.HSDeviceType Is Nothing AndAlso d.HSDeviceType.Device_API = DeviceTypeInfo_m.DeviceTypeInfo.eDeviceAPI.Script AndAlso d.HSDeviceType.Device_Type <> 0 Then
                                 ' script device
                                 If Not d.HSScriptName Is Nothing AndAlso Not String.IsNullOrEmpty(d.HSScriptName.Trim) Then
                                     colScripts.Add(cc)
@@ -849,19 +849,19 @@ Module Exec
 
 
             Select Case eva2.TimerAction
-                Case EvACT_TIMER.TIMER_ACTION_TYPE.reset_to
+                Case EvACT_TIMER.TIMER_ACTION_TYPE.ResetTo
                     timer.T_ResetTo(eva2.TimerActionResetTo, TimeVal)
                     TriggerEval(TimeVal, eva2.TimerName)
 
-                Case EvACT_TIMER.TIMER_ACTION_TYPE.resume
+                Case EvACT_TIMER.TIMER_ACTION_TYPE.rResume
                     timer.T_Resume(TimeVal)
                     TriggerEval(TimeVal, eva2.TimerName)
 
-                Case EvACT_TIMER.TIMER_ACTION_TYPE.stop
+                Case EvACT_TIMER.TIMER_ACTION_TYPE.sStop
                     timer.T_Stop(TimeVal)
                     TriggerEval(TimeVal, eva2.TimerName)
 
-                Case EvACT_TIMER.TIMER_ACTION_TYPE.start
+                Case EvACT_TIMER.TIMER_ACTION_TYPE.StartOrRestart
                     timer.T_Start_Restart(TimeVal)
                     TriggerEval(TimeVal, eva2.TimerName)
 
@@ -1022,7 +1022,7 @@ Module Exec
                 Dim TRD As New EvTrig_TIME
                 Dim NewDateTime As Date
                 NewDateTime = Now.Add(eva2.Delay_Time)
-                TRD.TriggerSubType = EvTrig_TIME.TIME_TRIGGER_SUBTYPE.ev_time
+                TRD.TriggerSubType = 1
                 TRD.ev_time = NewDateTime
                 If TRD.TriggerConfigured Then
                     ' do nothing, should be configured
@@ -1386,7 +1386,7 @@ Module Exec
                 Dim trList As List(Of EvTrig_BASE) = evt.Triggers.GetAllOf(TRIGGER_TYPE.notification_queue)
                 For Each tr As EvTrig_BASE In trList
                     Dim notifyTR As EvTrig_NOTIFICATION = CType(tr, EvTrig_NOTIFICATION)
-                    If tr.TriggerType = TRIGGER_TYPE.notification_queue AndAlso evt.evRef = ev.evRef AndAlso notifyTR.TriggerSubType = EvTrig_NOTIFICATION.HSNotificationSubType.QueueAdded Then
+                    If tr.TriggerType = TRIGGER_TYPE.notification_queue AndAlso evt.evRef = ev.evRef AndAlso notifyTR.TriggerTrue(ZenmeTo.NotificationManager.NotificationCategory.Action) Then
                         WriteMon(ELogType.Error, "HomeSeer", "Unable to execute this Notification action in event '" & ev.Name & "' as it will cause the original event to trigger multiple times.")
                         Exit Function
                     End If
@@ -1474,16 +1474,16 @@ Module Exec
                     Case EvACT_COUNTER.COUNTER_ACTION_TYPE.decrement
                         counter.Decrement()
                         TriggerEval(eva2.CounterName)
-                    Case EvACT_COUNTER.COUNTER_ACTION_TYPE.increment_by
+                    Case EvACT_COUNTER.COUNTER_ACTION_TYPE.IncrementByValue
                         counter.Increment(eva2.CounterActionValue)
                         TriggerEval(eva2.CounterName)
-                    Case EvACT_COUNTER.COUNTER_ACTION_TYPE.decrement_by
+                    Case EvACT_COUNTER.COUNTER_ACTION_TYPE.DecrementByValue
                         counter.Decrement(eva2.CounterActionValue)
                         TriggerEval(eva2.CounterName)
                     Case EvACT_COUNTER.COUNTER_ACTION_TYPE.reset
                         counter.Reset()
                         TriggerEval(eva2.CounterName)
-                    Case EvACT_COUNTER.COUNTER_ACTION_TYPE.reset_to
+                    Case EvACT_COUNTER.COUNTER_ACTION_TYPE.ResetToValue
                         counter.Reset(eva2.CounterActionValue)
                         TriggerEval(eva2.CounterName)
                     Case Else
@@ -1880,7 +1880,7 @@ Module Exec
 
                 ' add a trigger
                 TRD = New EvTrig_TIME
-                TRD.TriggerSubType = EvTrig_TIME.TIME_TRIGGER_SUBTYPE.ev_time
+                TRD.TriggerSubType = 1
                 NewDateTime = Now.Add(evactdev.delay)
                 TRD.ev_time = NewDateTime
                 If TRD.TriggerConfigured Then
@@ -1928,7 +1928,7 @@ Module Exec
 
                 If Not NewDateTime.Date = Now.Date Then
                     Dim trg_new2 As EvTrig_DATE_DAY = EventManager.CreateTrigger(TRIGGER_TYPE.Trig_DATE_DAY)
-                    trg_new2.TriggerSubType = EvTrig_DATE_DAY.DATE_DAY_TRIGGER_SUBTYPE.single_day
+                    trg_new2.TriggerSubType = EvTrig_DATE_DAY.enumDATE_Subtrigger.DATE_IS
                     trg_new2.Condition = True
                     trg_new2.AddSingleDate(NewDateTime.Date)
                     devEvent.Triggers.Add(trg_new2, 1)

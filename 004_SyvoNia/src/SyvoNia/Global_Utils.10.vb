@@ -26,13 +26,13 @@ Partial Module Global_Utils
 			dec_sep = Globalization.NumberFormatInfo.CurrentInfo.CurrencyDecimalSeparator
 
 			'get max id so we know where to work backwards from
-			MaxRow = gHSDBLog.GetLogLastID()
+			MaxRow = HSDBLog.GetLogLastID()
 			' An empty log returns Nothing rather than an empty array. Callers must handle both.
 			If MaxRow < 1 Then
 				Return Nothing
 			End If
 			'get the last rows (100)
-			dsDatas = gHSDBLog.GetLogMatch(MaxRow - 100, MaxRow, #1/1/1900#, #12/31/2999#, "", "", -1, -1, True, -1, "", "", False, -1, False, False)
+			dsDatas = HSDBLog.GetLogMatch(MaxRow - 100, MaxRow, #1/1/1900#, #12/31/2999#, "", "", -1, -1, True, -1, "", "", False, -1, False, False)
 
 			If dsDatas Is Nothing Then Return Nothing
 			dt = dsDatas.Tables("Log")
@@ -142,7 +142,7 @@ Partial Module Global_Utils
 				Return GetDBLogData()
 			End If
 
-			dsDatas = gHSDBLog.GetLogMatch(-1, -1, findAll_dt0, findAll_dt1, LogType, "", lPriority_Start, lPriority_End, Show_NoPri, lErrorCode, "", LogEntry, LogEntry_RegEx, -1, False, False)
+			dsDatas = HSDBLog.GetLogMatch(-1, -1, findAll_dt0, findAll_dt1, LogType, "", lPriority_Start, lPriority_End, Show_NoPri, lErrorCode, "", LogEntry, LogEntry_RegEx, -1, False, False)
 			If dsDatas Is Nothing Then Return Nothing
 			dt = dsDatas.Tables("Log")
 			dsDatas.Dispose()
@@ -400,20 +400,20 @@ Partial Module Global_Utils
 				sLocation = ""
 				If dv.HSDeviceType IsNot Nothing Then
 					Select Case dv.HSDeviceType.Device_API
-						Case DeviceTypeInfo.eDeviceAPI.No_API
+						Case DeviceTypeInfo_m.DeviceTypeInfo.eDeviceAPI.No_API
 							sLocation = "Type: Not Set"
-						Case DeviceTypeInfo.eDeviceAPI.Plug_In
+						Case DeviceTypeInfo_m.DeviceTypeInfo.eDeviceAPI.Plug_In
 							If dv.HSInterface Is Nothing Then dv.HSInterface = ""
 							If String.IsNullOrEmpty(dv.HSInterface.Trim) Then
 								sLocation = "Type: Plug-In"
 							Else
 								sLocation = "Type: Plug-In: " & dv.HSInterface.Trim
 							End If
-						Case DeviceTypeInfo.eDeviceAPI.Media
+						Case DeviceTypeInfo_m.DeviceTypeInfo.eDeviceAPI.Media
 							sLocation = "Type: Music API"
-						Case DeviceTypeInfo.eDeviceAPI.Security
+						Case DeviceTypeInfo_m.DeviceTypeInfo.eDeviceAPI.Security
 							sLocation = "Type: Security API"
-						Case DeviceTypeInfo.eDeviceAPI.Thermostat
+						Case DeviceTypeInfo_m.DeviceTypeInfo.eDeviceAPI.Thermostat
 							sLocation = "Type: Thermostat API"
 						Case Else
 							sLocation = "Type: " & Convert.ToInt32(dv.HSDeviceType.Device_API).ToString & ", " & dv.HSDeviceType.Device_Type_Description

@@ -312,7 +312,7 @@ Partial Module Global_Utils
 
                 ' get the Global Conditions (IF's, ORs, ANDS...) now
                 ' Not actually used in this function, or for a check of event data?
-                Dim GblConds As List(Of Scheduler.Classes.GlobalCond) = Nothing
+                Dim GblConds As Scheduler.Classes.clsTriggersInEvent = Nothing
                 If Not ev.EvGroup Is Nothing AndAlso Not ev.EvGroup.GlobalConditions Is Nothing Then
                     GblConds = ev.EvGroup.GlobalConditions
                     Dim cnt As Integer = ev.EvGroup.GlobalConditions.Count()

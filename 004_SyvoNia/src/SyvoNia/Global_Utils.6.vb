@@ -61,7 +61,7 @@ Partial Module Global_Utils
         Try
             Dim colCC As List(Of CAPIControl)
             If dv Is Nothing Then Return Nothing
-            colCC = CAPICode.CAPIGetAllControls(dv)
+            colCC = CAPICode.CAPIGetAllControls(dv, True)
             If colCC Is Nothing Then Return Nothing
             If colCC.Count < 1 Then Return Nothing
             If useType <> Devices.Controls.EControlUse.NotSet Then

@@ -281,7 +281,7 @@ Partial Module Global_UtilsVALBEDEX
 
                         Dim objEnumerator As IDictionaryEnumerator = gRegConfLinks.GetEnumerator()
                         Dim objDictionaryEntry As DictionaryEntry
-                        Dim objNode As RegLinks
+                        Dim objNode As Web_Server.RegLinks
                         Do While objEnumerator.MoveNext()
                             objDictionaryEntry = objEnumerator.Current
                             objNode = objDictionaryEntry.Value

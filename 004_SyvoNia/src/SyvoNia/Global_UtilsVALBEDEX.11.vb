@@ -381,7 +381,7 @@ Partial Module Global_UtilsVALBEDEX
                 Dim nCount As Integer
                 Dim u As Users
                 Dim rc As clsuser
-                Dim dictEnumUsers As System.Collections.IDictionaryEnumerator = Global_Lists.UserList.GetEnumerator
+                Dim dictEnumUsers As System.Collections.IDictionaryEnumerator = Scheduler.Global_Lists.UserList.GetEnumerator
                 Dim resUser As DictionaryEntry
                 Do While dictEnumUsers.MoveNext
                     resUser = CType(dictEnumUsers.Current, DictionaryEntry)

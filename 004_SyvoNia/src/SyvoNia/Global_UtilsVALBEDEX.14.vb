@@ -514,7 +514,7 @@ Partial Module Global_UtilsVALBEDEX
 
                 Dim ev As Classes.EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If Not ev Is Nothing Then
-                    Dim actgroup As Classes.ActionGroup = ev.ConditionalActions(groupIndex)
+                    Dim actgroup As Classes.clsActionsInEvent = ev.ConditionalActions(groupIndex)
                     Return Not actgroup.Disabled
                 End If
             Catch ex As Exception

@@ -311,7 +311,7 @@ Partial Module Global_UtilsVALBEDEX
             Dim _mystructTNUI As structTNUI
             ' Every defined trigger type contributes its entries, so list order follows the enum
             ' order.
-            For Each eTTX As Integer In [Enum].GetValues(GetType(TRIGGER_TYPE))
+            For Each eTTX As Integer In [Enum].GetValues(GetType(TRIGGER_TYPE)).Cast(Of TRIGGER_TYPE)().Distinct()
                 structTNUI_array = Util_TriggerNameUIStart(eTTX, ConditionsOnly, AllowGlobalCond)
                 If structTNUI_array Is Nothing Then Continue For
                 If structTNUI_array.Length < 1 Then Continue For

@@ -21,7 +21,7 @@ Partial Module Global_UtilsVALBEDEX
                     ' throws, and the handler below returns the empty list.
                     Dim TSay As Classes.EvACT_SPEAK = Action
                     If TSay IsNot Nothing Then
-                        Return TSay.SCList()
+                        Return TSay.SCList
                     End If
                 End If
             Catch ex As Exception
@@ -64,7 +64,7 @@ Partial Module Global_UtilsVALBEDEX
                     Action = EventManager.GetEvent(ref).ConditionalActions.Item(groupIndex).GetOne(index)
                 End If
                 If Action IsNot Nothing Then
-                    Return Action.SCList()
+                    Return Action.SCList
                 End If
             Catch ex As Exception
 
@@ -101,7 +101,7 @@ Partial Module Global_UtilsVALBEDEX
                     Action = EventManager.GetEvent(ref).ConditionalActions.Item(groupIndex).GetOne(index)
                 End If
                 If Action IsNot Nothing Then
-                    Return Action.SCList()
+                    Return Action.SCList
                 End If
             Catch ex As Exception
 
@@ -250,7 +250,7 @@ Partial Module Global_UtilsVALBEDEX
             Dim AnuiList As structANUI()
             Dim at As ACTION_TYPE
             Dim ePlug As EvACT_PLUGIN = Nothing
-            For Each at In System.Enum.GetValues(GetType(ACTION_TYPE))
+            For Each at In System.Enum.GetValues(GetType(ACTION_TYPE)).Cast(Of ACTION_TYPE)().Distinct()
                 ' This reads as (at = action_plugin) = False, so this branch handles every
                 ' non-plugin type and the Else branch handles only the plug-in type.
                 If at = ACTION_TYPE.action_plugin = False Then

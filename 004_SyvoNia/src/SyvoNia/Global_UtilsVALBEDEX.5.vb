@@ -26,28 +26,28 @@ Partial Module Global_UtilsVALBEDEX
                 Dim subtype As String = ""
                 ' Only the thermostat, media and energy feature types get a subtype name; any
                 ' other feature type leaves subtype empty.
-                If type = Devices.Identification.EFeatureType.ThermostatStatus Then
+                If type = HomeSeer.PluginSdk.Devices.Identification.EFeatureType.ThermostatStatus Then
                     Dim status As EThermostatStatusFeatureSubType = tinfo.SubType
                     subtype = "SubType " & status.ToString
                 End If
 
-                If type = Devices.Identification.EFeatureType.ThermostatControl Then
+                If type = HomeSeer.PluginSdk.Devices.Identification.EFeatureType.ThermostatControl Then
                     Dim control As EThermostatControlFeatureSubType = tinfo.SubType
                     subtype = "SubType " & control.ToString
                 End If
 
-                If type = Devices.Identification.EFeatureType.Media Then
+                If type = HomeSeer.PluginSdk.Devices.Identification.EFeatureType.Media Then
                     Dim status As EMediaFeatureSubType = tinfo.SubType
                     subtype = "SubType " & status.ToString
                 End If
 
-                If type = Devices.Identification.EFeatureType.Energy Then
+                If type = HomeSeer.PluginSdk.Devices.Identification.EFeatureType.Energy Then
                     Dim status As EEnergyFeatureSubType = tinfo.SubType
                     subtype = "SubType " & status.ToString
                 End If
                 ' For the Generic API this replaces any subtype text set above, reading Type as
                 ' the legacy EDeviceType and printing SubType as its raw value.
-                If CInt(tinfo.ApiType) = Devices.Identification.EApiType.Generic Then
+                If CInt(tinfo.ApiType) = HomeSeer.PluginSdk.Devices.Identification.EApiType.Generic Then
                     Dim generictype As EDeviceType = tinfo.Type
                     subtype = "Type " & generictype.ToString
                     subtype &= " SubType " & tinfo.SubType.ToString
@@ -88,9 +88,9 @@ Partial Module Global_UtilsVALBEDEX
                             If d < 1 Then
 
                             ElseIf String.IsNullOrEmpty(s.Trim) Then
-                                s = Global_Utils.DeviceName(d) & " (" & d.ToString & ")"
+                                s = Scheduler.Global_Utils.DeviceName(d) & " (" & d.ToString & ")"
                             Else
-                                s &= ", " & Global_Utils.DeviceName(d) & " (" & d.ToString & ")"
+                                s &= ", " & Scheduler.Global_Utils.DeviceName(d) & " (" & d.ToString & ")"
                             End If
                         Next
                         Return s

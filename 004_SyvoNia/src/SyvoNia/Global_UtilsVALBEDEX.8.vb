@@ -15,7 +15,7 @@ Partial Module Global_UtilsVALBEDEX
 				' result.
 				Dim lRef As Integer = Convert.ToInt32(ref)
 
-				Dim dv As DeviceClass = Global_Utils.GetDeviceByRef(lRef)
+				Dim dv As DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(lRef)
 				' Prefers the current fan status feature. If there is none, it falls back to the
 				' fan mode control. If neither exists, the result is an empty string.
 				Dim mainDev As DeviceClass = HST_Server.GetThermChildDevice(dv, EFeatureType.ThermostatStatus, -1, EThermostatStatusFeatureSubType.CurrentFanStatus)
@@ -47,7 +47,7 @@ Partial Module Global_UtilsVALBEDEX
 				' Rounds to one decimal with the default banker's rounding: 71.26 gives "71.3" but
 				' 71.25 gives "71.2". The text follows the current culture's decimal separator. A
 				' non-numeric ref or any lookup failure yields "?".
-				Return Math.Round(CDbl(HST_Server.GetTemp(Global_Utils.GetDeviceByRef(CInt(ref)))), 1).ToString
+				Return Math.Round(CDbl(HST_Server.GetTemp(Scheduler.Global_Utils.GetDeviceByRef(CInt(ref)))), 1).ToString
 			Catch ex As Exception
 				Return "?"
 			End Try
@@ -55,7 +55,7 @@ Partial Module Global_UtilsVALBEDEX
 
 		Public Shared Function therm_current_heat_set(ByVal ref As String) As String
 			Try
-				Return Math.Round(CDbl(HST_Server.GetHeatSet(Global_Utils.GetDeviceByRef(CInt(ref)))), 1).ToString
+				Return Math.Round(CDbl(HST_Server.GetHeatSet(Scheduler.Global_Utils.GetDeviceByRef(CInt(ref)))), 1).ToString
 			Catch ex As Exception
 				Return "?"
 			End Try
@@ -63,7 +63,7 @@ Partial Module Global_UtilsVALBEDEX
 
 		Public Shared Function therm_current_cool_set(ByVal ref As String) As String
 			Try
-				Return Math.Round(CDbl(HST_Server.GetCoolSet(Global_Utils.GetDeviceByRef(CInt(ref)))), 1).ToString
+				Return Math.Round(CDbl(HST_Server.GetCoolSet(Scheduler.Global_Utils.GetDeviceByRef(CInt(ref)))), 1).ToString
 			Catch ex As Exception
 				Return "?"
 			End Try
@@ -71,7 +71,7 @@ Partial Module Global_UtilsVALBEDEX
 
 		Public Shared Function therm_current_autochangeover_set(ByVal ref As String) As String
 			Try
-				Return Math.Round(CDbl(HST_Server.GetHeatAutoChangeOverSet(Global_Utils.GetDeviceByRef(CInt(ref)))), 1).ToString
+				Return Math.Round(CDbl(HST_Server.GetHeatAutoChangeOverSet(Scheduler.Global_Utils.GetDeviceByRef(CInt(ref)))), 1).ToString
 			Catch ex As Exception
 				Return "?"
 			End Try
@@ -80,7 +80,7 @@ Partial Module Global_UtilsVALBEDEX
 		Public Shared Function therm_mode_controls(ByVal ref As String) As String
 			Try
 				Dim hscode As String
-				Dim dv As DeviceClass = Global_Utils.GetDeviceByRef(Convert.ToInt32(ref))
+				Dim dv As DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(Convert.ToInt32(ref))
 				Dim mainDev As DeviceClass = HST_Server.GetThermChildDevice(dv, EFeatureType.ThermostatControl, EThermostatControlFeatureSubType.Mode, -1)
 				If mainDev Is Nothing Then Return ""
 				Dim Value As Double = mainDev.HSdevValue
@@ -93,7 +93,7 @@ Partial Module Global_UtilsVALBEDEX
 		Public Shared Function therm_fan_controls(ByVal ref As String) As String
 			Try
 				Dim hscode As String
-				Dim dv As DeviceClass = Global_Utils.GetDeviceByRef(Convert.ToInt32(ref))
+				Dim dv As DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(Convert.ToInt32(ref))
 				Dim mainDev As DeviceClass = HST_Server.GetThermChildDevice(dv, EFeatureType.ThermostatControl, EThermostatControlFeatureSubType.FanMode, -1)
 
 				If mainDev Is Nothing Then Return ""

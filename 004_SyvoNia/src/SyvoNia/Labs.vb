@@ -18,14 +18,14 @@ Module Labs
 			Do While Not dvenum.Finished
 				Dim a As Classes.DeviceClass = dvenum.GetNext
 				If a Is Nothing Then Continue Do
-				Dim b As Classes.HSRelationship = a.HSRelationship
+				Dim b As HomeSeerAPI.Enums.eRelationship = a.HSRelationship
 			Loop
 
 			dvenum = Scheduler.Global_Utils.DV_Request(Classes.DeviceList_Request.ALLDEVICES_DATA, "")
 			Do While Not dvenum.Finished
 				Dim a As Classes.DeviceClass = dvenum.GetNext
 				If a Is Nothing Then Continue Do
-				Dim b As Classes.HSRelationship = a.HSRelationship
+				Dim b As HomeSeerAPI.Enums.eRelationship = a.HSRelationship
 			Loop
 			' Writes the configuration only after both passes finish.
 			AlvoTra.Database_Utils.DoDBConfigItem(Classes.DBDoWhat.WRITETHISDB, gConfigFilename, 0)

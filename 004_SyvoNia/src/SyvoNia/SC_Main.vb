@@ -444,7 +444,7 @@ Public Class SC_Main
             Global_Utils.CheckUpdateAvailable(sMessage)
             gNotificationManager.RefreshNotifications(True)
 
-            CheckForPluginUpdates()
+            UpdaterV2.CheckForPluginUpdates()
 
         Catch ex As Exception
         End Try
@@ -1354,7 +1354,7 @@ Public Class SC_Main
         Try
             ' An expired unregistered system skips the startup script but continues the rest of
             ' startup.
-            If Not clsRegister.GetRegistrationStatus() = HomeSeerAPI.Enums.REGISTRATION_MODES.UNREGISTERED_EXPIRED Then
+            If Not clsRegister.GetRegistrationStatus(clsRegister.HS_LIC_FILE) = HomeSeerAPI.Enums.REGISTRATION_MODES.UNREGISTERED_EXPIRED Then
                 If gStartupScript <> "" Then
                     If File.Exists(FixPath(gExePath & "\scripts\" & gStartupScript)) Then
                         WriteMon("Startup", "Running the startup script " & gStartupScript)
@@ -1973,7 +1973,7 @@ Public Class SC_Main
     Public Function IsRegistered() As Boolean
 
 
-        If (clsRegister.GetRegistrationStatus = HomeSeerAPI.Enums.REGISTRATION_MODES.REGISTERED) Then Return True
+        If (clsRegister.GetRegistrationStatus(clsRegister.HS_LIC_FILE) = HomeSeerAPI.Enums.REGISTRATION_MODES.REGISTERED) Then Return True
 
         IsRegistered = False
 
@@ -1982,7 +1982,7 @@ Public Class SC_Main
     Public Function IsTrial() As Boolean
 
 
-        If (clsRegister.GetRegistrationStatus = HomeSeerAPI.Enums.REGISTRATION_MODES.TRIAL) Then Return True
+        If (clsRegister.GetRegistrationStatus(clsRegister.HS_LIC_FILE) = HomeSeerAPI.Enums.REGISTRATION_MODES.TRIAL) Then Return True
 
         IsTrial = False
 
@@ -2021,7 +2021,7 @@ Public Class SC_Main
         StartUp_CheckMoney = False
 
         Try
-            Status = clsRegister.GetRegistrationStatus()
+            Status = clsRegister.GetRegistrationStatus(clsRegister.HS_LIC_FILE)
 
             Select Case Status
                 Case HomeSeerAPI.Enums.REGISTRATION_MODES.UNREGISTERED_EXPIRED
@@ -2030,10 +2030,10 @@ Public Class SC_Main
                 Case HomeSeerAPI.Enums.REGISTRATION_MODES.TRIAL
                     ' Trials with more than 7 days left log at Startup level. With 7 or fewer, a
                     ' Warning naming the edition is logged.
-                    If clsRegister.DaysLeftOnTrial > 7 Then
-                        WriteMon("Startup", "This version of HomeSeer is not registered and is running as a trial, " & clsRegister.DaysLeftOnTrial & " days remaining.")
+                    If clsRegister.DaysLeftOnTrial(clsRegister.HS_LIC_FILE) > 7 Then
+                        WriteMon("Startup", "This version of HomeSeer is not registered and is running as a trial, " & clsRegister.DaysLeftOnTrial(clsRegister.HS_LIC_FILE) & " days remaining.")
                     Else
-                        WriteMon("Warning", "This " & clsRegister.GetHSEdition.ToString & " version of HomeSeer is not registered and is running as a trial, " & clsRegister.DaysLeftOnTrial & " days remaining.")
+                        WriteMon("Warning", "This " & clsRegister.GetHSEdition.ToString & " version of HomeSeer is not registered and is running as a trial, " & clsRegister.DaysLeftOnTrial(clsRegister.HS_LIC_FILE) & " days remaining.")
                     End If
                     StartUp_CheckMoney = True
 

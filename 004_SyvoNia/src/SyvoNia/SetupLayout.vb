@@ -26,14 +26,14 @@ Module SetupLayout
 	Private Function GetConfigFileNames() As List(Of dropPair)
 		Dim m_ret As New List(Of dropPair)
 		Try
-			Dim dir As System.IO.DirectoryInfo = New System.IO.DirectoryInfo(FixPath(gExePath & "\Data"))
+			Dim dir As System.IO.DirectoryInfo = New System.IO.DirectoryInfo(FixPath(Scheduler.gExePath & "\Data"))
 			Dim f As System.IO.FileInfo
 
 
 			For Each f In dir.GetFiles("*.hsd")
 				' The lowercase comparison means energy.hsd is left out in any letter case.
 				If f.Name.ToLower = "energy.hsd" Then Continue For
-				Dim d As New dropPair(f.Name, FixPath(gExePath & "\Data\" & f.Name))
+				Dim d As New dropPair(f.Name, FixPath(Scheduler.gExePath & "\Data\" & f.Name))
 				m_ret.Add(d)
 			Next
 
@@ -64,12 +64,12 @@ Module SetupLayout
 		Dim Ver As String
 		Dim LineCount As Int16
 		Dim Out As New List(Of dropPair)
-		If FileExists(FixPath(gExePath & "\Config\locations.csv")) Then
-			location_file = FixPath(gExePath & "\Config\locations.csv")
-		ElseIf FileExists(FixPath(gExePath & "\Config\us.txt")) Then
-			location_file = FixPath(gExePath & "\Config\us.txt")
-		ElseIf FileExists(FixPath(gExePath & "\us.txt")) Then
-			location_file = FixPath(gExePath & "\us.txt")
+		If FileExists(FixPath(Scheduler.gExePath & "\Config\locations.csv")) Then
+			location_file = FixPath(Scheduler.gExePath & "\Config\locations.csv")
+		ElseIf FileExists(FixPath(Scheduler.gExePath & "\Config\us.txt")) Then
+			location_file = FixPath(Scheduler.gExePath & "\Config\us.txt")
+		ElseIf FileExists(FixPath(Scheduler.gExePath & "\us.txt")) Then
+			location_file = FixPath(Scheduler.gExePath & "\us.txt")
 		Else
 			WriteMon("Error", "Cannot find the locations file in the config folder ""locations.csv"", locations will not be available in setup. ")
 			Return Out
@@ -133,7 +133,7 @@ Module SetupLayout
 		Try
 			' If this folder is missing, the outer Catch returns an empty list with nothing
 			' logged.
-			dirlist = Directory.GetDirectories(FixPath(gExePath & "\html\images\Brightwell\"))
+			dirlist = Directory.GetDirectories(FixPath(Scheduler.gExePath & "\html\images\Brightwell\"))
 			For Each d As String In dirlist
 				' Errors are caught per folder, so one unreadable folder only drops its own entry.
 				Try
@@ -413,7 +413,7 @@ Module SetupLayout
 				.TabLayout(114) = New TabRow("Network", "Settings", "gPageViews", "Page Views", ControlType.TEXTBOX, 20, "", Nothing, "")
 				' The label is built by AddLink when the holder is constructed, so it holds more
 				' than plain text.
-				.TabLayout(115) = New TabRow("Network", "Settings", "", "MyHS Remote Access Settings " & AddLink("https://shop.brightwell.example/pages/myhs-free-remote-access-service", "More Info", Nothing, 0, 0, "", "_blank"), ControlType.HEADER, 0, "", Nothing, "")
+				.TabLayout(115) = New TabRow("Network", "Settings", "", "MyHS Remote Access Settings " & Scheduler.AddLink("https://shop.brightwell.example/pages/myhs-free-remote-access-service", "More Info", Nothing, 0, 0, "", "_blank"), ControlType.HEADER, 0, "", Nothing, "")
 				.TabLayout(116) = New TabRow("Network", "Settings", "gMyHomeSeerEnabled", "Enable remote access through MyHS service", ControlType.CHECKBOX, 0, "PostMyHomeSeerChanged", Nothing, "")
 				.TabLayout(117) = New TabRow("Network", "Settings", "gMyHSAutoCreateHSTouchUsers", "Automatically create HSTouch users authenticated through MyHS", ControlType.CHECKBOX, 0, "", Nothing, "If checked, HSTouch users are automatically created when they are added to MyHS through the MyHS portal")
 

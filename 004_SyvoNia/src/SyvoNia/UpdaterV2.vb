@@ -80,7 +80,7 @@ Friend Class UpdaterV2
             End If
 
         Catch ex As Exception
-            WriteMon("Error", "Unable to download plugins list from server: " & ex.Message, , , , , , , ,)
+            WriteMon("Error", "Unable to download plugins list from server: " & ex.Message, , , , , , ,)
             Console.WriteLine("Error downloading updates: " & ex.Message)
             If Not ex.InnerException Is Nothing Then
                 Console.WriteLine("More Info: " & ex.InnerException.Message)

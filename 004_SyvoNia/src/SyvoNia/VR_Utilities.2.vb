@@ -446,7 +446,7 @@ Partial Module VR_Utilities
         For Each tevent In mCollection
             Try
                 If Not tevent Is Nothing Then
-                    EventEnqueue(tevent, "Voice Trigger (" & tevent.Name & ")", Now, host, voice_command, True, False)
+                    Scheduler.Trigger.EventEnqueue(tevent, "Voice Trigger (" & tevent.Name & ")", Now, host, voice_command, True, False)
                 End If
             Catch ex As Exception
                 WriteMon("Error", "In VoiceCommand 2: " & ex.Message)

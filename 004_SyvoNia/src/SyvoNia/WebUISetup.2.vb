@@ -107,7 +107,7 @@ Partial Friend Class WebUISetup
                 If fname <> "" Then
                     If Not fname.ToLower.EndsWith(".hsd") Then fname &= ".hsd"
                     fname = FixPath(gExePath & "\Data\" & IO.Path.GetFileName(fname))
-                    SettingsManager.setVar("Settings", "gConfigFilename", IO.Path.GetFileName(fname))
+                    SettingsManager.setVar("Settings", "gConfigFilename", IO.Path.GetFileName(fname), True)
                     gConfigFilename = fname
                     DV_Request(Classes.DeviceList_Request.All, "")
                     EventManager.RemoveAllEventsIHopeYouKnowWhatYouAreDoing()
@@ -186,14 +186,14 @@ Partial Friend Class WebUISetup
                         End Try
                     End If
 
-                    hsiface.ZipEx(FixPath(gExePath & "\Data"), FixPath(gExePath & "\ConfigBackup\Data.zip"), 4, , True)
-                    hsiface.ZipEx(FixPath(gExePath & "\Config"), FixPath(gExePath & "\ConfigBackup\Config.zip"), 4, , True)
-                    hsiface.ZipEx(FixPath(gExePath & "\scripts"), FixPath(gExePath & "\ConfigBackup\scripts.zip"), 4, , True)
-                    hsiface.ZipEx(FixPath(gExePath & "\html"), FixPath(gExePath & "\ConfigBackup\html.zip"), 4, , True)
+                    hsiface.ZipEx(FixPath(gExePath & "\Data"), FixPath(gExePath & "\ConfigBackup\Data.zip"), 4, "", True, False)
+                    hsiface.ZipEx(FixPath(gExePath & "\Config"), FixPath(gExePath & "\ConfigBackup\Config.zip"), 4, "", True, False)
+                    hsiface.ZipEx(FixPath(gExePath & "\scripts"), FixPath(gExePath & "\ConfigBackup\scripts.zip"), 4, "", True, False)
+                    hsiface.ZipEx(FixPath(gExePath & "\html"), FixPath(gExePath & "\ConfigBackup\html.zip"), 4, "", True, False)
 
                     Dim outfn As String = sOEMProduct & "Backup_" & Date.Now.Month.ToString & "_" & Date.Now.Day.ToString & "_" & Date.Now.Year.ToString & "-" & Date.Now.Hour.ToString & "_" & Date.Now.Minute.ToString & ".zip"
 
-                    hsiface.ZipEx(FixPath(gExePath & "\ConfigBackup"), FixPath(gExePath & "\html\" & outfn), 0, , True)
+                    hsiface.ZipEx(FixPath(gExePath & "\ConfigBackup"), FixPath(gExePath & "\html\" & outfn), 0, "", True, False)
 
                     pageCommands.Add("newpage", outfn)
 
@@ -292,7 +292,7 @@ Partial Friend Class WebUISetup
 
                         If lid.Length > 0 And pass.Length > 0 Then
                             If IsNumeric(lid) Then
-                                itype = clsRegister.DoRegisterInternetOld("valbedex", lid, pass, "", lidup, passup)
+                                itype = If(clsRegister.DoRegisterInternet(Scheduler.mdlComm.eHSJSON_Action.register, "valbedex", lid, pass, "", lidup, passup, "", "", "", 0, False, "", "", Nothing) = clsRegister.ProcessRegResponse.success, 0, 1)
                                 If itype <> 0 Then
                                     If itype = 300 Then
                                         sb = New StringBuilder
@@ -316,9 +316,9 @@ Partial Friend Class WebUISetup
                                     End If
                                 Else
                                     pageCommands.Add("newpage", "registration?page=userinfo")
-                                    gPISC_Ref.MyHSStartStop(False)
+                                    gPISC_Ref.MyHSStartStop(False, False)
                                     Thread.Sleep(1000)
-                                    gPISC_Ref.MyHSStartStop(True)
+                                    gPISC_Ref.MyHSStartStop(True, False)
                                 End If
                             Else
                                 clsRegister.LastErrorString = "License ID is invalid"
@@ -542,7 +542,7 @@ skip1:
                     End If
 
                     If parts("id") = "add_cam" Then
-                        If GetSettingWithFile("", "Manual Cameras", "url_UnNamed", , "hspi_HSTouch.ini") <> "" Then
+                        If GetSettingWithFile("", "Manual Cameras", "url_UnNamed", "", "hspi_HSTouch.ini") <> "" Then
                             pageCommands.Add("popmessage", "Cannot add a new camera, a camera named ""UnNamed"" already exists, rename that camera first.")
                         End If
                         SaveSettingWithFile("Manual Cameras", "url_UnNamed", "http://", "hspi_HSTouch.ini")
@@ -564,16 +564,16 @@ skip1:
                         Dim tmp = key.Substring(4)
                         Dim origcamname As String = DecodeHex(tmp)
                         Dim newcamname As String = gval
-                        Dim url As String = GetSettingWithFile("", "Manual Cameras", "url_" & origcamname, , "hspi_HSTouch.ini")
-                        Dim panrightstart As String = GetSettingWithFile("", "Manual Cameras", "urlpanrightstart_" & origcamname, , "hspi_HSTouch.ini")
-                        Dim panrightstop As String = GetSettingWithFile("", "Manual Cameras", "urlpanrightstop_" & origcamname, , "hspi_HSTouch.ini")
-                        Dim panleftstart As String = GetSettingWithFile("", "Manual Cameras", "urlpanleftstart_" & origcamname, , "hspi_HSTouch.ini")
-                        Dim panleftstop As String = GetSettingWithFile("", "Manual Cameras", "urlpanleftstop_" & origcamname, , "hspi_HSTouch.ini")
-                        Dim panupstart As String = GetSettingWithFile("", "Manual Cameras", "urlpanupstart_" & origcamname, , "hspi_HSTouch.ini")
-                        Dim panupstop As String = GetSettingWithFile("", "Manual Cameras", "urlpanupstop_" & origcamname, , "hspi_HSTouch.ini")
-                        Dim pandownstart As String = GetSettingWithFile("", "Manual Cameras", "urlpandownstart_" & origcamname, , "hspi_HSTouch.ini")
-                        Dim pandownstop As String = GetSettingWithFile("", "Manual Cameras", "urlpandownstop_" & origcamname, , "hspi_HSTouch.ini")
-                        Dim camguid As String = GetSettingWithFile("", "Manual Cameras", "guid_" & origcamname, , "hspi_HSTouch.ini")
+                        Dim url As String = GetSettingWithFile("", "Manual Cameras", "url_" & origcamname, "", "hspi_HSTouch.ini")
+                        Dim panrightstart As String = GetSettingWithFile("", "Manual Cameras", "urlpanrightstart_" & origcamname, "", "hspi_HSTouch.ini")
+                        Dim panrightstop As String = GetSettingWithFile("", "Manual Cameras", "urlpanrightstop_" & origcamname, "", "hspi_HSTouch.ini")
+                        Dim panleftstart As String = GetSettingWithFile("", "Manual Cameras", "urlpanleftstart_" & origcamname, "", "hspi_HSTouch.ini")
+                        Dim panleftstop As String = GetSettingWithFile("", "Manual Cameras", "urlpanleftstop_" & origcamname, "", "hspi_HSTouch.ini")
+                        Dim panupstart As String = GetSettingWithFile("", "Manual Cameras", "urlpanupstart_" & origcamname, "", "hspi_HSTouch.ini")
+                        Dim panupstop As String = GetSettingWithFile("", "Manual Cameras", "urlpanupstop_" & origcamname, "", "hspi_HSTouch.ini")
+                        Dim pandownstart As String = GetSettingWithFile("", "Manual Cameras", "urlpandownstart_" & origcamname, "", "hspi_HSTouch.ini")
+                        Dim pandownstop As String = GetSettingWithFile("", "Manual Cameras", "urlpandownstop_" & origcamname, "", "hspi_HSTouch.ini")
+                        Dim camguid As String = GetSettingWithFile("", "Manual Cameras", "guid_" & origcamname, "", "hspi_HSTouch.ini")
                         SaveSettingWithFile("Manual Cameras", "url_" & origcamname, "", "hspi_HSTouch.ini")
                         SaveSettingWithFile("Manual Cameras", "urlpanrightstart_" & origcamname, "", "hspi_HSTouch.ini")
                         SaveSettingWithFile("Manual Cameras", "urlpanrightstop_" & origcamname, "", "hspi_HSTouch.ini")

@@ -28,7 +28,7 @@ Namespace SyvoNia
 
         Public Function PostNoPass(ByVal varName As String, ByVal value As String, ByVal post As Boolean) As Boolean
             If post = True Then
-                setVar("Settings", varName, value, True, "")
+                SettingsManager.setVar("Settings", varName, value, True, "")
                 ' Clearing the session list logs out every user, not just this one. The browser is
                 ' sent to /logo so this user signs in again.
                 If gNoPW192 = False Then
@@ -42,7 +42,7 @@ Namespace SyvoNia
 
         Public Function PostLocation2EnableChange(ByVal varName As String, ByVal value As String, ByVal post As Boolean) As Boolean
             If post = True Then
-                setVar("Settings", varName, value, True, "")
+                SettingsManager.setVar("Settings", varName, value, True, "")
                 Dim bEnabled As Boolean = GetConfigSetting("HomeSeer", "Settings", "bUseLocation2", CStr(False))
 
                 ' Disable the three second-location fields while the second location is off, and
@@ -270,7 +270,7 @@ Namespace SyvoNia
             Try
                 'if enabled change, start or shutdown the hs touch server
                 If post AndAlso varName = "gHSTouchEnabled" Then
-                    setVar("Settings", varName, value, True, "hspi_HSTouch.ini") ' save it now, as part of the rest will not be saved until form save
+                    SettingsManager.setVar("Settings", varName, value, True, "hspi_HSTouch.ini") ' save it now, as part of the rest will not be saved until form save
                     ' An existing server is shut down before a new one is assigned in its place.
                     If gHSTouchEnabled = True Then
                         If HST_Server IsNot Nothing Then
@@ -305,7 +305,7 @@ Namespace SyvoNia
                     End If
                     ' Save the port before restarting so the restart runs after the new value is
                     ' stored. Any exception is swallowed and the handler still returns True.
-                    setVar("Settings", varName, value, False, "")
+                    SettingsManager.setVar("Settings", varName, value, False, "")
                     gWebServer.Server_Restart()
                     ' Send the browser to the setup page at the base URL built after the restart.
                     pageCommands.Add("newpage", BuildBaseURL() & "/setup")

@@ -25,9 +25,9 @@ Partial Friend Class WebUISetup
     Public Function PostEmailChange(ByVal varName As String, ByVal value As String, ByVal post As Boolean) As Boolean
         If post = True Then
             If varName = "gPOPPassword" Then
-                Call setVar("Settings", varName, value, True, "")
+                Call SettingsManager.setVar("Settings", varName, value, True, "")
             Else
-                Call setVar("Settings", varName, value, False, "")
+                Call SettingsManager.setVar("Settings", varName, value, False, "")
             End If
             If gEmailUseGmail Then
                 propertySet.Add("SETRESET_gGmailUser_ID598385", "removeattr=disabled")
@@ -86,7 +86,7 @@ Partial Friend Class WebUISetup
 
     Public Function PostLocationChange(ByVal varName As String, ByVal value As String, ByVal post As Boolean) As Boolean
         If post = True Then
-            Call setVar("Settings", varName, value, True, "")
+            Call SettingsManager.setVar("Settings", varName, value, True, "")
             ' The default text contains "manually", so a missing setting means manual entry.
             Dim s As String = GetConfigSetting("HomeSeer", "Settings", "gLocationSelection", "Manually Enter Longitude and Latitude")
 
@@ -95,8 +95,8 @@ Partial Friend Class WebUISetup
                 ' them, become longitude and latitude.
                 gLongitude = stripLatLong(MidString(s, 3, ","))
                 gLatitude = stripLatLong(MidString(s, 4, ","))
-                Call setVar("Settings", "gLongitude", gLongitude, True, "")
-                Call setVar("Settings", "gLatitude", gLatitude, True, "")
+                Call SettingsManager.setVar("Settings", "gLongitude", gLongitude, True, "")
+                Call SettingsManager.setVar("Settings", "gLatitude", gLatitude, True, "")
             End If
             If s.ToLower.Contains("manually") Then
                 propertySet.Add("SETRESET_gLongitude_ID598385", "removeattr=disabled")
@@ -122,7 +122,7 @@ Partial Friend Class WebUISetup
 
     Public Function PostMyHomeSeerChanged(ByVal varName As String, ByVal value As String, ByVal post As Boolean) As Boolean
         If post Then
-            Call setVar("Settings", varName, value, True, "")
+            Call SettingsManager.setVar("Settings", varName, value, True, "")
             ' CBool throws InvalidCastException on text it cannot convert, such as an empty
             ' string, and the setting has already been saved by then.
             If CBool(value) Then
@@ -193,10 +193,10 @@ Partial Friend Class WebUISetup
                 Else
 
                     'save off the current db so we can roll back if necessary
-                    Dim oldDB As String = getVar(varName)
+                    Dim oldDB As String = SettingsManager.getVar(varName)
 
                     ' Set var to new value
-                    Call setVar("Settings", varName, value, False, "")
+                    Call SettingsManager.setVar("Settings", varName, value, False, "")
 
                     ' Load up new database
                     Dim res As Boolean = HSDB.LoadConfig(gConfigFilename, False)
@@ -205,7 +205,7 @@ Partial Friend Class WebUISetup
                         ' could not successfully open this db file, so roll back
                         gConfigFilename = oldDB
                         HSDB.LoadConfig(gConfigFilename, False)
-                        Call setVar("Settings", varName, Path.GetFileName(gConfigFilename), False, "")
+                        Call SettingsManager.setVar("Settings", varName, Path.GetFileName(gConfigFilename), False, "")
 
                         pageCommands.Add("popmessage", "System was NOT successful in changing to the configuration database " & Path.GetFileName(FixPath(value.Trim())) & ". The previous one has been restored. Please choose another.")
                         Return False

@@ -161,30 +161,30 @@ Partial Class WebUISetup
                 ' admins get none.
                 If (un.Rights And 8) = 8 Then
                     Dim pa As Boolean
-                    If (un.page_access And ePage_Access.VIEW_EVENTS) <> 0 Then
+                    If (un.page_access And Users.ePage_Access.VIEW_EVENTS) <> 0 Then
                         pa = True
                     Else
                         pa = False
                     End If
-                    Dim chk As New clsJQuery.jqCheckBox("USEREVENTS_" & rowIdx.ToString, "Event Access", PAGE_NAME, True)
+                    Dim chk As New clsJQuery.jqCheckBox("USEREVENTS_" & rowIdx.ToString, "Event Access", PAGE_NAME, True, True)
                     chk.checked = pa
                     sb.Append(chk.Build)
 
-                    If (un.page_access And ePage_Access.VIEW_COUNTERSTIMERS) <> 0 Then
+                    If (un.page_access And Users.ePage_Access.VIEW_COUNTERSTIMERS) <> 0 Then
                         pa = True
                     Else
                         pa = False
                     End If
-                    Dim chkct As New clsJQuery.jqCheckBox("USERCOUNTERSTIMERS_" & rowIdx.ToString, "Counters Timers Access", PAGE_NAME, True)
+                    Dim chkct As New clsJQuery.jqCheckBox("USERCOUNTERSTIMERS_" & rowIdx.ToString, "Counters Timers Access", PAGE_NAME, True, True)
                     chkct.checked = pa
                     sb.Append(chkct.Build)
 
-                    If (un.page_access And ePage_Access.VIEW_LOG) <> 0 Then
+                    If (un.page_access And Users.ePage_Access.VIEW_LOG) <> 0 Then
                         pa = True
                     Else
                         pa = False
                     End If
-                    Dim chklog As New clsJQuery.jqCheckBox("USERLOG_" & rowIdx.ToString, "Log Access", PAGE_NAME, True)
+                    Dim chklog As New clsJQuery.jqCheckBox("USERLOG_" & rowIdx.ToString, "Log Access", PAGE_NAME, True, True)
                     chklog.checked = pa
                     sb.Append(chklog.Build)
 
@@ -225,7 +225,7 @@ Partial Class WebUISetup
         csr += 1
         sb.Append(HTML_StartRow())
         sb.Append(HTML_StartCell("tablecell", 4, HTML_Align.left))
-        Dim usrScriptAccess As New clsJQuery.jqCheckBox("ScriptAccess", "Allow Scripts and Plug-Ins Access to the User List", PAGE_NAME, True)
+        Dim usrScriptAccess As New clsJQuery.jqCheckBox("ScriptAccess", "Allow Scripts and Plug-Ins Access to the User List", PAGE_NAME, True, True)
         ' The checkbox starts checked only when gUserListScriptAccess is True.
         If gUserListScriptAccess = True Then
             usrScriptAccess.checked = True

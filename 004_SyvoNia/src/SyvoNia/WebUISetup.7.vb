@@ -119,7 +119,7 @@ Partial Class WebUISetup
                                             ' setupform_<var>. The two hidden inputs tell the
                                             ' postback which INI section and file the value
                                             ' belongs to.
-                                            stb.Append(clsPageBuilder.FormStart("setupform_" & tr.StrVarName, "setupform_" & tr.StrVarName))
+                                            stb.Append(clsPageBuilder.FormStart("setupform_" & tr.StrVarName, "setupform_" & tr.StrVarName, "post"))
 
                                             stb.Append("<input name='SETRESETSECTION_" & tr.StrVarName & "' value='" & tr.StrSection & "' type='hidden'>")
                                             stb.Append("<input name='SETRESETINIFILE_" & tr.StrVarName & "' value='" & tr.INIFile & "' type='hidden'>")
@@ -152,7 +152,7 @@ Partial Class WebUISetup
                                             stb.Append(tr.StrLabel)
                                             stb.Append("</td>")
                                             stb.Append(Web_UI_Util.HTML_StartCell("tablecell", 1))
-                                            stb.Append(clsPageBuilder.FormStart("setupform_" & tr.StrVarName, "setupform_" & tr.StrVarName))
+                                            stb.Append(clsPageBuilder.FormStart("setupform_" & tr.StrVarName, "setupform_" & tr.StrVarName, "post"))
                                             Dim t As String = "text"
                                             Dim value As String = ""
                                             If tr.Control = SetupLayout.ControlType.TEXTBOXPASSWORD Then
@@ -197,7 +197,7 @@ Partial Class WebUISetup
                                             stb.Append(tr.StrLabel)
                                             stb.Append("</td>")
                                             stb.Append(Web_UI_Util.HTML_StartCell("tablecell", 1))
-                                            stb.Append(clsPageBuilder.FormStart("setupform_" & tr.StrVarName, "setupform_" & tr.StrVarName))
+                                            stb.Append(clsPageBuilder.FormStart("setupform_" & tr.StrVarName, "setupform_" & tr.StrVarName, "post"))
 
                                             stb.Append("<input name='SETRESETSECTION_" & tr.StrVarName & "' value='" & tr.StrSection & "' type='hidden'>")
                                             stb.Append("<input name='SETRESETINIFILE_" & tr.StrVarName & "' value='" & tr.INIFile & "' type='hidden'>")

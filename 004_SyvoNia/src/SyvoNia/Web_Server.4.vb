@@ -418,7 +418,7 @@ Partial Class Web_Server
 
         ' The names replace_delete, replace_keep and replace_submit must match the names read from
         ' the posted pairs.
-        Dim de1 As New clsJQuery.jqDropList("replace_delete", "")
+        Dim de1 As New clsJQuery.jqDropList("replace_delete", "", True)
         de1.autoPostBack = False
         For i = 0 To UBound(dv1Pairs)
             de1.AddItem(dv1Pairs(i).Name, dv1Pairs(i).Value, False)
@@ -428,7 +428,7 @@ Partial Class Web_Server
         stb.Append("</td>")
         ' keep column
         stb.Append(Web_UI_Util.HTML_StartCell("tablecell", 1, HTML_Align.CENTER))
-        Dim de2 As New clsJQuery.jqDropList("replace_keep", "")
+        Dim de2 As New clsJQuery.jqDropList("replace_keep", "", True)
         de2.autoPostBack = False
         For i = 0 To UBound(dv2Pairs)
             de2.AddItem(dv2Pairs(i).Name, dv2Pairs(i).Value, False)

@@ -53,7 +53,7 @@ Partial Friend Class Web_Server
                             temp_st &= "<p><b>Guests are not authorized to access this feature</b></p>"
                             Dim pb As New Scheduler.PageBuilderAndMenu.clsPageBuilder("temp")
                             pb.reset()
-                            pb.AddBody(pb.AddTitleBar(rl.wpdObj.page_title) & temp_st)
+                            pb.AddBody(pb.AddTitleBar(rl.wpdObj.page_title, "", False) & temp_st)
                             tcpsend_data(state, pb.BuildPage, "text/html")
                         ElseIf rl.wpdObj.IsJUI = True Then
                             ' this is a JUI Web Page
@@ -87,7 +87,7 @@ Partial Friend Class Web_Server
                                 End If
                                 Dim tpb As New Scheduler.PageBuilderAndMenu.clsPageBuilder("temp")
                                 tpb.reset()
-                                tpb.AddBody(tpb.AddTitleBar(rl.wpdObj.page_title) & temp_st)
+                                tpb.AddBody(tpb.AddTitleBar(rl.wpdObj.page_title, "", False) & temp_st)
                                 tcpsend_data(state, tpb.BuildPage, "text/html")
                             End If
                         End If

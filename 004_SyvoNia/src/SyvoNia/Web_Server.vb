@@ -306,7 +306,7 @@ Namespace SyvoNia
                 HTTPServerSSLThread.Priority = ThreadPriority.AboveNormal
                 HTTPServerSSLThread.Start()
             End If
-            If Global_Lists.UserList.Count = 0 Then
+            If Scheduler.Global_Lists.UserList.Count = 0 Then
                 WriteMon("Warning", "No users are defined for web access, anyone has guest access to system!", "", 0, "HomeSeer", 0, True, 0, 0)
             End If
             ' This is set only if nothing above threw. The listener threads may still fail later

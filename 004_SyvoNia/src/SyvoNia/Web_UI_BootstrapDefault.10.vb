@@ -70,15 +70,15 @@ Partial Public Class Web_UI_BootstrapDefault
 
                                 AddUser(newUser)
                             Case "delete_user"
-                                If (user.Rights And USER_RIGHTS.ADMIN) Then
-                                    If CheckLastUserRights(USER_RIGHTS.ADMIN) Then
+                                If (user.Rights And USER_ADMIN) Then
+                                    If CheckLastUserRights(USER_ADMIN) Then
                                         pageCommands.Add("popwarningmessage", "Cannot delete the last ADMIN user!")
                                         Exit Sub
                                     End If
                                 End If
 
-                                If (user.Rights And USER_RIGHTS.LOCAL) Then
-                                    If CheckLastUserRights(USER_RIGHTS.LOCAL) Then
+                                If (user.Rights And USER_LOCAL) Then
+                                    If CheckLastUserRights(USER_LOCAL) Then
                                         pageCommands.Add("popwarningmessage", "Cannot delete the last LOCAL user!")
                                         Exit Sub
                                     End If
@@ -86,113 +86,113 @@ Partial Public Class Web_UI_BootstrapDefault
 
                                 UserList.RemoveAt(index)
                             Case "toggle_event_access"
-                                If (user.Rights And USER_RIGHTS.ADMIN) Then
+                                If (user.Rights And USER_ADMIN) Then
                                     pageCommands.Add("popwarningmessage", "Cannot change access for admin user!")
                                     Exit Select
                                 End If
-                                If user.page_access And USER_PAGE_ACCESS.EVENTS Then
-                                    user.page_access = user.page_access And Not USER_PAGE_ACCESS.EVENTS
+                                If user.page_access And Users.ePAGE_ACCESS.Event_Access Then
+                                    user.page_access = user.page_access And Not Users.ePAGE_ACCESS.Event_Access
                                 Else
-                                    user.page_access = user.page_access Or USER_PAGE_ACCESS.EVENTS
+                                    user.page_access = user.page_access Or Users.ePAGE_ACCESS.Event_Access
                                 End If
                             Case "toggle_counters_access"
-                                If (user.Rights And USER_RIGHTS.ADMIN) Then
+                                If (user.Rights And USER_ADMIN) Then
                                     pageCommands.Add("popwarningmessage", "Cannot change access for admin user!")
                                     Exit Select
                                 End If
-                                If user.page_access And USER_PAGE_ACCESS.STATUS_COUNTERS Then
-                                    user.page_access = user.page_access And Not USER_PAGE_ACCESS.STATUS_COUNTERS
+                                If user.page_access And Users.ePAGE_ACCESS.Counters_Access Then
+                                    user.page_access = user.page_access And Not Users.ePAGE_ACCESS.Counters_Access
                                 Else
-                                    user.page_access = user.page_access Or USER_PAGE_ACCESS.STATUS_COUNTERS
+                                    user.page_access = user.page_access Or Users.ePAGE_ACCESS.Counters_Access
                                 End If
                             Case "toggle_log_access"
-                                If (user.Rights And USER_RIGHTS.ADMIN) Then
+                                If (user.Rights And USER_ADMIN) Then
                                     pageCommands.Add("popwarningmessage", "Cannot change access for admin user!")
                                     Exit Select
                                 End If
-                                If user.page_access And USER_PAGE_ACCESS.EVENT_LOG Then
-                                    user.page_access = user.page_access And Not USER_PAGE_ACCESS.EVENT_LOG
+                                If user.page_access And Users.ePAGE_ACCESS.Log_Access Then
+                                    user.page_access = user.page_access And Not Users.ePAGE_ACCESS.Log_Access
                                 Else
-                                    user.page_access = user.page_access Or USER_PAGE_ACCESS.EVENT_LOG
+                                    user.page_access = user.page_access Or Users.ePAGE_ACCESS.Log_Access
                                 End If
                             Case "toggle_camera_access"
-                                If (user.Rights And USER_RIGHTS.ADMIN) Then
+                                If (user.Rights And USER_ADMIN) Then
                                     pageCommands.Add("popwarningmessage", "Cannot change access for admin user!")
                                     Exit Select
                                 End If
-                                If user.page_access And USER_PAGE_ACCESS.CAMERAS Then
-                                    user.page_access = user.page_access And Not USER_PAGE_ACCESS.CAMERAS
+                                If user.page_access And Users.ePAGE_ACCESS.Camera_Access Then
+                                    user.page_access = user.page_access And Not Users.ePAGE_ACCESS.Camera_Access
                                 Else
-                                    user.page_access = user.page_access Or USER_PAGE_ACCESS.CAMERAS
+                                    user.page_access = user.page_access Or Users.ePAGE_ACCESS.Camera_Access
                                 End If
 
                             Case "toggle_device_control"
-                                If (user.Rights And USER_RIGHTS.ADMIN) Then
+                                If (user.Rights And USER_ADMIN) Then
                                     pageCommands.Add("popwarningmessage", "Cannot change access for admin user!")
                                     Exit Select
                                 End If
-                                If user.page_access And USER_PAGE_ACCESS.DEVICES Then
-                                    user.page_access = user.page_access And Not USER_PAGE_ACCESS.DEVICES
+                                If user.page_access And Users.ePAGE_ACCESS.Device_Control Then
+                                    user.page_access = user.page_access And Not Users.ePAGE_ACCESS.Device_Control
                                 Else
-                                    user.page_access = user.page_access Or USER_PAGE_ACCESS.DEVICES
+                                    user.page_access = user.page_access Or Users.ePAGE_ACCESS.Device_Control
                                 End If
                             Case "toggle_pluginmanagement"
-                                If (user.Rights And USER_RIGHTS.ADMIN) Then
+                                If (user.Rights And USER_ADMIN) Then
                                     pageCommands.Add("popwarningmessage", "Cannot change access for admin user!")
                                     Exit Select
                                 End If
-                                If user.page_access And USER_PAGE_ACCESS.PLUGINS Then
-                                    user.page_access = user.page_access And Not USER_PAGE_ACCESS.PLUGINS
+                                If user.page_access And Users.ePAGE_ACCESS.Plugin_Management Then
+                                    user.page_access = user.page_access And Not Users.ePAGE_ACCESS.Plugin_Management
                                 Else
-                                    user.page_access = user.page_access Or USER_PAGE_ACCESS.PLUGINS
+                                    user.page_access = user.page_access Or Users.ePAGE_ACCESS.Plugin_Management
                                 End If
                             Case "toggle_dashboard_access"
-                                If (user.Rights And USER_RIGHTS.ADMIN) Then
+                                If (user.Rights And USER_ADMIN) Then
                                     pageCommands.Add("popwarningmessage", "Cannot change access for admin user!")
                                     Exit Select
                                 End If
-                                If user.page_access And USER_PAGE_ACCESS.DASHBOARD Then
-                                    user.page_access = user.page_access And Not USER_PAGE_ACCESS.DASHBOARD
+                                If user.page_access And Users.ePAGE_ACCESS.Dashboard_Access Then
+                                    user.page_access = user.page_access And Not Users.ePAGE_ACCESS.Dashboard_Access
                                 Else
-                                    user.page_access = user.page_access Or USER_PAGE_ACCESS.DASHBOARD
+                                    user.page_access = user.page_access Or Users.ePAGE_ACCESS.Dashboard_Access
                                 End If
                             Case "set_user_admin"
-                                If (user.Rights And USER_RIGHTS.ADMIN) Then Exit Select
+                                If (user.Rights And USER_ADMIN) Then Exit Select
 
-                                user.Rights = user.Rights Or USER_RIGHTS.ADMIN
-                                user.Rights = user.Rights And Not USER_RIGHTS.NORMAL
-                                user.Rights = user.Rights And Not USER_RIGHTS.GUEST
+                                user.Rights = user.Rights Or USER_ADMIN
+                                user.Rights = user.Rights And Not USER_NORMAL
+                                user.Rights = user.Rights And Not USER_GUEST
 
                             Case "set_user_normal"
-                                If (user.Rights And USER_RIGHTS.NORMAL) Then Exit Select
+                                If (user.Rights And USER_NORMAL) Then Exit Select
 
-                                If (user.Rights And USER_RIGHTS.ADMIN And CheckLastUserRights(USER_RIGHTS.ADMIN)) Then
+                                If (user.Rights And USER_ADMIN And CheckLastUserRights(USER_ADMIN)) Then
                                     pageCommands.Add("popwarningmessage", "Cannot delete the last ADMIN user!")
                                     Exit Select
                                 End If
 
-                                user.Rights = user.Rights Or USER_RIGHTS.NORMAL
-                                user.Rights = user.Rights And Not USER_RIGHTS.ADMIN
-                                user.Rights = user.Rights And Not USER_RIGHTS.GUEST
+                                user.Rights = user.Rights Or USER_NORMAL
+                                user.Rights = user.Rights And Not USER_ADMIN
+                                user.Rights = user.Rights And Not USER_GUEST
 
                             Case "set_user_guest"
-                                If (user.Rights And USER_RIGHTS.GUEST) Then Exit Select
-                                If (user.Rights And USER_RIGHTS.ADMIN And CheckLastUserRights(USER_RIGHTS.ADMIN)) Then
+                                If (user.Rights And USER_GUEST) Then Exit Select
+                                If (user.Rights And USER_ADMIN And CheckLastUserRights(USER_ADMIN)) Then
                                     pageCommands.Add("popwarningmessage", "Cannot delete the last ADMIN user!")
                                     Exit Select
                                 End If
 
-                                user.Rights = user.Rights Or USER_RIGHTS.GUEST
-                                user.Rights = user.Rights And Not USER_RIGHTS.ADMIN
-                                user.Rights = user.Rights And Not USER_RIGHTS.NORMAL
+                                user.Rights = user.Rights Or USER_GUEST
+                                user.Rights = user.Rights And Not USER_ADMIN
+                                user.Rights = user.Rights And Not USER_NORMAL
                             Case "set_user_local"
-                                If (user.Rights And USER_RIGHTS.LOCAL) Then Exit Select
+                                If (user.Rights And USER_LOCAL) Then Exit Select
 
-                                If (user.Rights And USER_RIGHTS.ADMIN) Then
+                                If (user.Rights And USER_ADMIN) Then
                                     For Each kvp As DictionaryEntry In UserList
-                                        CType(kvp.Value, Users).Rights = CType(kvp.Value, Users).Rights And Not USER_RIGHTS.LOCAL
+                                        CType(kvp.Value, Users).Rights = CType(kvp.Value, Users).Rights And Not USER_LOCAL
                                     Next
-                                    user.Rights = user.Rights Or USER_RIGHTS.LOCAL
+                                    user.Rights = user.Rights Or USER_LOCAL
                                 Else
                                     pageCommands.Add("popwarningmessage", "Only Admin users may be set to local!")
                                 End If

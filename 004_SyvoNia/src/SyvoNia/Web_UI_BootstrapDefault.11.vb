@@ -27,7 +27,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     pageCommands.Add("REFRESH", "True")
                 Case "default_dashboard"
                     Try
-                        setVar("Settings", "gDefaultDashboard", parts("dashboard"), True, "")
+                        SettingsManager.setVar("Settings", "gDefaultDashboard", parts("dashboard"), True, "")
 
                     Catch ex As Exception
 
@@ -40,7 +40,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         Dim sNewStyle As String = parts("file")
                         If File.Exists(FixPath(gExePath & "\html\" & sNewStyle)) Then
                             gStyleSheetFile = sNewStyle
-                            setVar("Settings", "gStyleSheetFile", sNewStyle, True, "")
+                            SettingsManager.setVar("Settings", "gStyleSheetFile", sNewStyle, True, "")
                         Else
                             WriteMon("Error", "Stylesheet " & sNewStyle & " does not exist, not changing style.", "", 0, "HomeSeer", 0, True, 0, 0)
                         End If
@@ -126,7 +126,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         If sname = "select_tts_voice" Then
                             ' handle user setting TTS Voice
                             If sValue.Trim() <> "" And sValue.Trim.ToLower <> "select voice" Then
-                                setVar("Settings", "gHSTouchTTSVoice", sValue, True, "")
+                                SettingsManager.setVar("Settings", "gHSTouchTTSVoice", sValue, True, "")
 
                                 If HST_Server.last_speech_file <> "" Then
                                     Try
@@ -145,9 +145,9 @@ Partial Public Class Web_UI_BootstrapDefault
                             Continue For
                         End If
 
-                        If checkIsVar(sname) Then
+                        If SettingsManager.checkIsVar(sname) Then
                             If sValue.ToLower = "on" Then sValue = "True"
-                            Dim t As Object = getVar(sname)
+                            Dim t As Object = SettingsManager.getVar(sname)
                             Dim different As Boolean = False
 
                             If t <> sValue Then different = True
@@ -155,13 +155,13 @@ Partial Public Class Web_UI_BootstrapDefault
                             If different Then
                                 Select Case sname
                                     Case "speakeruser", "speakerpass"
-                                        setVar("Settings", sname, sValue, True, "")
+                                        SettingsManager.setVar("Settings", sname, sValue, True, "")
                                     Case "weatherapikey", "screenpasscode", "gHSTouchEnabled", "gHSTouchShowAllDevices"
-                                        setVar("Settings", sname, sValue, True, "hspi_HSTouch.ini")
+                                        SettingsManager.setVar("Settings", sname, sValue, True, "hspi_HSTouch.ini")
                                     Case "IPBlock_Enabled", "IPBlock_BlockTimeMinutes", "IPBlock_Failures", "IPBlock_Fail_IntervalSeconds"
-                                        setVar("IPBlock", sname, sValue, True, "")
+                                        SettingsManager.setVar("IPBlock", sname, sValue, True, "")
                                     Case Else
-                                        setVar("Settings", sname, sValue, True, "")
+                                        SettingsManager.setVar("Settings", sname, sValue, True, "")
                                         If sname = "gMyHomeSeerEnabled" OrElse sname = "gWebPageTitle" Then
                                             If gMyHomeSeerEnabled Then
                                                 gPISC_Ref.MyHSStartStop(True, False)
@@ -171,11 +171,11 @@ Partial Public Class Web_UI_BootstrapDefault
                                         ElseIf sname = "gDisableFindService" Then
                                             If sValue.ToLower = "true" Then
                                                 gMyHomeSeerEnabled = False
-                                                setVar("Settings", "gMyHomeSeerEnabled", "False", True, "")
+                                                SettingsManager.setVar("Settings", "gMyHomeSeerEnabled", "False", True, "")
                                                 gPISC_Ref.MyHSStartStop(False, False)
                                             Else
                                                 gMyHomeSeerEnabled = True
-                                                setVar("Settings", "gMyHomeSeerEnabled", "True", True, "")
+                                                SettingsManager.setVar("Settings", "gMyHomeSeerEnabled", "True", True, "")
                                                 gPISC_Ref.MyHSStartStop(True, False)
                                             End If
                                         ElseIf sname = "gDisableWindowsUpdates" Then

@@ -3,8 +3,8 @@ Imports System.Data.SQLite
 Imports System.IO
 Imports System.Management
 Imports System.Web
-Imports Global_UtilsVALBEDEX
-Imports Global_UtilsVALBEDEX.functions
+Imports SyvoNia.Global_UtilsVALBEDEX
+Imports SyvoNia.Global_UtilsVALBEDEX.functions
 Imports HomeSeer.PluginSdk.Logging
 Imports HomeSeerAPI
 Imports HomeSeerAPI.VSVGPairs
@@ -336,7 +336,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                                 ' Refetches the device list after saving, then resets the temp
                                 ' list from the saved order.
-                                devices(sort_mode_current, True)
+                                functions.devices(sort_mode_current, True)
                                 ResetDevicePriorityTemp(dRef, sessionLocal)
                                 pageCommands.Add("popsuccessmessage", "Changes saved.")
 
@@ -363,7 +363,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         ' below.
                         If Not SessionsList.ContainsKey(sessionLocal) Then
                             current_session = sessionLocal
-                            devices(0, False)
+                            functions.devices(0, False)
                         End If
 
                         'Find device by ref in list
@@ -1366,7 +1366,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         hsiface.DeleteDevice(Convert.ToInt32(dRef))
                     End If
                     '...now, refetch device list from HS
-                    devices(sort_mode_current, True)
+                    functions.devices(sort_mode_current, True)
                     pageCommands.Add("newpage", "devices.html")
                     SaveDevice(device)
                     SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.Devices, 0, dRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.Deleted, "Device Device")
@@ -1388,7 +1388,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                 pageCommands.Add("newpage", "devices.html")
                             End If
                             hsiface.DeleteDevice(Convert.ToInt32(parts("childref")))
-                            devices(sort_mode_current, True)
+                            functions.devices(sort_mode_current, True)
                         End If
                     End If
                 Catch

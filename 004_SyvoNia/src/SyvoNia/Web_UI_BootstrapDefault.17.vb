@@ -35,7 +35,7 @@ Imports ObbeRio.Model.Dashboards
 Imports ObbeRio.Model.Dashboards.Widgets
 Imports ObbeRio.Model
 Imports System.Web.Script.Serialization
-Imports Global_UtilsVALBEDEX.functions
+Imports SyvoNia.Global_UtilsVALBEDEX.functions
 
 
 Namespace SyvoNia

@@ -874,7 +874,7 @@ Namespace SyvoNia
 
                     Try
                         Dim dashboard_id As String = parts("dashboard_id")
-                        gDashboardManager.GetUserDashboards(GetUserID(Global_UtilsVALBEDEX.functions.user)).DeleteDashboard(dashboard_id, True)
+                        gDashboardManager.GetUserDashboards(GetUserID(Global_UtilsVALBEDEX.functions.user)).DeleteDashboard(dashboard_id)
                     Catch ex As Exception
 
                     End Try

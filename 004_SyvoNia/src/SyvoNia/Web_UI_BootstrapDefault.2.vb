@@ -62,9 +62,9 @@ Partial Public Class Web_UI_BootstrapDefault
                     End If
 
                     Try
-                        Global_Lists.UserList.Remove("Default")
-                        Global_Lists.UserList.Remove(Web_UI_BootstrapDefault.PAGE_NAME)
-                        Global_Lists.UserList.Remove(newuser.username)
+                        Scheduler.Global_Lists.UserList.Remove("Default")
+                        Scheduler.Global_Lists.UserList.Remove(Web_UI_BootstrapDefault.PAGE_NAME)
+                        Scheduler.Global_Lists.UserList.Remove(newuser.username)
                         AddUser(newuser)
                         speakeruser = webuser
                         speakerpass = webpass

@@ -27,9 +27,9 @@ Partial Public Class Web_UI_BootstrapDefault
                         ' Only the exact text "true" stores True. Any other value, including a
                         ' missing one, stores False.
                         If parts("checked") = "true" Then
-                            SettingsManager.setVar("Settings", checkbox_name, True)
+                            SettingsManager.setVar("Settings", checkbox_name, True, True)
                         Else
-                            SettingsManager.setVar("Settings", checkbox_name, False)
+                            SettingsManager.setVar("Settings", checkbox_name, False, True)
                         End If
 
                         pageCommands.Add("REFRESH", "TRUE")

@@ -17,8 +17,8 @@ Imports Scheduler.Classes
 Imports Newtonsoft.Json.Linq
 Imports System.Text.RegularExpressions.Regex
 Imports System.Windows.Forms
-Imports Global_UtilsVALBEDEX
-Imports Global_UtilsVALBEDEX.functions
+Imports SyvoNia.Global_UtilsVALBEDEX
+Imports SyvoNia.Global_UtilsVALBEDEX.functions
 Imports PageBuilderAndMenu = Scheduler.PageBuilderAndMenu
 
 Namespace SyvoNia

@@ -155,7 +155,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Dim hs3index = parts("hs3index")
                 Dim pi As clsPlugInfo = Nothing
                 If plugin_id <> "" Then
-                    pi = gHSPI.GetCLSPlugin(plugin_id, plugin_version)
+                    pi = gHSPI.GetCLSPlugin(plugin_id, plugin_version, "", False)
                 ElseIf Not StringIsNullOrEmpty(parts("hs3index")) Then
                     pi = gHSPI.TifList.GetByIndex(Convert.ToInt32(parts("hs3index")))
                 End If
@@ -263,11 +263,11 @@ Partial Public Class Web_UI_BootstrapDefault
                             End Try
                         End If
                         'This will also load v2 plugins but not remotely hosted plugins
-                        gHSPI.InitIOPlugins()
+                        gHSPI.InitIOPlugins(True, True)
                         gWebServer.UpdateASPHostAssemblies()
                     Else
                         'the remote plugin case
-                        If gHSPI.GetV2PluginByID(plugin_id) IsNot Nothing OrElse (pi IsNot Nothing AndAlso PluginSetting.PluginSetToLoad(pi.PluginName)) Then
+                        If gHSPI.GetV2PluginByID(plugin_id) IsNot Nothing OrElse (pi IsNot Nothing AndAlso PluginSetting.PluginSetToLoad(pi.PluginName, pi.InstanceName)) Then
                             error_val = UpdaterV2.SetPluginState(plugin_id, False)
                         Else
                             error_val = UpdaterV2.SetPluginState(plugin_id, True)

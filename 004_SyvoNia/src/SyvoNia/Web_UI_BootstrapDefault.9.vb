@@ -222,12 +222,12 @@ Namespace SyvoNia
                             ' "on", which is stored as "True".
                             Section = HttpUtility.UrlDecode(parts.GetKey(screenCounter))
                             val = HttpUtility.UrlDecode(parts(Section).Trim)
-                            If checkIsVar(Section) = True Then
+                            If SettingsManager.checkIsVar(Section) = True Then
                                 If val = "on" Then
                                     val = "True"
                                 End If
                                 If Section = "gLocationSelection" OrElse Section = "gLatitude" OrElse Section = "gLongitude" Then
-                                    setVar("Settings", Section, val, True, "")
+                                    SettingsManager.setVar("Settings", Section, val, True, "")
                                     ' Sun times are recomputed after each of the three location
                                     ' keys, each time using the values saved so far.
                                     GetSunRiseSunSet()
@@ -238,10 +238,10 @@ Namespace SyvoNia
                                     If gEnableEnergy = False And val = "True" Then
                                         restoreEnergy = True
                                     End If
-                                    setVar("Settings", Section, val, True, "")
+                                    SettingsManager.setVar("Settings", Section, val, True, "")
                                     If restoreEnergy Then StartUp_StartEnergy_Real()
                                 Else
-                                    setVar("Settings", Section, val, True, "")
+                                    SettingsManager.setVar("Settings", Section, val, True, "")
                                 End If
                             End If
                         Next
@@ -266,7 +266,7 @@ Namespace SyvoNia
                         Next
                         If matchLocation = "" Then
                             gLocationSelection = "(Manually enter Latitude and Longitude)"
-                            setVar("Settings", "gLocationSelection", gLocationSelection, True, "")
+                            SettingsManager.setVar("Settings", "gLocationSelection", gLocationSelection, True, "")
                         End If
                         pageCommands.Add("REFRESH", "TRUE")
                     Case "remove_log_color"
@@ -349,7 +349,7 @@ Namespace SyvoNia
                         End If
                         gConfigFilename = newConfigFile
                         HSDB.LoadConfig(gConfigFilename, True)
-                        setVar("Settings", "gConfigFilename", Path.GetFileName(gConfigFilename), True, "")
+                        SettingsManager.setVar("Settings", "gConfigFilename", Path.GetFileName(gConfigFilename), True, "")
                         ' gConfigFilename is joined with the Data folder here, so at this point it
                         ' must hold only a file name. The setting above stores just that name.
                         gConfigFilename = FixPath(gExePath & "\" & "Data\" & gConfigFilename)
@@ -366,7 +366,7 @@ Namespace SyvoNia
                             Directory.Move(gConfigFilename, newfile)
                             gConfigFilename = newfile
                             HSDB.UpdateFolderName(Path.GetFileName(gConfigFilename))
-                            setVar("Settings", "gConfigFilename", Path.GetFileName(gConfigFilename), True, "")
+                            SettingsManager.setVar("Settings", "gConfigFilename", Path.GetFileName(gConfigFilename), True, "")
                             pageCommands.Add("popsuccessmessage", "Configuration has been renamed")
                         Catch ex As Exception
                             pageCommands.Add("popwarningmessage", "Error with rename: " & ex.Message)
@@ -386,7 +386,7 @@ Namespace SyvoNia
                         End If
 
                         gConfigFilename = ValFull
-                        setVar("Settings", "gConfigFilename", Path.GetFileName(gConfigFilename), True, "")
+                        SettingsManager.setVar("Settings", "gConfigFilename", Path.GetFileName(gConfigFilename), True, "")
                         gConfigFilename = FixPath(gExePath & "\" & "Data\" & gConfigFilename)
                         HSDB.LoadConfig(gConfigFilename, False)
                         pageCommands.Add("popsuccessmessage", "Configuration has been changed")

@@ -182,7 +182,7 @@ Namespace SyvoNia
                         End Try
                     Case "updatehs"
                         Try
-                            Global_Utils.UpdateNow()
+                            Global_Utils.UpdateNow(False)
                             Return "{ ""Response"":""OK"" }"
                         Catch ex As Exception
 

@@ -251,7 +251,7 @@ Public Class Web_UI_Log
 
             reset()
 
-            stb.Append(AddTitleBar("Log", state.UserName))
+            stb.Append(AddTitleBar("Log", state.UserName, False))
 
             'Check if current user is a web guest
             If CheckUserAccess(1) Then
@@ -282,7 +282,7 @@ Public Class Web_UI_Log
                 End Select
             End If 'got a query string
 
-            stb.Append(DivStart(PAGE_NAME))
+            stb.Append(DivStart(PAGE_NAME, ""))
             stb.Append(clsPageBuilder.DivStart("errormessage", "class='errormessage'"))
             stb.Append(clsPageBuilder.DivEnd)
 
@@ -595,7 +595,7 @@ Public Class Web_UI_Log
                 stb.Append("</tr>" & vbCrLf)
                 stb.Append("</table>" & vbCrLf)
 
-                stb.Append(DivStart("logentriesdiv"))
+                stb.Append(DivStart("logentriesdiv", ""))
                 stb.Append(BuildLogPanel)
                 stb.Append(DivEnd)
 

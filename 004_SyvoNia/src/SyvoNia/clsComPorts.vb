@@ -103,7 +103,7 @@ Public Class clsComPorts
 							If sc.cb_script <> "" Then
 								' QuoteScriptArg doubles quotes so the data stays inside one
 								' quoted argument, so a"b is passed as a""b.
-								Trigger.TriggerRunScript(sc.cb_script + "(""" + sc.cb_func + """,""" + QuoteScriptArg(term_buf) + """)", True, 1, "", True, "", "", -1, "", Nothing, 0, True)
+								Scheduler.Trigger.TriggerRunScript(sc.cb_script + "(""" + sc.cb_func + """,""" + QuoteScriptArg(term_buf) + """)", True, 1, "", True, "", "", -1, "", Nothing, 0, True)
 							End If
 						End If
 					Next
@@ -114,7 +114,7 @@ Public Class clsComPorts
 					' With a callback, the data is both kept in the buffer and passed on, so
 					' GetComPortData still returns it.
 					sc.buffer.Append(System.Text.Encoding.Default.GetString(databuffer, 0, databuffer.Length))
-					Trigger.TriggerRunScript(sc.cb_script + "(""" + sc.cb_func + """,""" + QuoteScriptArg(System.Text.Encoding.Default.GetString(databuffer, 0, databuffer.Length)) + """)", True, 1, "", True, "", "", -1, "", Nothing, 0, True)
+					Scheduler.Trigger.TriggerRunScript(sc.cb_script + "(""" + sc.cb_func + """,""" + QuoteScriptArg(System.Text.Encoding.Default.GetString(databuffer, 0, databuffer.Length)) + """)", True, 1, "", True, "", "", -1, "", Nothing, 0, True)
 				Else
 					SyncLock (sc)
 						sc.buffer.Append(System.Text.Encoding.Default.GetString(databuffer, 0, databuffer.Length))

@@ -412,7 +412,7 @@ Public Class clsJSON
     Public Shared Function JSONGetSetting(ByVal pname As String) As String
         Try
             If pname.ToLower = "licenseid" Then Return "{ ""Value"":""" & clsRegister.GetLicenseID("valbedex") & """ }"
-            Dim us As String = CStr(Global_Vars.SystemSettings(pname))
+            Dim us As String = CStr(SettingsManager.getVar(pname))
             Return "{ ""Value"":""" & us & """ }"
         Catch ex As Exception
             Return "{ ""Response"":""Error, Bad parameter"" }"
@@ -718,7 +718,7 @@ Public Class clsJSON
                             End If
                         Case EControlUse.HeatSetPoint, EControlUse.CoolSetPoint
                             If gGlobalTempScaleF Then
-                                control.ControlValue = Math.Round(Convert_C_to_F(control_value))
+                                control.ControlValue = Math.Round(Convert_C_to_F(control_value, ""))
                             Else
                                 control.ControlValue = control_value
                             End If
@@ -1558,7 +1558,7 @@ Public Class clsJSON
                         new_setpoint = new_value
                         Select Case command
                             Case "SETTEMP"
-                                If gGlobalTempScaleF Then new_setpoint = Math.Round(Convert_C_to_F(new_value))
+                                If gGlobalTempScaleF Then new_setpoint = Math.Round(Convert_C_to_F(new_value, ""))
                                 ret_type = "SetTargetTemperatureConfirmation"
                                 current_mode_value = new_value
                                 Select Case current_mode_use
@@ -1577,7 +1577,7 @@ Public Class clsJSON
                                 ret_type = "IncrementTargetTemperatureConfirmation"
                                 If gGlobalTempScaleF Then
                                     new_setpoint = Math.Round(dv.HSdevValue + (new_value * 1.8))
-                                    current_mode_value = Convert_F_to_C(new_setpoint)
+                                    current_mode_value = Convert_F_to_C(new_setpoint, "")
                                 Else
                                     current_mode_value = dv.HSdevValue + new_value
                                     new_setpoint = current_mode_value
@@ -1591,7 +1591,7 @@ Public Class clsJSON
                                         new_setpoint = cool_set_dv.HSdevValue - ((cool_set_dv.HSdevValue - heat_set_dv.HSdevValue) / 2)
                                         If gGlobalTempScaleF Then
                                             new_setpoint = Math.Round(new_setpoint + (new_value * 1.8))
-                                            current_mode_value = Convert_F_to_C(new_setpoint)
+                                            current_mode_value = Convert_F_to_C(new_setpoint, "")
                                         Else
                                             current_mode_value = new_setpoint + new_value
                                             new_setpoint = current_mode_value
@@ -1608,7 +1608,7 @@ Public Class clsJSON
                                 ret_type = "DecrementTargetTemperatureConfirmation"
                                 If gGlobalTempScaleF Then
                                     new_setpoint = Math.Round(dv.HSdevValue - (new_value * 1.8))
-                                    current_mode_value = Convert_F_to_C(new_setpoint)
+                                    current_mode_value = Convert_F_to_C(new_setpoint, "")
                                 Else
                                     current_mode_value = dv.HSdevValue - new_value
                                     new_setpoint = current_mode_value
@@ -1621,7 +1621,7 @@ Public Class clsJSON
                                         new_setpoint = cool_set_dv.HSdevValue - ((cool_set_dv.HSdevValue - heat_set_dv.HSdevValue) / 2)
                                         If gGlobalTempScaleF Then
                                             new_setpoint = Math.Round(new_setpoint - (new_value * 1.8))
-                                            current_mode_value = Convert_F_to_C(new_setpoint)
+                                            current_mode_value = Convert_F_to_C(new_setpoint, "")
                                         Else
                                             current_mode_value = new_setpoint - new_value
                                             new_setpoint = current_mode_value
@@ -1708,8 +1708,8 @@ Public Class clsJSON
                     Dim l_val As Double = pair.RangeStart
                     Dim u_val As Double = pair.RangeEnd
                     If gGlobalTempScaleF Then
-                        l_val = CInt(Convert_C_to_F(pair.RangeStart))
-                        u_val = CInt(Convert_C_to_F(pair.RangeEnd))
+                        l_val = CInt(Convert_C_to_F(pair.RangeStart, ""))
+                        u_val = CInt(Convert_C_to_F(pair.RangeEnd, ""))
                     End If
 
                     s = "{ ""header"": { ""messageId"": """ & gdst & """,""namespace"": ""Alexa.ConnectedHome.Control"", ""name"": ""ValueOutOfRangeError"", ""payloadVersion"": ""2""  },  ""payload"": { ""minimumValue"":" & l_val.ToString & ",""maximumValue"":" & u_val.ToString & "  } }"
@@ -1752,11 +1752,11 @@ Public Class clsJSON
         Return ""
     End Function
     Private Shared Function GetHeatSetDevice(ByRef dvRoot As DeviceClass) As DeviceClass
-        For Each si As Integer In dvRoot.AssociatedDevices
+        For Each si As Integer In dvRoot.AssociatedDevices(Nothing)
             Dim dv As DeviceClass = GetDeviceByRef(si)
-            Select Case dv.DeviceType_Get.Device_Type
+            Select Case dv.DeviceType_Get(Nothing).Device_Type
                 Case Enums.eDeviceType.Thermostat
-                    Select Case dv.DeviceType_Get.Device_SubType
+                    Select Case dv.DeviceType_Get(Nothing).Device_SubType
                         Case Enums.eDeviceSubtype.Thermostat.Heat_Set_Point
                             Return dv
                     End Select
@@ -1765,11 +1765,11 @@ Public Class clsJSON
         Return Nothing
     End Function
     Private Shared Function GetCoolSetDevice(ByRef dvRoot As DeviceClass) As DeviceClass
-        For Each si As Integer In dvRoot.AssociatedDevices
+        For Each si As Integer In dvRoot.AssociatedDevices(Nothing)
             Dim dv As DeviceClass = GetDeviceByRef(si)
-            Select Case dv.DeviceType_Get.Device_Type
+            Select Case dv.DeviceType_Get(Nothing).Device_Type
                 Case Enums.eDeviceType.Thermostat
-                    Select Case dv.DeviceType_Get.Device_SubType
+                    Select Case dv.DeviceType_Get(Nothing).Device_SubType
                         Case Enums.eDeviceSubtype.Thermostat.Cool_Set_Point
                             Return dv
                     End Select

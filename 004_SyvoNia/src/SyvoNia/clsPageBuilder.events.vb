@@ -34,7 +34,7 @@ Partial Public Class eventsPageBuilder
             stb.Length = 0
             stb.Append(.AddTitleBar(Global_Vars.sOEMProduct & " Web Control - Events", state.UserName, False))
 
-            If CheckUserAccess(USER_ACCESS_LEVEL.WebGuest) Then
+            If CheckUserAccess(Users.eRights.isGuest) Then
                 'Web guest access is not allowed to this admin-only page
                 stb.Append("<b>Web guests cannot access this page</b>")
                 .AddBody(stb.ToString)
@@ -46,7 +46,7 @@ Partial Public Class eventsPageBuilder
 
             ' The per-user Events page check applies only when CheckUserAccess(WebAdmin) is true;
             ' other callers that are not web guests go straight on.
-            If CheckUserAccess(USER_ACCESS_LEVEL.WebAdmin) Then
+            If CheckUserAccess(Users.eRights.isAdmin) Then
                 If CheckUserPageAccess(state.UserName, Users.ePAGE_ACCESS.Events) = False Then
                     'user access level is web admin however they do not have Events page access
                     stb.Append("<b>User " & state.UserName & " does not have access to this page</b>")
@@ -475,12 +475,12 @@ Handler_Exit:
                         ' And/AndAlso bind tighter than Or, so this reads (new event's group
                         ' matches) Or (top group matches).
                         If lastEventRef > 0 AndAlso lastEventRef = strgr.Ref Or TopGroupRef > 0 AndAlso TopGroupRef = strgr.Ref Then
-                            ptabContent.tabContent = Content_Group(strgr.Ref, UserName)
+                            ptabContent.t = Content_Group(strgr.Ref, UserName)
                             TabGroup.initiallyOpen = True
                         Else
                             ' A non-breaking space stands in until the tab is opened and its
                             ' content fetched.
-                            ptabContent.tabContent = AddNBSP(1)
+                            ptabContent.t = AddNBSP(1)
                         End If
 
                         ' The 1000px width matches TabGroup.width set above.

@@ -157,11 +157,11 @@ Public Class clsREMSpeech
                     Return "A speaker client connection was attempted from address " & ipaddr & " with an empty/null user name specified."
                 End If
 
-                For Each item As DictionaryEntry In Global_Lists.UserList
+                For Each item As DictionaryEntry In Scheduler.Global_Lists.UserList
                     Dim user_info As Users = item.Value
 
                     ' Make sure we have a valid user, password and appropriate rights
-                    If user_info.username = user And user_info.password = pw And ((user_info.Rights And eUserRights.SpeakerConnect) = eUserRights.SpeakerConnect Or (user_info.Rights And eUserRights.AdminConnect) = eUserRights.AdminConnect) Then
+                    If user_info.username = user And user_info.password = pw And ((user_info.Rights And Users.eUserRights.SpeakerConnect) = Users.eUserRights.SpeakerConnect Or (user_info.Rights And Users.eUserRights.AdminConnect) = Users.eUserRights.AdminConnect) Then
                         authorized_user = True
                         Exit For
                     End If
@@ -262,11 +262,11 @@ Public Class clsREMSpeech
                     Return "A speaker client connection was attempted from address " & ipaddr & " with an empty/null user name specified."
                 End If
 
-                For Each item As DictionaryEntry In Global_Lists.UserList
+                For Each item As DictionaryEntry In Scheduler.Global_Lists.UserList
                     Dim user_info As Users = item.Value
 
                     ' Make sure we have a valid user, password and appropriate rights
-                    If user_info.username = user And user_info.password = pw And ((user_info.Rights And eUserRights.SpeakerConnect) = eUserRights.SpeakerConnect Or (user_info.Rights And eUserRights.AdminConnect) = eUserRights.AdminConnect) Then
+                    If user_info.username = user And user_info.password = pw And ((user_info.Rights And Users.eUserRights.SpeakerConnect) = Users.eUserRights.SpeakerConnect Or (user_info.Rights And Users.eUserRights.AdminConnect) = Users.eUserRights.AdminConnect) Then
                         authorized_user = True
                         Exit For
                     End If

@@ -75,7 +75,7 @@ Namespace SyvoNia
                         ha.evref = _evref
                         Try
                             If _evref <> 0 Then
-                                Dim ev As Scheduler.clsEvent = EventManager.GetEvent(_evref)
+                                Dim ev As Scheduler.Classes.EventClass = EventManager.GetEvent(_evref)
                             End If
                         Catch ex1 As Exception
                         End Try
@@ -183,7 +183,7 @@ Namespace SyvoNia
                     ha.evref = _evref
                     Try
                         If _evref <> 0 Then
-                            Dim ev As Scheduler.clsEvent = EventManager.GetEvent(_evref)
+                            Dim ev As Scheduler.Classes.EventClass = EventManager.GetEvent(_evref)
                         End If
                     Catch ex1 As Exception
                     End Try

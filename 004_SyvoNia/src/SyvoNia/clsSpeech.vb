@@ -298,7 +298,7 @@ Class clsSpeech
 
     Public Function SendMessage(ByVal message As String, ByVal host As String, ByVal showballoon As Boolean) As HomeSeerAPI.speak_error_values
 
-        REMSpeech.Speak(message, False, host, HomeSeerAPI.speak_type_values.st_sendmessage, showballoon)
+        REMSpeech.Speak(message, False, host, HomeSeerAPI.speak_type_values.st_sendmessage, showballoon, 0)
     End Function
 
 
@@ -532,7 +532,7 @@ Class clsSpeech
             ' Mute is checked after the file test, so sound files still play while speech is
             ' muted.
             If gMuteSpeech = True Then Return speak_error_values.se_muted
-            speakdev = REMSpeech.Speak(txt, w, host, speak_type_values.st_speakdev)
+            speakdev = REMSpeech.Speak(txt, w, host, speak_type_values.st_speakdev, False, 0)
 
             ' Waits up to 60 seconds of wall-clock time for the host to finish. DoEvents keeps the
             ' UI responsive during the 10 ms polls.
@@ -580,7 +580,7 @@ Class clsSpeech
                 End If
             End If
             If gMuteSpeech = True Then Exit Sub
-            REMSpeech.Speak(txt, w, host, speak_type_values.st_speakdev)
+            REMSpeech.Speak(txt, w, host, speak_type_values.st_speakdev, False, 0)
 
             ' tries counts only the sleep time, so the 60000 cap is 6000 polls. Time spent in
             ' DoEvents makes the real wait longer.
@@ -623,7 +623,7 @@ Class clsSpeech
 
             End If
             ' The file length l goes along with the path to the remote host.
-            REMSpeech.Speak(full_file_path, wait, host, speak_type_values.st_playwavefile, , l)
+            REMSpeech.Speak(full_file_path, wait, host, speak_type_values.st_playwavefile, False, l)
 
             tries = 0
             If wait = True Then
@@ -686,6 +686,13 @@ Class clsSpeech
 
     End Sub
 
+    ' Text to be spoken, made to read right: a minus sign before a number is read "minus", a decimal
+    ' point between digits "point". A path to a sound file is left as it is.
+    Private Function ModifySpeak(ByVal txt As String) As String
+        If String.IsNullOrEmpty(txt) OrElse System.IO.File.Exists(FixPath(txt.Trim)) Then Return txt
+        txt = System.Text.RegularExpressions.Regex.Replace(txt, "(?<=^|\s)-(?=\d)", "minus ")
+        Return System.Text.RegularExpressions.Regex.Replace(txt, "(?<=\d)\.(?=\d)", " point ")
+    End Function
 
 End Class
 End Namespace

@@ -70,7 +70,7 @@ Partial Public Class clsVR
         ' When DeviceListSL is empty, the device scan is skipped entirely.
         If DeviceListSL.Count <> 0 Then
             Try
-                DevEnumO = Global_Utils.DV_Request(DeviceList_Request.DEVICES, "")
+                DevEnumO = Scheduler.Global_Utils.DV_Request(DeviceList_Request.DEVICES, "")
                 Do While Not DevEnumO.Finished
                     objDev = DevEnumO.GetNext
                     If objDev Is Nothing Then Continue Do

@@ -39,7 +39,7 @@ Partial Public Class eventsPageBuilder
 
             ' Open the form for the event details
             sCriticalButtonScript = "_" & ev.evRef.ToString
-            stb.Append(FormStart("EventSelect_" & ev.evRef.ToString, "EV_" & ev.evRef.ToString) & vbCrLf)
+            stb.Append(FormStart("EventSelect_" & ev.evRef.ToString, "EV_" & ev.evRef.ToString, "post") & vbCrLf)
 
             stb.Append(Web_UI_Util.HTML_StartTable(1, 0, 100, , , , , -1) & vbCrLf)
 
@@ -50,7 +50,7 @@ Partial Public Class eventsPageBuilder
             stb.Append("Event Name:")
 
             ' Place the image panel where image are updated from notes.
-            stb.Append(SpanStart("noteimage_" & ev.evRef.ToString))
+            stb.Append(SpanStart("noteimage_" & ev.evRef.ToString, ""))
             stb.Append(Util_BuildUserNoteSpan(ev))
             stb.Append(SpanEnd)
 

@@ -416,7 +416,7 @@ Partial Public Class eventsPageBuilder
         Dim actfound As Boolean = False
 
 
-        For Each EAType In [Enum].GetValues(GetType(ACTION_TYPE))
+        For Each EAType In [Enum].GetValues(GetType(ACTION_TYPE)).Cast(Of ACTION_TYPE)().Distinct()
             If EAType = ACTION_TYPE.plugin Then
                 'Special Case for plugin actions
                 anui = Util_ActionNameUIStart(EAType)
@@ -547,7 +547,7 @@ Partial Public Class eventsPageBuilder
         End If
 
         'Find the selected trigger in the trigger collection
-        For Each TrigType As TRIGGER_TYPE In [Enum].GetValues(GetType(TRIGGER_TYPE))
+        For Each TrigType As TRIGGER_TYPE In [Enum].GetValues(GetType(TRIGGER_TYPE)).Cast(Of TRIGGER_TYPE)().Distinct()
             'Loop thru the enumerated TRIGGER_TYPE...and build a list based on the entries
 
             Dim tnui As structTNUI() = Util_TriggerNameUIStart(TrigType, ConditionsOnly, AllowGlobalCond)
@@ -588,7 +588,7 @@ Partial Public Class eventsPageBuilder
                         If Not Trig Is Nothing Then
                             If Trig.TriggerType = 22 Then
                                 Dim pin As EvTrig_PLUGIN = Trig
-                                If pin.get_PlugTriggerName(pin.mvarTI.TANumber).Trim.ToLower = p.Name.Trim.ToLower Then
+                                If pin.PlugTriggerName(pin.mvarTI.TANumber).Trim.ToLower = p.Name.Trim.ToLower Then
                                     bSelected = True
                                 End If
                             End If

@@ -16,6 +16,7 @@ Partial Public Class eventsPageBuilder
         NoButton
         EditTop_Expand
         EditTop_Collapse
+        EditBottom_Expand
     End Enum
     Public Enum enumTAG
         Unknown

@@ -350,7 +350,7 @@ Namespace SyvoNia
                             pageCommands.Add("newpage", "/devices.html?ref=" & newRefId.ToString() & "&subpage=devprop&newdev=true&tab=settings")
 
                         Case "plugin"
-                            Dim DeviceIncLinks As WebPageDesc = gRegDeviceIncLinks(pluginid)
+                            Dim DeviceIncLinks As WebPageDesc = Web_Server.gRegDeviceIncLinks(pluginid)
                             ' With no registered link for the plugin, the method returns without
                             ' sending any navigation.
                             If DeviceIncLinks Is Nothing Then

@@ -10,6 +10,7 @@ namespace HomeSeer.PluginSdk.Logging
         Warning = 2,
         Info = 3,
         Debug = 4,
-        Trace = 5
+        Trace = 5,
+        ExceptionError = 6
     }
 }

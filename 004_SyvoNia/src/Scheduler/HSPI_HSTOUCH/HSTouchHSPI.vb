@@ -176,7 +176,7 @@ Namespace Scheduler.HSPI_HSTOUCH
 
 
             'load any values that we may already have
-            For Each key As String In action.Keys
+            For Each key As String In DirectCast(action, Dictionary(Of String, Object)).Keys
                 Select Case True
                     ' Select Case True takes the first case whose test holds, so each key feeds at
                     ' most one field.
@@ -365,8 +365,8 @@ Namespace Scheduler.HSPI_HSTOUCH
             End If
 
             If action Is Nothing Then Return False
-            If action.Keys Is Nothing Then Return False
-            If action.Keys.Count = 0 Then Return False
+            If DirectCast(action, Dictionary(Of String, Object)).Keys Is Nothing Then Return False
+            If DirectCast(action, Dictionary(Of String, Object)).Keys.Count = 0 Then Return False
 
             'variables to hold values
             Dim client As String = ""
@@ -380,7 +380,7 @@ Namespace Scheduler.HSPI_HSTOUCH
             Dim current_action_sub_type As ActionSubType
 
             Dim data_present As Boolean = True
-            For Each key As String In action.Keys
+            For Each key As String In DirectCast(action, Dictionary(Of String, Object)).Keys
                 Select Case True
                     Case InStr(key, "client-" & UID) > 0
                         client = action(key)
@@ -475,7 +475,7 @@ Namespace Scheduler.HSPI_HSTOUCH
             End If
 
             Try
-                For Each key As String In action.Keys
+                For Each key As String In DirectCast(action, Dictionary(Of String, Object)).Keys
                     Select Case True
                         ' Keys are accepted in two forms: "<field>-<UID>" as ActionBuildUI names
                         ' them, and "<field>_<evRef>". ActionBuildUI and ActionConfigured look
@@ -731,7 +731,7 @@ Namespace Scheduler.HSPI_HSTOUCH
                     Return False
                 End If
 
-                For Each key As String In action.Keys
+                For Each key As String In DirectCast(action, Dictionary(Of String, Object)).Keys
                     Select Case True
                         ' Accepts the same two key forms as ActionFormatUI.
                         Case key.Contains("HSType-" & UID) Or key.Contains("HSType_" & ActInfo.evRef.ToString)

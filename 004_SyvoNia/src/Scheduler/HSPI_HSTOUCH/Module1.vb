@@ -809,7 +809,7 @@ Namespace Scheduler.HSPI_HSTOUCH
                             capab = 0
                             SyvoNia.Global_Vars2.hsiface.WriteLog("HSTouch ServerWarning", "HSTouch had an Error retrieving the capabilities for a media plugin with Error =  " & ex.Message)
                         End Try
-                        If (capab And PluginAPI.Capabilities.MEDIA_PLAYER) = PluginAPI.Capabilities.MEDIA_PLAYER Then
+                        If (capab And Util.CA_MUSIC) = Util.CA_MUSIC Then
                             pi_num += 1
                             Dim mymus As New MusicPlug
                             Try

@@ -37,7 +37,7 @@ Public Class MusicAPI
 	Public Sub Play()
 		Try
 			' Plugin errors are swallowed only here. Pause and StartPlay let them propagate.
-			MusicClient.Play()
+			MusicClient.Play(Nothing)
 		Catch ex As Exception
 			Dim s As String = ex.Message
 		End Try
@@ -50,13 +50,13 @@ Public Class MusicAPI
 	Public Sub PlayIfPaused()
 		' State is read from the plugin at call time, so a player in any other state is left
 		' alone.
-		If PlayerState = CInt(media_states.eStPaused) Then
+		If PlayerState = CInt(player_state_values.paused) Then
 			Play()
 		End If
 	End Sub
 
 	Public Sub PauseIfPlaying()
-		If PlayerState = CInt(media_states.eStPlaying) Then
+		If PlayerState = CInt(player_state_values.playing) Then
 			Pause()
 		End If
 	End Sub
@@ -75,7 +75,7 @@ Public Class MusicAPI
 	End Sub
 
 	Public Sub StartPlay()
-		MusicClient.Play()
+		MusicClient.Play(Nothing)
 	End Sub
 
 	Public Sub VolumeUp()

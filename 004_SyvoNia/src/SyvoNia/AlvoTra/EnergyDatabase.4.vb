@@ -296,7 +296,7 @@ Partial Class EnergyDatabase
 		Dim dvParent As Classes.DeviceClass = GetDeviceByRef(E.dvRef).HSGetParent
 		' A device with no parent stores ParentRef 0, and no parent row is written.
 		Dim ParentRef As String = "0"
-		If dvParent IsNot Nothing Then ParentRef = dvParent.Ref()
+		If dvParent IsNot Nothing Then ParentRef = dvParent.Ref(Nothing)
 
 		SyncLock (DBLock)
 			cn = GetConnectionADODB(DBOpenMode.ReadWrite)
@@ -349,10 +349,10 @@ Partial Class EnergyDatabase
 					t &= ") VALUES ("
 					Dim sb2 As New Text.StringBuilder
 					sb2.Append(t)
-					sb2.Append(dvParent.Ref & ",")
-					sb2.Append(DBTextQ(dvParent.Name) & ",")
-					sb2.Append(DBTextQ(dvParent.Location) & ",")
-					sb2.Append(DBTextQ(dvParent.Location2) & ",")
+					sb2.Append(dvParent.Ref(Nothing) & ",")
+					sb2.Append(DBTextQ(dvParent.Name(Nothing)) & ",")
+					sb2.Append(DBTextQ(dvParent.Location(Nothing)) & ",")
+					sb2.Append(DBTextQ(dvParent.Location2(Nothing)) & ",")
 					sb2.Append(DBDateQ(Now) & ",")
 					sb2.Append(CInt(98).ToString(P) & ",")
 					sb2.Append("0")

@@ -64,7 +64,8 @@ namespace HomeSeer.PluginSdk.Devices.Identification
         CoolingSetpoint = 4,
         SetpointHeat = HeatingSetpoint,
         SetpointCool = CoolingSetpoint,
-        SetpointAuto = 5
+        SetpointAuto = 5,
+        Set = 6
     }
 
     [Serializable]
