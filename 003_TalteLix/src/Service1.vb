@@ -60,9 +60,9 @@ Public Class Service1
         If IsBravoBexRunning() Then Exit Sub
 
         gSC_main = New SC_Main()
-        ' BaseDirectory ends in a separator, which GetDirectoryName drops, e.g. "C:\App\" becomes
-        ' "C:\App".
-        sEXEDirectory = System.IO.Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory)
+        ' The folder of the program file, e.g. "C:\App" (mono-service gives a BaseDirectory without the
+        ' closing separator, so it can't be cut from there).
+        sEXEDirectory = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
         gSC_main.SetPath(sEXEDirectory)
         gSC_main.PreInit()
 

@@ -40,7 +40,7 @@ Module Settings
     ''' first lets the defaults it writes be read back later in this same method.
     ''' </summary>
     Public Sub RestoreSettings()
-        Dim version As Single = EXEVersion
+        Dim version As String = EXEVersion
         ' CInt is outside any Try, so a non-numeric stored value throws out of RestoreSettings.
         If CInt(GetConfigSetting("HomeSeer", "Settings", "restore", 0)) = 1 Then
             Try

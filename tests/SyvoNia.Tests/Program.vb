@@ -1,0 +1,109 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Starts the program as its users do: 003's service under mono-service, in a fresh folder made from the build
+''' output, with Config\settings.ini holding the given settings. Tests talk to it over its ports.
+''' </summary>
+Public Class RunningProgram
+    Implements IDisposable
+
+    Public ReadOnly Folder As String
+    Public ReadOnly WebPort As Integer
+    Private ReadOnly proc As Process
+
+    Public Sub New(ParamArray settings() As String)
+        Folder = Path.Combine(Path.GetTempPath(), "syvonia-test-" & Guid.NewGuid().ToString("N"))
+        CopyFolder(AppDomain.CurrentDomain.BaseDirectory, Folder)
+        WebPort = FreePort()
+        Directory.CreateDirectory(Path.Combine(Folder, "Config"))
+        File.WriteAllLines(Path.Combine(Folder, "Config", "settings.ini"),
+                           {"[Settings]", "gWebSvrPort=" & WebPort}.Concat(settings))
+        Dim psi As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Path.Combine(Folder, "service.lock") & " -d:" & Folder & "/ TalteLix.exe")
+        psi.UseShellExecute = False
+        psi.WorkingDirectory = Folder
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        psi.EnvironmentVariables("PATH") = Folder & ":" & Environment.GetEnvironmentVariable("PATH")
+        proc = Process.Start(psi)
+        WaitFor(Function() PortOpen(WebPort) AndAlso PortOpen(10400), 120)
+    End Sub
+
+    ''' <summary>Stops the service (SIGTERM, as the service manager does) and waits for the process to end.</summary>
+    Public Function [Stop]() As Boolean
+        If proc.HasExited Then Return True
+        Dim kill As Process = Process.Start("kill", "-TERM " & proc.Id)
+        kill.WaitForExit()
+        Return proc.WaitForExit(150000)
+    End Function
+
+    Public Function Http(pathAndQuery As String, Optional post As String = Nothing) As String
+        Using wc As New WebClient()
+            Dim url As String = "http://127.0.0.1:" & WebPort & pathAndQuery
+            If post Is Nothing Then Return wc.DownloadString(url)
+            wc.Headers(HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
+            Return wc.UploadString(url, post)
+        End Using
+    End Function
+
+    Public Shared Function PortOpen(port As Integer) As Boolean
+        Try
+            Using c As New TcpClient()
+                c.Connect("127.0.0.1", port)
+                Return True
+            End Using
+        Catch
+            Return False
+        End Try
+    End Function
+
+    Public Shared Sub WaitFor(cond As Func(Of Boolean), seconds As Integer)
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        While Not cond()
+            If sw.Elapsed.TotalSeconds > seconds Then Throw New TimeoutException("program did not get there in " & seconds & " s")
+            Threading.Thread.Sleep(250)
+        End While
+    End Sub
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    Private Shared Sub CopyFolder(src As String, dst As String)
+        For Each d As String In Directory.GetDirectories(src, "*", SearchOption.AllDirectories)
+            Directory.CreateDirectory(d.Replace(src, dst & Path.DirectorySeparatorChar))
+        Next
+        Directory.CreateDirectory(dst)
+        For Each f As String In Directory.GetFiles(src, "*", SearchOption.AllDirectories)
+            File.Copy(f, f.Replace(src, dst & Path.DirectorySeparatorChar), True)
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            [Stop]()
+        Catch
+        End Try
+        If Not proc.HasExited Then proc.Kill()
+    End Sub
+End Class
+
+''' <summary>One running program shared by the tests of the collection "program".</summary>
+<CollectionDefinition("program")>
+Public Class ProgramCollection
+    Implements ICollectionFixture(Of SharedProgram)
+End Class
+
+Public Class SharedProgram
+    Inherits RunningProgram
+    Public Sub New()
+        MyBase.New()
+    End Sub
+End Class
