@@ -1440,8 +1440,8 @@ Cheers:
     End Function
 
     ''' <summary>
-    ''' Reads from the Config folder under the application base directory. When BaseDirectory ends
-    ''' in a separator, GetDirectoryName yields that folder itself. An empty stored value comes back
+    ''' Reads from the Config folder under the application base directory, with or without its
+    ''' closing separator (mono-service gives none). An empty stored value comes back
     ''' as strDefault, as does any exception.
     ''' </summary>
     Public Function GetSettingWithFile(ByVal strLoc As String, ByVal strSection As String, ByVal strKey As String, ByVal strDefault As String, ByVal strFileName As String) As String
@@ -1449,7 +1449,7 @@ Cheers:
 
             Dim s As String = ""
             Dim inif As CiniFile
-            Dim starting As String = System.IO.Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory)
+            Dim starting As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("\"c, "/"c)
             Dim filepath As String = ""
 
             If strFileName <> "" Then
@@ -1512,7 +1512,7 @@ Cheers:
             If section = "" Or gPauseSystem = True Then Exit Sub
             If Value Is Nothing Then Value = ""
 
-            Dim starting As String = System.IO.Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory)
+            Dim starting As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("\"c, "/"c)
             If FileName <> "" Then
                 filepath = starting & "\Config\" & FileName
                 inif = New CiniFile
@@ -1542,7 +1542,7 @@ Cheers:
             ' Deletion follows the same rules: it is skipped while paused or when section is
             ' empty, and the default file needs gSettingsINI.
             If section = "" Or gPauseSystem = True Then Exit Sub
-            Dim starting As String = System.IO.Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory)
+            Dim starting As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("\"c, "/"c)
             If FileName <> "" Then
                 filepath = starting & "\Config\" & FileName
                 inif = New CiniFile

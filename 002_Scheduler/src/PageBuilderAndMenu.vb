@@ -418,9 +418,9 @@ Public Module PageBuilderAndMenu
 #End Region
 
         Sub New(ByVal pagename As String)
-            ' BaseDirectory ends with a separator, so this gives the folder itself: "C:\HS\"
-            ' yields "C:\HS".
-            Me.basePath = System.IO.Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory)
+            ' The folder itself without its closing separator: "C:\HS\" yields "C:\HS" (mono-service
+            ' gives a BaseDirectory without it).
+            Me.basePath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("\"c, "/"c)
 
             Me.PageName = pagename
             ' Builders named "temp" are never registered, so they can't displace a named page or

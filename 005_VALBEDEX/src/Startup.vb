@@ -17,7 +17,13 @@ Module Startup
         Dim ver As FileVersionInfo = FileVersionInfo.GetVersionInfo(Reflection.Assembly.GetExecutingAssembly().Location)
         gscmain.SetEXEVersion(ver.FileMajorPart & "." & ver.FileMinorPart & "." & ver.FileBuildPart & "." & ver.FilePrivatePart)
         gscmain.Init()
+        ' The desktop ends once the core has shut down (e.g. shutdown from the web UI); the core's worker threads
+        ' are foreground threads, so the process is ended here.
+        Dim shutdownCheck As New Timer With {.Interval = 500}
+        AddHandler shutdownCheck.Tick, Sub() If gscmain.IsShutdown() Then Application.ExitThread()
+        shutdownCheck.Start()
         Application.Run()
+        Environment.Exit(0)
     End Sub
 
     Friend Sub ShowError(ex As Exception)

@@ -92,7 +92,10 @@ namespace CSScriptLibrary
                     location = a.Location;
                 }
                 catch (NotSupportedException) { continue; }
-                if (string.IsNullOrEmpty(location) || !File.Exists(location)) continue;
+                if (string.IsNullOrEmpty(location)) continue;
+                // A file moved since it loaded (the program moves PluginSdk and Newtonsoft under bin/ at start) is taken from where it lies now.
+                if (!File.Exists(location)) location = Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, Path.GetFileName(location), SearchOption.AllDirectories).FirstOrDefault();
+                if (location == null) continue;
                 if (seen.Add(Path.GetFileName(location))) yield return location;
             }
         }

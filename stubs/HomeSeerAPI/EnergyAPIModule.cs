@@ -10,7 +10,7 @@ namespace HomeSeerAPI
         public enum enumEnergyDirection { Consumed = 1, Consumer = Consumed, Produced = 2, Producer = Produced }
 
         [Serializable]
-        public enum enumEnergyDevice { Not_Set = 0 }
+        public enum enumEnergyDevice { Not_Set = 0, Energy_Device = 1, Parent_Device = 98 } // 1: a device registered by Energy_AddData; 98: a parent (EnergyDatabase GetEnergyRefs)
 
         [Serializable]
         public enum eGraphInterval { Minutes = 1, Hours = 2, Days = 3, Weeks = 4, Months = 5, Years = 6 }

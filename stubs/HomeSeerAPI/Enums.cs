@@ -20,17 +20,20 @@ namespace HomeSeerAPI.Enums
     [Serializable]
     public enum HSEvent
     {
-        GENERIC = 0x8000, CONFIG_CHANGE = 0x10000
+        // The event numbers 004's Global_Utils senders raise (each puts its number in Parms(0); config change puts 32).
+        LOG = 2, AUDIO = 8, CONFIG_CHANGE = 32, STRING_CHANGE = 64, SPEAKER_CONNECT = 128, BACKUP = 512,
+        VALUE_CHANGE = 1024, VALUE_SET = 2048, VOICE_REC = 4096, SETUP_CHANGE = 8192, RUN_SCRIPT_SPECIAL = 16384, GENERIC = 0x8000
     }
 
     [Serializable]
     public enum REGISTRATION_MODES
     {
-        REG_UNREGISTERED = 1, REG_TRIAL = 2, REG_REGISTERED = 3, REG_READ_FROM_PLUGIN = 4, REG_UNREG = 5,
-        REG_READY_TO_REGISTER = 6, full_reg = 7, jo_reg = 8, Off = 9, TRIAL = 10, REGISTERED = 11, UNREGISTERED_EXPIRED = 12,
+        REG_UNREGISTERED = 1, REG_TRIAL = 2, REG_REGISTERED = 3, REG_READ_FROM_PLUGIN = 4, REG_UNREG = REG_UNREGISTERED,
+        REG_READY_TO_REGISTER = 6, full_reg = 7, jo_reg = 8, Off = 9, TRIAL = REG_TRIAL, REGISTERED = REG_REGISTERED, UNREGISTERED_EXPIRED = 12,
         STANDARD = 13, Lifetime = 14, LICENSED_5_0 = 15, FREE = 16, DISABLED_NOLICENSE = 17,
-        REGISTRATION_MODE_REQUIRE_LICENSE = 18, REGISTRATION_MODE_SINGLE = 19, REGISTRATION_MODE_TRIAL = 20,
-        REGISTRATION_MODE_UNLICENSED = 21, UNREGISTERED = 22
+        // The names the callers use for one state (the licence store returns REG_*) share its value.
+        REGISTRATION_MODE_REQUIRE_LICENSE = REG_READY_TO_REGISTER, REGISTRATION_MODE_SINGLE = REG_REGISTERED, REGISTRATION_MODE_TRIAL = REG_TRIAL,
+        REGISTRATION_MODE_UNLICENSED = REG_UNREGISTERED, UNREGISTERED = REG_UNREGISTERED
     }
 
     // Bit flags kept in a device's MISC word.
@@ -42,7 +45,7 @@ namespace HomeSeerAPI.Enums
         NO_GRAPHICS_DISPLAY = 0x100, NO_STATUS_GRAPHICS = NO_GRAPHICS_DISPLAY, SET_DOES_NOT_CHANGE_LAST_CHANGE = 0x200,
         IS_LIGHT = 0x400, CONTROL_POPUP = 0x800, POPUP = CONTROL_POPUP, NO_CONTROL_POPUP = 0x1000, HIDE_IN_MOBILE = 0x2000,
         SHOW_IN_MAIN = 0x4000, NO_EDIT = 0x8000, NO_TRIGGER = 0x10000, NO_GD = 0x20000, AUDIO = 0x40000,
-        HTML_CONTROL_DEVICE = 0x80000, STATUS_GRAPHICS_PAIRS_HIDDEN = 0x100000, SHOW_CONTROL = 0x200000,
+        HTML_CONTROL_DEVICE = 0x80000, STATUS_GRAPHICS_PAIRS_HIDDEN = 0x100000, SHOW_CONTROL = SHOW_VALUES, // one flag: new devices get SHOW_VALUES, CAPI lists controls on SHOW_CONTROL
         SHOW_NO_IMAGE = 0x400000, DONT_LOG_HISTORY = 0x800000, BATTERY_OPERATED = 0x1000000, ECHODISCOVERABLE = 0x2000000,
         ECHOSH = 0x4000000, GOOGLE = 0x8000000
     }
@@ -148,7 +151,7 @@ namespace HomeSeerAPI
     public enum speak_type_values
     {
         st_speak = 1, Speak = st_speak, st_playwavefile = 2, Wave = st_playwavefile, st_sendmessage = 3, Message = st_sendmessage,
-        st_speakdev = 4
+        st_speakdev = st_speak
     }
 
     [Serializable]

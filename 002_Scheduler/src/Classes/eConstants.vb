@@ -91,8 +91,8 @@ Public Enum DeviceList_Request
     LDV_Complete_Refresh = 100
     LDV_Load_Phase_1 = 101
     Dev_Type_Subset_Request = 102
-    Reporting_Devices = 103
-    Voice_Allow = 104
+    Reporting_Devices = Get_Enumerator
+    Voice_Allow = Get_Enumerator
 End Enum
 
 <Serializable()> _

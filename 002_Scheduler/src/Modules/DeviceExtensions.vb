@@ -61,6 +61,10 @@ Public Module DeviceExtensions
                 Else
                     device.HSInterface = CType(value, String)
                 End If
+            Case HomeSeer.PluginSdk.Devices.EProperty.InterfaceInstance
+                device.HSInterfaceInstance = CType(value, String)
+            Case HomeSeer.PluginSdk.Devices.EProperty.AssociatedDevices_VSPair
+                ' A feature's position under its device (CreateDevice); DeviceClass keeps no place for it.
             Case HomeSeer.PluginSdk.Devices.EProperty.LastChange
                 If Not (TypeOf (value) Is DateTime) Then
                     Throw New System.ArgumentException($"Invalid type for property {HomeSeer.PluginSdk.Devices.EProperty.LastChange}")
@@ -124,7 +128,7 @@ Public Module DeviceExtensions
                 Else
                     device.HSVoiceCommand = CType(value, String)
                 End If
-            Case HomeSeer.PluginSdk.Devices.EProperty.AssociatedDevices
+            Case HomeSeer.PluginSdk.Devices.EProperty.AssociatedDevices, HomeSeer.PluginSdk.Devices.EProperty.AssociatedDevices_New
                 If Not (TypeOf (value) Is ICollection(Of Integer)) Then
                     Throw New System.ArgumentException($"Invalid type for property {HomeSeer.PluginSdk.Devices.EProperty.AssociatedDevices}")
                 Else

@@ -41,10 +41,15 @@
         return moved;
     }
 
+    // the server keeps each browser tab's device list under the "sessionlocal" header it posts with
+    var session = sessionStorage.getItem('sessionlocal');
+    if (!session) { session = String(Date.now()) + String(Math.random()).substring(2, 8); sessionStorage.setItem('sessionlocal', session); }
+
     function post(data, url, reload) {
         var x = new XMLHttpRequest();
         x.open('POST', url || location.pathname);
         x.setRequestHeader('Content-Type', 'application/x-www-form-urlencoded');
+        x.setRequestHeader('sessionlocal', session);
         x.onload = function () { if (!apply(x.responseText) && reload) { location.reload(); } };
         x.send(data);
     }

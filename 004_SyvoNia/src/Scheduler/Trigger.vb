@@ -87,6 +87,7 @@ Public Module Trigger
                     Loop
                     If cur.Minute <> last.Minute Then
                         SaveSettingWithFile("HomeSeer", "Settings", "last_event_time", DateToStringHSFormat(cur), "powerfail.ini")
+                        SyvoNia.BackupManager.CheckTimeToBackup(cur)
                     End If
                 End If
                 last = cur
@@ -264,6 +265,7 @@ Public Module Trigger
         If e Is Nothing Then Return
         If RunNow Then
             EvaluateSignal(e)
+            CommitCounters(e)
         ElseIf gCatchingUp Then
             SyvoNia.Global_Vars2.gEventTriggerEvalCatchingUpQueue.Enqueue(e)
         Else
@@ -279,6 +281,7 @@ Public Module Trigger
                 AREV_EVAL.WaitOne(500)
                 Do While SyvoNia.Global_Vars2.gEventTriggerEvalQueue.TryDequeue(e)
                     EvaluateSignal(e)
+                    CommitCounters(e)
                 Loop
             Catch ex As ThreadAbortException
                 Exit Do
@@ -286,6 +289,14 @@ Public Module Trigger
                 WriteMon("Error", "Exception evaluating event triggers: " & ex.Message)
             End Try
         Loop
+    End Sub
+
+    ''' <summary>After a counter's signal is evaluated, its pending New_Value becomes its Value (clsCOUNTER.Clear_New_Value_Set).</summary>
+    Private Sub CommitCounters(ByVal e As clsEventTriggerEval_BASE)
+        If TypeOf e IsNot clsEventTriggerEval_COUNTER OrElse EventManager.GetCounters() Is Nothing Then Return
+        For Each c As clsCOUNTER In EventManager.GetCounters()
+            c.Clear_New_Value_Set()
+        Next
     End Sub
 
     Private Sub EvaluateSignal(ByVal e As clsEventTriggerEval_BASE)

@@ -854,7 +854,7 @@ Public Class BackupManager
             Catch ex As Exception
             End Try
 
-            If th_parms.local = False And gAutoCloudBackup And (gMyHomeSeerEnabled AndAlso
+            If th_parms.local = False AndAlso gAutoCloudBackup AndAlso (gMyHomeSeerEnabled AndAlso
                 IsNothing(Global_Vars2.myhs.MyHSConnection.SubscriptionReturn) = False) Then
                 Try
                     ' move the files to my uploads folder so MyHS will upload them

@@ -470,7 +470,7 @@ Partial Module Global_Utils
         If dl.Count > 0 Then
             For Each ds As DriveSpace In dl
                 Console.WriteLine("Drive: " & ds.drive & " Space: " & ds.space.ToString)
-                If ds.drive.Substring(0, 1) = FixPath(gExePath).Substring(0, 1) Then
+                If FixPath(ds.drive).Substring(0, 1) = FixPath(gExePath).Substring(0, 1) Then
                     total_size = ds.space
                     Exit For
                 End If

@@ -631,14 +631,14 @@ Module UpdaterUtils
         Dim m_WebClient As New System.Net.WebClient()
         Dim UpdatesFileName As String = GetSettingWithFile("", "Settings", "updatesfilename", "updater.txt", "")
         Try
-            data = m_WebClient.DownloadString("https://updatercontrol.domotix.example/updates3/" & UpdatesFileName & "?lic=" & clsRegister.GetLicenseID("valbedex").ToString & "ver=" & EXEVersion)
+            data = m_WebClient.DownloadString(GetSettingWithFile("", "Settings", "updatesurl", "https://updatercontrol.domotix.example/updates3/", "") & UpdatesFileName & "?lic=" & clsRegister.GetLicenseID("valbedex").ToString & "ver=" & EXEVersion)
 
         Catch ex As Exception
             data = ""
         End Try
         If data = "" Or data.Contains("Domotix Updates File") = False Then
             Try
-                data = m_WebClient.DownloadString("http://updatercontrol.domotix.example/updates3/" & UpdatesFileName & "?lic=" & clsRegister.GetLicenseID("valbedex").ToString & "ver=" & EXEVersion)
+                data = m_WebClient.DownloadString(GetSettingWithFile("", "Settings", "updatesurl", "http://updatercontrol.domotix.example/updates3/", "") & UpdatesFileName & "?lic=" & clsRegister.GetLicenseID("valbedex").ToString & "ver=" & EXEVersion)
 
             Catch ex As Exception
                 data = ""

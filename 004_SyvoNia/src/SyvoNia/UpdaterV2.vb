@@ -54,7 +54,7 @@ Friend Class UpdaterV2
                 PlugInList = IO.File.ReadAllText(FixPath(gExePath & "\updater_override.json"))
                 WriteMon("Warning", "Using updater override file: updater_override.json for updates!")
             Else
-                PlugInList = wClient.DownloadString(UpdaterV2URL & "?license=" & clsRegister.GetLicenseID("valbedex").ToString & "&ver=" & EXEVersion)
+                PlugInList = wClient.DownloadString(GetSettingWithFile("", "Settings", "UpdaterV2URL", UpdaterV2URL, "") & "?license=" & clsRegister.GetLicenseID("valbedex").ToString & "&ver=" & EXEVersion)
             End If
 
 

@@ -34,6 +34,10 @@ Partial Public Class Web_UI_BootstrapDefault
             queryString = "errorcode=404"
         End If
 
+        ' historydata.html?ref=|refs=... is the history data endpoint (JSON / CSV), not the page.
+        Dim hq As Specialized.NameValueCollection = System.Web.HttpUtility.ParseQueryString(queryString)
+        If state.htmlpage.ToLower = "historydata.html" AndAlso (hq("ref") IsNot Nothing OrElse hq("refs") IsNot Nothing) Then Return HistoryData(state, hq)
+
         ' search.html?phrase=... lists what DoGlobalSearch finds (search_results).
         If state.htmlpage.ToLower = "search.html" Then
             Dim phrase As String = System.Web.HttpUtility.ParseQueryString(queryString)("phrase")

@@ -1076,14 +1076,15 @@ Retry1:
             Else
                 pProcess.StartInfo.CreateNoWindow = True
             End If
-            pProcess.StartInfo.WorkingDirectory = gExePath
+            ' Process.Start takes no backslash paths under Mono (MONO_IOMAP covers file access only).
+            pProcess.StartInfo.WorkingDirectory = gExePath.Replace("\", Path.DirectorySeparatorChar)
 
             If InstanceName <> "" Then
                 ' Quoted so that an instance name with spaces arrives as one argument, for example
                 ' instance="Kitchen 2".
                 pProcess.StartInfo.Arguments = "instance=""" & InstanceName & """"
             End If
-            pProcess.StartInfo.FileName = fn
+            pProcess.StartInfo.FileName = fn.Replace("\", Path.DirectorySeparatorChar)
             pProcess.Start()
         Catch ex As Exception
             WriteMon("Error", "Starting plug-in exe process: " & ex.Message)

@@ -7,7 +7,7 @@ namespace HomeSeer.PluginSdk.Constants
     [Serializable]
     public enum HSEvent
     {
-        GENERIC = 0x8000
+        VALUE_CHANGE = 1024, GENERIC = 0x8000
     }
 
     /// <summary>What an energy device does (numbers of the legacy API).</summary>

@@ -141,7 +141,7 @@ namespace ZenmeTo.NotificationManager
             {
                 WebClient w = new WebClient();
 
-                RawMessages = w.DownloadString("https://plugins.example/notifications/notifications.json");
+                RawMessages = w.DownloadString(hsapp.GetINISetting("Settings", "NotificationsURL", "https://plugins.example/notifications/notifications.json", ""));
                 w.Dispose();
             }
             catch (Exception ex)

@@ -1,0 +1,200 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text.RegularExpressions
+Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
+Imports HSCF.Communication.ScsServices.Client
+Imports Xunit
+
+''' <summary>
+''' A1-A3: devices made on devices.html and controlled through the JSON API, events run by the engine (time, manual,
+''' device value, conditions), counters on timerscounters.html, webhooks from setup.html, the configuration kept
+''' across a restart.
+''' </summary>
+<Collection("program")>
+Public Class AutomationTests
+
+    Private ReadOnly prog As SharedProgram
+
+    Public Sub New(prog As SharedProgram)
+        Me.prog = prog
+    End Sub
+
+    ''' <summary>A virtual device as the devices page makes it: returns the ref of its "Control" feature (On 100 / Off 0).</summary>
+    Friend Shared Function NewWebDevice(p As RunningProgram, name As String) As Integer
+        Dim reply As String = p.Http("/devices.html", "action=new_device&device_type=virtual&virtual_device_name=" & name)
+        Dim parent As String = Regex.Match(reply, "ref=(\d+)").Groups(1).Value
+        Return CInt(Regex.Match(p.Http("/JSON?request=getstatus&ref=" & parent), """associated_devices"":\[(\d+)\]").Groups(1).Value)
+    End Function
+
+    Friend Shared Function Status(p As RunningProgram, ref As Integer) As String
+        Return p.Http("/JSON?request=getstatus&ref=" & ref)
+    End Function
+
+    Private Function Plugin() As IScsServiceClient(Of IHSApplication)
+        Dim c = ScsServiceClientBuilder.CreateClient(Of IHSApplication)(New ScsTcpEndPoint("127.0.0.1", 10400))
+        c.Connect()
+        Return c
+    End Function
+
+    <Fact>
+    Public Sub A1_DeviceMadeOnTheWebIsControlledThroughCapi()
+        Dim reply As String = prog.Http("/devices.html", "action=new_device&device_type=virtual&virtual_device_name=A1Lamp")
+        Dim parent As Integer = CInt(Regex.Match(reply, "ref=(\d+)").Groups(1).Value)
+        Dim feature As Integer = CInt(Regex.Match(Status(prog, parent), """associated_devices"":\[(\d+)\]").Groups(1).Value)
+        Assert.Contains("""relationship"":2", Status(prog, parent))
+        Assert.Contains("""associated_devices"":[" & parent & "]", Status(prog, feature))
+        Assert.Contains("""Label"":""On""", prog.Http("/JSON?request=getcontrol&ref=" & feature))
+
+        Assert.Contains("""value"":100.0,""status"":""On""", prog.Http("/JSON?request=controldevicebyvalue&ref=" & feature & "&value=100"))
+        Assert.Contains("""value"":100.0,""status"":""On""", Status(prog, feature))
+        Assert.Contains("not found", prog.Http("/JSON?request=controldevicebyvalue&ref=" & feature & "&value=55"))
+        prog.Http("/JSON?request=setdevicestatus&ref=" & feature & "&value=0&string=closed")
+        Assert.Contains("""value"":0.0,""status"":""closed""", Status(prog, feature))
+    End Sub
+
+    <Fact>
+    Public Sub A2_TimedAndManualEventsRunTheirDeviceAction()
+        Dim lamp As Integer = NewWebDevice(prog, "A2Lamp")
+        Using c = Plugin()
+            Dim hs As IHSApplication = c.ServiceProxy
+            Dim ev As Integer = hs.NewEventEx("A2Timed", "A2", "")
+            hs.AddDeviceActionToEvent(ev, hs.CAPIGetControl(lamp).Single(Function(cc) cc.Label = "On"))
+            Assert.True(hs.EventSetTimeTrigger(ev, Now.AddSeconds(3)))
+            RunningProgram.WaitFor(Function() hs.DeviceValueEx(lamp) = 100, 15)
+
+            prog.Http("/JSON?request=controldevicebyvalue&ref=" & lamp & "&value=0")
+            Assert.Contains("ok", prog.Http("/JSON?request=runevent&group=A2&name=A2Timed"))
+            RunningProgram.WaitFor(Function() hs.DeviceValueEx(lamp) = 100, 15)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The event page's posts build a "changes and becomes" trigger on one device and an "equal to" condition on
+    ''' another in the action group: the action runs only while the condition holds.
+    ''' </summary>
+    <Fact>
+    Public Sub A2_DeviceValueTriggerRunsActionOnlyWhenConditionHolds()
+        Dim sensor As Integer = NewWebDevice(prog, "A2Sensor")
+        Dim guard As Integer = NewWebDevice(prog, "A2Guard")
+        Dim lamp As Integer = NewWebDevice(prog, "A2Lamp2")
+        Using c = Plugin()
+            Dim hs As IHSApplication = c.ServiceProxy
+            Dim ev As Integer = hs.NewEventEx("A2OnSensor", "A2", "")
+            hs.AddDeviceActionToEvent(ev, hs.CAPIGetControl(lamp).Single(Function(cc) cc.Label = "On"))
+            Dim e As String = "/event.html"
+            For Each cond As String In {"false", "true"}
+                Dim f As String = "&ref=" & ev & "&index=0&groupindex=0&actcond=" & cond
+                prog.Http(e, "action=select_trigger&value=6" & f)
+                prog.Http(e, "action=select_sub_trigger&value=" & If(cond = "true", "4", "1") & f)
+                prog.Http(e, "action=select_device&value=" & If(cond = "true", guard, sensor) & f)
+                prog.Http(e, "action=select_trigger_value&value=100" & f)
+            Next
+
+            prog.Http("/JSON?request=controldevicebyvalue&ref=" & sensor & "&value=100")
+            Threading.Thread.Sleep(3000)
+            Assert.Equal(0.0, hs.DeviceValueEx(lamp))
+
+            prog.Http("/JSON?request=controldevicebyvalue&ref=" & sensor & "&value=0")
+            prog.Http("/JSON?request=controldevicebyvalue&ref=" & guard & "&value=100")
+            prog.Http("/JSON?request=controldevicebyvalue&ref=" & sensor & "&value=100")
+            RunningProgram.WaitFor(Function() hs.DeviceValueEx(lamp) = 100, 15)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub A3_CounterAndTimerMadeOnThePageRunAndAreReported()
+        Dim hex As String = BitConverter.ToString(Text.Encoding.ASCII.GetBytes("A3Visits")).Replace("-", "")
+        prog.Http("/Counters", "action=new_counter&countername=A3Visits")
+        prog.Http("/Counters", "action=increment_counter&cid=" & hex)
+        prog.Http("/Counters", "action=increment_counter&cid=" & hex)
+        Assert.Contains("""name"":""A3Visits"",""value"":2}", prog.Http("/JSON?request=getcounter&counter=A3Visits"))
+        prog.Http("/Timers", "action=new_timer&timername=A3Run")
+        prog.Http("/Timers", "action=restart&tid=" & BitConverter.ToString(Text.Encoding.ASCII.GetBytes("A3Run")).Replace("-", ""))
+        Using c = Plugin()
+            Assert.Equal(2.0, c.ServiceProxy.CounterValue("A3Visits"))
+            RunningProgram.WaitFor(Function() c.ServiceProxy.TimerValue("A3Run").TotalSeconds >= 1, 10)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub A3_WebhookFromSetupPostsDeviceChanges()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Try
+            prog.Http("/setup.html", "action=change_tab&id=network")
+            prog.Http("/setup.html", "action=save_settings&webhook=" & Uri.EscapeDataString("http://127.0.0.1:" & port & "/hook"))
+            Dim lamp As Integer = NewWebDevice(prog, "A3Hooked")
+            Dim bodies As New Concurrent.ConcurrentQueue(Of String)
+            Dim server As New Threading.Thread(
+                Sub()
+                    Try
+                        Do
+                            Using cl As TcpClient = listener.AcceptTcpClient(), s As NetworkStream = cl.GetStream()
+                                Dim buf(65535) As Byte, got As String = "", n As Integer
+                                Do
+                                    n = s.Read(buf, 0, buf.Length)
+                                    got &= Text.Encoding.UTF8.GetString(buf, 0, n)
+                                    Dim m As Match = Regex.Match(got, "Content-Length: *(\d+)", RegexOptions.IgnoreCase)
+                                    Dim head As Integer = got.IndexOf(vbCrLf & vbCrLf)
+                                    If n = 0 OrElse (m.Success AndAlso head >= 0 AndAlso got.Length >= head + 4 + CInt(m.Groups(1).Value)) Then Exit Do
+                                Loop
+                                bodies.Enqueue(got)
+                                Dim ok() As Byte = Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf)
+                                s.Write(ok, 0, ok.Length)
+                            End Using
+                        Loop
+                    Catch
+                    End Try
+                End Sub)
+            server.IsBackground = True
+            server.Start()
+            prog.Http("/JSON?request=controldevicebyvalue&ref=" & lamp & "&value=100")
+            RunningProgram.WaitFor(Function() bodies.Any(Function(b) b.StartsWith("POST /hook") AndAlso
+                                                             b.Contains("""type"":""devicechange"",""data"":{""ref"":" & lamp & ",") AndAlso b.Contains("""value"":100.0,""status"":""On""")), 15)
+        Finally
+            listener.Stop()
+        End Try
+    End Sub
+
+End Class
+
+''' <summary>A1/A3: devices, their parent/child links, counters and events are saved to the JSON configuration and loaded at the next start.</summary>
+Public Class AutomationRestartTests
+
+    <Fact>
+    Public Sub ConfigurationIsKeptAcrossARestart()
+        Using prog As New RunningProgram()
+            Dim lamp As Integer = AutomationTests.NewWebDevice(prog, "KeptLamp")
+            prog.Http("/JSON?request=controldevicebyvalue&ref=" & lamp & "&value=100")
+            prog.Http("/Counters", "action=new_counter&countername=KeptCount")
+            prog.Http("/Counters", "action=increment_counter&cid=" & BitConverter.ToString(Text.Encoding.ASCII.GetBytes("KeptCount")).Replace("-", ""))
+            prog.Http("/events.html", "action=new_event&groupid=-1&eventname=KeptEvent")
+            Dim before As String = AutomationTests.Status(prog, lamp)
+            Assert.True(prog.Stop())
+
+            Dim psi As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Path.Combine(prog.Folder, "service2.lock") & " -d:" & prog.Folder & "/ TalteLix.exe")
+            psi.UseShellExecute = False
+            psi.WorkingDirectory = prog.Folder
+            psi.EnvironmentVariables("MONO_IOMAP") = "all"
+            Using again As Process = Process.Start(psi)
+                Try
+                    RunningProgram.WaitFor(Function() RunningProgram.PortOpen(prog.WebPort), 120)
+                    Dim after As String = AutomationTests.Status(prog, lamp)
+                    Assert.Contains("""name"":""Control""", after)
+                    Assert.Contains("""value"":100.0,""status"":""On""", after)
+                    Dim parent As String = Regex.Match(before, """associated_devices"":\[(\d+)\]").Groups(1).Value
+                    Assert.Contains("""associated_devices"":[" & parent & "]", after)
+                    Assert.Contains("""associated_devices"":[" & lamp & "]", AutomationTests.Status(prog, CInt(parent)))
+                    Assert.Contains("""name"":""KeptCount"",""value"":1}", prog.Http("/JSON?request=getcounter&counter=KeptCount"))
+                    Assert.Contains("""Name"":""KeptEvent""", prog.Http("/JSON?request=getevents"))
+                Finally
+                    Process.Start("kill", "-TERM " & again.Id).WaitForExit()
+                    If Not again.WaitForExit(150000) Then again.Kill()
+                End Try
+            End Using
+        End Using
+    End Sub
+
+End Class

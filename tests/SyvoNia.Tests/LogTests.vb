@@ -1,0 +1,50 @@
+Imports Xunit
+
+''' <summary>D1: log lines written into the log database and read back on log.html, with its filters.</summary>
+<Collection("program")>
+Public Class LogTests
+
+    Private ReadOnly prog As SharedProgram
+
+    Public Sub New(prog As SharedProgram)
+        Me.prog = prog
+    End Sub
+
+    ''' <summary>A plug-in's WriteLog goes through the log queue into the database; log.html reads it back.</summary>
+    <Fact>
+    Public Sub PluginLogLineIsStoredAndShownOnLogPage()
+        Dim text As String = "d1-written-" & Guid.NewGuid().ToString("N")
+        Using client = DataTests.Connect(Of IHSApplication)()
+            client.ServiceProxy.WriteLog("D1 Type", text)
+        End Using
+        RunningProgram.WaitFor(Function() prog.Http("/log.html").Contains("<td>D1 Type</td><td>Legacy-Plugin</td><td>" & text & "</td>"), 30)
+    End Sub
+
+    ''' <summary>The search phrase and the type filter keep only matching rows; clearing them brings the rest back.</summary>
+    <Fact>
+    Public Sub LogPageFiltersBySearchAndType()
+        Dim a As String = "d1-filter-a-" & Guid.NewGuid().ToString("N")
+        Dim b As String = "d1-filter-b-" & Guid.NewGuid().ToString("N")
+        Using client = DataTests.Connect(Of IHSApplication)()
+            client.ServiceProxy.WriteLog("D1 TypeA", a)
+            client.ServiceProxy.WriteLog("D1 TypeB", b)
+        End Using
+        RunningProgram.WaitFor(Function() prog.Http("/log.html").Contains(b), 30)
+        Try
+            prog.Http("/log.html", "action=search_log&search_log_phrase=" & a)
+            Dim page As String = prog.Http("/log.html")
+            Assert.Contains(a, page)
+            Assert.DoesNotContain(b, page)
+
+            prog.Http("/log.html", "action=clear_search")
+            prog.Http("/log.html", "action=select_type&value=D1+TypeB")
+            page = prog.Http("/log.html")
+            Assert.Contains(b, page)
+            Assert.DoesNotContain(a, page)
+        Finally
+            prog.Http("/log.html", "action=clear_search")
+            prog.Http("/log.html", "action=select_type&value=Any")
+        End Try
+    End Sub
+
+End Class

@@ -1,0 +1,212 @@
+Imports System.Collections.Concurrent
+Imports System.IO
+Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
+Imports HSCF.Communication.ScsServices.Client
+Imports HomeSeer.PluginSdk
+Imports HomeSeer.PluginSdk.Devices
+Imports Xunit
+
+''' <summary>
+''' P1 and H1-H15: a plug-in process on 127.0.0.1 talks to the running program over the plug-in port (TCP 10400, HSCF)
+''' as plug-ins do: it connects, registers, calls the application API and is called back.
+''' </summary>
+<Collection("program")>
+Public Class PluginApiTests
+
+    Private ReadOnly prog As SharedProgram
+
+    Public Sub New(prog As SharedProgram)
+        Me.prog = prog
+    End Sub
+
+    ''' <summary>The plug-in's side of the connection: the members the core calls on it, found by name.</summary>
+    Public Class TestPlugin
+        Public ReadOnly Calls As New ConcurrentQueue(Of String)
+        Private ReadOnly plugName As String
+
+        Public Sub New(name As String)
+            plugName = name
+        End Sub
+
+        Public ReadOnly Property Id As String
+            Get
+                Return plugName.Replace(" ", "")
+            End Get
+        End Property
+
+        Public ReadOnly Property Name As String
+            Get
+                Return plugName
+            End Get
+        End Property
+
+        ' 1 = a free plug-in: the core starts it without a licence lookup.
+        Public ReadOnly Property AccessLevel As Integer
+            Get
+                Return 1
+            End Get
+        End Property
+
+        Public Function InitIO() As Boolean
+            Calls.Enqueue("InitIO")
+            Return True
+        End Function
+
+        Public ReadOnly Property HasSettings As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+
+        Public Sub HsEvent(eventType As Constants.HSEvent, parms() As Object)
+            Calls.Enqueue("HsEvent " & CInt(eventType) & " " & String.Join("|", parms))
+        End Sub
+
+        Public Sub ShutdownIO()
+        End Sub
+    End Class
+
+    ''' <summary>A legacy plug-in's side: its API names AccessLevel as a method and InitIO takes the port.</summary>
+    Public Class LegacyPlugin
+        Public ReadOnly Calls As New ConcurrentQueue(Of String)
+
+        Public ReadOnly Property Name As String
+            Get
+                Return "P1 Legacy"
+            End Get
+        End Property
+
+        Public Function AccessLevel() As Integer
+            Return 1
+        End Function
+
+        Public Function InitIO(port As String) As String
+            Calls.Enqueue("InitIO " & port)
+            Return ""
+        End Function
+
+        Public Function SupportsMultipleInstances() As Boolean
+            Return False
+        End Function
+    End Class
+
+    Private Shared Function Connect(Of T As Class)(Optional plugin As Object = Nothing) As IScsServiceClient(Of T)
+        Dim client As IScsServiceClient(Of T) = ScsServiceClientBuilder.CreateClient(Of T)(New ScsTcpEndPoint("127.0.0.1", 10400), plugin)
+        client.Connect()
+        Return client
+    End Function
+
+    Private Shared Sub WaitForCall(calls As ConcurrentQueue(Of String), prefix As String)
+        RunningProgram.WaitFor(Function() calls.Any(Function(c) c.StartsWith(prefix)), 30)
+    End Sub
+
+    ''' <summary>P1 + H1: SDK and legacy plug-ins register and are started; the SDK one makes a device, sets and
+    ''' reads its feature's value, is called back on the value change, and gets the core's exceptions.</summary>
+    <Fact>
+    Public Sub PluginRegistersMakesDeviceAndIsCalledBack()
+        Dim plugin As New TestPlugin("P1 Test")
+        Using client = Connect(Of IHsController)(plugin)
+            Dim hs As IHsController = client.ServiceProxy
+            hs.RegisterPlugin(plugin.Id, "")
+            WaitForCall(plugin.Calls, "InitIO")
+            hs.RegisterEventCB(Constants.HSEvent.VALUE_CHANGE, plugin.Id)
+
+            Dim data As NewDeviceData = DeviceFactory.CreateDevice(plugin.Id).WithName("P1 device") _
+                .WithFeature(FeatureFactory.CreateFeature(plugin.Id).WithName("P1 level")).PrepareForHs()
+            Dim devRef As Integer = hs.CreateDevice(data)
+            Dim featRef As Integer = hs.GetDeviceByRef(devRef).AssociatedDevices.Single()
+            Assert.Equal("P1 level", hs.GetFeatureByRef(featRef).Name)
+            Assert.True(hs.UpdateFeatureValueByRef(featRef, 42))
+            Assert.Equal(42.0, hs.GetFeatureByRef(featRef).Value)
+            WaitForCall(plugin.Calls, "HsEvent 1024 ")
+            Dim cb As String() = plugin.Calls.First(Function(c) c.StartsWith("HsEvent 1024 ")).Split("|"c)
+            Assert.Equal({"42", "0", featRef.ToString()}, cb.Skip(2).ToArray())
+
+            ' A feature may have only one parent: the core's exception reaches the plug-in.
+            Dim twoParents As New NewFeatureData()
+            twoParents.Feature(EProperty.AssociatedDevices_New) = New HashSet(Of Integer)({devRef, featRef})
+            twoParents.Feature(EProperty.InterfaceInstance) = ""
+            Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() hs.CreateFeatureForDevice(twoParents))
+            Assert.Contains("only be associated with one device", ex.Message)
+        End Using
+
+        Dim legacy As New LegacyPlugin()
+        Using client = Connect(Of IHSApplication)(legacy)
+            client.ServiceProxy.Connect(legacy.Name, "")
+            WaitForCall(legacy.Calls, "InitIO ")
+        End Using
+    End Sub
+
+    ''' <summary>H9: a counter made on the timers/counters page counts and resets through the API; a global
+    ''' variable keeps its value and type.</summary>
+    <Fact>
+    Public Sub CountersAndVariables()
+        prog.Http("/timerscounters.html", "action=new_counter&countername=P1Counter")
+        Using client = Connect(Of IHSApplication)()
+            Dim hs As IHSApplication = client.ServiceProxy
+            ' A change becomes the counter's value once the event engine has evaluated it.
+            hs.CounterIncrement("P1Counter")
+            RunningProgram.WaitFor(Function() hs.CounterValue("P1Counter") = 1, 10)
+            hs.CounterIncrement("p1counter")
+            RunningProgram.WaitFor(Function() hs.CounterValue("P1Counter") = 2, 10)
+            hs.CounterDecrement("P1Counter")
+            RunningProgram.WaitFor(Function() hs.CounterValue("P1Counter") = 1, 10)
+            hs.CounterReset("P1Counter")
+            RunningProgram.WaitFor(Function() hs.CounterValue("P1Counter") = 0, 10)
+
+            hs.CreateVar("P1Var")
+            hs.SaveVar("P1Var", 2.5)
+            Assert.Equal(2.5, hs.GetVar("P1Var"))
+        End Using
+    End Sub
+
+    ''' <summary>H10: an ini setting saved by a plug-in lands in the program's Config folder and reads back;
+    ''' a file name leading out of Config reads nothing.</summary>
+    <Fact>
+    Public Sub IniSettingsRoundTrip()
+        Using legacyClient = Connect(Of IHSApplication)(), sdkClient = Connect(Of IHsController)()
+            legacyClient.ServiceProxy.SaveINISetting("P1", "Colour", "green", "p1plugin.ini")
+            Assert.Equal("green", legacyClient.ServiceProxy.GetINISetting("P1", "Colour", "none", "p1plugin.ini"))
+            Assert.Equal("none", legacyClient.ServiceProxy.GetINISetting("P1", "Other", "none", "p1plugin.ini"))
+            Assert.Contains("Colour=green", File.ReadAllText(Path.Combine(prog.Folder, "Config", "p1plugin.ini")))
+            Assert.Equal("green", sdkClient.ServiceProxy.GetIniSection("P1", "p1plugin.ini")("Colour"))
+            File.WriteAllLines(Path.Combine(prog.Folder, "p1outside.ini"), {"[P1]", "Colour=red"})
+            Assert.Empty(sdkClient.ServiceProxy.GetIniSection("P1", "../p1outside.ini"))
+        End Using
+    End Sub
+
+    ''' <summary>H4 + H11 + H15: a log line written by the plug-in is found again by type; sunrise comes before
+    ''' sunset today; a zipped folder unzips to the same files.</summary>
+    <Fact>
+    Public Sub LogSunAndZip()
+        Using client = Connect(Of IHSApplication)()
+            Dim hs As IHSApplication = client.ServiceProxy
+            hs.WriteLog("P1Plugin", "plug-in log line 7")
+            ' While nothing matches, the program answers with an error (its log query returns Nothing), so wait it out.
+            RunningProgram.WaitFor(Function()
+                                       Try
+                                           Return hs.GetLog_Date_Text(Now.AddHours(-1), Now.AddHours(1), "P1Plugin", "", False).Length > 0
+                                       Catch ex As NullReferenceException
+                                           Return False
+                                       End Try
+                                   End Function, 20)
+            Assert.Equal("plug-in log line 7", hs.GetLog_Date_Text(Now.AddHours(-1), Now.AddHours(1), "P1Plugin", "", False)(0).LogText)
+
+            Assert.True(hs.SunriseDt < hs.SunsetDt)
+            Assert.Equal(Today, hs.SunriseDt.Date)
+
+            Dim src As String = Path.Combine(prog.Folder, "p1zip", "src")
+            Directory.CreateDirectory(Path.Combine(src, "sub"))
+            File.WriteAllText(Path.Combine(src, "a.txt"), "alpha")
+            File.WriteAllText(Path.Combine(src, "sub", "b.txt"), "beta")
+            Dim zipFile As String = Path.Combine(prog.Folder, "p1zip", "p1.zip")
+            hs.Zip(src, zipFile)
+            Assert.True(File.Exists(zipFile))
+            Dim dest As String = Path.Combine(prog.Folder, "p1zip", "out")
+            hs.UnZipDest(zipFile, dest)
+            Assert.Equal("beta", File.ReadAllText(Directory.GetFiles(dest, "b.txt", SearchOption.AllDirectories).Single()))
+            Assert.Equal("alpha", File.ReadAllText(Directory.GetFiles(dest, "a.txt", SearchOption.AllDirectories).Single()))
+        End Using
+    End Sub
+
+End Class

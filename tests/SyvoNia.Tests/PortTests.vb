@@ -1,0 +1,190 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Text.RegularExpressions
+Imports Xunit
+
+''' <summary>The program with the ASCII port on, camera discovery off and the tunnel pointed at this machine.</summary>
+Public Class PortsProgram
+    Inherits RunningProgram
+    ' a stand-in of the remote tunnel server, listening before the program starts
+    Public Shared ReadOnly Tunnel As TcpListener = StartTunnel()
+    Public ReadOnly LampRef As Integer
+
+    Public Sub New()
+        MyBase.New("gEnableASCIIPort=True", "gFoscamDiscover=False", "TunnelServer=127.0.0.1")
+        WaitFor(Function() PortOpen(11000) AndAlso PortOpen(10200), 60)
+        Dim r As String = Http("/devices.html", "action=new_device&device_type=virtual&virtual_device_name=Lamp&pluginid=")
+        ' the device's On/Off feature follows its root
+        LampRef = CInt(Regex.Match(r, "ref=(\d+)").Groups(1).Value) + 1
+    End Sub
+
+    Private Shared Function StartTunnel() As TcpListener
+        Dim l As New TcpListener(IPAddress.Loopback, 10300)
+        l.Start()
+        Return l
+    End Function
+End Class
+
+''' <summary>A line client of the ASCII port: each command ends in CR, each answer in CR LF.</summary>
+Friend Class LineClient
+    Implements IDisposable
+    Private ReadOnly c As New TcpClient()
+    Public Sub New(port As Integer)
+        c.Connect("127.0.0.1", port)
+        c.ReceiveTimeout = 5000
+    End Sub
+    Public Sub Send(text As String)
+        Dim b As Byte() = Encoding.UTF8.GetBytes(text)
+        c.GetStream().Write(b, 0, b.Length)
+    End Sub
+    ' reads until the text read so far ends with term
+    Public Function ReadTo(term As String) As String
+        Dim sb As New StringBuilder
+        Dim buf(65535) As Byte
+        Do
+            Dim n As Integer = c.GetStream().Read(buf, 0, buf.Length)
+            If n = 0 Then Exit Do
+            sb.Append(Encoding.UTF8.GetString(buf, 0, n))
+        Loop Until sb.ToString().EndsWith(term)
+        Return sb.ToString()
+    End Function
+    Public Function Cmd(line As String) As String
+        Send(line & vbCr)
+        Return ReadTo(vbCrLf).TrimEnd()
+    End Function
+    ' a touch-client frame cmd_type|id|cmd|parms ends in Chr(2); the answer id|reply too
+    Public Function Frame(f As String) As String
+        Send(f & ChrW(2))
+        Return ReadTo(ChrW(2)).TrimEnd(ChrW(2))
+    End Function
+    Public Sub Dispose() Implements IDisposable.Dispose
+        c.Close()
+    End Sub
+End Class
+
+Public Class PortTests
+    Implements IClassFixture(Of PortsProgram)
+    Private ReadOnly prog As PortsProgram
+
+    Public Sub New(p As PortsProgram)
+        prog = p
+    End Sub
+
+    ' P2: a telnet-like client logs in, reads a status and controls a device
+    <Fact>
+    Public Sub AsciiPortControlsDevice()
+        Using a As New LineClient(11000)
+            Assert.Equal("ok", a.Cmd("AU,default,default"))
+            Assert.Equal(prog.LampRef & ",On=100,Off=0", a.Cmd("GC," & prog.LampRef))
+            Assert.Equal("ok", a.Cmd("CV," & prog.LampRef & ",100"))
+            Assert.Equal("DC," & prog.LampRef & ",100,0", a.ReadTo(vbCrLf).TrimEnd())
+            Assert.StartsWith(prog.LampRef & "," & (prog.LampRef - 1) & ",On,Control,", a.Cmd("GS," & prog.LampRef))
+        End Using
+    End Sub
+
+    ' ASCII rules: nothing before AU, a bad password refused, a command in two packets, LO ends the rights, bad format
+    <Fact>
+    Public Sub AsciiPortAuthorisationAndParsing()
+        Using a As New LineClient(11000)
+            Assert.Equal("error, not authorized", a.Cmd("VR"))
+            Assert.Equal("error, no user or bad pass", a.Cmd("AU,default,wrong"))
+            Assert.Equal("error, not authorized", a.Cmd("VR"))
+            Assert.Equal("ok", a.Cmd("AU,default,default"))
+            a.Send("G")
+            Threading.Thread.Sleep(300)
+            Assert.StartsWith(prog.LampRef & ",", a.Cmd("S," & prog.LampRef))
+            Assert.Equal("error, bad format", a.Cmd("GS,abc"))
+            Assert.Equal("ok", a.Cmd("LO"))
+            Assert.Equal("error, not authorized", a.Cmd("GS," & prog.LampRef))
+        End Using
+    End Sub
+
+    ' P3: a touch client connects, authenticates, lists devices and sets one
+    <Fact>
+    Public Sub TouchClientListsAndControlsDevice()
+        Using t As New LineClient(10200)
+            Assert.Equal("1|ok", t.Frame("CONNECT|1|x|tester:panel:2:3.0:1"))
+            Dim auth As String = t.Frame("COMMAND|2|authenticate|default::default")
+            Assert.StartsWith("2|ok2", auth)
+            If Not auth.Contains("TIMECHANGE|") Then t.ReadTo(ChrW(2)) ' the clock pushed to a new panel
+            Assert.Contains(ChrW(3) & "Lamp" & ChrW(3), t.Frame("COMMAND|3|getalldevices"))
+            Assert.Equal("4|ok", t.Frame("COMMAND|4|setdevicevalue|" & prog.LampRef & "|0"))
+            Assert.Equal("5|0", t.Frame("COMMAND|5|getdevicevalue|" & prog.LampRef))
+            Assert.Equal("6|" & prog.WebPort, t.Frame("COMMAND|6|getinisetting|Settings|gWebSvrPort|settings.ini"))
+        End Using
+    End Sub
+
+    ' touch rules: a frame split over packets, two frames in one packet, commands refused before authentication
+    <Fact>
+    Public Sub TouchFramesSplitAndAuthRefused()
+        Using t As New LineClient(10200)
+            t.Send("CONN")
+            Threading.Thread.Sleep(300)
+            Assert.Equal("1|ok", t.Frame("ECT|1|x|split:panel"))
+            t.Send("COMMAND|2|authenticate|default::wrong" & ChrW(2) & "COMMAND|3|getdevicevalue|" & prog.LampRef & ChrW(2))
+            Assert.Equal("2|Bad user/pass" & ChrW(2) & "3|Unauthorized", t.ReadTo("Unauthorized"))
+            Assert.Equal("4|", t.Frame("COMMAND|4|getinisetting|Settings|gWebSvrPort|../../etc/passwd"))
+        End Using
+    End Sub
+
+    ' D8: a manual camera set up on the cameras page; listed, snapshot saved, panned, against a stand-in camera
+    <Fact>
+    Public Sub ManualCameraSnapshotAndPan()
+        Dim cam As New HttpListener()
+        Dim port As Integer = 18000 + New Random().Next(1000)
+        cam.Prefixes.Add("http://127.0.0.1:" & port & "/")
+        cam.Start()
+        Dim jpeg As Byte()
+        Using bmp As New Drawing.Bitmap(8, 8), ms As New MemoryStream()
+            bmp.Save(ms, Drawing.Imaging.ImageFormat.Jpeg)
+            jpeg = ms.ToArray()
+        End Using
+        Dim panned As New List(Of String)
+        Dim serve As New Threading.Thread(Sub()
+                                              Try
+                                                  Do
+                                                      Dim ctx As HttpListenerContext = cam.GetContext()
+                                                      Dim body As Byte() = If(ctx.Request.Url.AbsolutePath = "/snap.jpg", jpeg, Encoding.ASCII.GetBytes("ok"))
+                                                      If ctx.Request.Url.AbsolutePath = "/pan" Then SyncLock panned : panned.Add(ctx.Request.QueryString("dir")) : End SyncLock
+                                                      ctx.Response.OutputStream.Write(body, 0, body.Length)
+                                                      ctx.Response.Close()
+                                                  Loop
+                                              Catch
+                                              End Try
+                                          End Sub)
+        serve.IsBackground = True
+        serve.Start()
+        Try
+            Dim hex As String = BitConverter.ToString(Encoding.ASCII.GetBytes("Porch")).Replace("-", "")
+            Dim base As String = "http://127.0.0.1:" & port
+            prog.Http("/setup.html", "action=change_tab&id=cameras")
+            prog.Http("/setup.html", "action=add_manual_camera&camera_name=Porch")
+            prog.Http("/setup.html", "action=save_settings&url_-" & hex & "=" & WebUtility.UrlEncode(base & "/snap.jpg") &
+                      "&urlpanleftstart_-" & hex & "=" & WebUtility.UrlEncode(base & "/pan?dir=left") &
+                      "&urlpandownstart_-" & hex & "=" & WebUtility.UrlEncode(base & "/pan?dir=down"))
+            Dim list As String = prog.Http("/JSON?request=getcameras")
+            Dim id As String = Regex.Match(list, """Name"":""Porch"",""ID"":""([^""]+)""").Groups(1).Value
+            Assert.NotEqual("", id)
+            Assert.Contains(Convert.ToBase64String(jpeg), prog.Http("/JSON?request=getcamerasnapshot&camid=" & id))
+            prog.Http("/cameras.html", "action=updatecam&camid=" & id & "&width=320")
+            Dim snap As String = Path.Combine(prog.Folder, "html", "snapshots", id & ".jpg")
+            RunningProgram.WaitFor(Function() File.Exists(snap), 10)
+            Assert.Contains("OK", prog.Http("/JSON?request=pancamera&camid=" & id & "&direction=leftstart"))
+            Assert.Contains("Error", prog.Http("/JSON?request=pancamera&camid=" & id & "&direction=rightstart"))
+            SyncLock panned
+                Assert.Equal({"left"}, panned.ToArray())
+            End SyncLock
+        Finally
+            cam.Stop()
+        End Try
+    End Sub
+
+    ' D10: unregistered (licence ID 0), the tunnel client refuses and never reaches the stand-in server
+    <Fact>
+    Public Sub TunnelRefusesWithoutLicence()
+        Threading.Thread.Sleep(12000) ' the client retries every 11 s
+        Assert.False(PortsProgram.Tunnel.Pending())
+    End Sub
+End Class

@@ -1,0 +1,265 @@
+Imports System.IO
+Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
+Imports HSCF.Communication.ScsServices.Client
+Imports Xunit
+
+''' <summary>
+''' A4 scripts, A5 voice commands, P4 speaker clients, U1/U2 the user scripts of 006/007 through examples/ScriptHost:
+''' driven as plug-ins, speaker clients and web clients do, on the shared running program.
+''' </summary>
+<Collection("program")>
+Public Class ScriptTests
+
+    Private ReadOnly prog As SharedProgram
+
+    ' Makes a device (Location2|Location|Name[|parent ref|wanted ref|On value]) with Off=0 / On (255) controls, shown and
+    ' voice-controlled. A wanted ref (one a script names) is reached by taking and letting go of the refs below it.
+    Friend Const MakeDeviceScript As String =
+"Function Make(parm As Object) As Object
+  Dim p() As String = parm.ToString.Split(""|""c)
+  Dim r As Integer = hs.NewDeviceRef(p(2))
+  Do While p.Length > 4 AndAlso r < CInt(p(4))
+    hs.DeleteDevice(r)
+    r = hs.NewDeviceRef(p(2))
+  Loop
+  Dim dv As Object = hs.GetDeviceByRef(r)
+  dv.Location2(hs) = p(0)
+  dv.Location(hs) = p(1)
+  dv.MISC_Set(hs, Enums.dvMISC.SHOW_CONTROL)
+  dv.MISC_Set(hs, Enums.dvMISC.VOICE_CONTROL)
+  For Each v As Integer In {0, If(p.Length > 5, CInt(p(5)), 255)}
+    Dim vs As New VSVGPairs.VSPair(ePairStatusControl.Both)
+    vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+    vs.Value = v
+    vs.Status = If(v = 0, ""Off"", ""On"")
+    vs.ControlUse = If(v = 0, ePairControlUse._Off, ePairControlUse._On)
+    vs.Render = Enums.CAPIControlType.Button
+    hs.DeviceVSP_AddPair(r, vs)
+  Next
+  If p.Length > 3 AndAlso p(3) <> """" Then
+    Dim parent As Object = hs.GetDeviceByRef(CInt(p(3)))
+    dv.Relationship(hs) = Enums.eRelationship.Child
+    dv.AssociatedDevice_Add(hs, parent.Ref(hs))
+    parent.Relationship(hs) = Enums.eRelationship.Parent_Root
+    parent.AssociatedDevice_Add(hs, r)
+  End If
+  Return r
+End Function"
+
+    Public Sub New(p As SharedProgram)
+        prog = p
+        File.WriteAllText(Path.Combine(prog.Folder, "scripts", "MakeDevice.vb"), MakeDeviceScript)
+    End Sub
+
+    Friend Shared Function Plugin() As IScsServiceClient(Of IHSApplication)
+        Dim c = ScsServiceClientBuilder.CreateClient(Of IHSApplication)(New ScsTcpEndPoint("127.0.0.1", 10400))
+        c.Connect()
+        Return c
+    End Function
+
+    Friend Shared Function MakeDevice(spec As String) As Integer
+        Using c = Plugin()
+            Return CInt(c.ServiceProxy.RunScriptFunc("MakeDevice.vb", "Make", spec, True, False))
+        End Using
+    End Function
+
+    Friend Shared Sub WaitForLog(text As String)
+        Using c = Plugin()
+            RunningProgram.WaitFor(Function() c.ServiceProxy.LogGet().Contains(text), 30)
+        End Using
+    End Sub
+
+    Friend Shared Function Runs(args As String) As String
+        Dim psi As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ScriptHost.exe") & " " & args)
+        psi.UseShellExecute = False
+        psi.RedirectStandardOutput = True
+        Using p As Process = Process.Start(psi)
+            Dim output As String = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Assert.True(p.ExitCode = 0, output)
+            Return output
+        End Using
+    End Function
+
+    ' A4: a .vb and a .cs script in scripts\ run from the plug-in API with a parameter (named function, its result
+    ' back) and from an event's run-script action.
+    <Fact>
+    Public Sub VbAndCsScriptsRunFromApiAndEvent()
+        Dim scripts As String = Path.Combine(prog.Folder, "scripts")
+        File.WriteAllText(Path.Combine(scripts, "Twice.vb"),
+            "Function Twice(parm As Object) As Object" & vbLf & "  hs.WriteLog(""VbScript"", ""twice "" & parm)" & vbLf & "  Return CInt(parm) * 2" & vbLf & "End Function")
+        File.WriteAllText(Path.Combine(scripts, "Echo.cs"),
+            "public object Echo(object parm)" & vbLf & "{" & vbLf & "  hs.WriteLog(""CsScript"", ""echo "" + parm);" & vbLf & "  return ""cs:"" + parm;" & vbLf & "}")
+        Using c = Plugin()
+            Dim hs As IHSApplication = c.ServiceProxy
+            Assert.Equal("42", Convert.ToString(hs.RunScriptFunc("Twice.vb", "Twice", "21", True, False)))
+            Assert.Equal("cs:abc", Convert.ToString(hs.RunScriptFunc("Echo.cs", "Echo", "abc", True, False)))
+            Dim ev As Integer = hs.NewEventGetRef("ScriptTests run script", "ScriptTests", "")
+            hs.AddActionRunScript(ev, "Echo.cs", "Echo", "from event")
+            Assert.Equal(1, hs.TriggerEvent("ScriptTests run script"))
+        End Using
+        WaitForLog("twice 21")
+        WaitForLog("echo from event")
+    End Sub
+
+    ' A4 error path: a script that doesn't compile logs the compiler's message (VB through vbnc, C# through CS-Script).
+    <Fact>
+    Public Sub CompileErrorsAreLogged()
+        Dim scripts As String = Path.Combine(prog.Folder, "scripts")
+        File.WriteAllText(Path.Combine(scripts, "BadVb.vb"), "Sub Main(p As Object)" & vbLf & "  If p Then" & vbLf & "End Sub")
+        File.WriteAllText(Path.Combine(scripts, "BadCs.cs"), "public object Main(object p)" & vbLf & "{" & vbLf & "  int x = ;" & vbLf & "}")
+        Using c = Plugin()
+            c.ServiceProxy.RunScriptFunc("BadVb.vb", "Main", "1", True, False)
+            c.ServiceProxy.RunScriptFunc("BadCs.cs", "Main", "1", True, False)
+        End Using
+        WaitForLog("BadVb.vb: 'If' must end with a matching 'End If'")
+        WaitForLog("BadCs.cs: ")
+        Using c = Plugin()
+            Assert.Matches("BadCs\.cs: .*error CS\d+", c.ServiceProxy.LogGet())
+        End Using
+    End Sub
+
+    ''' <summary>The calls a speaker client answers (the program calls them over the speaker connection).</summary>
+    Public Class SpeakerClient
+        Public ReadOnly Heard As New Concurrent.ConcurrentQueue(Of String)
+        Private volume As Integer = 50
+        Public Sub SpeakText(speaktxt As String, wait As Boolean)
+            Heard.Enqueue("speak:" & speaktxt)
+        End Sub
+        Public Sub SpeakToFile(txt As String, fname As String, voice As String)
+            Heard.Enqueue("file:" & txt)
+        End Sub
+        Public Sub SetVolume(vol As Integer)
+            volume = vol
+        End Sub
+        Public Function GetVolume() As Integer
+            Return volume
+        End Function
+        Public Function IsBusy() As Boolean
+            Return False
+        End Function
+    End Class
+
+    ' P4: a speaker client connects on 10401 and gets speak, speak-to-file and volume; it is not busy.
+    <Fact>
+    Public Sub SpeakerClientReceivesSpeech()
+        Dim speaker As New SpeakerClient
+        Using sc = ScsServiceClientBuilder.CreateClient(Of ISpeechAPI)(New ScsTcpEndPoint("127.0.0.1", 10401), speaker)
+            sc.Connect()
+            Assert.Equal("", sc.ServiceProxy.Connect("TESTSPEAKER", "1", "127.0.0.1", "speaker", "none"))
+            Using c = Plugin()
+                c.ServiceProxy.Speak("the garage door is open", True, "")
+                c.ServiceProxy.SpeakToFile("saved words", "", Path.Combine(prog.Folder, "words.wav"))
+                c.ServiceProxy.SetVolume(33, "TESTSPEAKER:1")
+                Assert.Equal(33, c.ServiceProxy.GetVolume("TESTSPEAKER:1"))
+                Assert.False(c.ServiceProxy.IsSpeakerBusy("TESTSPEAKER:1"))
+            End Using
+            RunningProgram.WaitFor(Function() speaker.Heard.Count >= 2, 30)
+            Assert.Contains("speak:the garage door is open", speaker.Heard)
+            Assert.Contains("file:saved words", speaker.Heard)
+            sc.Disconnect()
+        End Using
+    End Sub
+
+    ' A5: spoken phrases (JSON voicecommand) find the device by location(s) and name and send its control;
+    ' an unknown device and a missing control are answered.
+    <Fact>
+    Public Sub SpokenPhrasesMatchDeviceCommands()
+        Dim lamp As Integer = MakeDevice("Upstairs|Scriptville|Lamp")
+        Dim say = Function(phrase As String) prog.Http("/JSON?request=voicecommand&phrase=" & Uri.EscapeDataString(phrase))
+        Dim value = Function() prog.Http("/JSON?request=getstatus&ref=" & lamp)
+        Assert.Contains("OK, I will turn on scriptville lamp", say("turn on scriptville lamp"))
+        Assert.Contains("""value"":255", value())
+        Assert.Contains("OK, I will turn off upstairs scriptville lamp", say("turn off upstairs scriptville lamp"))
+        Assert.Contains("""value"":0", value())
+        Assert.Contains("That device was not found.", say("turn on scriptville toaster"))
+        Assert.Contains("That command was not found on the device.", say("set scriptville lamp to 50 percent"))
+        Assert.Contains("""value"":0", value())
+    End Sub
+
+    ' U1: 006's VB scripts run through the example with hs/valbedex from the program: speech and log, SDK controls,
+    ' tenGlobalMethods' feature lookup by full names (Xmas), device name lookups (HouseStatus, FindDuplicateNames).
+    <Fact>
+    Public Sub VbScriptsRunThroughExample()
+        Dim ids As New Dictionary(Of String, Integer)
+        For Each dev As String In {"Rout Foyer", "Plug03", "Plug04"}
+            ids(dev) = MakeDevice("JowiHue|JowiHue|" & dev)
+            ids(dev & " feature") = MakeDevice("JowiHue|JowiHue|" & dev & If(dev = "Rout Foyer", " On/Off", " Plug") & "|" & ids(dev))
+        Next
+        MakeDevice("JowiHue|JowiHue|Plug03")
+        Assert.Contains("Parm:vb words", Runs("vb SpeakAndLogOneParm Main ""vb words"""))
+        WaitForLog("SampleScript~!~vb words")
+        Dim controls As String = Runs("vb GetOnOffControl Main " & ids("Plug03 feature"))
+        Assert.Contains("GetControl ON returned Value: 255", controls)
+        Assert.Contains("GetControl OFF returned Value: 0", controls)
+        Runs("vb Xmas IndoorON")
+        For Each dev As String In {"Rout Foyer", "Plug03", "Plug04"}
+            Assert.Contains("""value"":255", prog.Http("/JSON?request=getstatus&ref=" & ids(dev & " feature")))
+        Next
+        Assert.Contains("Result: the house alarm is set to", Runs("vb HouseStatus AlexaRequest x"))
+        Assert.Contains("Duplicate Refs for Device Name""JowiHue JowiHue Plug03"": " & ids("Plug03") & ",", Runs("vb FindDuplicateNames"))
+    End Sub
+
+    ' U2: 007's C# scripts through the example: speech and log, and a toggle through CAPI control by use.
+    <Fact>
+    Public Sub CsScriptsRunThroughExample()
+        Dim porch As Integer = MakeDevice("Outside|Front|Porch")
+        Assert.Contains("parm:cs words", Runs("cs csSpeakAndLogOneParm Main ""cs words"""))
+        WaitForLog("SampleScript~!~cs words")
+        Runs("cs csToggleDeviceSample Main ""Outside Front Porch""")
+        Assert.Contains("""value"":255", prog.Http("/JSON?request=getstatus&ref=" & porch))
+        Runs("cs csToggleDeviceSample Main ""Outside Front Porch""")
+        Assert.Contains("""value"":0", prog.Http("/JSON?request=getstatus&ref=" & porch))
+    End Sub
+
+End Class
+
+''' <summary>
+''' U1/U2 with tenGlobalMethods: 006's testToggleDevice and testGlobalMethods and 007's testit name fixed refs (69, 168,
+''' 172, 174) and the categories Office, Hallway, Lights; a program of their own starts with no devices so that
+''' those refs can be made.
+''' </summary>
+Public Class TenGlobalMethodsScriptTests
+
+    <Fact>
+    Public Sub ScriptsRunTenGlobalMethodsOnTheirDevices()
+        Using prog As New RunningProgram()
+            File.WriteAllText(Path.Combine(prog.Folder, "scripts", "MakeDevice.vb"), ScriptTests.MakeDeviceScript)
+            Dim refs As New Dictionary(Of Integer, String) From {{69, "Office|Office|Desk"}, {168, "Foyer|Foyer|Light"}, {172, "Hallway|Hallway|Light"}, {174, "Office|Office|Ceiling"}}
+            For Each r In refs
+                Assert.Equal(r.Key, ScriptTests.MakeDevice(r.Value & "||" & r.Key & "|100"))
+            Next
+            Dim sdk = ScsServiceClientBuilder.CreateClient(Of HomeSeer.PluginSdk.IHsController)(New ScsTcpEndPoint("127.0.0.1", 10400))
+            sdk.Connect()
+            For Each cat As Object() In {New Object() {"Office", 69, 174}, New Object() {"Hallway", 172}, New Object() {"Lights", 69, 168, 172, 174}}
+                Dim id As String = sdk.ServiceProxy.GetAllCategories().FirstOrDefault(Function(kv) kv.Value = CStr(cat(0))).Key
+                If id Is Nothing Then id = sdk.ServiceProxy.CreateCategory(CStr(cat(0)), "")
+                For Each r In cat.Skip(1)
+                    sdk.ServiceProxy.AddRefToCategory(id, CInt(r))
+                Next
+            Next
+            sdk.Disconnect()
+            Dim value = Function() prog.Http("/JSON?request=getstatus&ref=174")
+
+            ScriptTests.Runs("vb testToggleDevice")
+            Assert.Contains("""value"":100", value())
+            For Each m As String In {"testIsOff", "testAreAllOff", "testSaveRestore", "testFullnameFunctions", "testLists"}
+                ScriptTests.Runs("vb testGlobalMethods " & m)
+            Next
+            ScriptTests.WaitForLog("Refs in Either List")
+            Dim log As String
+            Using c = ScriptTests.Plugin()
+                log = c.ServiceProxy.LogGet()
+            End Using
+            Assert.Contains("Completed testIsOff", log)
+            Assert.Contains("Completed testAreAllOff", log)
+            Assert.DoesNotMatch("(IsOff|AreAllOff|DeviceStates) [Ff]ailed|RC=", log)
+            Assert.Contains("Found Ref = 174", log)
+            Assert.Matches("Refs in Both Lists\r?\n[^\n]*   69\r?\n[^\n]*   174\r?\n[^\n]*Refs in Either List", log)
+            Assert.Contains("""value"":0", value())
+            ScriptTests.Runs("cs testit")
+            Assert.Contains("""value"":100", value())
+        End Using
+    End Sub
+
+End Class

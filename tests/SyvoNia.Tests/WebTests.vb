@@ -1,0 +1,104 @@
+Imports System.IO
+Imports System.Net
+Imports System.Text.RegularExpressions
+Imports Xunit
+
+''' <summary>W1-W4: the web server, its template pages, their posts and the JSON API, on the shared program.</summary>
+<Collection("program")>
+Public Class WebTests
+    Private ReadOnly prog As SharedProgram
+
+    Public Sub New(p As SharedProgram)
+        prog = p
+    End Sub
+
+    ''' <summary>Creates a virtual device through the devices page; returns the parent's ref.</summary>
+    Friend Shared Function NewDevice(p As RunningProgram, name As String, Optional auth As String = Nothing) As Integer
+        Dim reply As String = Send(p, "/devices.html", "action=new_device&device_type=virtual&virtual_device_name=" & name, auth)
+        Return CInt(Regex.Match(reply, "ref=(\d+)").Groups(1).Value)
+    End Function
+
+    ''' <summary>GET (post = Nothing) or form POST, with Basic credentials "user:pass" when given.</summary>
+    Friend Shared Function Send(p As RunningProgram, path As String, Optional post As String = Nothing, Optional auth As String = Nothing) As String
+        Using wc As New WebClient()
+            wc.Headers("sessionlocal") = "webtests"
+            If auth IsNot Nothing Then wc.Headers(HttpRequestHeader.Authorization) = "Basic " & Convert.ToBase64String(Text.Encoding.ASCII.GetBytes(auth))
+            Dim url As String = "http://127.0.0.1:" & p.WebPort & path
+            If post Is Nothing Then Return wc.DownloadString(url)
+            wc.Headers(HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
+            Return wc.UploadString(url, post)
+        End Using
+    End Function
+
+    ' W2: a post creates a device, the devices page (rendered from its template) lists it.
+    <Fact>
+    Public Sub DevicesPageListsADeviceMadeByItsPost()
+        Dim ref As Integer = NewDevice(prog, "WebLampA")
+        Assert.True(ref > 0)
+        Dim page As String = prog.Http("/devices.html")
+        Assert.Contains("WebLampA", page)
+        Assert.Contains("devprop.html?ref=" & ref, page)
+        Assert.DoesNotContain("Problem parsing", page)
+    End Sub
+
+    ' W2: setup general saves a settings variable to settings.ini and the page shows it.
+    <Fact>
+    Public Sub SetupGeneralSaveChangesTheSetting()
+        prog.Http("/setup.html", "action=change_tab&id=general")
+        prog.Http("/setup.html", "action=save_settings&gWebPageTitle=Title" & 4711)
+        Assert.Contains("gWebPageTitle=Title4711", File.ReadAllText(Path.Combine(prog.Folder, "Config", "settings.ini")))
+        Assert.Contains("value=""Title4711""", prog.Http("/setup.html?tab=general"))
+    End Sub
+
+    ' W4: controldevicebyvalue sets a feature through the JSON API; getstatus reports it.
+    <Fact>
+    Public Sub JsonControlDeviceByValueThenGetStatus()
+        NewDevice(prog, "WebLampB")
+        Dim all As String = prog.Http("/json?request=getstatus")
+        Dim feature As Integer = CInt(Regex.Match(all, """ref"":(\d+),""name"":""Control"",""location"":""Unknown""").Groups(1).Value)
+        prog.Http("/json?request=controldevicebyvalue&ref=" & feature & "&value=100")
+        Assert.Contains("""status"":""On""", prog.Http("/json?request=getstatus&ref=" & feature))
+        prog.Http("/json?request=controldevicebyvalue&ref=" & feature & "&value=0")
+        Assert.Contains("""status"":""Off""", prog.Http("/json?request=getstatus&ref=" & feature))
+    End Sub
+
+    ' W1: a static file answers Range with 206 and If-Modified-Since with 304.
+    <Fact>
+    Public Sub StaticFileRangeAndNotModified()
+        Dim req As HttpWebRequest = CType(WebRequest.Create("http://127.0.0.1:" & prog.WebPort & "/js/page.js"), HttpWebRequest)
+        req.AddRange(0, 9)
+        Using r As HttpWebResponse = CType(req.GetResponse(), HttpWebResponse)
+            Assert.Equal(HttpStatusCode.PartialContent, r.StatusCode)
+            Assert.Equal(10, New StreamReader(r.GetResponseStream()).ReadToEnd().Length)
+        End Using
+        req = CType(WebRequest.Create("http://127.0.0.1:" & prog.WebPort & "/js/page.js"), HttpWebRequest)
+        req.IfModifiedSince = Date.Now.AddMinutes(1)
+        Dim ex As WebException = Assert.Throws(Of WebException)(Sub() req.GetResponse().Close())
+        Assert.Equal(HttpStatusCode.NotModified, CType(ex.Response, HttpWebResponse).StatusCode)
+    End Sub
+
+End Class
+
+''' <summary>W1: logins and rights, with passwords required on the local network (own program).</summary>
+Public Class WebLoginTests
+
+    <Fact>
+    Public Sub WrongPasswordRefusedAndGuestGetsNoAdminTab()
+        Using p As New RunningProgram("gNoPW192=False")
+            Dim ex As WebException = Assert.Throws(Of WebException)(Sub() WebTests.Send(p, "/devices.html", Nothing, "default:wrong"))
+            Assert.Equal(HttpStatusCode.Unauthorized, CType(ex.Response, HttpWebResponse).StatusCode)
+            Assert.Contains("<html", WebTests.Send(p, "/devices.html", Nothing, "default:default"))
+
+            ' an admin adds a user (added as admin), then makes it a guest; users are kept sorted by name
+            Const adm As String = "default:default"
+            WebTests.Send(p, "/setup.html", "action=change_tab&id=users", adm)
+            WebTests.Send(p, "/setup.html", "action=add_user&index=0&username=bob&password=pw", adm)
+            WebTests.Send(p, "/setup.html", "action=set_user_guest&index=0", adm)
+            Dim ref As Integer = WebTests.NewDevice(p, "WebLampC", adm)
+            Dim tab As String = "action=devprop_tab_html&ref=" & ref & "&tab=status"
+            Assert.DoesNotContain("No Access", WebTests.Send(p, "/devprop.html", tab, adm))
+            Assert.Contains("No Access", WebTests.Send(p, "/devprop.html", tab, "bob:pw"))
+        End Using
+    End Sub
+
+End Class
