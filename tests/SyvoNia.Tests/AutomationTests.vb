@@ -108,7 +108,8 @@ Public Class AutomationTests
         prog.Http("/Counters", "action=new_counter&countername=A3Visits")
         prog.Http("/Counters", "action=increment_counter&cid=" & hex)
         prog.Http("/Counters", "action=increment_counter&cid=" & hex)
-        Assert.Contains("""name"":""A3Visits"",""value"":2}", prog.Http("/JSON?request=getcounter&counter=A3Visits"))
+        ' the event engine takes a counter's new value after it has looked at the counter's triggers
+        RunningProgram.WaitFor(Function() prog.Http("/JSON?request=getcounter&counter=A3Visits").Contains("""name"":""A3Visits"",""value"":2}"), 10)
         prog.Http("/Timers", "action=new_timer&timername=A3Run")
         prog.Http("/Timers", "action=restart&tid=" & BitConverter.ToString(Text.Encoding.ASCII.GetBytes("A3Run")).Replace("-", ""))
         Using c = Plugin()

@@ -73,10 +73,12 @@ End Function"
         Dim psi As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ScriptHost.exe") & " " & args)
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
+        psi.RedirectStandardError = True
         Using p As Process = Process.Start(psi)
+            Dim errors As Threading.Tasks.Task(Of String) = p.StandardError.ReadToEndAsync()
             Dim output As String = p.StandardOutput.ReadToEnd()
             p.WaitForExit()
-            Assert.True(p.ExitCode = 0, output)
+            Assert.True(p.ExitCode = 0, args & ": " & output & errors.Result)
             Return output
         End Using
     End Function

@@ -53,9 +53,7 @@ Public Class WebTests
     ' W4: controldevicebyvalue sets a feature through the JSON API; getstatus reports it.
     <Fact>
     Public Sub JsonControlDeviceByValueThenGetStatus()
-        NewDevice(prog, "WebLampB")
-        Dim all As String = prog.Http("/json?request=getstatus")
-        Dim feature As Integer = CInt(Regex.Match(all, """ref"":(\d+),""name"":""Control"",""location"":""Unknown""").Groups(1).Value)
+        Dim feature As Integer = AutomationTests.NewWebDevice(prog, "WebLampB")
         prog.Http("/json?request=controldevicebyvalue&ref=" & feature & "&value=100")
         Assert.Contains("""status"":""On""", prog.Http("/json?request=getstatus&ref=" & feature))
         prog.Http("/json?request=controldevicebyvalue&ref=" & feature & "&value=0")

@@ -118,6 +118,7 @@ Friend Class ClsSerialPort
     Public ReadBufferSize As Integer
 
     Private hSerialPort As IntPtr
+    Private dev As IO.FileStream
     Private Success As Boolean
     Private MyDCB As DCB
     Private MyCommTimeouts As COMMTIMEOUTS
@@ -144,6 +145,15 @@ Friend Class ClsSerialPort
     End Sub
 
     Public Sub Open()
+        If Environment.OSVersion.Platform = PlatformID.Unix Then
+            ' No kernel32 here: COMn is the device file /dev/ttyS(n-1); stty sets the line raw, and
+            ' "min 0 time 1" ends a read after 0.1 s without data, as the read timeout does above.
+            dev = New IO.FileStream("/dev/ttyS" & (Me.Port - 1).ToString(), IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite, 1)
+            Process.Start("stty", "-F " & dev.Name & " " & Me.BaudRate.ToString() & " raw -echo min 0 time 1").WaitForExit()
+            PortName = "COM" & Me.Port.ToString()
+            IsOpen = True
+            Return
+        End If
         ' The \\.\ device prefix is required for COM10 and above. Share mode 0 opens the port
         ' exclusively.
         hSerialPort = ClsSerialPort.CreateFile("\\.\COM" & Me.Port.ToString(), GENERIC_READ Or GENERIC_WRITE, Nothing, IntPtr.Zero, OPEN_EXISTING, FILE_ATTRIBUTE_NORMAL, IntPtr.Zero)
@@ -272,6 +282,7 @@ Friend Class ClsSerialPort
     End Sub
 
     Public Sub Write(ByRef data() As Byte)
+        If dev IsNot Nothing Then dev.Write(data, 0, data.Length) : dev.Flush() : Return
         Success = ClsSerialPort.WriteFile(hSerialPort, data, data.Length, Me.BytesWritten, IntPtr.Zero)
         If Not Success Then
             Throw New CommException("Unable to write to COM port")
@@ -282,6 +293,7 @@ Friend Class ClsSerialPort
         Try
             ' Gives exactly bytes_to_read elements, and an empty array when the count is 0.
             ReDim RBuffer(bytes_to_read - 1)
+            If dev IsNot Nothing Then RBytesRead = dev.Read(RBuffer, 0, bytes_to_read) Else _
             Success = ClsSerialPort.ReadFile(hSerialPort, RBuffer, bytes_to_read, RBytesRead, IntPtr.Zero)
 
             If RBytesRead > 0 Then
@@ -298,6 +310,7 @@ Friend Class ClsSerialPort
 
     Public Sub Close()
         Try
+            If dev IsNot Nothing Then dev.Close() Else _
             Success = ClsSerialPort.CloseHandle(hSerialPort)
         Catch e As Exception
         End Try
