@@ -101,8 +101,8 @@ Public Class StateObject
             ' with that number. Any failure is ignored, so construction always completes.
             file_index_counter += 1
             file_index = file_index_counter
-            If IO.File.Exists(FixPath(gExePath & "\temp\post" & file_index.ToString)) Then
-                IO.File.Delete(FixPath(gExePath & "\temp\post" & file_index.ToString))
+            If IO.File.Exists(FixPath(gExePath & "\Temp\post" & file_index.ToString)) Then
+                IO.File.Delete(FixPath(gExePath & "\Temp\post" & file_index.ToString))
             End If
         Catch ex As Exception
 

@@ -199,6 +199,8 @@ End Function"
             Assert.Contains("""value"":255", prog.Http("/JSON?request=getstatus&ref=" & ids(dev & " feature")))
         Next
         Assert.Contains("Result: the house alarm is set to", Runs("vb HouseStatus AlexaRequest x"))
+        ' the script writes its list to the user's desktop folder, which a fresh machine may not have yet
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.Desktop))
         Assert.Contains("Duplicate Refs for Device Name""JowiHue JowiHue Plug03"": " & ids("Plug03") & ",", Runs("vb FindDuplicateNames"))
     End Sub
 

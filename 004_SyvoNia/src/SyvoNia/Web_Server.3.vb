@@ -283,7 +283,7 @@ Partial Friend Class Web_Server
                     If state.post_array.Length > 10000000 Then
                         savetimer.Reset()
                         savetimer.Start()
-                        AppendAllBytes(FixPath(gExePath + "\temp\post" + state.file_index.ToString), state.post_array)
+                        AppendAllBytes(FixPath(gExePath + "\Temp\post" + state.file_index.ToString), state.post_array)
                         savetimer.Stop()
                         Console.WriteLine("Post, save 10MB: " + savetimer.ElapsedMilliseconds.ToString)
                         state.post_array = Nothing

@@ -336,14 +336,14 @@ Partial Class Web_Server
 
                     'write the buffer
                     If state.post_array IsNot Nothing Then
-                        AppendAllBytes(FixPath(gExePath & "\temp\post" & state.file_index.ToString()), state.post_array)
+                        AppendAllBytes(FixPath(gExePath & "\Temp\post" & state.file_index.ToString()), state.post_array)
                         state.post_array = Nothing
                         state.post_array = New Byte() {}
                         state.post_data.Clear()
                     End If
 
                     cw.Add(varname & "_Status", "success")
-                    cw.Add(varname & "_Temp_File", FixPath(gExePath & "\temp\post" & state.file_index.ToString))
+                    cw.Add(varname & "_Temp_File", FixPath(gExePath & "\Temp\post" & state.file_index.ToString))
                     cw.Add(varname & "_Original_File", FileName)
 
                     ret = String.Join("&", Array.ConvertAll(cw.AllKeys, Function(k) String.Format("{0}={1}", k, HttpUtility.UrlEncode(cw(k)))))
