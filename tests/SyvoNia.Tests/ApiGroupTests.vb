@@ -20,12 +20,6 @@ Public Class ApiGroupTests
         Me.prog = prog
     End Sub
 
-    Private Shared Function Connect(Of T As Class)() As IScsServiceClient(Of T)
-        Dim client As IScsServiceClient(Of T) = ScsServiceClientBuilder.CreateClient(Of T)(New ScsTcpEndPoint("127.0.0.1", 10400), Nothing)
-        client.Connect()
-        Return client
-    End Function
-
     ''' <summary>H2: an event made by a plug-in is found by name, runs its device action when triggered, and while
     ''' disabled its time trigger does not run it; it reads back with its action and is deleted; bad actions and unknown events are refused.</summary>
     <Fact>

@@ -32,9 +32,7 @@ Public Class AutomationTests
     End Function
 
     Private Function Plugin() As IScsServiceClient(Of IHSApplication)
-        Dim c = ScsServiceClientBuilder.CreateClient(Of IHSApplication)(New ScsTcpEndPoint("127.0.0.1", 10400))
-        c.Connect()
-        Return c
+        Return Connect(Of IHSApplication)()
     End Function
 
     <Fact>
@@ -106,10 +104,12 @@ Public Class AutomationTests
     Public Sub A3_CounterAndTimerMadeOnThePageRunAndAreReported()
         Dim hex As String = BitConverter.ToString(Text.Encoding.ASCII.GetBytes("A3Visits")).Replace("-", "")
         prog.Http("/Counters", "action=new_counter&countername=A3Visits")
-        prog.Http("/Counters", "action=increment_counter&cid=" & hex)
-        prog.Http("/Counters", "action=increment_counter&cid=" & hex)
-        ' the event engine takes a counter's new value after it has looked at the counter's triggers
-        RunningProgram.WaitFor(Function() prog.Http("/JSON?request=getcounter&counter=A3Visits").Contains("""name"":""A3Visits"",""value"":2}"), 10)
+        ' the event engine takes a counter's new value after it has looked at the counter's triggers; a second change
+        ' before that is dropped (clsCOUNTER), so each increment waits for the one before
+        For Each v As Integer In {1, 2}
+            prog.Http("/Counters", "action=increment_counter&cid=" & hex)
+            RunningProgram.WaitFor(Function() prog.Http("/JSON?request=getcounter&counter=A3Visits").Contains("""name"":""A3Visits"",""value"":" & v & "}"), 10)
+        Next
         prog.Http("/Timers", "action=new_timer&timername=A3Run")
         prog.Http("/Timers", "action=restart&tid=" & BitConverter.ToString(Text.Encoding.ASCII.GetBytes("A3Run")).Replace("-", ""))
         Using c = Plugin()

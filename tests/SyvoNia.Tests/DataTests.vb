@@ -15,12 +15,6 @@ Public Class DataTests
         Me.prog = prog
     End Sub
 
-    Friend Shared Function Connect(Of T As Class)() As IScsServiceClient(Of T)
-        Dim client As IScsServiceClient(Of T) = ScsServiceClientBuilder.CreateClient(Of T)(New ScsTcpEndPoint("127.0.0.1", 10400), Nothing)
-        client.Connect()
-        Return client
-    End Function
-
     ''' <summary>D2: a plug-in adds energy readings for a device; they are stored, summed and graphed on energy.html.</summary>
     <Fact>
     Public Sub EnergyDataIsStoredAndGraphed()
@@ -142,13 +136,6 @@ Public Class ServicesProgram
                                   "gPOPServer=127.0.0.1", "gPOPPort=" & PopPort, "gPOPUsername=home", "gPOPPassword=secret", "gPOPCheckForMail=True", "gPOPCheckTime=1")
     End Sub
 
-    Private Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return p
-    End Function
 
     Private Shared Function Listen(serve As Action(Of TcpClient), ByRef port As Integer) As TcpListener
         Dim l As New TcpListener(IPAddress.Loopback, 0)
@@ -288,7 +275,7 @@ Public Class ServicesTests
     ''' in the settings; both are kept in Data\notifications.json and shown unread until marked read.</summary>
     <Fact>
     Public Sub NotificationsAddRefreshAndMarkRead()
-        Using client = DataTests.Connect(Of IHSApplication)()
+        Using client = Connect(Of IHSApplication)()
             Dim ev As Integer = client.ServiceProxy.NewEventEx("D7Notify", "D7", "")
             Dim f As String = "&ref=" & ev & "&index=0&groupindex=0"
             svc.Prog.Http("/event.html", "action=select_action&value=29" & f)
@@ -338,7 +325,7 @@ Public Class ServicesTests
     ''' POP server at start is only taken in; a new one from the sender fires the event, whose mail reaches the SMTP server.</summary>
     <Fact>
     Public Sub NewMailFiresEventThatSendsMail()
-        Using client = DataTests.Connect(Of IHSApplication)()
+        Using client = Connect(Of IHSApplication)()
             Dim ev As Integer = client.ServiceProxy.NewEventEx("D5Mail", "D5", "")
             Dim f As String = "&ref=" & ev & "&index=0&groupindex=0"
             svc.Prog.Http("/event.html", "action=select_trigger&value=18&actcond=false" & f)

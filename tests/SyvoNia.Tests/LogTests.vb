@@ -14,7 +14,7 @@ Public Class LogTests
     <Fact>
     Public Sub PluginLogLineIsStoredAndShownOnLogPage()
         Dim text As String = "d1-written-" & Guid.NewGuid().ToString("N")
-        Using client = DataTests.Connect(Of IHSApplication)()
+        Using client = Connect(Of IHSApplication)()
             client.ServiceProxy.WriteLog("D1 Type", text)
         End Using
         RunningProgram.WaitFor(Function() prog.Http("/log.html").Contains("<td>D1 Type</td><td>Legacy-Plugin</td><td>" & text & "</td>"), 30)
@@ -25,7 +25,7 @@ Public Class LogTests
     Public Sub LogPageFiltersBySearchAndType()
         Dim a As String = "d1-filter-a-" & Guid.NewGuid().ToString("N")
         Dim b As String = "d1-filter-b-" & Guid.NewGuid().ToString("N")
-        Using client = DataTests.Connect(Of IHSApplication)()
+        Using client = Connect(Of IHSApplication)()
             client.ServiceProxy.WriteLog("D1 TypeA", a)
             client.ServiceProxy.WriteLog("D1 TypeB", b)
         End Using

@@ -90,12 +90,6 @@ Public Class PluginApiTests
         End Function
     End Class
 
-    Private Shared Function Connect(Of T As Class)(Optional plugin As Object = Nothing) As IScsServiceClient(Of T)
-        Dim client As IScsServiceClient(Of T) = ScsServiceClientBuilder.CreateClient(Of T)(New ScsTcpEndPoint("127.0.0.1", 10400), plugin)
-        client.Connect()
-        Return client
-    End Function
-
     Private Shared Sub WaitForCall(calls As ConcurrentQueue(Of String), prefix As String)
         RunningProgram.WaitFor(Function() calls.Any(Function(c) c.StartsWith(prefix)), 30)
     End Sub

@@ -68,13 +68,6 @@ Public Class RunningProgram
         End While
     End Sub
 
-    Private Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return p
-    End Function
 
     Private Shared Sub CopyFolder(src As String, dst As String)
         For Each d As String In Directory.GetDirectories(src, "*", SearchOption.AllDirectories)
@@ -94,6 +87,23 @@ Public Class RunningProgram
         If Not proc.HasExited Then proc.Kill()
     End Sub
 End Class
+
+''' <summary>What the tests share to reach the program: a free port, and a connection to the plug-in port as a plug-in makes it.</summary>
+Public Module ProgramPorts
+    Public Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    Public Function Connect(Of T As Class)(Optional plugin As Object = Nothing) As HSCF.Communication.ScsServices.Client.IScsServiceClient(Of T)
+        Dim client = HSCF.Communication.ScsServices.Client.ScsServiceClientBuilder.CreateClient(Of T)(New HSCF.Communication.Scs.Communication.EndPoints.Tcp.ScsTcpEndPoint("127.0.0.1", 10400), plugin)
+        client.Connect()
+        Return client
+    End Function
+End Module
 
 ''' <summary>One running program shared by the tests of the collection "program".</summary>
 <CollectionDefinition("program")>

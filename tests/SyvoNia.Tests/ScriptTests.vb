@@ -52,9 +52,7 @@ End Function"
     End Sub
 
     Friend Shared Function Plugin() As IScsServiceClient(Of IHSApplication)
-        Dim c = ScsServiceClientBuilder.CreateClient(Of IHSApplication)(New ScsTcpEndPoint("127.0.0.1", 10400))
-        c.Connect()
-        Return c
+        Return Connect(Of IHSApplication)()
     End Function
 
     Friend Shared Function MakeDevice(spec As String) As Integer
