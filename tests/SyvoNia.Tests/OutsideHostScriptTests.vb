@@ -1,0 +1,62 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports Xunit
+
+''' <summary>
+''' U1: 006's scripts that can only reach an outside or fixed LAN host (HttpToTablet, RunAlexaRoutine, DraroLix) run
+''' through the example up to that call: the senders that take the address as a parameter are pointed at a listener on
+''' 127.0.0.1; the entry points with a fixed address run only along paths that stop before it.
+''' </summary>
+<Collection("program")>
+Public Class OutsideHostScriptTests
+
+    Private ReadOnly prog As SharedProgram
+
+    Public Sub New(p As SharedProgram)
+        prog = p
+    End Sub
+
+    <Fact>
+    Public Sub OutsideHostScriptsRunUpToTheirCall()
+        Dim tl As New TcpListener(IPAddress.Loopback, 0)
+        tl.Start()
+        Dim url As String = "http://127.0.0.1:" & CType(tl.LocalEndpoint, IPEndPoint).Port & "/"
+        tl.Stop()
+        Dim asked As New Concurrent.ConcurrentQueue(Of String)
+        Dim http As New HttpListener()
+        http.Prefixes.Add(url)
+        http.Start()
+        Dim t As New Threading.Thread(Sub()
+                                          Try
+                                              Do
+                                                  Dim ctx As HttpListenerContext = http.GetContext()
+                                                  asked.Enqueue(ctx.Request.RawUrl)
+                                                  Dim body As Byte() = Text.Encoding.UTF8.GetBytes(If(ctx.Request.RawUrl.StartsWith("/trigger"), "{""success"":true}", "ok"))
+                                                  ctx.Response.OutputStream.Write(body, 0, body.Length)
+                                                  ctx.Response.Close()
+                                              Loop
+                                          Catch
+                                          End Try
+                                      End Sub) With {.IsBackground = True}
+        t.Start()
+        Try
+            ' HttpToTablet upper-cases the reply before it looks for OK, SendToTablet doesn't
+            Assert.Contains("Result: OK", ScriptTests.Runs("vb HttpToTablet SendPush """ & url & "beep"""))
+            Assert.Contains("Result: ok" & vbLf, ScriptTests.Runs("vb SendToTablet SendPush """ & url & "sendmessage?message=hello"""))
+            Assert.Contains("Result: {""success"":true}", ScriptTests.Runs("vb RunAlexaRoutine WebRequest """ & url & "trigger?device=x"""))
+            Assert.Equal({"/beep", "/sendmessage?message=hello", "/trigger?device=x"}, asked.ToArray())
+        Finally
+            http.Stop()
+        End Try
+        ' nothing answers: the failure is logged and an empty result returned
+        Assert.Contains("Result: " & Environment.NewLine, ScriptTests.Runs("vb HttpToTablet SendPush """ & url & "gone"""))
+        ScriptTests.WaitForLog("HttpToTablet~!~HTTP Request Failed: ")
+        ' caller ID: a number that isn't 10 digits stops before the fixed lookup host; no PBX device stops before the rest
+        ScriptTests.Runs("vb GetCallerId Main ""5551234|x""")
+        ScriptTests.WaitForLog("Supplied parameter not 10 digits exactly: 5551234")
+        ScriptTests.WaitForLog("P=5551234  N=")
+        ScriptTests.Runs("vb PbxRecordReceived Main x")
+        ScriptTests.WaitForLog("Device tenHsPanPbx01 Not Found")
+    End Sub
+
+End Class
