@@ -175,26 +175,15 @@ Public Class AutomationRestartTests
             Dim before As String = AutomationTests.Status(prog, lamp)
             Assert.True(prog.Stop())
 
-            Dim psi As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Path.Combine(prog.Folder, "service2.lock") & " -d:" & prog.Folder & "/ TalteLix.exe")
-            psi.UseShellExecute = False
-            psi.WorkingDirectory = prog.Folder
-            psi.EnvironmentVariables("MONO_IOMAP") = "all"
-            Using again As Process = Process.Start(psi)
-                Try
-                    RunningProgram.WaitFor(Function() RunningProgram.PortOpen(prog.WebPort), 120)
-                    Dim after As String = AutomationTests.Status(prog, lamp)
-                    Assert.Contains("""name"":""Control""", after)
-                    Assert.Contains("""value"":100.0,""status"":""On""", after)
-                    Dim parent As String = Regex.Match(before, """associated_devices"":\[(\d+)\]").Groups(1).Value
-                    Assert.Contains("""associated_devices"":[" & parent & "]", after)
-                    Assert.Contains("""associated_devices"":[" & lamp & "]", AutomationTests.Status(prog, CInt(parent)))
-                    Assert.Contains("""name"":""KeptCount"",""value"":1}", prog.Http("/JSON?request=getcounter&counter=KeptCount"))
-                    Assert.Contains("""Name"":""KeptEvent""", prog.Http("/JSON?request=getevents"))
-                Finally
-                    Process.Start("kill", "-TERM " & again.Id).WaitForExit()
-                    If Not again.WaitForExit(150000) Then again.Kill()
-                End Try
-            End Using
+            prog.Start()
+            Dim after As String = AutomationTests.Status(prog, lamp)
+            Assert.Contains("""name"":""Control""", after)
+            Assert.Contains("""value"":100.0,""status"":""On""", after)
+            Dim parent As String = Regex.Match(before, """associated_devices"":\[(\d+)\]").Groups(1).Value
+            Assert.Contains("""associated_devices"":[" & parent & "]", after)
+            Assert.Contains("""associated_devices"":[" & lamp & "]", AutomationTests.Status(prog, CInt(parent)))
+            Assert.Contains("""name"":""KeptCount"",""value"":1}", prog.Http("/JSON?request=getcounter&counter=KeptCount"))
+            Assert.Contains("""Name"":""KeptEvent""", prog.Http("/JSON?request=getevents"))
         End Using
     End Sub
 

@@ -87,20 +87,9 @@ Public Class BackupTests
             Assert.Equal("after", File.ReadAllText(marker))
             Assert.True(prog.Stop())
 
-            Dim psi As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Path.Combine(prog.Folder, "service2.lock") & " -d:" & prog.Folder & "/ TalteLix.exe")
-            psi.UseShellExecute = False
-            psi.WorkingDirectory = prog.Folder
-            psi.EnvironmentVariables("MONO_IOMAP") = "all"
-            Using again As Process = Process.Start(psi)
-                Try
-                    RunningProgram.WaitFor(Function() RunningProgram.PortOpen(prog.WebPort), 120)
-                    Assert.Equal("before", File.ReadAllText(marker))
-                    Assert.False(Directory.Exists(Path.Combine(prog.Folder, "RestoreConfig")))
-                Finally
-                    Process.Start("kill", "-TERM " & again.Id).WaitForExit()
-                    If Not again.WaitForExit(150000) Then again.Kill()
-                End Try
-            End Using
+            prog.Start()
+            Assert.Equal("before", File.ReadAllText(marker))
+            Assert.False(Directory.Exists(Path.Combine(prog.Folder, "RestoreConfig")))
         End Using
     End Sub
 

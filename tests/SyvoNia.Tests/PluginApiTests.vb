@@ -131,23 +131,11 @@ Public Class PluginApiTests
         End Using
     End Sub
 
-    ''' <summary>H9: a counter made on the timers/counters page counts and resets through the API; a global
-    ''' variable keeps its value and type.</summary>
+    ''' <summary>H9: a global variable keeps its value and type (counters: AutomationTests A3).</summary>
     <Fact>
-    Public Sub CountersAndVariables()
-        prog.Http("/timerscounters.html", "action=new_counter&countername=P1Counter")
+    Public Sub Variables()
         Using client = Connect(Of IHSApplication)()
             Dim hs As IHSApplication = client.ServiceProxy
-            ' A change becomes the counter's value once the event engine has evaluated it.
-            hs.CounterIncrement("P1Counter")
-            RunningProgram.WaitFor(Function() hs.CounterValue("P1Counter") = 1, 10)
-            hs.CounterIncrement("p1counter")
-            RunningProgram.WaitFor(Function() hs.CounterValue("P1Counter") = 2, 10)
-            hs.CounterDecrement("P1Counter")
-            RunningProgram.WaitFor(Function() hs.CounterValue("P1Counter") = 1, 10)
-            hs.CounterReset("P1Counter")
-            RunningProgram.WaitFor(Function() hs.CounterValue("P1Counter") = 0, 10)
-
             hs.CreateVar("P1Var")
             hs.SaveVar("P1Var", 2.5)
             Assert.Equal(2.5, hs.GetVar("P1Var"))

@@ -181,10 +181,10 @@ Public Class PortTests
         End Try
     End Sub
 
-    ' D10: unregistered (licence ID 0), the tunnel client refuses and never reaches the stand-in server
+    ' D10: unregistered (licence ID 0), the tunnel client says so in the log and never reaches the stand-in server
     <Fact>
     Public Sub TunnelRefusesWithoutLicence()
-        Threading.Thread.Sleep(12000) ' the client retries every 11 s
+        RunningProgram.WaitFor(Function() prog.Http("/log.html").Contains("Unable to connect to MyHS service, license ID is 0."), 30)
         Assert.False(PortsProgram.Tunnel.Pending())
     End Sub
 End Class

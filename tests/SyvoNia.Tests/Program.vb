@@ -6,24 +6,44 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Starts the program as its users do: 003's service under mono-service, in a fresh folder made from the build
-''' output, with Config\settings.ini holding the given settings. Tests talk to it over its ports.
+''' Starts the program as its users do: 003's service under mono-service (or 005's desktop start under mono), in a
+''' fresh folder made from the build output, with Config\settings.ini holding the given settings. Tests talk to it
+''' over its ports.
 ''' </summary>
 Public Class RunningProgram
     Implements IDisposable
 
     Public ReadOnly Folder As String
     Public ReadOnly WebPort As Integer
-    Private ReadOnly proc As Process
+    Private ReadOnly asDesktop As Boolean
+    Private proc As Process
+    Private starts As Integer
 
     Public Sub New(ParamArray settings() As String)
+        Me.New(False, settings)
+    End Sub
+
+    ''' <summary>S2: the desktop start, 005's VALBEDEX.exe under mono (needs DISPLAY), in place of the service.</summary>
+    Public Shared Function Desktop(ParamArray settings() As String) As RunningProgram
+        Return New RunningProgram(True, settings)
+    End Function
+
+    Private Sub New(desktop As Boolean, settings() As String)
         Folder = Path.Combine(Path.GetTempPath(), "syvonia-test-" & Guid.NewGuid().ToString("N"))
         CopyFolder(AppDomain.CurrentDomain.BaseDirectory, Folder)
         WebPort = FreePort()
         Directory.CreateDirectory(Path.Combine(Folder, "Config"))
         File.WriteAllLines(Path.Combine(Folder, "Config", "settings.ini"),
                            {"[Settings]", "gWebSvrPort=" & WebPort}.Concat(settings))
-        Dim psi As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Path.Combine(Folder, "service.lock") & " -d:" & Folder & "/ TalteLix.exe")
+        asDesktop = desktop
+        Start()
+    End Sub
+
+    ''' <summary>Starts the program again in its folder once it has stopped: the next start reads what the last one saved.</summary>
+    Public Sub Start()
+        starts += 1
+        Dim psi As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Path.Combine(Folder, "service" & starts & ".lock") & " -d:" & Folder & "/ TalteLix.exe")
+        If asDesktop Then psi = New ProcessStartInfo("mono", "VALBEDEX.exe")
         psi.UseShellExecute = False
         psi.WorkingDirectory = Folder
         psi.EnvironmentVariables("MONO_IOMAP") = "all"

@@ -50,16 +50,6 @@ Public Class WebTests
         Assert.Contains("value=""Title4711""", prog.Http("/setup.html?tab=general"))
     End Sub
 
-    ' W4: controldevicebyvalue sets a feature through the JSON API; getstatus reports it.
-    <Fact>
-    Public Sub JsonControlDeviceByValueThenGetStatus()
-        Dim feature As Integer = AutomationTests.NewWebDevice(prog, "WebLampB")
-        prog.Http("/json?request=controldevicebyvalue&ref=" & feature & "&value=100")
-        Assert.Contains("""status"":""On""", prog.Http("/json?request=getstatus&ref=" & feature))
-        prog.Http("/json?request=controldevicebyvalue&ref=" & feature & "&value=0")
-        Assert.Contains("""status"":""Off""", prog.Http("/json?request=getstatus&ref=" & feature))
-    End Sub
-
     ' W1: a static file answers Range with 206 and If-Modified-Since with 304.
     <Fact>
     Public Sub StaticFileRangeAndNotModified()

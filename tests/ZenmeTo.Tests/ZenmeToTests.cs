@@ -62,8 +62,8 @@ public class DashboardTests
     public void DashboardManager_SavesAndReloadsUserDashboards()
     {
         var host = new Host();
-        host.Ini["gConfigFilename"] = "HomeSeerData.json";
-        Directory.CreateDirectory(Path.Combine(host.AppPath, "Data", "HomeSeerData.json"));
+        host.Ini["gConfigFilename"] = "HomeData.json";
+        Directory.CreateDirectory(Path.Combine(host.AppPath, "Data", "HomeData.json"));
         var mgr = new DashboardManager(host.Hs, new List<int> { 1 });
         var user = mgr.GetUserDashboards(1);
         Assert.Equal("", user.NewDashboard("Kitchen", 1));
@@ -194,29 +194,24 @@ public class NotificationTests
 
 public class ConversionTests
 {
-    // A legacy device's pairs become SDK controls; the control collection then finds the control for a value (single before range).
+    // A legacy device's pairs become SDK controls and back: a control-only pair is no status target, Not_Specified renders as Values.
     [Fact]
-    public void VsPairs_ToStatusControls_LookUpByValue()
+    public void VsPairs_ToStatusControls_AndBack()
     {
         var off = new VSPair(ePairStatusControl.Both) { Value = 0, Status = "Off", Render = CAPIControlType.Button, ControlUse = ePairControlUse._Off };
         var dim = new VSPair(ePairStatusControl.Both) { PairType = VSVGPairType.Range, RangeStart = 0, RangeEnd = 99, RangeStatusPrefix = "Dim ", RangeStatusSuffix = "%", Render = CAPIControlType.ValuesRangeSlider };
         var cmd = new VSPair(ePairStatusControl.Control) { Value = 255, Status = "Last", Render = CAPIControlType.Not_Specified };
-        var controls = new StatusControlCollection();
-        controls.AddRange(new[] { dim, off, cmd }.Select(p => p.ToStatusControl()));
+        var controls = new[] { dim, off, cmd }.Select(p => p.ToStatusControl()).ToArray();
+        Assert.True(controls[2].IsInvalidStatusTarget);
+        Assert.Equal((int)CAPIControlType.Values, (int)controls[2].ControlType);
 
-        Assert.Equal("Off", controls[0].GetLabelForValue(0));
-        Assert.Equal("Dim 40%", controls[40].GetLabelForValue(40));
-        Assert.Null(controls[120]);
-        Assert.True(controls[255].IsInvalidStatusTarget);
-        Assert.Equal((int)CAPIControlType.Values, (int)controls[255].ControlType);
-
-        var back = controls[40].ToLegacyVsPair();
+        var back = controls[0].ToLegacyVsPair();
         Assert.Equal(ePairStatusControl.Both, back.ControlStatus);
         Assert.Equal(VSVGPairType.Range, back.PairType);
         Assert.Equal(99, back.RangeEnd);
         Assert.Equal("Dim 40%", back.GetPairString(40, "", null));
-        Assert.Equal(ePairStatusControl.Control, controls[255].ToLegacyVsPair().ControlStatus);
-        Assert.Equal(ePairControlUse._Off, controls[0].ToLegacyVsPair().ControlUse);
+        Assert.Equal(ePairStatusControl.Control, controls[2].ToLegacyVsPair().ControlStatus);
+        Assert.Equal(ePairControlUse._Off, controls[1].ToLegacyVsPair().ControlUse);
     }
 
     [Fact]

@@ -93,6 +93,7 @@ Namespace Classes
     z_evTrigMISC_Unused_H200000 = &H200000
     z_evTrigMISC_Unused_H400000 = &H400000
     z_evTrigMISC_Unused_H800000 = &H800000
+    ' Names the callers use: the first three and ShowError name other members; the flags take bits no member or placeholder holds.
     trigmNewItem = NEW_TRIGGER
     Configuring = EDIT_TRIGGER
     A_EditInUI_TRIG = EDIT_TRIGGER
@@ -105,13 +106,12 @@ Namespace Classes
     In_Use = &H200
     MiscCheckAll = &H400
     MiscSelected = &H1000000
-    NoVRConfirm = &H2000000
     ShowUIError = &H4000000
     TriggerActionOpen = &H8000000
     TriggerIfReference = &H10000000
     WhenTrue = &H20000000
     showAdvanced = &H40000000
-    showEventBuilder = &H800000
+    showEventBuilder = &H2000000
     ShowError = ShowUIError
   End Enum
 
@@ -181,6 +181,7 @@ Namespace Classes
     notification_queue = TYPE_NOTIFICATION
     Global_Cond = TYPE_GLOBAL_CONDITIONS
     eTagGlobal = TYPE_GLOBAL_CONDITIONS
+    ' Types the callers name that this program has no trigger for: numbers no member holds.
     CONTROL = 100
     X10 = 101
     dDEVICE = 102
@@ -284,6 +285,7 @@ Namespace Classes
     ADVANCED_OPTIONS = &H400
     GOOGLE_DISCOVERY_ENABLED = &H800
     AMAZON_DISCOVERY_ENABLED = &H1000
+    ' Names the callers use: the aliases (MiscDisableNow too) name members above; the other flags take bits no member holds.
     DeleteAfterTrig = DEL_AFTER_TRIG
     DeleteAfterRun = DEL_AFTER_TRIG
     ace_Delete_After_Trigger = DEL_AFTER_TRIG
@@ -328,7 +330,7 @@ Namespace Classes
     HasConditions = &H200000
     IsRunning = &H400000
     IsTrigger_MISC = &H800000
-    MiscDisableNow = &H1000000
+    MiscDisableNow = DISABLED
     NO_EXECUTION = &H2000000
     NeedsStatus = &H4000000
     Slow_To_Top_Row = &H8000000
@@ -374,6 +376,7 @@ Namespace Classes
     z_evActionMISC_Unused_H200000 = &H200000
     z_evActionMISC_Unused_H400000 = &H400000
     z_evActionMISC_Unused_H800000 = &H800000
+    ' Names the callers use: the first three name members above; the flags take bits no member or placeholder holds.
     EditMode_ACT = EDIT_ACTION
     Configuring = EDIT_ACTION
     DisableOnExecute = DISABLED
@@ -384,7 +387,7 @@ Namespace Classes
     EnableNever_ACT = &H10000000
     FoldOut_ACT = &H20000000
     THEN_EVENT = &H40000000
-    Repeat_Delay_Satisfied = &H800000
+    Repeat_Delay_Satisfied = &H80000000 ' the last free bit; callers only clear it
   End Enum
 
 End Namespace

@@ -76,6 +76,7 @@ Namespace Classes
     PLUGIN_ACTION = ACTION_PLUGIN
     Plug_In_ = ACTION_PLUGIN
     fromPlugin = ACTION_PLUGIN
+    ' Types the callers name that this program has no action for: numbers no member holds.
     if_then_else = 100
     AUDIO_RECORD = 101
     DMX = 102

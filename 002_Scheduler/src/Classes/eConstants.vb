@@ -28,6 +28,7 @@ Public Enum DBDoWhat As Integer
     DeleteCounter = 12
     DeleteTimer = 13
     Vacuum = 14
+    ' Names the JSON store uses: the aliases name members above; DBSaveItem to DBResetTimer take numbers no member holds.
     DBSaveEverything = SaveEverything
     DBUpdateDevices = SaveDevice
     DBUpdateEvents = SaveEvents
@@ -47,7 +48,6 @@ Public Enum DBDoWhat As Integer
     DB_Update = SaveDevice
     DevicesFull = SaveDevice
     Update_Device_In_DB = SaveDevice
-    DeleteRecord = SaveDevice
     SaveEvent = SaveEvents
     EventSingle = SaveEvents
     EventsFull = SaveEvents

@@ -367,7 +367,7 @@ Partial Public Class DeviceUtilityPageBuilder
             ' This runs after every request that gets this far, including ones that left the
             ' Select early with a warning. A conversion error or a bad index jumps to the Catch
             ' and skips the save.
-            AlvoTra.Database_Utils.DoDBConfigItem(Classes.DBDoWhat.Update, dv, dv.HSRef)
+            AlvoTra.Database_Utils.DoDBConfigItem(Classes.DBDoWhat.SaveDevice, dv, dv.HSRef)
 
         Catch ex As Exception
             WriteMon("Error", "Editing status/value/graphics pairs: " & ex.Message)

@@ -21,6 +21,18 @@ Imports System.Management
 Namespace SyvoNia
 Partial Module Global_Utils
 
+#If False Then ' second copies of the update fields: the callers use the ones in Global_Utils.vb
+    Public ReleaseNotesURLBeta As String
+    Public UpdateAvailable As String
+    Public UpdateAvailableBeta As String
+    Public UpdateFile As String
+    Public UpdateFileBeta As String
+    Public UpdateFileURL As String
+    Public UpdateFileURLBeta As String
+    Public UpdateFileMD5SUM As String
+    Public ServerFileName As String
+    Public ServerFileNameBeta As String
+#End If
 
     Private Function EnergyGetTotalValueForRoot(dvroot As DeviceClass, subtype As Identification.EEnergyFeatureSubType) As Double
         Dim TotalValue As Double = 0.0

@@ -60,6 +60,10 @@ Partial Module Global_Utils
     End Function
 
 
+#If False Then ' second copies of GetWindowsDirectory and GetSystemDirectory: the callers use the ones in Global_Utils.vb
+    Public Declare Function GetWindowsDirectory Lib "kernel32" Alias "GetWindowsDirectoryA" (ByVal lpBuffer As String, ByVal nSize As Integer) As Integer
+    Public Declare Function GetSystemDirectory Lib "kernel32" Alias "GetSystemDirectoryA" (ByVal lpBuffer As String, ByVal nSize As Integer) As Integer
+#End If
 
 
     ''' <summary>

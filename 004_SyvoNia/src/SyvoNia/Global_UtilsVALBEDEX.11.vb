@@ -14,6 +14,9 @@ Imports Scheduler.Enums
 Imports Scriban
 Imports Scriban.Runtime
 
+#If False Then ' Logs names clsjQGridItem, which the program doesn't hold, and this file reads no Logs
+Imports Logs = System.Collections.Generic.List(Of Scheduler.clsjQGridItem)
+#End If
 Imports RowData = System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, String))
 Imports LogRows = System.Collections.Generic.List(Of System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, String)))
 Imports LogColumns = System.Collections.Generic.List(Of string)

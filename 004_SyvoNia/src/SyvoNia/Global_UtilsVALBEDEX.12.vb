@@ -286,6 +286,19 @@ Partial Module Global_UtilsVALBEDEX
         End Function
 #End Region
 #Region "Timers and Counters"
+#If False Then ' second copies of timer_item and counter_item: the callers use the ones in Utils_Monitor.vb
+        Public Class timer_item
+            Public timername As String
+            Public id As String
+            Public running As Boolean
+            Public elapsed As String
+        End Class
+        Public Class counter_item
+            Public countername As String
+            Public id As String
+            Public value As Integer
+        End Class
+#End If
         Public Shared Function timers() As List(Of timer_item)
             Dim tmp As New List(Of timer_item)
             Try

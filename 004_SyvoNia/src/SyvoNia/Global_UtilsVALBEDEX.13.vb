@@ -252,6 +252,10 @@ Partial Module Global_UtilsVALBEDEX
 
         End Function
 
+#If False Then ' second copy of selected_plugin_search: the callers use the one in Global_UtilsVALBEDEX.14.vb
+        Public Shared Property selected_plugin_search As String
+#End If
+
         Shared Function selected_plugin_list() As String
             Try
                 Return selected_plugin_search

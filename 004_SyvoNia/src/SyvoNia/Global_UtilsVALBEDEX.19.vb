@@ -44,6 +44,12 @@ Partial Friend Module Global_UtilsVALBEDEX
             Public SubTrigger As Integer
         End Structure
 
+#If False Then ' second copy of thread_parms: the callers use the one in Global_UtilsVALBEDEX.4.vb
+        Private Structure thread_parms
+            Public evref As Integer
+
+        End Structure
+#End If
         ''' <summary>
         ''' event_reference_action is 2.
         ''' </summary>

@@ -23,6 +23,11 @@ Imports Newtonsoft.Json
 Namespace SyvoNia
 Partial Module Global_UtilsVALBEDEX
     Partial Public NotInheritable Class functions
+#If False Then ' second copies of SessionsList, FiltersList and CONST_LOG_PAGE_SIZE: the callers use the ones in Global_UtilsVALBEDEX.vb
+        Public Shared SessionsList As ConcurrentDictionary(Of String, SessionItem)
+        Public Shared FiltersList As ConcurrentDictionary(Of String, filterssave)
+        Public Const CONST_LOG_PAGE_SIZE As Integer = 1000
+#End If
 
         Public Shared Function locations() As String()
             Try
@@ -222,6 +227,12 @@ Partial Module Global_UtilsVALBEDEX
 
         End Function
 
+#If False Then ' second copy of DevicesInEventsCache: the callers use the one in Global_UtilsVALBEDEX.vb
+        ''' <summary>
+        ''' Maps event ref to the devices that event uses, with one item per device per event.
+        ''' </summary>
+        Private Shared DevicesInEventsCache As Dictionary(Of Integer, List(Of event_cache_item))   ' list of devices found in events
+#End If
 
         ''' <summary>
         ''' Each call starts another monitor loop.
@@ -252,6 +263,10 @@ Partial Module Global_UtilsVALBEDEX
             End Try
         End Sub
 
+#If False Then ' second copies of DeviceInEventsCacheNeedsRebuild and CacheIsBuilding: the callers use the ones in Global_UtilsVALBEDEX.vb
+        Public Shared DeviceInEventsCacheNeedsRebuild As Boolean
+        Private Shared CacheIsBuilding As Boolean
+#End If
 
         Private Shared Sub DevicesInEventsCacheRebuild()
             Try

@@ -416,7 +416,7 @@ Namespace SyvoNia
             Select Case whatToDo
                 Case DBDoWhat.DBUpdateEvents, DBDoWhat.DBDeleteItem, DBDoWhat.DBdeleteAllItems, DBDoWhat.DBUpdateTimes, DBDoWhat.DBUpdateEventGroup, DBDoWhat.DBDeleteEventGroup
                     whatToDo = DBDoWhat.DBUpdateEvents
-                Case DBDoWhat.DBUpdateDevices, DBDoWhat.DBSaveItem, DBDoWhat.DBUpdateItem
+                Case DBDoWhat.DBUpdateDevices, DBDoWhat.DBSaveItem, DBDoWhat.DBUpdateItem, DBDoWhat.DeleteDevice
                     whatToDo = DBDoWhat.DBUpdateDevices
             End Select
 

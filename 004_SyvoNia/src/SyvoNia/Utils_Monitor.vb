@@ -212,6 +212,31 @@ Partial Public NotInheritable Class functions
         Public plugin_html As String = ""
     End Class
 
+#If False Then ' second copy of cam: the callers use the one in Global_UtilsVALBEDEX.11.vb
+    Public Class cam
+        Public ismanual As Boolean
+        Public name As String = ""
+        Public mac As String = ""
+        Public user As String = ""
+        Public pass As String = ""
+        Public model As String = ""
+        Public model_specific As String = ""
+        Public ip As String = ""
+        Public supports_pantilt As Boolean
+        Public camurl As String = ""
+        Public stream As String = ""
+        Public pan_right_start As String = ""
+        Public pan_right_stop As String = ""
+        Public pan_left_start As String = ""
+        Public pan_left_stop As String = ""
+        Public pan_up_start As String = ""
+        Public pan_up_stop As String = ""
+        Public pan_down_start As String = ""
+        Public pan_down_stop As String = ""
+        Public namehex As String = ""
+        Public myhscam As Boolean
+    End Class
+#End If
 
     Public Class clsuser
         Public Property name As String

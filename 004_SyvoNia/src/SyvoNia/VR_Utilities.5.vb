@@ -1,6 +1,26 @@
 Namespace SyvoNia
 Partial Module VR_Utilities
 
+#If False Then ' second copy of eMonth: the callers use the one in VR_Utilities.7.vb
+    ''' <summary>
+    ''' Values 1 to 12 equal calendar month numbers. Names are lowercase because Enum.Parse(Type,
+    ''' String) is case-sensitive.
+    ''' </summary>
+    Enum eMonth
+        january = 1
+        february = 2
+        march = 3
+        april = 4
+        may = 5
+        june = 6
+        july = 7
+        august = 8
+        september = 9
+        october = 10
+        november = 11
+        december = 12
+    End Enum
+#End If
     Public Sub VoiceCommandReminder(ByVal VCommand As String, ByVal id As Integer, ByVal phrase As String, Optional ByVal host As String = "")
 
         Dim FutureTime As Date = DateTime.MinValue

@@ -324,6 +324,14 @@ SendErrorPage:
         End Try
     End Sub
 
+#If False Then ' second copy of IsUnderFolder: the callers use the one in Web_Server.7.vb
+    Private Function IsUnderFolder(ByVal filePath As String, ByVal folder As String) As Boolean
+        Dim fullFolder As String = IO.Path.GetFullPath(folder).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
+        Dim fullPath As String = IO.Path.GetFullPath(filePath)
+        Return fullPath.StartsWith(fullFolder, StringComparison.OrdinalIgnoreCase)
+    End Function
+#End If
+
     Private Function ReadBytesShared(ByVal filename As String) As Byte()
         Dim sharedFile As New IO.FileStream(filename, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
         Dim from_file(CInt(sharedFile.Length - 1)) As Byte

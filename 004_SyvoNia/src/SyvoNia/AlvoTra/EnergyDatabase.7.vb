@@ -9,6 +9,13 @@ Imports System.Globalization
 Namespace SyvoNia.AlvoTra
     Friend Partial Class EnergyDatabase
 
+#If False Then ' second copy of DBLock: the callers use the one in EnergyDatabase.vb
+        ''' <summary>
+        ''' Serialises SetDefaultGraph and GetGraphStat on this instance.
+        ''' </summary>
+        Private DBLock As Object
+#End If
+
         ''' <summary>
         ''' Creates the default graph data sets and graphs in the Energy database
         ''' </summary>

@@ -1,0 +1,14 @@
+Imports Xunit
+
+''' <summary>S2: the desktop start (005's VALBEDEX.exe under mono) creates the core and sets it going.</summary>
+Public Class DesktopStartTests
+
+    <Fact>
+    Public Sub DesktopStartServesTheWebUi()
+        Using prog As RunningProgram = RunningProgram.Desktop()
+            Assert.Contains("<html", prog.Http("/devices.html"))
+            Assert.True(RunningProgram.PortOpen(10400))
+        End Using
+    End Sub
+
+End Class
