@@ -93,7 +93,7 @@ Namespace Classes
     z_evTrigMISC_Unused_H200000 = &H200000
     z_evTrigMISC_Unused_H400000 = &H400000
     z_evTrigMISC_Unused_H800000 = &H800000
-    ' Names the callers use: the first three and ShowError name other members; the flags take bits no member or placeholder holds.
+    ' Names the callers use: the first three, NoVRConfirm and ShowError name other members; the flags take bits no member or placeholder holds.
     trigmNewItem = NEW_TRIGGER
     Configuring = EDIT_TRIGGER
     A_EditInUI_TRIG = EDIT_TRIGGER
@@ -106,6 +106,7 @@ Namespace Classes
     In_Use = &H200
     MiscCheckAll = &H400
     MiscSelected = &H1000000
+    NoVRConfirm = VOICE_CONFIRM ' clsVR.5 prompts for confirmation when it is set, as the trigger's confirm box sets VOICE_CONFIRM
     ShowUIError = &H4000000
     TriggerActionOpen = &H8000000
     TriggerIfReference = &H10000000

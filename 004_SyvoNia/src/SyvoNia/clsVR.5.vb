@@ -157,12 +157,12 @@ Partial Public Class clsVR
                                             End If
 
                                             If tSRT.TriggerTrue(VarP, VarR, 0, vData.Host, clsEventTriggerEval_VOICEREC.enumFrom.RecogThread, 0) Then
-                                                ' A trigger with VOICE_CONFIRM set jumps straight to
+                                                ' A trigger with NoVRConfirm set jumps straight to
                                                 ' the prompt on the first pass. That jump skips the
                                                 ' custom-command check and the ID-based rules below.
                                                 ' On the second pass mDoIt is True, so the Else runs
                                                 ' instead.
-                                                If mDoIt = False And tSRT.Misc(EvTrigMISC.VOICE_CONFIRM) Then
+                                                If mDoIt = False And tSRT.Misc(EvTrigMISC.NoVRConfirm) Then
                                                     DoVerifyEvent = True
                                                     EventNameVR = Global_Vars.gEventVRConfirm
                                                     GoTo verifyevent
