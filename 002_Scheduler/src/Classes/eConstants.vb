@@ -48,6 +48,7 @@ Public Enum DBDoWhat As Integer
     DB_Update = SaveDevice
     DevicesFull = SaveDevice
     Update_Device_In_DB = SaveDevice
+    DeleteRecord = DeleteDevice
     SaveEvent = SaveEvents
     EventSingle = SaveEvents
     EventsFull = SaveEvents

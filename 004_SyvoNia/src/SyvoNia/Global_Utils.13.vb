@@ -485,7 +485,7 @@ Partial Module Global_Utils
         ' If either of these two steps throws, the handler returns False. Steps already done are
         ' not undone here.
         Try
-            DoDBConfigItem(DBDoWhat.DeleteDevice, 0, dv.HSRef)
+            DoDBConfigItem(DBDoWhat.DeleteRecord, 0, dv.HSRef)
             DV_Request(DeviceList_Request.RemoveDevice, dv.HSRef)
 
             ' Energy entries are keyed "K" plus the ref. Ref 123 gives "K123".
