@@ -18,12 +18,12 @@ namespace HomeSeerAPI
         public int LogID;
     }
 
-    /// <summary>A name/value pair.</summary>
+    /// <summary>A name/value pair: a structure, as EvTrig_DEVICE_VALUE's device list fills one declared = Nothing.</summary>
     [Serializable]
-    public class Pair
+    public struct Pair
     {
-        public string Name = "";
-        public string Value = "";
+        public string Name;
+        public string Value;
     }
 
     /// <summary>A web page link a plug-in registers (menu link, config link, help link).</summary>
@@ -40,6 +40,14 @@ namespace HomeSeerAPI
         public int order;
         public bool IsJUI;
         public int JUIPageType;
+
+        /// <summary>Kind of page a link registers, held in JUIPageType: 0 and 1 are the Jui settings and device-config pages, 2 a plug-in feature page (RegisterFeaturePage).</summary>
+        public enum JuiType
+        {
+            UserInterfaceTab = 2,
+            MenuPage = 3,
+            DeviceUtilityPage = 4
+        }
     }
 
     /// <summary>The last voice command a speaker client heard.</summary>

@@ -25,6 +25,15 @@ namespace HomeSeerAPI.DeviceTypeInfo_m
         public int Device_SubType { get; set; }
         public string Device_SubType_Description { get; set; } = "";
 
+        /// <summary>The API as text, e.g. "Plug In" (shown on the device utility page).</summary>
+        public string Device_API_Description => Device_API.ToString().Replace("_", " ");
+
+        /// <summary>The type as text: the energy type's name for the energy API, else its number.</summary>
+        public string Device_Type_Description =>
+            Device_API == eDeviceAPI.Energy && Enum.IsDefined(typeof(eDeviceType_Energy), Device_Type)
+                ? ((eDeviceType_Energy)Device_Type).ToString().Replace("_", " ")
+                : Device_Type.ToString();
+
         /// <summary>The API name, type and subtype as text, e.g. "Plug_In 0 0".</summary>
         public override string ToString()
         {

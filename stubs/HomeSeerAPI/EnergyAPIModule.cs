@@ -3,7 +3,11 @@ using System;
 
 namespace HomeSeerAPI
 {
-    /// <summary>The legacy energy records. C# callers name it EnergyAPIModule (001 aliases it as EnergyApiModule).</summary>
+    /// <summary>
+    /// The legacy energy records. C# callers name it EnergyAPIModule (001 aliases it as EnergyApiModule); VB callers
+    /// (Energy.vb, EnergyDatabase) name its records unqualified, as members of a standard module.
+    /// </summary>
+    [Microsoft.VisualBasic.CompilerServices.StandardModule]
     public static partial class EnergyAPIModule
     {
         [Serializable]
@@ -12,8 +16,9 @@ namespace HomeSeerAPI
         [Serializable]
         public enum enumEnergyDevice { Not_Set = 0, Energy_Device = 1, Parent_Device = 98 } // 1: a device registered by Energy_AddData; 98: a parent (EnergyDatabase GetEnergyRefs)
 
+        // The codes the energy database stores in GraphData (EnergyDatabase.7's default graphs) and WebUIEnergyPageBuilder reads.
         [Serializable]
-        public enum eGraphInterval { Minutes = 1, Hours = 2, Days = 3, Weeks = 4, Months = 5, Years = 6 }
+        public enum eGraphInterval { Minutes = 0, Hours = 1, Days = 2, Weeks = 3, Months = 4, Years = 6 }
 
         [Serializable]
         public enum eGraphType { Line = 1, Bar = 2 }

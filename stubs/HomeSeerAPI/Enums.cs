@@ -29,25 +29,35 @@ namespace HomeSeerAPI.Enums
     public enum REGISTRATION_MODES
     {
         REG_UNREGISTERED = 1, REG_TRIAL = 2, REG_REGISTERED = 3, REG_READ_FROM_PLUGIN = 4, REG_UNREG = REG_UNREGISTERED,
-        REG_READY_TO_REGISTER = 6, full_reg = 7, jo_reg = 8, Off = 9, TRIAL = REG_TRIAL, REGISTERED = REG_REGISTERED, UNREGISTERED_EXPIRED = 12,
-        STANDARD = 13, Lifetime = 14, LICENSED_5_0 = 15, FREE = 16, DISABLED_NOLICENSE = 17,
+        REG_READY_TO_REGISTER = 6, full_reg = 7, jo_reg = 8, Off = 9, TRIAL = REG_TRIAL, REGISTERED = REG_REGISTERED,
+        STANDARD = 13, Lifetime = 14, LICENSED_5_0 = 15, FREE = 16,
         // The names the callers use for one state (the licence store returns REG_*) share its value.
         REGISTRATION_MODE_REQUIRE_LICENSE = REG_READY_TO_REGISTER, REGISTRATION_MODE_SINGLE = REG_REGISTERED, REGISTRATION_MODE_TRIAL = REG_TRIAL,
-        REGISTRATION_MODE_UNLICENSED = REG_UNREGISTERED, UNREGISTERED = REG_UNREGISTERED
+        REGISTRATION_MODE_UNLICENSED = REG_UNREGISTERED, UNREGISTERED = REG_UNREGISTERED,
+        // clsRegister.GetRegistrationStatus reports an expired trial, and a licensed plug-in whose trial is over, as
+        // REG_UNREGISTERED: SC_Main's startup-script and start checks and the plug-in page's enable read them under these names.
+        UNREGISTERED_EXPIRED = REG_UNREGISTERED, DISABLED_NOLICENSE = REG_UNREGISTERED
     }
 
-    // Bit flags kept in a device's MISC word.
+    // Bit flags kept in a device's MISC word. The bits are those the callers test, set and post by number: 002
+    // CAPICode (256 lists controls, 16 blocks them, 262144 drops the image, 524288 the status text), Device_Code (16),
+    // DeviceUtilityPageBuilder.4's check boxes, Web_UI_BootstrapDefault.5's bulk edits and .16's device page (8, 32, 128,
+    // 512, 1024, 4096, 8192, 1048576, 2097152, 4194304 Google, 8388608 Alexa), clsVR.5/.6 (512, 1024). 2048 (ConnectionInfo)
+    // and 16384 (DeviceExtensions, Attention) have no name; the names no caller gives a number take bits none uses.
     [Flags, Serializable]
     public enum dvMISC
     {
-        NO_LOG = 0x1, STATUS_ONLY = 0x2, HIDDEN = 0x4, NO_STATUS_DISPLAY = 0x8, INCLUDE_POWERFAIL = 0x10, PFAIL = INCLUDE_POWERFAIL,
-        SHOW_VALUES = 0x20, AUTO_VOICE_COMMAND = 0x40, VOICE_CONTROL = AUTO_VOICE_COMMAND, VOICE_COMMAND_CONFIRM = 0x80,
-        NO_GRAPHICS_DISPLAY = 0x100, NO_STATUS_GRAPHICS = NO_GRAPHICS_DISPLAY, SET_DOES_NOT_CHANGE_LAST_CHANGE = 0x200,
-        IS_LIGHT = 0x400, CONTROL_POPUP = 0x800, POPUP = CONTROL_POPUP, NO_CONTROL_POPUP = 0x1000, HIDE_IN_MOBILE = 0x2000,
-        SHOW_IN_MAIN = 0x4000, NO_EDIT = 0x8000, NO_TRIGGER = 0x10000, NO_GD = 0x20000, AUDIO = 0x40000,
-        HTML_CONTROL_DEVICE = 0x80000, STATUS_GRAPHICS_PAIRS_HIDDEN = 0x100000, SHOW_CONTROL = SHOW_VALUES, // one flag: new devices get SHOW_VALUES, CAPI lists controls on SHOW_CONTROL
-        SHOW_NO_IMAGE = 0x400000, DONT_LOG_HISTORY = 0x800000, BATTERY_OPERATED = 0x1000000, ECHODISCOVERABLE = 0x2000000,
-        ECHOSH = 0x4000000, GOOGLE = 0x8000000
+        NO_LOG = 0x8, STATUS_ONLY = 0x10, HIDDEN = 0x20, INCLUDE_POWERFAIL = 0x80, PFAIL = INCLUDE_POWERFAIL,
+        // every new device gets SHOW_VALUES (DeviceClass.New); 002 and 004 CAPIGetAllControls list controls on this bit
+        SHOW_VALUES = 0x100, SHOW_CONTROL = SHOW_VALUES,
+        AUTO_VOICE_COMMAND = 0x200, VOICE_CONTROL = AUTO_VOICE_COMMAND, VOICE_COMMAND_CONFIRM = 0x400,
+        SET_DOES_NOT_CHANGE_LAST_CHANGE = 0x1000, IS_LIGHT = 0x2000,
+        // 004 CAPICode drops the image on SHOW_NO_IMAGE where 002 CAPICode and Status drop it on 262144 / NO_GRAPHICS_DISPLAY
+        NO_GRAPHICS_DISPLAY = 0x40000, NO_STATUS_GRAPHICS = NO_GRAPHICS_DISPLAY, NO_GD = NO_GRAPHICS_DISPLAY, SHOW_NO_IMAGE = NO_GRAPHICS_DISPLAY,
+        NO_STATUS_DISPLAY = 0x80000, CONTROL_POPUP = 0x100000, POPUP = CONTROL_POPUP, HIDE_IN_MOBILE = 0x200000,
+        GOOGLE = 0x400000, ECHOSH = 0x800000,
+        NO_CONTROL_POPUP = 0x1, SHOW_IN_MAIN = 0x2, NO_EDIT = 0x4, AUDIO = 0x40, NO_TRIGGER = 0x8000, HTML_CONTROL_DEVICE = 0x10000,
+        STATUS_GRAPHICS_PAIRS_HIDDEN = 0x20000, DONT_LOG_HISTORY = 0x1000000, BATTERY_OPERATED = 0x2000000, ECHODISCOVERABLE = 0x4000000
     }
 
     [Serializable]
@@ -56,12 +66,13 @@ namespace HomeSeerAPI.Enums
     [Serializable]
     public enum eWebPermission { Guest = 1, Normal_User = 2, Admin = 4 }
 
+    // hsapplication.GetHSEdition hands on clsRegister.editions by number, so the numbers and names are clsRegister's.
     // Numeric values must equal HomeSeer.PluginSdk.Constants.editions': 001 casts between them.
     [Serializable]
     public enum editions
     {
-        Standard = 0, ESTANDARD = 1, EPROFESSIONAL = 2, EMEDIACENTER = 3, PROFESSIONAL_STD = 4, EXPRESSPLUS_STD = 5,
-        HS4STANDARD = 6, HS4PRO = 7, HS4ZEES2_PIHUB = 8
+        HS4STANDARD = 8, HS4PRO = 9, HS4ZEES2_PIHUB = 10, EMEDIACENTER = 11, Standard = HS4STANDARD, ESTANDARD = HS4STANDARD,
+        EPROFESSIONAL = HS4PRO, PROFESSIONAL_STD = HS4STANDARD, EXPRESSPLUS_STD = HS4ZEES2_PIHUB
     }
 
     [Serializable]
@@ -75,12 +86,47 @@ namespace HomeSeerAPI.Enums
     {
         AdditionalDisplayData, Address, AssociatedDevices_Add, AssociatedDevices_ClearAll, AssociatedDevices_Remove, Attention,
         Attention_Location, Buttons, CanDim, Can_Dim = CanDim, Code, DeviceType, Device_Type = DeviceType, Device_Type_String,
-        Image, ImageLarge, Image_Large = ImageLarge, Interface, InterfaceName = Interface, InterfaceInstance,
+        Image, ImageLarge, Image_Large = ImageLarge,
+        Interface, InterfaceName, // each its own: hsapplication.8 DeviceProperty_String sets the code under InterfaceName, the interface under Interface
+        InterfaceInstance,
         Interface_Instance = InterfaceInstance, Last_Change, LinkedDevice, Linked_Device = LinkedDevice, Location, Location2,
         MISC_Clear, Misc_Clear = MISC_Clear, MISC_Set, Misc_Set = MISC_Set, Name, OLD_Values, Old_Values = OLD_Values,
         PlugExtraData, RealDeviceType_AsString, Ref, Relationship, ScaleText, Scale_Text = ScaleText, ScriptFile,
         ScriptName = ScriptFile, ScriptFunc, ScriptFunction = ScriptFunc, Status, StatusGraphics, Status_Support,
         StringSelected, UserAccess, User_Access = UserAccess, UserData1, UserNote, User_Note = UserNote, VoiceCommand
+    }
+
+    /// <summary>What started a script run; passed as TriggerRunScript's line/context number (Web_UI_BootstrapDefault.8 "run_script_command").</summary>
+    public enum eTriggerType
+    {
+        OtherTrigger = 0
+    }
+
+    /// <summary>What changed on a script device; passed to its script as the second parameter (Exec.vb).</summary>
+    [Serializable]
+    public enum DeviceScriptChange { DevValue = 1, DevString = 2, Both = 3 }
+
+    /// <summary>What a plug-in reports from Capabilities(); the value is the plug-in capability bit for general IO.</summary>
+    public enum eCapabilities { CA_IO = 4 }
+
+    /// <summary>
+    /// A thermostat feature's Device_Type (clsJSON). The numbers are those of the SDK feature types the same features
+    /// carry (ToModernType keeps Type/SubType; HSTServer reads 17 as thermostat control, 16 as thermostat status).
+    /// </summary>
+    public enum eDeviceType
+    {
+        Thermostat = 17,
+        Mode = 16
+    }
+
+    public static class eDeviceSubtype
+    {
+        /// <summary>Device_SubType of a thermostat control feature, as HSTServer.GetHeatSet / GetCoolSet read it: heat 1, cool 2.</summary>
+        public enum Thermostat
+        {
+            Heat_Set_Point = 1,
+            Cool_Set_Point = 2
+        }
     }
 }
 

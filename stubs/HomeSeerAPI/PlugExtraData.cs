@@ -48,6 +48,18 @@ namespace HomeSeerAPI.PlugExtraData
 
         public void ClearAllUnNamed() => mUnNamed.Clear();
 
+        /// <summary>Clears the named items only when Confirm is True (AlvoTraBaseOld.DBStoreToDeviceV2).</summary>
+        public void ClearAllNamed(bool Confirm)
+        {
+            if (Confirm) ClearAllNamed();
+        }
+
+        /// <summary>Clears the unnamed items only when Confirm is True.</summary>
+        public void ClearAllUnNamed(bool Confirm)
+        {
+            if (Confirm) ClearAllUnNamed();
+        }
+
         public bool AddUnNamed(object obj)
         {
             mUnNamed.Add(obj);
@@ -59,5 +71,11 @@ namespace HomeSeerAPI.PlugExtraData
         {
             return mUnNamed.Count == 0 ? null : mUnNamed.ToArray();
         }
+    }
+
+    /// <summary>Extra data stored by devices saved with object version 101 (AlvoTraBaseOld.DBStoreToDeviceV2 reads its named and unnamed items).</summary>
+    [Serializable]
+    public class clsPlugExtraDataV2 : clsPlugExtraData
+    {
     }
 }

@@ -17,6 +17,8 @@ namespace HomeSeer.PluginSdk
         bool SupportsConfigDevice { get; }
         bool SupportsConfigDeviceAll { get; }
         bool SupportsConfigFeature { get; }
+        /// <summary>True when the plug-in has settings pages (clshspi adds its "Settings" link).</summary>
+        bool HasSettings { get; }
 
         bool InitIO();
         void ShutdownIO();

@@ -100,6 +100,28 @@ Public Class AutomationTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' event.html as a browser posts it: a device trigger lists the device and its values by label, and a "Control a
+    ''' Device" action set to the device's On control turns it on when the event runs.
+    ''' </summary>
+    <Fact>
+    Public Sub A2_EventPageDeviceTriggerAndActionOnWebDevice()
+        Dim lamp As Integer = NewWebDevice(prog, "A2PageLamp")
+        Dim ev As String = Regex.Match(prog.Http("/events.html", "action=new_event&groupid=-1&eventname=A2PageEvent"), "ref=(\d+)").Groups(1).Value
+        Dim e As String = "/event.html", f As String = "&ref=" & ev & "&index=0&groupindex=0"
+        prog.Http(e, "action=select_trigger&value=6&actcond=false" & f)
+        prog.Http(e, "action=select_sub_trigger&value=1&actcond=false" & f)
+        Dim trig As String = Regex.Unescape(prog.Http(e, "action=select_device&actcond=false&value=" & lamp & f))
+        Assert.Contains("value='" & lamp & "'>", trig)
+        Assert.Contains("value='100'>On</option><option  value='0'>Off</option>", trig)
+
+        prog.Http(e, "action=select_action&value=1" & f)
+        prog.Http(e, "action=select_device_action&device_index=-1&value=" & lamp & f)
+        Assert.Contains("-Control to On", prog.Http(e, "action=select_device_control&value=100&dvref=" & lamp & f))
+        Assert.Contains("ok", prog.Http("/JSON?request=runevent&group=UnNamed&name=A2PageEvent"))
+        RunningProgram.WaitFor(Function() Status(prog, lamp).Contains("""value"":100.0,""status"":""On"""), 15)
+    End Sub
+
     <Fact>
     Public Sub A3_CounterAndTimerMadeOnThePageRunAndAreReported()
         Dim hex As String = BitConverter.ToString(Text.Encoding.ASCII.GetBytes("A3Visits")).Replace("-", "")

@@ -31,14 +31,17 @@ Public Class LicenceTests
         End Sub
     End Class
 
-    ''' <summary>The system without a licence shows unlicensed on about and register; a plug-in that needs a
-    ''' licence and has none is refused and disconnected, never started.</summary>
+    ''' <summary>The system without a licence shows unlicensed on about and register and is the Standard edition to
+    ''' plug-ins; a plug-in that needs a licence and has none is refused and disconnected, never started.</summary>
     <Fact>
     Public Sub UnregisteredStateIsShownAndLicenceIsEnforced()
         Assert.Contains("<td>License</td><td>Unlicensed</td>", prog.Http("/about.html"))
         Dim register As String = prog.Http("/register.html")
         Assert.Contains("(LicenseID=0)", register)
         Assert.Contains("not licensed", register)
+        Using c = Connect(Of IHSApplication)()
+            Assert.Equal(Enums.editions.HS4STANDARD, c.ServiceProxy.GetHSEdition())
+        End Using
 
         Dim plugin As New LicensedPlugin()
         Using pc = ScsServiceClientBuilder.CreateClient(Of IHsController)(New ScsTcpEndPoint("127.0.0.1", 10400), plugin)

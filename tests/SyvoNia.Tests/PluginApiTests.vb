@@ -88,6 +88,12 @@ Public Class PluginApiTests
         Public Function SupportsMultipleInstances() As Boolean
             Return False
         End Function
+
+        Public Sub SetIOMulti(colSend As List(Of CAPI.CAPIControl))
+            For Each cc As CAPI.CAPIControl In colSend
+                Calls.Enqueue("SetIOMulti " & cc.Ref & "=" & cc.ControlValue)
+            Next
+        End Sub
     End Class
 
     Private Shared Sub WaitForCall(calls As ConcurrentQueue(Of String), prefix As String)
@@ -95,7 +101,8 @@ Public Class PluginApiTests
     End Sub
 
     ''' <summary>P1 + H1: SDK and legacy plug-ins register and are started; the SDK one makes a device, sets and
-    ''' reads its feature's value, is called back on the value change, and gets the core's exceptions.</summary>
+    ''' reads its feature's value, is called back on the value change, and gets the core's exceptions; the legacy one
+    ''' gets the controls of the device whose interface it set.</summary>
     <Fact>
     Public Sub PluginRegistersMakesDeviceAndIsCalledBack()
         Dim plugin As New TestPlugin("P1 Test")
@@ -124,10 +131,19 @@ Public Class PluginApiTests
             Assert.Contains("only be associated with one device", ex.Message)
         End Using
 
+        ' The legacy plug-in makes a device, sets its interface to itself, and gets the device's controls.
         Dim legacy As New LegacyPlugin()
         Using client = Connect(Of IHSApplication)(legacy)
-            client.ServiceProxy.Connect(legacy.Name, "")
+            Dim lhs As IHSApplication = client.ServiceProxy
+            lhs.Connect(legacy.Name, "")
             WaitForCall(legacy.Calls, "InitIO ")
+            Dim ref As Integer = lhs.NewDeviceRef("P1 legacy device")
+            Dim dv As Scheduler.Classes.DeviceClass = CType(lhs.GetDeviceByRef(ref), Scheduler.Classes.DeviceClass)
+            dv.Interface(lhs) = legacy.Name
+            lhs.DeviceVSP_AddPair(ref, New VSVGPairs.VSPair(ePairStatusControl.Both) With {
+                .PairType = VSVGPairs.VSVGPairType.SingleValue, .Value = 1, .Status = "Open", .Render = Enums.CAPIControlType.Button})
+            prog.Http("/JSON?request=controldevicebyvalue&ref=" & ref & "&value=1")
+            WaitForCall(legacy.Calls, "SetIOMulti " & ref & "=1")
         End Using
     End Sub
 

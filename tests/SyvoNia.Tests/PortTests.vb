@@ -3,6 +3,8 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Text.RegularExpressions
+Imports HomeSeer.PluginSdk.Devices
+Imports HomeSeer.PluginSdk.Devices.Identification
 Imports Xunit
 
 ''' <summary>The program with the ASCII port on, camera discovery off and the tunnel pointed at this machine.</summary>
@@ -113,6 +115,27 @@ Public Class PortTests
             Assert.Equal("4|ok", t.Frame("COMMAND|4|setdevicevalue|" & prog.LampRef & "|0"))
             Assert.Equal("5|0", t.Frame("COMMAND|5|getdevicevalue|" & prog.LampRef))
             Assert.Equal("6|" & prog.WebPort, t.Frame("COMMAND|6|getinisetting|Settings|gWebSvrPort|settings.ini"))
+        End Using
+    End Sub
+
+    ' P3: a thermostat's heat setpoint feature, typed as a plug-in types it, is set by thermostatcommand and read back
+    ' by getthermostatinfo (root, number, zone, temperature, heat setpoint, ...)
+    <Fact>
+    Public Sub TouchClientSetsThermostatSetpoint()
+        Dim root As Integer
+        Using c = Connect(Of HomeSeer.PluginSdk.IHsController)()
+            Dim data = DeviceFactory.CreateDevice("").WithName("Hall stat").WithFeature(FeatureFactory.CreateFeature("").WithName("Heat")).PrepareForHs()
+            data.FeatureData(0)(EProperty.DeviceType) = New TypeInfo With {.ApiType = EApiType.Feature,
+                .Type = EFeatureType.ThermostatControl, .SubType = EThermostatControlFeatureSubType.HeatingSetpoint}
+            root = c.ServiceProxy.CreateDevice(data)
+        End Using
+        Using t As New LineClient(10200)
+            t.Frame("CONNECT|1|x|stat:panel:2:3.0:1")
+            If Not t.Frame("COMMAND|2|authenticate|default::default").Contains("TIMECHANGE|") Then t.ReadTo(ChrW(2))
+            Assert.Equal("3|ok", t.Frame("COMMAND|3|thermostatcommand|" & root & "|1|1|68|-1|-1|-1|-1"))
+            ' the control is carried out in the background
+            RunningProgram.WaitFor(Function() prog.Http("/JSON?request=getstatus&ref=" & root + 1).Contains("""value"":68.0"), 10)
+            Assert.StartsWith(String.Join(ChrW(3), "4|" & root, "1", "0", "0", "68"), t.Frame("COMMAND|4|getthermostatinfo|" & root & "|1|0"))
         End Using
     End Sub
 

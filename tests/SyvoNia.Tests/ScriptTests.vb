@@ -161,8 +161,8 @@ End Function"
         End Using
     End Sub
 
-    ' A5: spoken phrases (JSON voicecommand) find the device by location(s) and name and send its control;
-    ' an unknown device and a missing control are answered.
+    ' A5: spoken phrases (JSON voicecommand) find the device by location(s) and name, send its control and say its
+    ' status; an unknown device and a missing control are answered.
     <Fact>
     Public Sub SpokenPhrasesMatchDeviceCommands()
         Dim lamp As Integer = MakeDevice("Upstairs|Scriptville|Lamp")
@@ -170,6 +170,7 @@ End Function"
         Dim value = Function() prog.Http("/JSON?request=getstatus&ref=" & lamp)
         Assert.Contains("OK, I will turn on scriptville lamp", say("turn on scriptville lamp"))
         Assert.Contains("""value"":255", value())
+        Assert.Matches("The status of [^""]*Lamp is On""", say("get the status of scriptville lamp"))
         Assert.Contains("OK, I will turn off upstairs scriptville lamp", say("turn off upstairs scriptville lamp"))
         Assert.Contains("""value"":0", value())
         Assert.Contains("That device was not found.", say("turn on scriptville toaster"))

@@ -156,8 +156,8 @@ Public Module CAPICode
 			Dim sText As String = devValue
 			If sText Is Nothing Then sText = ""
 
-			' With SHOW_VALUES set, this block builds no status text.
-			If dv.dvMISC_Check(dvMISC.SHOW_VALUES) = False Then
+			' With NO_STATUS_DISPLAY set, this block builds no status text.
+			If dv.dvMISC_Check(dvMISC.NO_STATUS_DISPLAY) = False Then
 				If Not String.IsNullOrWhiteSpace(sText) Then
 					CS.ClassName = "tablecellcustom"
 					CS.StatusHTML = sText

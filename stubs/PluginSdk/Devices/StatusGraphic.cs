@@ -83,10 +83,14 @@ namespace HomeSeer.PluginSdk.Devices
             return StatusText.ForValue(value, IsRange, _targetRange, Value, Label, HasAdditionalData, additionalData);
         }
 
+        /// <summary>
+        /// True only with a label to show: a graphic without one (as devices.html's On/Off graphics) gives False, so
+        /// EvTrig_DEVICE_VALUE falls back to the control's label and CAPICode / Status keep the pair text.
+        /// </summary>
         public bool TryGetLabelForValue(out string label, double value, string[] additionalData = null)
         {
             label = GetLabelForValue(value, additionalData);
-            return label != null;
+            return !string.IsNullOrEmpty(label);
         }
 
         public StatusGraphic Clone()

@@ -41,38 +41,41 @@ namespace HomeSeer.PluginSdk.Devices.Identification
         Generic = 0
     }
 
+    /// <summary>A feature's Type. The thermostat numbers are those HSTServer's readers (HSTServer.11) test: 17 control, 16 status.</summary>
     [Serializable]
     public enum EFeatureType
     {
         Generic = 0,
         Energy = 1,
         Media = 2,
-        Thermostat = 3,
-        ThermostatControl = 4,
-        ThermostatStatus = 5,
+        ThermostatControl = 17,
+        ThermostatStatus = 16,
+        Thermostat = ThermostatControl, // HSTServer.12's thermostatcommand looks up control subtypes under it
         ThermModeControl = ThermostatControl,
         ThermModeStatus = ThermostatStatus
     }
 
+    /// <summary>SubType of a thermostat control feature, as HSTServer.11 reads them (GetHeatSet 1 ... GetHoldMode 15).</summary>
     [Serializable]
     public enum EThermostatControlFeatureSubType
     {
-        Mode = 0,
-        FanMode = 1,
-        HoldMode = 2,
-        HeatingSetpoint = 3,
-        CoolingSetpoint = 4,
+        HeatingSetpoint = 1,
+        CoolingSetpoint = 2,
+        Mode = 3,
+        FanMode = 4,
+        SetpointAuto = 10, // GetHeatAutoChangeOverSet
+        HoldMode = 15,
         SetpointHeat = HeatingSetpoint,
         SetpointCool = CoolingSetpoint,
-        SetpointAuto = 5,
-        Set = 6
+        Set = Mode // Global_UtilsVALBEDEX.7 looks up the mode control under it
     }
 
+    /// <summary>SubType of a thermostat status feature, as HSTServer.11 reads them: 0 temperature (GetTemp), 6 operating mode, 7 fan.</summary>
     [Serializable]
     public enum EThermostatStatusFeatureSubType
     {
-        Mode = 0,
-        CurrentFanStatus = 1
+        Mode = 6,
+        CurrentFanStatus = 7
     }
 
     [Serializable]
