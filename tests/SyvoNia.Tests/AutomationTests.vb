@@ -100,6 +100,63 @@ Public Class AutomationTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' An event built with only what event.html posts (its buttons' and selects' data-post, its forms' fields): a device
+    ''' value trigger, an AND IF on another device, then "Control a Device", a wait and a counter action. It runs once
+    ''' the trigger fires while the condition holds.
+    ''' </summary>
+    <Fact>
+    Public Sub A2_EventBuiltOnTheEventPageRuns()
+        Dim sensor As Integer = NewWebDevice(prog, "A2PageSensor"), guard As Integer = NewWebDevice(prog, "A2PageGuard")
+        Dim lamp As Integer = NewWebDevice(prog, "A2PageLamp")
+        prog.Http("/Counters", "action=new_counter&countername=A2PageRuns")
+        Dim ev As String = Regex.Match(prog.Http("/events.html", "action=new_event&groupid=-1&eventname=A2Page"), "ref=(\d+)").Groups(1).Value
+        Dim at = Function(i As Integer) "&ref=" & ev & "&index=" & i & "&"
+        For Each row As Integer() In {New Integer() {0, 1, sensor}, New Integer() {1, 4, guard}}
+            If row(0) = 1 Then PageClick(ev, "action=add_trigger" & at(0))
+            PageClick(ev, "action=select_trigger" & at(row(0)), "6")
+            PageClick(ev, "action=select_sub_trigger" & at(row(0)), CStr(row(1)))
+            PageClick(ev, "action=select_device" & at(row(0)), CStr(row(2)))
+            PageSubmit(ev, "edit_if", row(0), "value_start=100")
+        Next
+        PageClick(ev, "action=add_action&ref=" & ev & "&")
+        PageClick(ev, "action=select_device_action" & at(0), CStr(lamp))
+        PageClick(ev, "action=select_device_control" & at(0), "100")
+        PageSubmit(ev, "edit_then", 0)
+        Dim acts As String()() = {New String() {"8", "seconds=1"}, New String() {"3", "counter_name=A2PageRuns", "counter_action=1"}}
+        For i As Integer = 1 To 2
+            PageClick(ev, "action=add_action&ref=" & ev & "&")
+            PageClick(ev, "action=select_action" & at(i), acts(i - 1)(0))
+            PageSubmit(ev, "edit_then", i, acts(i - 1).Skip(1).ToArray())
+        Next
+
+        prog.Http("/JSON?request=controldevicebyvalue&ref=" & guard & "&value=100")
+        prog.Http("/JSON?request=controldevicebyvalue&ref=" & sensor & "&value=100")
+        RunningProgram.WaitFor(Function() prog.Http("/JSON?request=getcounter&counter=A2PageRuns").Contains("""value"":1}"), 15)
+        Assert.Contains("""value"":100.0", Status(prog, lamp))
+    End Sub
+
+    ''' <summary>Posts what the element of event.html whose data-post begins with start posts, with the value a select or input adds.</summary>
+    Private Sub PageClick(ev As String, start As String, Optional value As String = Nothing)
+        Dim page As String = prog.Http("/events.html?ref=" & ev & "&subpage=event.html")
+        Dim post As String = Web.HttpUtility.HtmlDecode(Regex.Match(page, "data-post=""(" & Regex.Escape(start) & "[^""]*)""").Groups(1).Value)
+        Assert.NotEqual("", post)
+        prog.Http("/event.html", post & If(value Is Nothing, "", "&value=" & value))
+    End Sub
+
+    ''' <summary>Posts event.html's form for action and index: each of its inputs, with the values typed as name=value.</summary>
+    Private Sub PageSubmit(ev As String, action As String, index As Integer, ParamArray typed() As String)
+        Dim page As String = prog.Http("/events.html?ref=" & ev & "&subpage=event.html")
+        Dim form As String = page.Split({"<form"}, StringSplitOptions.None).First(Function(f) f.Contains("value=""" & action & """") AndAlso f.Contains("name=""index"" value=""" & index & """"))
+        Dim fields As New List(Of String)
+        For Each m As Match In Regex.Matches(form.Substring(0, form.IndexOf("</form>")), "<input([^>]*)>")
+            Dim name As String = Regex.Match(m.Value, "name=""([^""]*)""").Groups(1).Value
+            Dim v As String = If(typed.FirstOrDefault(Function(t) t.StartsWith(name & "=")), name & "=" & Regex.Match(m.Value, "value=""([^""]*)""").Groups(1).Value)
+            fields.Add(v)
+        Next
+        prog.Http("/event.html", String.Join("&", fields))
+    End Sub
+
     <Fact>
     Public Sub A3_CounterAndTimerMadeOnThePageRunAndAreReported()
         Dim hex As String = BitConverter.ToString(Text.Encoding.ASCII.GetBytes("A3Visits")).Replace("-", "")

@@ -59,6 +59,12 @@
         post(typeof fields === 'string' ? fields : new URLSearchParams(fields).toString(), url);
     };
 
+    // commonAjaxPost("a=1&b=2", "PageName"): what the widgets built by the server's page builders post with; the
+    // reply is the same [key, value] list
+    window.commonAjaxPost = function (postData, page) {
+        post(postData, '/' + page);
+    };
+
     // colour controls and popup controls written by the server's control markup
     window.ShowColorPicker = function (ref, ccindex) {
         var c = prompt('Colour (RRGGBB)', '');

@@ -977,7 +977,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         'New trigger
                         Dim tnew As New EvTrig_TIME
                         tnew.TriggerGroupID = CShort(group_index)
-                        eg.GlobalConditions.Add(tnew, trig_index + 1)
+                        eg.GlobalConditions.Add(tnew, trig_index)
                     End If
                 Else
                     Dim ev As EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ev_ref)
