@@ -68,58 +68,65 @@ Public Class AutomationTests
     End Sub
 
     ''' <summary>
-    ''' The event page's posts build a "changes and becomes" trigger on one device and an "equal to" condition on
-    ''' another in the action group: the action runs only while the condition holds.
+    ''' An event built with only what event.html posts (its buttons' and selects' data-post, its forms' fields): a device
+    ''' value trigger, an AND IF on another device, then "Control a Device", a wait and a counter action. It runs once
+    ''' the trigger fires while the condition holds.
     ''' </summary>
     <Fact>
-    Public Sub A2_DeviceValueTriggerRunsActionOnlyWhenConditionHolds()
-        Dim sensor As Integer = NewWebDevice(prog, "A2Sensor")
-        Dim guard As Integer = NewWebDevice(prog, "A2Guard")
-        Dim lamp As Integer = NewWebDevice(prog, "A2Lamp2")
-        Using c = Plugin()
-            Dim hs As IHSApplication = c.ServiceProxy
-            Dim ev As Integer = hs.NewEventEx("A2OnSensor", "A2", "")
-            hs.AddDeviceActionToEvent(ev, hs.CAPIGetControl(lamp).Single(Function(cc) cc.Label = "On"))
-            Dim e As String = "/event.html"
-            For Each cond As String In {"false", "true"}
-                Dim f As String = "&ref=" & ev & "&index=0&groupindex=0&actcond=" & cond
-                prog.Http(e, "action=select_trigger&value=6" & f)
-                prog.Http(e, "action=select_sub_trigger&value=" & If(cond = "true", "4", "1") & f)
-                prog.Http(e, "action=select_device&value=" & If(cond = "true", guard, sensor) & f)
-                prog.Http(e, "action=select_trigger_value&value=100" & f)
-            Next
+    Public Sub A2_EventBuiltOnTheEventPageRuns()
+        Dim sensor As Integer = NewWebDevice(prog, "A2PageSensor"), guard As Integer = NewWebDevice(prog, "A2PageGuard")
+        Dim lamp As Integer = NewWebDevice(prog, "A2PageLamp")
+        prog.Http("/Counters", "action=new_counter&countername=A2PageRuns")
+        Dim ev As String = Regex.Match(prog.Http("/events.html", "action=new_event&groupid=-1&eventname=A2Page"), "ref=(\d+)").Groups(1).Value
+        Dim at = Function(i As Integer) "&ref=" & ev & "&index=" & i & "&"
+        For Each row As Integer() In {New Integer() {0, 1, sensor}, New Integer() {1, 4, guard}}
+            If row(0) = 1 Then PageClick(ev, "action=add_trigger" & at(0))
+            PageClick(ev, "action=select_trigger" & at(row(0)), "6")
+            PageClick(ev, "action=select_sub_trigger" & at(row(0)), CStr(row(1)))
+            Dim values As String = Regex.Unescape(PageClick(ev, "action=select_device" & at(row(0)), CStr(row(2))))
+            Assert.Contains("value='100'>On</option><option  value='0'>Off</option>", values)
+            PageSubmit(ev, "edit_if", row(0), "value_start=100")
+        Next
+        PageClick(ev, "action=add_action&ref=" & ev & "&")
+        PageClick(ev, "action=select_device_action" & at(0), CStr(lamp))
+        PageClick(ev, "action=select_device_control" & at(0), "100")
+        PageSubmit(ev, "edit_then", 0)
+        Dim acts As String()() = {New String() {"8", "seconds=1"}, New String() {"3", "counter_name=A2PageRuns", "counter_action=1"}}
+        For i As Integer = 1 To 2
+            PageClick(ev, "action=add_action&ref=" & ev & "&")
+            PageClick(ev, "action=select_action" & at(i), acts(i - 1)(0))
+            PageSubmit(ev, "edit_then", i, acts(i - 1).Skip(1).ToArray())
+        Next
 
-            prog.Http("/JSON?request=controldevicebyvalue&ref=" & sensor & "&value=100")
-            Threading.Thread.Sleep(3000)
-            Assert.Equal(0.0, hs.DeviceValueEx(lamp))
-
-            prog.Http("/JSON?request=controldevicebyvalue&ref=" & sensor & "&value=0")
-            prog.Http("/JSON?request=controldevicebyvalue&ref=" & guard & "&value=100")
-            prog.Http("/JSON?request=controldevicebyvalue&ref=" & sensor & "&value=100")
-            RunningProgram.WaitFor(Function() hs.DeviceValueEx(lamp) = 100, 15)
-        End Using
+        prog.Http("/JSON?request=controldevicebyvalue&ref=" & sensor & "&value=100")
+        Threading.Thread.Sleep(3000)
+        Assert.Equal(0.0, CDbl(Regex.Match(Status(prog, lamp), """value"":([\d.]+)").Groups(1).Value))
+        prog.Http("/JSON?request=controldevicebyvalue&ref=" & sensor & "&value=0")
+        prog.Http("/JSON?request=controldevicebyvalue&ref=" & guard & "&value=100")
+        prog.Http("/JSON?request=controldevicebyvalue&ref=" & sensor & "&value=100")
+        RunningProgram.WaitFor(Function() prog.Http("/JSON?request=getcounter&counter=A2PageRuns").Contains("""value"":1}"), 15)
+        Assert.Contains("""value"":100.0", Status(prog, lamp))
     End Sub
 
-    ''' <summary>
-    ''' event.html as a browser posts it: a device trigger lists the device and its values by label, and a "Control a
-    ''' Device" action set to the device's On control turns it on when the event runs.
-    ''' </summary>
-    <Fact>
-    Public Sub A2_EventPageDeviceTriggerAndActionOnWebDevice()
-        Dim lamp As Integer = NewWebDevice(prog, "A2PageLamp")
-        Dim ev As String = Regex.Match(prog.Http("/events.html", "action=new_event&groupid=-1&eventname=A2PageEvent"), "ref=(\d+)").Groups(1).Value
-        Dim e As String = "/event.html", f As String = "&ref=" & ev & "&index=0&groupindex=0"
-        prog.Http(e, "action=select_trigger&value=6&actcond=false" & f)
-        prog.Http(e, "action=select_sub_trigger&value=1&actcond=false" & f)
-        Dim trig As String = Regex.Unescape(prog.Http(e, "action=select_device&actcond=false&value=" & lamp & f))
-        Assert.Contains("value='" & lamp & "'>", trig)
-        Assert.Contains("value='100'>On</option><option  value='0'>Off</option>", trig)
+    ''' <summary>Posts what the element of event.html whose data-post begins with start posts, with the value a select or input adds.</summary>
+    Private Function PageClick(ev As String, start As String, Optional value As String = Nothing) As String
+        Dim page As String = prog.Http("/events.html?ref=" & ev & "&subpage=event.html")
+        Dim post As String = Web.HttpUtility.HtmlDecode(Regex.Match(page, "data-post=""(" & Regex.Escape(start) & "[^""]*)""").Groups(1).Value)
+        Assert.NotEqual("", post)
+        Return prog.Http("/event.html", post & If(value Is Nothing, "", "&value=" & value))
+    End Function
 
-        prog.Http(e, "action=select_action&value=1" & f)
-        prog.Http(e, "action=select_device_action&device_index=-1&value=" & lamp & f)
-        Assert.Contains("-Control to On", prog.Http(e, "action=select_device_control&value=100&dvref=" & lamp & f))
-        Assert.Contains("ok", prog.Http("/JSON?request=runevent&group=UnNamed&name=A2PageEvent"))
-        RunningProgram.WaitFor(Function() Status(prog, lamp).Contains("""value"":100.0,""status"":""On"""), 15)
+    ''' <summary>Posts event.html's form for action and index: each of its inputs, with the values typed as name=value.</summary>
+    Private Sub PageSubmit(ev As String, action As String, index As Integer, ParamArray typed() As String)
+        Dim page As String = prog.Http("/events.html?ref=" & ev & "&subpage=event.html")
+        Dim form As String = page.Split({"<form"}, StringSplitOptions.None).First(Function(f) f.Contains("value=""" & action & """") AndAlso f.Contains("name=""index"" value=""" & index & """"))
+        Dim fields As New List(Of String)
+        For Each m As Match In Regex.Matches(form.Substring(0, form.IndexOf("</form>")), "<input([^>]*)>")
+            Dim name As String = Regex.Match(m.Value, "name=""([^""]*)""").Groups(1).Value
+            Dim v As String = If(typed.FirstOrDefault(Function(t) t.StartsWith(name & "=")), name & "=" & Regex.Match(m.Value, "value=""([^""]*)""").Groups(1).Value)
+            fields.Add(v)
+        Next
+        prog.Http("/event.html", String.Join("&", fields))
     End Sub
 
     <Fact>
