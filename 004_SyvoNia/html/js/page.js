@@ -130,3 +130,25 @@
         }
     });
 })();
+
+// Plug-in (Jui) pages: juiSave posts the views inside container as JSON to plugwrapper.html
+// (buttonId, plugid, devRef, changes[{Id, Value, PageId}]); a device page's plug-in tab Save
+// button (.jui-button-save with plugin= and devref=) posts the views of its tab.
+(function () {
+    window.juiSave = function (buttonId, plugid, devRef, container) {
+        var data = { buttonId: buttonId, plugid: plugid, devRef: devRef, changes: [] };
+        container.querySelectorAll('input.jui-view, select.jui-view, textarea.jui-view').forEach(function (el) {
+            var v = (el.type === 'checkbox') ? (el.checked ? 'true' : 'false') : el.value;
+            data.changes.push({ Id: el.id, Value: v, PageId: el.getAttribute('data-page') || '' });
+        });
+        var x = new XMLHttpRequest();
+        x.open('POST', '/plugwrapper.html');
+        x.setRequestHeader('Content-Type', 'application/x-www-form-urlencoded');
+        x.onload = function () { var m = document.getElementById('message'); if (m) { m.textContent = x.responseText || 'Saved'; } };
+        x.send(JSON.stringify(data));
+    };
+    document.addEventListener('click', function (e) {
+        var b = e.target.closest('.jui-button-save');
+        if (b) { juiSave(b.id, b.getAttribute('plugin'), parseInt(b.getAttribute('devref'), 10), b.closest('[id^="plugintabhtml_"]') || document); }
+    });
+})();

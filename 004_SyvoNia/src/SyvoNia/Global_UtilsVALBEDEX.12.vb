@@ -318,6 +318,22 @@ Partial Module Global_UtilsVALBEDEX
             End Try
             Return tmp
         End Function
+        ''' <summary>
+        ''' The global variables (names as stored, in lower case), read under the list's lock.
+        ''' </summary>
+        Public Shared Function global_variables() As List(Of NameValue)
+            Dim tmp As New List(Of NameValue)
+            Try
+                If Scheduler.Global_Vars2.GlobalSysVariables Is Nothing Then Return tmp
+                SyncLock Scheduler.Global_Vars2.GlobalSysVariables.SyncRoot
+                    For Each de As DictionaryEntry In Scheduler.Global_Vars2.GlobalSysVariables
+                        tmp.Add(New NameValue With {.Name = CStr(de.Key), .Value = If(de.Value Is Nothing, "", de.Value.ToString)})
+                    Next
+                End SyncLock
+            Catch ex As Exception
+            End Try
+            Return tmp
+        End Function
 #End Region
 #Region "Log"
         Public Shared Function date_short_format(ByVal dt As Date) As String

@@ -1220,18 +1220,21 @@ Partial Public Class Web_UI_BootstrapDefault
                         End If
 
                         ' Each value is a single power-of-two bit, and the whole posted collection
-                        ' goes to every call.
-                        SetClearDvMisc(device, 512, parts)
-                        SetClearDvMisc(device, 1024, parts)
-                        SetClearDvMisc(device, 8388608, parts)
-                        SetClearDvMisc(device, 4194304, parts)
-                        SetClearDvMisc(device, 8192, parts)
-                        SetClearDvMisc(device, 2097152, parts)
-                        SetClearDvMisc(device, 32, parts)
-                        SetClearDvMisc(device, 128, parts)
-                        SetClearDvMisc(device, 1048576, parts)
-                        SetClearDvMisc(device, 4096, parts)
-                        SetClearDvMisc(device, 8, parts)
+                        ' goes to every call. Only a form that carries the flags (it posts "misc_")
+                        ' changes them.
+                        If parts("misc_") IsNot Nothing Then
+                            SetClearDvMisc(device, 512, parts)
+                            SetClearDvMisc(device, 1024, parts)
+                            SetClearDvMisc(device, 8388608, parts)
+                            SetClearDvMisc(device, 4194304, parts)
+                            SetClearDvMisc(device, 8192, parts)
+                            SetClearDvMisc(device, 2097152, parts)
+                            SetClearDvMisc(device, 32, parts)
+                            SetClearDvMisc(device, 128, parts)
+                            SetClearDvMisc(device, 1048576, parts)
+                            SetClearDvMisc(device, 4096, parts)
+                            SetClearDvMisc(device, 8, parts)
+                        End If
 
                         'User Access
                         Dim user_list As New ArrayList
@@ -1310,8 +1313,8 @@ Partial Public Class Web_UI_BootstrapDefault
                             WriteMon("Error", "Exception saving the history settings for " & device.HSRef.ToString & ": " & ex.Message)
                         End Try
 
-                        ' Categories
-                        gCategories.RemoveAllCategoriesFromDevice(device.HSRef)
+                        ' Categories, only from a form that carries them (it posts "category_")
+                        If parts("category_") IsNot Nothing Then gCategories.RemoveAllCategoriesFromDevice(device.HSRef)
                         For i As Integer = 0 To parts.Count - 1
                             Dim k = parts.GetKey(i)
                             If Not k Is Nothing Then

@@ -34,8 +34,10 @@ Partial Public Class Web_UI_BootstrapDefault
             queryString = "errorcode=404"
         End If
 
-        ' historydata.html?ref=|refs=... is the history data endpoint (JSON / CSV), not the page.
         Dim hq As Specialized.NameValueCollection = System.Web.HttpUtility.ParseQueryString(queryString)
+        ' The error page answers with the code it shows (errorcode=404 from the file sender).
+        If state.htmlpage.ToLower = "error.html" AndAlso Not StringIsNullOrEmpty(hq("errorcode")) Then state.returnErrorCode = hq("errorcode")
+        ' historydata.html?ref=|refs=... is the history data endpoint (JSON / CSV), not the page.
         If state.htmlpage.ToLower = "historydata.html" AndAlso (hq("ref") IsNot Nothing OrElse hq("refs") IsNot Nothing) Then Return HistoryData(state, hq)
 
         ' search.html?phrase=... lists what DoGlobalSearch finds (search_results).

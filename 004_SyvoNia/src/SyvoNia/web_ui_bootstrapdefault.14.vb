@@ -266,8 +266,12 @@ Namespace SyvoNia
 
                 Case "enable_bulk_edit"
                     Try
-                        ' With no session for user, this throws and is caught, but the page still
-                        ' refreshes.
+                        ' A session with no device list yet gets one first, as the device
+                        ' properties tabs do.
+                        If Not functions.SessionsList.ContainsKey(user) Then
+                            functions.current_session = user
+                            functions.devices(functions.sort_mode_current, False)
+                        End If
                         functions.SessionsList(user).BulkEditEnabled = True
                     Catch ex As Exception
 
