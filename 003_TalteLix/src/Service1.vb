@@ -36,9 +36,6 @@ Public Class Service1
         ServicesToRun = New System.ServiceProcess.ServiceBase() {New Service1}
 
         System.ServiceProcess.ServiceBase.Run(ServicesToRun)
-        ' Run returns once the service has stopped; the core's worker threads are foreground threads
-        ' that it leaves running, so the process ends here.
-        Environment.Exit(0)
     End Sub
 
     ' NOTE: The following procedure is required by the Component Designer

@@ -128,7 +128,7 @@ Public Class ServicesProgram
         t.Start()
         smtp = Listen(AddressOf ServeSmtp, SmtpPort)
         pop = Listen(AddressOf ServePop, PopPort)
-        PopMessages.Add("From: Alice <alice@example.com>" & vbCrLf & "To: home@example.com" & vbCrLf & "Subject: Lights on" & vbCrLf &
+        PopMessages.Add("From: Alice <alice@example.com>" & vbCrLf & "To: Home <home@example.com>" & vbCrLf & "Subject: Lights on" & vbCrLf &
                         "Message-ID: <d5-1@example.com>" & vbCrLf & "Date: Mon, 14 Dec 2026 10:00:00 +0000" & vbCrLf & vbCrLf & "Turn the lights on" & vbCrLf)
         Dim base As String = "http://127.0.0.1:" & HttpPort & "/"
         Prog = New RunningProgram("NotificationsURL=" & base & "notifications.json", "UpdaterV2URL=" & base & "updaterv2.json",
@@ -322,7 +322,7 @@ Public Class ServicesTests
     End Sub
 
     ''' <summary>D5: an event with an email trigger and a send-email action, made on the event page. Mail already in the
-    ''' POP server at start is only taken in; a new one from the sender fires the event, whose mail reaches the SMTP server.</summary>
+    ''' POP server at start is only taken in (its recipient read back); a new one from the sender fires the event, whose mail reaches the SMTP server.</summary>
     <Fact>
     Public Sub NewMailFiresEventThatSendsMail()
         Using client = Connect(Of IHSApplication)()
@@ -333,6 +333,7 @@ Public Class ServicesTests
             svc.Prog.Http("/event.html", "action=select_action&value=7" & f)
             svc.Prog.Http("/event.html", "action=edit_then&email_to=bob@example.com&email_subject=D5%20reply&email_body=Lights%20are%20on" & f)
             RunningProgram.WaitFor(Function() client.ServiceProxy.MailMsgCount() = 1, 30)
+            Assert.Equal({"home@example.com", "Home"}, {client.ServiceProxy.MailTo(0), client.ServiceProxy.MailToDisplay(0).Trim(" "c, """"c)})
         End Using
         Assert.Empty(svc.SmtpMessages)
 

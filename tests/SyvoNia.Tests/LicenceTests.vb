@@ -31,14 +31,15 @@ Public Class LicenceTests
         End Sub
     End Class
 
-    ''' <summary>The system without a licence shows unlicensed on about and register; a plug-in that needs a
-    ''' licence and has none is refused and disconnected, never started.</summary>
+    ''' <summary>The system without a licence shows unlicensed on about and register, and a registration through the
+    ''' JSON API is refused; a plug-in that needs a licence and has none is refused and disconnected, never started.</summary>
     <Fact>
     Public Sub UnregisteredStateIsShownAndLicenceIsEnforced()
         Assert.Contains("<td>License</td><td>Unlicensed</td>", prog.Http("/about.html"))
         Dim register As String = prog.Http("/register.html")
         Assert.Contains("(LicenseID=0)", register)
         Assert.Contains("not licensed", register)
+        Assert.StartsWith("{ ""Response"":""Error, Registration error ", prog.Http("/JSON?request=register&license=12345&password=pw"))
 
         Dim plugin As New LicensedPlugin()
         Using pc = ScsServiceClientBuilder.CreateClient(Of IHsController)(New ScsTcpEndPoint("127.0.0.1", 10400), plugin)

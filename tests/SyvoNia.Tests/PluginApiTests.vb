@@ -101,7 +101,7 @@ Public Class PluginApiTests
         Dim plugin As New TestPlugin("P1 Test")
         Using client = Connect(Of IHsController)(plugin)
             Dim hs As IHsController = client.ServiceProxy
-            hs.RegisterPlugin(plugin.Id, "")
+            Assert.True(hs.RegisterPlugin(plugin.Id, ""))
             WaitForCall(plugin.Calls, "InitIO")
             hs.RegisterEventCB(Constants.HSEvent.VALUE_CHANGE, plugin.Id)
 
@@ -126,7 +126,7 @@ Public Class PluginApiTests
 
         Dim legacy As New LegacyPlugin()
         Using client = Connect(Of IHSApplication)(legacy)
-            client.ServiceProxy.Connect(legacy.Name, "")
+            Assert.True(client.ServiceProxy.Connect(legacy.Name, ""))
             WaitForCall(legacy.Calls, "InitIO ")
         End Using
     End Sub
@@ -170,7 +170,7 @@ Public Class PluginApiTests
     End Sub
 
     ''' <summary>H4 + H11 + H15: a log line written by the plug-in is found again by type; sunrise comes before
-    ''' sunset today; a zipped folder unzips to the same files.</summary>
+    ''' sunset today; a folder's files are listed (its own before its subfolders'), and zipped unzip to the same files.</summary>
     <Fact>
     Public Sub LogSunAndZip()
         Using client = Connect(Of IHSApplication)()
@@ -194,12 +194,26 @@ Public Class PluginApiTests
             File.WriteAllText(Path.Combine(src, "a.txt"), "alpha")
             File.WriteAllText(Path.Combine(src, "sub", "b.txt"), "beta")
             Dim zipFile As String = Path.Combine(prog.Folder, "p1zip", "p1.zip")
+            Assert.Equal({"a.txt", "b.txt"}, hs.RecurseFilesEx(src).Select(Function(f) Path.GetFileName(f)).ToArray())
             hs.Zip(src, zipFile)
             Assert.True(File.Exists(zipFile))
             Dim dest As String = Path.Combine(prog.Folder, "p1zip", "out")
             hs.UnZipDest(zipFile, dest)
             Assert.Equal("beta", File.ReadAllText(Directory.GetFiles(dest, "b.txt", SearchOption.AllDirectories).Single()))
             Assert.Equal("alpha", File.ReadAllText(Directory.GetFiles(dest, "a.txt", SearchOption.AllDirectories).Single()))
+        End Using
+    End Sub
+
+    ''' <summary>H5: a page link a plug-in registers is among the plug-in links until it is unregistered.</summary>
+    <Fact>
+    Public Sub RegisteredLinksAreListed()
+        Using client = Connect(Of IHSApplication)()
+            Dim hs As IHSApplication = client.ServiceProxy
+            Dim link As New WebPageDesc With {.link = "H5Plug/page", .linktext = "H5 Page", .plugInName = "H5Plug", .plugInInstance = "2"}
+            hs.RegisterLinkEx(link)
+            Assert.Contains("<a href=""H5Plug/page?instance=2"">H5 Page</a>", hs.GetPlugLinks())
+            hs.UnRegisterLinkEx(link)
+            Assert.DoesNotContain("H5Plug", hs.GetPlugLinks())
         End Using
     End Sub
 

@@ -14,7 +14,7 @@ Public Class RunningProgram
 
     Public ReadOnly Folder As String
     Public ReadOnly WebPort As Integer
-    Private ReadOnly proc As Process
+    Private proc As Process
 
     Public Sub New(ParamArray settings() As String)
         Folder = Path.Combine(Path.GetTempPath(), "syvonia-test-" & Guid.NewGuid().ToString("N"))
@@ -23,13 +23,18 @@ Public Class RunningProgram
         Directory.CreateDirectory(Path.Combine(Folder, "Config"))
         File.WriteAllLines(Path.Combine(Folder, "Config", "settings.ini"),
                            {"[Settings]", "gWebSvrPort=" & WebPort}.Concat(settings))
+        Start(WebPort)
+    End Sub
+
+    ''' <summary>Starts the service in Folder (again after a Stop: the same folder and lock file) and waits for its ports.</summary>
+    Public Sub Start(port As Integer)
         Dim psi As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Path.Combine(Folder, "service.lock") & " -d:" & Folder & "/ TalteLix.exe")
         psi.UseShellExecute = False
         psi.WorkingDirectory = Folder
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         psi.EnvironmentVariables("PATH") = Folder & ":" & Environment.GetEnvironmentVariable("PATH")
         proc = Process.Start(psi)
-        WaitFor(Function() PortOpen(WebPort) AndAlso PortOpen(10400), 120)
+        WaitFor(Function() PortOpen(port) AndAlso PortOpen(10400), 120)
     End Sub
 
     ''' <summary>Stops the service (SIGTERM, as the service manager does) and waits for the process to end.</summary>
@@ -114,6 +119,7 @@ End Class
 Public Class SharedProgram
     Inherits RunningProgram
     Public Sub New()
-        MyBase.New()
+        ' The licence server: a port on this machine where nothing answers.
+        MyBase.New("regserver=127.0.0.1:" & FreePort())
     End Sub
 End Class

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>S1: the service starts, makes its folders and settings, serves its ports, and stops.</summary>
+''' <summary>S1: the service starts, makes its folders and settings, serves its ports, stops, and starts again.</summary>
 Public Class StartTests
 
     <Fact>
@@ -15,6 +15,16 @@ Public Class StartTests
             Assert.True(RunningProgram.PortOpen(10400))
             Assert.True(prog.Stop())
             Assert.Contains("gLastShutdownOK=True", File.ReadAllText(Path.Combine(prog.Folder, "Config", "shutdown.ini")))
+
+            ' Started again with the same lock file; a mistyped port falls back to 80 and is written back.
+            Dim ini As String = Path.Combine(prog.Folder, "Config", "settings.ini")
+            File.WriteAllText(ini, File.ReadAllText(ini).Replace("gWebSvrPort=" & prog.WebPort, "gWebSvrPort=80a"))
+            prog.Start(80)
+            Using wc As New Net.WebClient()
+                Assert.Contains("<html", wc.DownloadString("http://127.0.0.1/devices.html"))
+            End Using
+            Assert.Contains("gWebSvrPort=80", File.ReadAllLines(ini))
+            Assert.True(prog.Stop())
         End Using
     End Sub
 

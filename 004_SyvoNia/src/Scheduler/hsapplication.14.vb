@@ -436,12 +436,12 @@ Partial Public Class hsapplication
         ' Returns Nothing for a null or blank folder instead of searching.
         If String.IsNullOrEmpty(SourceDir.Trim()) Then Return Nothing
         Dim retval As New List(Of String)
-        Dim dirs() As String = Nothing
+        Dim dirs(-1) As String
         Dim i As Integer
         On Error Resume Next
 
         SyvoNia.Zip.RecurseDirectories(SourceDir, dirs)
-        If UBound(dirs) = 0 Then Return Nothing
+        If UBound(dirs) = -1 Then Return Nothing
         For i = 0 To dirs.Length - 1
             retval.Add(dirs(i))
         Next

@@ -263,6 +263,7 @@ Partial Public Class hsapplication
             Else
                 WriteMon("Info", "Plugin " & PluginName & " has connected. IP:" & Me.CurrentClient.ipaddress.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
             End If
+            Return True
         Catch ex As Exception
             WriteMon("Error",
                      "When plugin attempted to connect: " & ex.Message & " IP:" & Me.CurrentClient.ipaddress.ToString, "", 0, "HomeSeer", 0, True, 0, 0)

@@ -101,6 +101,7 @@ Partial Public Class hsapplication
                 Else
                     WriteMon("Info", "Plugin " & PluginId & " has connected. IP:" & CurrentClient.ipaddress.ToString)
                 End If
+                Return True
             End If
         Catch ex As Exception
             WriteMon("Error", "When plugin attempted to connect: " & ex.Message & " IP:" & CurrentClient.ipaddress.ToString)

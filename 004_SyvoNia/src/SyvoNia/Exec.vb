@@ -31,6 +31,7 @@ Module Exec
             gExecThread = New System.Threading.Thread(AddressOf ExecDeviceThread)
 
             gExecThread.Name = "(System)_" + ThreadDate() + "_Interface Executive"
+            gExecThread.IsBackground = True
             gExecThread.Start()
         Catch ex As Exception
 

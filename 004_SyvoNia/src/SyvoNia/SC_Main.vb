@@ -753,6 +753,7 @@ Public Class SC_Main
 
             Dim checkAvailableUpdates As Thread
             checkAvailableUpdates = New Thread(AddressOf Me.CheckForAvailableUpdates)
+            checkAvailableUpdates.IsBackground = True
             checkAvailableUpdates.Start()
 
 

@@ -437,6 +437,7 @@ Module UpdaterUtils
             UpdaterThread = New Thread(AddressOf UpdaterDownloadProc)
             UpdaterThread.Name = "(System)_" & Format(Now, "dd-MMM-yyyy HH:mm:ss.ffff") & "_Updater Download"
 
+            UpdaterThread.IsBackground = True
             UpdaterThread.Start()
         End If
     End Sub

@@ -205,6 +205,13 @@ Namespace SyvoNia
 
                 gRegLinks.Add(link)
             End If
+            SetPlugLinks()
+        End Sub
+        ''' <summary>
+        ''' Web_UI_Util.PlugLinks: a link to each page in gRegLinks, with the instance as the plug-in menu adds it.
+        ''' </summary>
+        Private Shared Sub SetPlugLinks()
+            Web_UI_Util.PlugLinks = String.Join("", From l In gRegLinks Where l IsNot Nothing Select "<a href=""" & l.wpdObj.link & If(l.wpdObj.plugInInstance.Trim <> "", "?instance=" & l.wpdObj.plugInInstance.Trim, "") & """>" & l.wpdObj.linktext & "</a><br>")
         End Sub
         ''' <summary>
         ''' Logs the failure and returns it as a JSON error body. For example: "Plugin P1 could not
@@ -274,6 +281,7 @@ StartConf:
                 Next
             Catch ex As Exception
             End Try
+            SetPlugLinks()
         End Sub
         ''' <summary>
         ''' Removes at most one entry from gRegLinks and one from gRegConfLinks.
@@ -323,6 +331,7 @@ StartConf:
             Catch ex As Exception
 
             End Try
+            SetPlugLinks()
         End Sub
         Sub RegisterHelpLink(cbo As WebPageDesc)
             ' The checks run in this order, and the first failure logs and returns without

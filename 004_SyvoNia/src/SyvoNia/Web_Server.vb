@@ -299,6 +299,7 @@ Namespace SyvoNia
             HTTPServerThread = New Thread(AddressOf ListenThread)
             HTTPServerThread.Name = "(System)_" & ThreadDate() & "_Server Listener"
             HTTPServerThread.Priority = ThreadPriority.AboveNormal
+            HTTPServerThread.IsBackground = True
             HTTPServerThread.Start()
             If gWebSvrSSLEnabled Then
                 HTTPServerSSLThread = New Thread(AddressOf ListenThreadSSL)

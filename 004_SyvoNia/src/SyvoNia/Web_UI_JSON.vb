@@ -379,11 +379,11 @@ Namespace SyvoNia
                         Dim lError As Integer
                         Dim lVRActions As Boolean
                         If lOldLicense <> "" Then
-                            lError = Scheduler.clsRegister.DoRegisterInternet("valbedex", license, lpass, "", lOldLicense, lOldPass, "", "", 2, "", 0, lVRActions, "", "", Nothing)
+                            lError = Scheduler.clsRegister.DoRegisterInternet(Scheduler.mdlComm.eHSJSON_Action.HomeSeer_Upgrade, "valbedex", license, lpass, "", lOldLicense, lOldPass, "", "", "", 0, lVRActions, "", "", Nothing)
                         Else
-                            lError = Scheduler.clsRegister.DoRegisterInternet("valbedex", license, lpass, "", lOldLicense, lOldPass, "", "", 1, "", 0, lVRActions, "", "", Nothing)
+                            lError = Scheduler.clsRegister.DoRegisterInternet(Scheduler.mdlComm.eHSJSON_Action.register, "valbedex", license, lpass, "", lOldLicense, lOldPass, "", "", "", 0, lVRActions, "", "", Nothing)
                         End If
-                        If lError <> 0 Then
+                        If lError <> Scheduler.clsRegister.ProcessRegResponse.success Then
                             Return "{ ""Response"":""Error, Registration error " & Scheduler.clsRegister.LastErrorString & """ }"
                         End If
                         Return "{ ""Response"":""Registration successful"" }"

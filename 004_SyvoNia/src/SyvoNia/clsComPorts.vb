@@ -35,9 +35,11 @@ Public Class clsComPorts
 		ScrComHandlerQ = Queue.Synchronized(ScrComHandlerQ_real)
 		ComCheckThread = New Thread(AddressOf ComCheckThreadProc)
 		ComCheckThread.Name = "(System)_" + ThreadDate() + "_COM Port Monitor Starter"
+		ComCheckThread.IsBackground = True
 		ComCheckThread.Start()
 		ScrComHandlerThread = New Thread(AddressOf ScrComHandlerThreadProc)
 		ScrComHandlerThread.Name = "(System)_" + ThreadDate() + "_COM Port Data Handler"
+		ScrComHandlerThread.IsBackground = True
 		ScrComHandlerThread.Start()
 	End Sub
 

@@ -885,6 +885,7 @@ Class clsLogging
 		If CheckThread Then
 			CheckLenThread = New Threading.Thread(AddressOf CheckLen_Proc)
 			CheckLenThread.Name = "Logging Class CheckLen"
+			CheckLenThread.IsBackground = True
 			CheckLenThread.Start()
 		End If
 	End Sub

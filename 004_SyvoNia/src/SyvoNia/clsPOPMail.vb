@@ -136,17 +136,22 @@ Friend Class clsPOPMail
     End Function
 
     Function GetMessageTo(ByRef index As Integer) As String
-        Dim s As String = "" 'used to hold the header
-
-        Return s
-
+        Try
+            Dim s As String = CStr(gmlist(index).mTo)
+            'keep only the actual email address
+            Return If(s.Contains("<"), Mid(s, InStr(s, "<") + 1, Len(s) - InStr(s, "<") - 1), s)
+        Catch ex As Exception
+            Return ""
+        End Try
     End Function
 
+    'just the display portion of the recipient (i.e. name instead of address)
     Function GetMessageToDisplay(ByRef index As Integer) As String
-        Dim s As String = "" 'used to hold the header
-
-        Return s
-
+        Try
+            Return Split(CStr(gmlist(index).mTo), "<")(0)
+        Catch ex As Exception
+            Return ""
+        End Try
     End Function
 
 

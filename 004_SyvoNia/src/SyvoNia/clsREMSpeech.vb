@@ -1464,6 +1464,7 @@ Public Class clsREMSpeech
         Next
         ClientThread = New Thread(AddressOf ClientThreadProc)
         ClientThread.Name = "(System)_" & Format(Now, "dd-MMM-yyyy HH:mm:ss.ffff") & "_Speech Queue"
+        ClientThread.IsBackground = True
         ClientThread.Start()
     End Sub
 

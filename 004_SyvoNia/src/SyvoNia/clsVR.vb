@@ -55,6 +55,7 @@ Namespace SyvoNia
             ' has its own name.
             RecognitionThread.Name = "(System)_" & Format(Now, "dd-MMM-yyyy HH:mm:ss.ffff") & "_Recognition " & host.ToUpper
             ' The thread starts as soon as the object exists, before InitVoiceRec sets mHost.
+            RecognitionThread.IsBackground = True
             RecognitionThread.Start()
         End Sub
 

@@ -77,7 +77,7 @@ Partial Class Web_Server
             Web_UI_Util.RunStatus = run_status_values.RUN_STATUS_RUNNING
 
             ' The port is written to the config only when it differs from the stored value.
-            If Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gWebSvrPort", "") <> gWebSvrPort Then
+            If Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gWebSvrPort", "") <> gWebSvrPort.ToString Then
                 Scheduler.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "gWebSvrPort", gWebSvrPort, False, "")
             End If
 
