@@ -17,7 +17,6 @@ Public Class RunningProgram
     Public ReadOnly WebPort As Integer
     Private ReadOnly asDesktop As Boolean
     Private proc As Process
-    Private starts As Integer
 
     Public Sub New(ParamArray settings() As String)
         Me.New(False, settings)
@@ -39,17 +38,18 @@ Public Class RunningProgram
         Start()
     End Sub
 
-    ''' <summary>Starts the program again in its folder once it has stopped: the next start reads what the last one saved.</summary>
-    Public Sub Start()
-        starts += 1
-        Dim psi As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Path.Combine(Folder, "service" & starts & ".lock") & " -d:" & Folder & "/ TalteLix.exe")
+    ''' <summary>Starts the program in Folder (again after a Stop: the same folder and lock file, reading what the last
+    ''' start saved) and waits for its web port (WebPort unless given) and the plug-in port.</summary>
+    Public Sub Start(Optional port As Integer = 0)
+        If port = 0 Then port = WebPort
+        Dim psi As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Path.Combine(Folder, "service.lock") & " -d:" & Folder & "/ TalteLix.exe")
         If asDesktop Then psi = New ProcessStartInfo("mono", "VALBEDEX.exe")
         psi.UseShellExecute = False
         psi.WorkingDirectory = Folder
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         psi.EnvironmentVariables("PATH") = Folder & ":" & Environment.GetEnvironmentVariable("PATH")
         proc = Process.Start(psi)
-        WaitFor(Function() PortOpen(WebPort) AndAlso PortOpen(10400), 120)
+        WaitFor(Function() PortOpen(port) AndAlso PortOpen(10400), 120)
     End Sub
 
     ''' <summary>Stops the service (SIGTERM, as the service manager does) and waits for the process to end.</summary>
@@ -134,6 +134,7 @@ End Class
 Public Class SharedProgram
     Inherits RunningProgram
     Public Sub New()
-        MyBase.New()
+        ' The licence server: a port on this machine where nothing answers.
+        MyBase.New("regserver=127.0.0.1:" & FreePort())
     End Sub
 End Class
