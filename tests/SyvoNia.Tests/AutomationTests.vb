@@ -159,6 +159,23 @@ Public Class AutomationTests
         End Try
     End Sub
 
+    ' A2: a time trigger one second ahead fires, and its "run event" action, delayed by one second, runs the other event.
+    <Fact>
+    Public Sub A2_TriggerAtTheNextSecondAndOneSecondDelayFire()
+        Dim lamp As Integer = NewWebDevice(prog, "A2Late")
+        Using c = Plugin()
+            Dim hs As IHSApplication = c.ServiceProxy
+            Dim delayed As Integer = hs.NewEventEx("A2Delayed", "A2", "")
+            hs.AddDeviceActionToEvent(delayed, hs.CAPIGetControl(lamp).Single(Function(cc) cc.Label = "On"))
+            Dim ev As Integer = hs.NewEventEx("A2Soon", "A2", "")
+            Dim f As String = "&ref=" & ev & "&index=0&groupindex=0"
+            prog.Http("/event.html", "action=select_action&value=9" & f)
+            prog.Http("/event.html", "action=edit_then&run_event_ref=" & delayed & "&hours=0&minutes=0&seconds=1" & f)
+            Assert.True(hs.EventSetTimeTrigger(ev, Now.AddSeconds(1)))
+            RunningProgram.WaitFor(Function() hs.DeviceValueEx(lamp) = 100, 10)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>A1/A3: devices, their parent/child links, counters and events are saved to the JSON configuration and loaded at the next start.</summary>

@@ -59,6 +59,18 @@ Public Class DataTests
         End Using
     End Sub
 
+    ''' <summary>D4: the JSON backup request hands back the configuration database packed in one zip, named for it.</summary>
+    <Fact>
+    Public Sub JsonBackupHandsBackConfiguration()
+        Dim reply = Newtonsoft.Json.Linq.JObject.Parse(prog.Http("/json?request=backup&operation=start"))
+        Assert.Equal("VALBEDEXData.json.zip", CStr(reply("filename")))
+        Using z As New ICSharpCode.SharpZipLib.Zip.ZipFile(New MemoryStream(Convert.FromBase64String(CStr(reply("data")))))
+            For Each e As ICSharpCode.SharpZipLib.Zip.ZipEntry In z
+                Assert.True(File.Exists(Path.Combine(prog.Folder, "Data", "VALBEDEXData.json", e.Name)), e.Name)
+            Next
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>D4: backups made on schedule and on backup.html hold the configuration, the oldest pruned; restoring one is prepared at once and done at the next start.</summary>
@@ -132,7 +144,7 @@ Public Class ServicesProgram
                         "Message-ID: <d5-1@example.com>" & vbCrLf & "Date: Mon, 14 Dec 2026 10:00:00 +0000" & vbCrLf & vbCrLf & "Turn the lights on" & vbCrLf)
         Dim base As String = "http://127.0.0.1:" & HttpPort & "/"
         Prog = New RunningProgram("NotificationsURL=" & base & "notifications.json", "UpdaterV2URL=" & base & "updaterv2.json",
-                                  "updatesurl=" & base, "gSMTPServer=127.0.0.1", "gSMTPPortNumber=" & SmtpPort, "gSMTPFrom=home@example.com",
+                                  "updatesurl=" & base, "UpdateControlURL=" & base, "gSMTPServer=127.0.0.1", "gSMTPPortNumber=" & SmtpPort, "gSMTPFrom=home@example.com",
                                   "gPOPServer=127.0.0.1", "gPOPPort=" & PopPort, "gPOPUsername=home", "gPOPPassword=secret", "gPOPCheckForMail=True", "gPOPCheckTime=1")
     End Sub
 
@@ -344,6 +356,14 @@ Public Class ServicesTests
         Assert.Contains("Subject: D5 reply", msg)
         Assert.Contains("bob@example.com", msg)
         Assert.Contains("Lights are on", msg)
+    End Sub
+
+    ''' <summary>D6: the program's own update check reads the control file from the URL in the settings.</summary>
+    <Fact>
+    Public Sub ProgramUpdateIsFound()
+        ' a newer version without its file: reported, and no notification is added
+        svc.Files("hs4update.txt") = Text.Encoding.ASCII.GetBytes("[VALBEDEX]" & vbCrLf & "Version=99.0.0.0" & vbCrLf)
+        Assert.Contains("""Response"":""99.0.0.0""", svc.Prog.Http("/json?request=checkversion"))
     End Sub
 
 End Class

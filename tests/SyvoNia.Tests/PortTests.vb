@@ -3,6 +3,8 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Text.RegularExpressions
+Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
+Imports HSCF.Communication.ScsServices.Client
 Imports Xunit
 
 ''' <summary>The program with the ASCII port on, camera discovery off and the tunnel pointed at this machine.</summary>
@@ -10,10 +12,12 @@ Public Class PortsProgram
     Inherits RunningProgram
     ' a stand-in of the remote tunnel server, listening before the program starts
     Public Shared ReadOnly Tunnel As TcpListener = StartTunnel()
+    ' where a camera search would arrive (CameraDiscoveryAddress is 127.0.0.1)
+    Public Shared ReadOnly Discovery As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
     Public ReadOnly LampRef As Integer
 
     Public Sub New()
-        MyBase.New("gEnableASCIIPort=True", "gFoscamDiscover=False", "TunnelServer=127.0.0.1")
+        MyBase.New("gEnableASCIIPort=True", "gFoscamDiscover=False", "CameraDiscoveryPort=" & CType(Discovery.Client.LocalEndPoint, IPEndPoint).Port, "TunnelServer=127.0.0.1")
         WaitFor(Function() PortOpen(11000) AndAlso PortOpen(10200), 60)
         Dim r As String = Http("/devices.html", "action=new_device&device_type=virtual&virtual_device_name=Lamp&pluginid=")
         ' the device's On/Off feature follows its root
@@ -171,6 +175,9 @@ Public Class PortTests
             prog.Http("/cameras.html", "action=updatecam&camid=" & id & "&width=320")
             Dim snap As String = Path.Combine(prog.Folder, "html", "snapshots", id & ".jpg")
             RunningProgram.WaitFor(Function() File.Exists(snap), 10)
+            Using img As Drawing.Image = Drawing.Image.FromStream(New MemoryStream(File.ReadAllBytes(snap)))
+                Assert.Equal(320, img.Width)
+            End Using
             Assert.Contains("OK", prog.Http("/JSON?request=pancamera&camid=" & id & "&direction=leftstart"))
             Assert.Contains("Error", prog.Http("/JSON?request=pancamera&camid=" & id & "&direction=rightstart"))
             SyncLock panned
@@ -186,5 +193,66 @@ Public Class PortTests
     Public Sub TunnelRefusesWithoutLicence()
         Threading.Thread.Sleep(12000) ' the client retries every 11 s
         Assert.False(PortsProgram.Tunnel.Pending())
+    End Sub
+
+    ' P3: a touch client asks for an image at a smaller size and gets it resized
+    <Fact>
+    Public Sub TouchImageIsResized()
+        Directory.CreateDirectory(Path.Combine(prog.Folder, "html", "images"))
+        Using bmp As New Drawing.Bitmap(64, 32)
+            bmp.Save(Path.Combine(prog.Folder, "html", "images", "p3wide.png"), Drawing.Imaging.ImageFormat.Png)
+        End Using
+        Using t As New LineClient(10200)
+            t.Frame("CONNECT|1|x|images:panel")
+            If Not t.Frame("COMMAND|2|authenticate|default::default").Contains("TIMECHANGE|") Then t.ReadTo(ChrW(2))
+            Dim reply As String = t.Frame("COMMAND|3|getimage|images/p3wide.png|16|8")
+            Assert.StartsWith("3|FILE", reply)
+            Using img As Drawing.Image = Drawing.Image.FromStream(New MemoryStream(Convert.FromBase64String(reply.Substring(6))))
+                Assert.Equal(16, img.Width)
+            End Using
+        End Using
+    End Sub
+
+    ' P3/P4: speech to a panel's speaker reaches the panel as PLAYWAV, from the file a speaker client speaks it to
+    <Fact>
+    Public Sub SpeechReachesTouchPanel()
+        Using sc = ScsServiceClientBuilder.CreateClient(Of ISpeechAPI)(New ScsTcpEndPoint("127.0.0.1", 10401), New ScriptTests.SpeakerClient()), t As New LineClient(10200)
+            sc.Connect()
+            sc.ServiceProxy.Connect("TTS", "1", "127.0.0.1", "speaker", "none")
+            t.Frame("CONNECT|1|x|speech:panel:2:3.0:1")
+            Using c = Connect(Of IHSApplication)()
+                c.ServiceProxy.Speak("hello panel", False, "*:panel")
+            End Using
+            Dim got As String = ""
+            Do
+                got &= t.ReadTo(ChrW(2))
+            Loop Until got.Contains("PLAYWAV|")
+            Assert.Contains("PLAYWAV|" & Convert.ToBase64String(Encoding.UTF8.GetBytes("hello panel")) & ChrW(2), got)
+            sc.Disconnect()
+        End Using
+    End Sub
+
+    ' P2: the port and the ASCII box saved on setup.html take effect at once
+    <Fact>
+    Public Sub AsciiPortFollowsSetup()
+        Dim port As Integer = FreePort()
+        Try
+            prog.Http("/setup.html", "action=change_tab&id=network")
+            prog.Http("/setup.html", "action=save_settings&gASCIIPort=" & port & "&gEnableASCIIPort=False")
+            RunningProgram.WaitFor(Function() Not RunningProgram.PortOpen(11000), 10)
+            prog.Http("/setup.html", "action=save_settings&gEnableASCIIPort=True")
+            Using a As New LineClient(port)
+                Assert.Equal("ok", a.Cmd("AU,default,default"))
+            End Using
+        Finally
+            prog.Http("/setup.html", "action=save_settings&gASCIIPort=11000&gEnableASCIIPort=False")
+            prog.Http("/setup.html", "action=save_settings&gEnableASCIIPort=True")
+        End Try
+    End Sub
+
+    ' D8: with camera discovery off in the touch server's settings no camera search goes out
+    <Fact>
+    Public Sub CameraDiscoveryOffSendsNoSearch()
+        Assert.Equal(0, PortsProgram.Discovery.Available)
     End Sub
 End Class

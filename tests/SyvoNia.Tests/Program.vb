@@ -23,6 +23,9 @@ Public Class RunningProgram
         Directory.CreateDirectory(Path.Combine(Folder, "Config"))
         File.WriteAllLines(Path.Combine(Folder, "Config", "settings.ini"),
                            {"[Settings]", "gWebSvrPort=" & WebPort}.Concat(settings))
+        ' the touch server's settings (camera discovery among them) are read from its own ini
+        File.WriteAllLines(Path.Combine(Folder, "Config", "hspi_HSTouch.ini"),
+                           {"[Settings]", "CameraDiscoveryAddress=127.0.0.1"}.Concat(settings))
         Dim psi As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Path.Combine(Folder, "service.lock") & " -d:" & Folder & "/ TalteLix.exe")
         psi.UseShellExecute = False
         psi.WorkingDirectory = Folder

@@ -128,6 +128,7 @@ End Function"
         End Sub
         Public Sub SpeakToFile(txt As String, fname As String, voice As String)
             Heard.Enqueue("file:" & txt)
+            File.WriteAllText(fname.Replace("\"c, "/"c), txt)
         End Sub
         Public Sub SetVolume(vol As Integer)
             volume = vol
@@ -212,6 +213,20 @@ End Function"
         Assert.Contains("""value"":255", prog.Http("/JSON?request=getstatus&ref=" & porch))
         Runs("cs csToggleDeviceSample Main ""Outside Front Porch""")
         Assert.Contains("""value"":0", prog.Http("/JSON?request=getstatus&ref=" & porch))
+    End Sub
+
+    ' A4: a .cs script with the Main the program writes for a new script (object[] parm) runs from hs.RunScript; a
+    ' statement typed on runscript.html runs whole.
+    <Fact>
+    Public Sub CsArrayMainAndTypedStatementRun()
+        File.WriteAllText(Path.Combine(prog.Folder, "scripts", "ArrayMain.cs"),
+            "public object Main(object[] parm)" & vbLf & "{" & vbLf & "  hs.WriteLog(""CsArray"", ""array main ran"");" & vbLf & "  return null;" & vbLf & "}")
+        Using c = Plugin()
+            c.ServiceProxy.RunScript("ArrayMain.cs", True, False)
+        End Using
+        prog.Http("/runscript.html", "action=run_script_command&scriptcommand=" & Uri.EscapeDataString("hs.WriteLog(""Typed"", ""typed statement ran"");"))
+        WaitForLog("array main ran")
+        WaitForLog("typed statement ran")
     End Sub
 
 End Class

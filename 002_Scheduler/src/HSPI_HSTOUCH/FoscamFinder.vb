@@ -213,14 +213,14 @@ Namespace HSPI_HSTOUCH
         End Sub
 
         ''' <summary>
-        ''' Every minute sends the camera search request (UDP 10000) to the configured address and
-        ''' adds each camera that answers.
+        ''' Every minute sends the camera search request (UDP 10000) to the configured address (the
+        ''' network's broadcast address by default) and adds each camera that answers.
         ''' </summary>
         Private Sub DiscoverProc()
-            Dim target As String = GetSettingWithFile("", "Settings", "CameraDiscoveryAddress", "127.0.0.1", "hspi_HSTouch.ini")
+            Dim target As String = GetSettingWithFile("", "Settings", "CameraDiscoveryAddress", "255.255.255.255", "hspi_HSTouch.ini")
             Dim port As Integer = CInt(Val(GetSettingWithFile("", "Settings", "CameraDiscoveryPort", "10000", "hspi_HSTouch.ini")))
             Try
-                DiscoverSocket = New UdpClient(0)
+                DiscoverSocket = New UdpClient(0) With {.EnableBroadcast = True}
                 DiscoverSocket.Client.ReceiveTimeout = 2000
                 Dim search(26) As Byte
                 Text.Encoding.ASCII.GetBytes("MO_I").CopyTo(search, 0)

@@ -18,7 +18,7 @@ Public Module Trigger
     Private EventEvalThread As Thread
     Private AREV_EVAL As New AutoResetEvent(False)
     Private TickLock As New Object
-    ' Last result of each level trigger on the clock, so it fires when it becomes true.
+    ' Last result of each level trigger on the clock, so it fires when it becomes true (a time of day also on the first tick that sees it).
     Private LastTickState As New Dictionary(Of EvTrig_BASE, Boolean)
 
 #Region "Start and stop"
@@ -186,7 +186,7 @@ Public Module Trigger
                     Dim was As Boolean
                     Dim seen As Boolean = LastTickState.TryGetValue(trig, was)
                     LastTickState(trig) = res
-                    If res AndAlso seen AndAlso Not was Then
+                    If res AndAlso (seen OrElse trig.TriggerType = TRIGGER_TYPE.TYPE_TIME) AndAlso Not was Then
                         If CheckAndRun(ev, trig, t, trig.TriggerType.ToString) Then Exit For
                     End If
                 Next
@@ -538,7 +538,7 @@ Public Module Trigger
         End If
         Try
             If Script.StartsWith("&") Then
-                Dim sc As New clsRunScriptCSharp With {._name = Script, ._host = host, ._evref = evRef}
+                Dim sc As New clsRunScriptCSharp With {._name = "& " & Script.Substring(1), ._host = host, ._evref = evRef}
                 If Wait Then Return sc.RunHSScript()
                 ThreadPool.QueueUserWorkItem(Sub(o) sc.RunHSScript())
                 Return ""

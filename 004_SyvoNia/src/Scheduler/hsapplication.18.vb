@@ -149,20 +149,22 @@ Partial Public Class hsapplication
 
 		Try
 			' The extension test is case-insensitive here. ".jpeg" and ".tiff" are rejected.
+			Dim ms As New MemoryStream
 			Select Case Ext.ToLower
 				Case ".jpg"
-					Image.Save(sFile, ImageFormat.Jpeg)
+					Image.Save(ms, ImageFormat.Jpeg)
 				Case ".png"
-					Image.Save(sFile, ImageFormat.Png)
+					Image.Save(ms, ImageFormat.Png)
 				Case ".gif"
-					Image.Save(sFile, ImageFormat.Gif)
+					Image.Save(ms, ImageFormat.Gif)
 				Case ".tif"
-					Image.Save(sFile, ImageFormat.Tiff)
+					Image.Save(ms, ImageFormat.Tiff)
 				Case ".bmp"
-					Image.Save(sFile, ImageFormat.Bmp)
+					Image.Save(ms, ImageFormat.Bmp)
 				Case Else
 					Return False
 			End Select
+			File.WriteAllBytes(sFile, ms.ToArray())
 		Catch ex As Exception
 			Return False
 		End Try

@@ -43,7 +43,7 @@ Friend Class ASCIIControl
         Try
             Try
                 ' Try to get the port from the settings first
-                ASCIIPortNumber = Convert.ToInt32(Scheduler.Global_Utils.GetSettingWithFile("", "Settings", "ASCIIPortNumber", PORT_NUM.ToString, ""))
+                ASCIIPortNumber = Convert.ToInt32(Scheduler.Global_Utils.GetSettingWithFile("", "Settings", "gASCIIPort", PORT_NUM.ToString, ""))
             Catch ex As Exception
             End Try
             If ASCIIPortNumber = 0 Then ASCIIPortNumber = PORT_NUM

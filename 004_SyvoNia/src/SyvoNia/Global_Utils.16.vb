@@ -111,7 +111,7 @@ Partial Module Global_Utils
         WriteMon("Info", "Checking for updates...", "")
         Dim urlService As String = ""
         Try
-            urlService = "http://updatercontrol.example/updates4/" & UpdateControlFile
+            urlService = GetSettingWithFile("", "Settings", "UpdateControlURL", "http://updatercontrol.example/updates4/", "") & UpdateControlFile
             Dim webClient As New System.Net.WebClient
             UpdateControlText = webClient.DownloadString(urlService & "?license=" & clsRegister.GetLicenseID("valbedex").ToString & "&ver=" & EXEVersion)
         Catch ex As System.Exception

@@ -186,7 +186,7 @@ Partial Module Global_Utils
 		Dim pic As Image = Nothing
 		Try
 			If Not File.Exists(GFile) Then Return DefaultAns
-			pic = Image.FromFile(GFile)
+			pic = Image.FromStream(New MemoryStream(File.ReadAllBytes(GFile)))
 			If pic Is Nothing Then Return DefaultAns
 			DefaultAns.Width = pic.Width
 			DefaultAns.Height = pic.Height

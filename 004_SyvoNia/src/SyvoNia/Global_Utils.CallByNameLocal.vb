@@ -17,7 +17,7 @@ Partial Module Global_Utils
             For Each mi As MethodInfo In ObjType.GetMethods(flags)
                 If Not String.Equals(mi.Name, ProcName, StringComparison.OrdinalIgnoreCase) Then Continue For
                 Dim ps() As ParameterInfo = mi.GetParameters()
-                If ps.Length = Args.Length Then Return mi.Invoke(ObjectRef, Args)
+                If ps.Length = Args.Length AndAlso (ps.Length <> 1 OrElse Not ps(0).ParameterType.IsArray OrElse ps(0).ParameterType.IsInstanceOfType(Args(0))) Then Return mi.Invoke(ObjectRef, Args)
                 If ps.Length = 1 AndAlso ps(0).ParameterType.IsArray Then one = mi
             Next
             If one IsNot Nothing Then Return one.Invoke(ObjectRef, New Object() {Args})

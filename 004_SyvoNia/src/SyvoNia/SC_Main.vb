@@ -1796,6 +1796,10 @@ Public Class SC_Main
                 Directory.CreateDirectory(FixPath(gExePath & "\Wave"))
             End If
 
+            If Not Directory.Exists(FixPath(gExePath & "\wave_files")) Then
+                Directory.CreateDirectory(FixPath(gExePath & "\wave_files"))
+            End If
+
             If Not Directory.Exists(FixPath(gExePath & "\html\bin")) Then
                 Directory.CreateDirectory(FixPath(gExePath & "\html\bin"))
             End If

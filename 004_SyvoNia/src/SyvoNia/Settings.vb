@@ -569,6 +569,7 @@ Module Settings
 
         Try
             gUploadRecordings = CBool(Trim(GetSettingWithFile("", "Settings", "gUploadRecordings", "False", "hspi_HSTouch.ini"))) 'do it this way to handle type of system variable
+            gFoscamDiscover = CBool(Trim(GetSettingWithFile("", "Settings", "gFoscamDiscover", "True", "hspi_HSTouch.ini")))
         Catch ex As Exception
 
         End Try

@@ -178,6 +178,8 @@ Partial Public Class Web_UI_BootstrapDefault
                                                 SettingsManager.setVar("Settings", "gMyHomeSeerEnabled", "True", True, "")
                                                 gPISC_Ref.MyHSStartStop(True, False)
                                             End If
+                                        ElseIf sname = "gEnableASCIIPort" Then
+                                            gPISC_Ref.StartASCII()
                                         ElseIf sname = "gDisableWindowsUpdates" Then
                                             If sValue.ToLower = "true" Then
                                                 SetWindowsUpdates(False)

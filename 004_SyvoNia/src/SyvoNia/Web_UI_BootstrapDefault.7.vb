@@ -210,7 +210,7 @@ Namespace SyvoNia
                         If File.Exists(camImageFilePath) Then
                             Try
                                 If swidth <> 0 Or sheight <> 0 Then
-                                    Dim imgOri As New Bitmap(Global_Utils.FixPath(gExePath & "\html\snapshots\" & fName))
+                                    Dim imgOri As New Bitmap(New MemoryStream(File.ReadAllBytes(camImageFilePath)))
                                     Dim iw As Integer, ih As Integer
                                     iw = imgOri.Width
                                     ih = imgOri.Height
@@ -234,17 +234,19 @@ Namespace SyvoNia
                                         Console.WriteLine("Error, unable to delete snapshot file: " & ex.Message)
                                     End Try
 
+                                    Dim ms As New MemoryStream
                                     If Path.GetExtension(camImageFilePath).ToLower = ".jpg" Then
-                                        resized.Save(camImageFilePath, System.Drawing.Imaging.ImageFormat.Jpeg)
+                                        resized.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
                                     ElseIf Path.GetExtension(camImageFilePath).ToLower = ".png" Then
-                                        resized.Save(camImageFilePath, System.Drawing.Imaging.ImageFormat.Png)
+                                        resized.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
                                     ElseIf Path.GetExtension(camImageFilePath).ToLower = ".gif" Then
-                                        resized.Save(camImageFilePath, System.Drawing.Imaging.ImageFormat.Gif)
+                                        resized.Save(ms, System.Drawing.Imaging.ImageFormat.Gif)
                                     ElseIf Path.GetExtension(camImageFilePath).ToLower = ".bmp" Then
-                                        resized.Save(camImageFilePath, System.Drawing.Imaging.ImageFormat.Bmp)
+                                        resized.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp)
                                     Else
-                                        resized.Save(camImageFilePath, System.Drawing.Imaging.ImageFormat.Jpeg)
+                                        resized.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
                                     End If
+                                    File.WriteAllBytes(camImageFilePath, ms.ToArray())
 
                                     resized.Dispose()
                                 End If

@@ -157,10 +157,13 @@ Namespace SyvoNia
                         Select Case collection.Item("operation")
                             Case "start"
                                 Try
-                                    Dim fileData As Byte() = System.IO.File.ReadAllBytes(Global_Vars.gConfigFilename)
+                                    Dim zipFile As String = Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\Temp\" & System.IO.Path.GetFileName(Global_Vars.gConfigFilename) & ".zip")
+                                    Global_Utils.CreateFromDirectoryLocal(Global_Vars.gConfigFilename, zipFile, System.IO.Compression.CompressionLevel.Fastest, False, System.Text.Encoding.UTF8, Function(fileName) True)
+                                    Dim fileData As Byte() = System.IO.File.ReadAllBytes(zipFile)
+                                    System.IO.File.Delete(zipFile)
                                     Dim returnValue As New BackupData
                                     returnValue.operation = "start"
-                                    returnValue.filename = System.IO.Path.GetFileName(Global_Vars.gConfigFilename)
+                                    returnValue.filename = System.IO.Path.GetFileName(zipFile)
                                     returnValue.bytes_left = 0
                                     returnValue.data = Convert.ToBase64String(fileData)
                                     Dim backupSerializer As New JavaScriptSerializer With {.MaxJsonLength = 50000000}

@@ -284,7 +284,8 @@ Partial Public Class HSTServer
                         fsFileStream.Close()
 
                         If (w <> 0 And h <> 0) And (OriginalWidth > w Or OriginalHeight > h) Then
-                            Dim mybitmap As New Bitmap(strFilePath)
+                            Dim mybitmap As New Bitmap(New MemoryStream(File.ReadAllBytes(strFilePath)))
+                            Dim ms As New MemoryStream
                             Dim objBitmap As New Bitmap(w, h)
 
                             Dim objGraphics As Graphics = Graphics.FromImage(objBitmap)
@@ -293,24 +294,18 @@ Partial Public Class HSTServer
                             objGraphics.DrawImage(mybitmap, 0, 0, w, h)
 
                             If Path.GetExtension(FileName).ToLower() = ".jpg then" Then
-                                objBitmap.Save(strFilePath.Replace(".", ".temp."), ImageFormat.Jpeg)
+                                objBitmap.Save(ms, ImageFormat.Jpeg)
                             ElseIf Path.GetExtension(FileName).ToLower() = ".png" Then
-                                objBitmap.Save(strFilePath.Replace(".", ".temp."), ImageFormat.Png)
+                                objBitmap.Save(ms, ImageFormat.Png)
                             ElseIf Path.GetExtension(FileName).ToLower() = ".gif" Then
-                                objBitmap.Save(strFilePath.Replace(".", ".temp."), ImageFormat.Gif)
+                                objBitmap.Save(ms, ImageFormat.Gif)
                             ElseIf Path.GetExtension(FileName).ToLower() = ".bmp" Then
-                                objBitmap.Save(strFilePath.Replace(".", ".temp."), ImageFormat.Bmp)
+                                objBitmap.Save(ms, ImageFormat.Bmp)
                             Else
-                                objBitmap.Save(strFilePath.Replace(".", ".temp."), ImageFormat.Jpeg)
+                                objBitmap.Save(ms, ImageFormat.Jpeg)
                             End If
 
-                            bytes = File.ReadAllBytes(strFilePath.Replace(".", ".temp."))
-
-                            Try
-                                File.Delete(strFilePath.Replace(".", ".temp."))
-                            Catch ex As Exception
-
-                            End Try
+                            bytes = ms.ToArray()
 
                             mybitmap.Dispose()
                             objBitmap.Dispose()
