@@ -108,17 +108,17 @@ Public Class AutomationTests
         Assert.Contains("""value"":100.0", Status(prog, lamp))
     End Sub
 
-    ''' <summary>Posts what the element of event.html whose data-post begins with start posts, with the value a select or input adds.</summary>
+    ''' <summary>Posts what the element of event.html (of event ev, or the page ev names) whose data-post begins with start posts, with the value a select or input adds.</summary>
     Private Function PageClick(ev As String, start As String, Optional value As String = Nothing) As String
-        Dim page As String = prog.Http("/events.html?ref=" & ev & "&subpage=event.html")
+        Dim page As String = prog.Http(If(ev.StartsWith("/"), ev, "/events.html?ref=" & ev & "&subpage=event.html"))
         Dim post As String = Web.HttpUtility.HtmlDecode(Regex.Match(page, "data-post=""(" & Regex.Escape(start) & "[^""]*)""").Groups(1).Value)
         Assert.NotEqual("", post)
         Return prog.Http("/event.html", post & If(value Is Nothing, "", "&value=" & value))
     End Function
 
-    ''' <summary>Posts event.html's form for action and index: each of its inputs, with the values typed as name=value.</summary>
+    ''' <summary>Posts event.html's (or ev's page's) form for action and index: each of its inputs, with the values typed as name=value.</summary>
     Private Sub PageSubmit(ev As String, action As String, index As Integer, ParamArray typed() As String)
-        Dim page As String = prog.Http("/events.html?ref=" & ev & "&subpage=event.html")
+        Dim page As String = prog.Http(If(ev.StartsWith("/"), ev, "/events.html?ref=" & ev & "&subpage=event.html"))
         Dim form As String = page.Split({"<form"}, StringSplitOptions.None).First(Function(f) f.Contains("value=""" & action & """") AndAlso f.Contains("name=""index"" value=""" & index & """"))
         Dim fields As New List(Of String)
         For Each m As Match In Regex.Matches(form.Substring(0, form.IndexOf("</form>")), "<input([^>]*)>")
@@ -186,6 +186,107 @@ Public Class AutomationTests
         Finally
             listener.Stop()
         End Try
+    End Sub
+
+    ''' <summary>A legacy plug-in with one action and one trigger, each edited in a clsJQuery text box; it keeps what the box posts.</summary>
+    Public Class WidgetPlugin
+        Inherits PluginApiTests.LegacyPlugin
+        Public ReadOnly Posts As New Concurrent.ConcurrentQueue(Of String)
+        Public Overrides ReadOnly Property Name As String
+            Get
+                Return "A2 Widgets"
+            End Get
+        End Property
+        Public ReadOnly Property HasTriggers As Boolean = True
+        Public ReadOnly Property TriggerCount As Integer = 1
+        Public ReadOnly Property TriggerName(n As Integer) As String
+            Get
+                Return "Colour seen"
+            End Get
+        End Property
+        Public ReadOnly Property ActionName(n As Integer) As String
+            Get
+                Return "Colour"
+            End Get
+        End Property
+        Public Function ActionCount() As Integer
+            Return 1
+        End Function
+        Public Function ActionBuildUI(unique As String, info As IPlugInAPI.strTrigActInfo) As String
+            Return New Scheduler.clsJQuery.jqTextBox("Colour" & unique, "text", "", "Events", 8, True).Build()
+        End Function
+        Public Function TriggerBuildUI(unique As String, info As IPlugInAPI.strTrigActInfo) As String
+            Return ActionBuildUI(unique, info)
+        End Function
+        Public Function ActionProcessPostUI(post As Specialized.NameValueCollection, info As IPlugInAPI.strTrigActInfo) As IPlugInAPI.strMultiReturn
+            Posts.Enqueue(String.Join("&", post.AllKeys.Select(Function(k) k & "=" & post(k))))
+            Return New IPlugInAPI.strMultiReturn With {.TrigActInfo = info, .DataOut = Text.Encoding.UTF8.GetBytes(post(0))}
+        End Function
+        Public Function TriggerProcessPostUI(post As Specialized.NameValueCollection, info As IPlugInAPI.strTrigActInfo) As IPlugInAPI.strMultiReturn
+            Return ActionProcessPostUI(post, info)
+        End Function
+        Public Function ActionFormatUI(info As IPlugInAPI.strTrigActInfo) As String
+            Return "colour " & If(info.DataIn Is Nothing, "", Text.Encoding.UTF8.GetString(info.DataIn))
+        End Function
+        Public Function TriggerFormatUI(info As IPlugInAPI.strTrigActInfo) As String
+            Return ActionFormatUI(info)
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' A plug-in's action and trigger chosen on event.html: the text box each one builds sits in a form of the page,
+    ''' and its Submit posts that form with the typed value, as page.js sends a widget's "Events" post.
+    ''' </summary>
+    <Fact>
+    Public Sub A2_PluginWidgetsPostFromTheEventPage()
+        Dim plugin As New WidgetPlugin()
+        Using client = Connect(Of IHSApplication)(plugin)
+            client.ServiceProxy.Connect(plugin.Name, "")
+            Dim ev As String = Regex.Match(prog.Http("/events.html", "action=new_event&groupid=-1&eventname=A2Widgets"), "ref=(\d+)").Groups(1).Value
+            PageClick(ev, "action=add_action&ref=" & ev & "&")
+            RunningProgram.WaitFor(Function() prog.Http("/events.html?ref=" & ev & "&subpage=event.html").Contains("<option value=""A2 Widgets:_1"">Colour</option>"), 30)
+            PageClick(ev, "action=select_action&ref=" & ev & "&index=0&", Uri.EscapeDataString("A2 Widgets:_1"))
+            PageClick(ev, "action=select_trigger&ref=" & ev & "&index=0&", Uri.EscapeDataString("A2 Widgets:_1"))
+            Dim page As String = prog.Http("/events.html?ref=" & ev & "&subpage=event.html")
+            Assert.Contains("=== 'events' ? '/event.html'", prog.Http("/js/page.js"))
+            prog.Http("/event.html", Serialize(page, "actui_" & ev & "_0_0", "Colour_" & ev & "_G0_A0=blue"))
+            prog.Http("/event.html", Serialize(page, "trigui_" & ev & "_0_0", "Colour_" & ev & "_G0_T0=green"))
+            Assert.Equal({"Colour_" & ev & "_G0_A0=blue", "Colour_" & ev & "_G0_T0=green"}, plugin.Posts.ToArray())
+            page = prog.Http("/events.html?ref=" & ev & "&subpage=event.html")
+            Assert.Contains("colour blue", page)
+            Assert.Contains("colour green", page)
+        End Using
+    End Sub
+
+    ''' <summary>What jQuery's serialize() gives for the form with this id on the page (named inputs, selected options), with the values typed as name=value.</summary>
+    Private Shared Function Serialize(page As String, formId As String, ParamArray typed() As String) As String
+        Dim form As String = Regex.Match(page, "<form id=""" & formId & """.*?</form>", RegexOptions.Singleline).Value
+        Assert.NotEqual("", form)
+        Dim fields As New List(Of String)
+        For Each m As Match In Regex.Matches(form, "<input[^>]*\bname=['""]([^'""]+)['""][^>]*>|<select[^>]*\bname=['""]([^'""]+)['""].*?</select>", RegexOptions.Singleline)
+            Dim name As String = m.Groups(1).Value & m.Groups(2).Value
+            Dim v As String = Regex.Match(m.Value, If(m.Value.StartsWith("<input"), "\bvalue=['""]([^'""]*)", "<option(?=[^>]*selected)[^>]*value=['""]([^'""]*)")).Groups(1).Value
+            fields.Add(If(typed.FirstOrDefault(Function(t) t.StartsWith(name & "=")), name & "=" & Uri.EscapeDataString(Web.HttpUtility.HtmlDecode(v))))
+        Next
+        Return String.Join("&", fields)
+    End Function
+
+    ''' <summary>A group's action set on group_actions.html (its device and control, then Save) runs when an event of the group runs "Run The Event Group Actions".</summary>
+    <Fact>
+    Public Sub A2_GroupActionSetOnItsPageRuns()
+        Dim lamp As Integer = NewWebDevice(prog, "A2GroupLamp")
+        prog.Http("/events.html", "action=new_group&groupname=A2Group")
+        Dim grp As String = Regex.Match(prog.Http("/events.html"), "A2Group</h3>.*?group_actions\.html\?ref=(\d+)", RegexOptions.Singleline).Groups(1).Value
+        Dim ev As String = Regex.Match(prog.Http("/events.html", "action=new_event&groupid=" & grp & "&eventname=A2GroupRun"), "ref=(\d+)").Groups(1).Value
+        Dim page As String = "/group_actions.html?ref=" & grp
+        PageClick(page, "action=add_action&ref=" & grp & "&")
+        PageClick(page, "action=select_device_action&ref=" & grp & "&index=0&", CStr(lamp))
+        PageClick(page, "action=select_device_control&ref=" & grp & "&index=0&", "100")
+        PageSubmit(page, "edit_then", 0)
+        PageClick(ev, "action=add_action&ref=" & ev & "&")
+        PageClick(ev, "action=select_action&ref=" & ev & "&index=0&", "13")
+        PageClick(ev, "action=run_event&ref=" & ev)
+        RunningProgram.WaitFor(Function() Status(prog, lamp).Contains("""value"":100.0"), 15)
     End Sub
 
 End Class

@@ -70,7 +70,7 @@ Public Class PluginApiTests
     Public Class LegacyPlugin
         Public ReadOnly Calls As New ConcurrentQueue(Of String)
 
-        Public ReadOnly Property Name As String
+        Public Overridable ReadOnly Property Name As String
             Get
                 Return "P1 Legacy"
             End Get

@@ -35,7 +35,8 @@
                 // other page commands (tooltips, data...) need nothing here
             } else {
                 var el = document.getElementById(key);
-                if (el) { el.innerHTML = value; }
+                // jQuery runs the scripts of the widgets in the new content
+                if (el) { if (window.jQuery) { jQuery(el).html(value); } else { el.innerHTML = value; } }
             }
         });
         return moved;
@@ -60,9 +61,10 @@
     };
 
     // commonAjaxPost("a=1&b=2", "PageName"): what the widgets built by the server's page builders post with; the
-    // reply is the same [key, value] list
+    // reply is the same [key, value] list. The widgets of event triggers and actions name the page "Events": their
+    // posts go to the event page's handler, with the fields of the form around them.
     window.commonAjaxPost = function (postData, page) {
-        post(postData, '/' + page);
+        post(postData, page.toLowerCase() === 'events' ? '/event.html' : '/' + page);
     };
 
     // colour controls and popup controls written by the server's control markup

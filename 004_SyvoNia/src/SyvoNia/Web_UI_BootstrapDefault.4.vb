@@ -1577,7 +1577,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             Else
                                 act.Misc_Clear(evActMISC.DataOUT) 'clear out current output of the web page if on
                                 Dim post_result As String = ""
-                                post_result = act.ProcessPostUI(querystring, val_in) 'post data
+                                post_result = act.ProcessPostUI(querystring, act_index) 'post data
                                 If StringIsNullOrEmpty(post_result) Then
                                     post_result = ""
                                 End If
