@@ -113,6 +113,7 @@ Public Class WebIPBlockTests
             Next
             Assert.Equal("", GetFrom(p, "127.0.0.2", "default:default"))
             Assert.Contains(" 200", GetFrom(p, "127.0.0.3", "default:default"))
+            Assert.True(p.Stop()) ' the block list's timer thread doesn't hold the process after a stop
         End Using
     End Sub
 

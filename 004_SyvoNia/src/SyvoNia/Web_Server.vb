@@ -72,6 +72,7 @@ Namespace SyvoNia
             If Not (IPBlock_Enabled) Then Exit Sub
             IPBlock_Thread = New Thread(AddressOf IPBlock_Thread_Proc)
             IPBlock_Thread.Name = "(System)_" & ThreadDate() & "_IP-Block-Timer"
+            IPBlock_Thread.IsBackground = True
             IPBlock_Thread.Start()
         Catch ex As Exception
             WriteMon("Error", "Starting IP Block Timer Thread, exception is: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
@@ -305,6 +306,7 @@ Namespace SyvoNia
                 HTTPServerSSLThread = New Thread(AddressOf ListenThreadSSL)
                 HTTPServerSSLThread.Name = "(System)_" & ThreadDate() & "_SSL Server Listener"
                 HTTPServerSSLThread.Priority = ThreadPriority.AboveNormal
+                HTTPServerSSLThread.IsBackground = True
                 HTTPServerSSLThread.Start()
             End If
             If Scheduler.Global_Lists.UserList.Count = 0 Then
@@ -333,6 +335,7 @@ Namespace SyvoNia
                 End If
                 UPNPThread = New Thread(AddressOf UPNPThreadProc)
                 UPNPThread.Name = "(System)_" & ThreadDate() & "_UPNP Announcements"
+                UPNPThread.IsBackground = True
                 UPNPThread.Start()
                 WriteMon("Web Server", "UPNP Discovery started", "", 0, "HomeSeer", 0, True, 0, 0)
             Catch ex As Exception
