@@ -148,26 +148,8 @@ Public Class ApiGroupTests
     ''' when nothing answers); ping reaches 127.0.0.1 and not an unknown host; the program names an IPv4 address.</summary>
     <Fact>
     Public Sub NetworkHelpersReachThisMachine()
-        Dim port As Integer
-        Dim tl As New TcpListener(IPAddress.Loopback, 0)
-        tl.Start()
-        port = CType(tl.LocalEndpoint, IPEndPoint).Port
-        tl.Stop()
-        Dim http As New HttpListener()
-        http.Prefixes.Add("http://127.0.0.1:" & port & "/")
-        http.Start()
-        Dim t As New Threading.Thread(Sub()
-                                          Try
-                                              Do
-                                                  Dim ctx As HttpListenerContext = http.GetContext()
-                                                  Dim body As Byte() = Text.Encoding.UTF8.GetBytes("<html><body><b>H14</b> page " & ctx.Request.Url.AbsolutePath & "</body></html>")
-                                                  ctx.Response.OutputStream.Write(body, 0, body.Length)
-                                                  ctx.Response.Close()
-                                              Loop
-                                          Catch
-                                          End Try
-                                      End Sub) With {.IsBackground = True}
-        t.Start()
+        Dim http As HttpListener = ServeHttp(Function(ctx) Text.Encoding.UTF8.GetBytes("<html><body><b>H14</b> page " & ctx.Request.Url.AbsolutePath & "</body></html>"))
+        Dim port As Integer = New Uri(http.Prefixes.First()).Port
         Try
             Using client = Connect(Of IHSApplication)()
                 Dim hs As IHSApplication = client.ServiceProxy

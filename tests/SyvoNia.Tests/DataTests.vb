@@ -118,15 +118,17 @@ Public Class ServicesProgram
     Public ReadOnly PopMessages As New List(Of String)
     Public ReadOnly Prog As RunningProgram
     Public ReadOnly HttpPort, SmtpPort, PopPort As Integer
-    Private ReadOnly http As New HttpListener()
+    Private ReadOnly http As HttpListener
     Private ReadOnly smtp, pop As TcpListener
 
     Public Sub New()
-        HttpPort = FreePort()
-        http.Prefixes.Add("http://127.0.0.1:" & HttpPort & "/")
-        http.Start()
-        Dim t As New Threading.Thread(AddressOf ServeHttp) With {.IsBackground = True}
-        t.Start()
+        http = ProgramPorts.ServeHttp(Function(ctx)
+                                          Requests.Enqueue(ctx.Request.Url.AbsolutePath)
+                                          Dim body As Byte() = Nothing
+                                          Files.TryGetValue(ctx.Request.Url.AbsolutePath.TrimStart("/"c), body)
+                                          Return body
+                                      End Function)
+        HttpPort = New Uri(http.Prefixes.First()).Port
         smtp = Listen(AddressOf ServeSmtp, SmtpPort)
         pop = Listen(AddressOf ServePop, PopPort)
         PopMessages.Add("From: Alice <alice@example.com>" & vbCrLf & "To: Home <home@example.com>" & vbCrLf & "Subject: Lights on" & vbCrLf &
@@ -159,23 +161,6 @@ Public Class ServicesProgram
         t.Start()
         Return l
     End Function
-
-    Private Sub ServeHttp()
-        Try
-            Do
-                Dim ctx As HttpListenerContext = http.GetContext()
-                Requests.Enqueue(ctx.Request.Url.AbsolutePath)
-                Dim body As Byte() = Nothing
-                If Files.TryGetValue(ctx.Request.Url.AbsolutePath.TrimStart("/"c), body) Then
-                    ctx.Response.OutputStream.Write(body, 0, body.Length)
-                Else
-                    ctx.Response.StatusCode = 404
-                End If
-                ctx.Response.Close()
-            Loop
-        Catch
-        End Try
-    End Sub
 
     Private Sub ServeSmtp(c As TcpClient)
         Using conn As TcpClient = c, r As New StreamReader(c.GetStream()), w As New StreamWriter(c.GetStream()) With {.AutoFlush = True, .NewLine = vbCrLf}

@@ -18,27 +18,12 @@ Public Class OutsideHostScriptTests
 
     <Fact>
     Public Sub OutsideHostScriptsRunUpToTheirCall()
-        Dim tl As New TcpListener(IPAddress.Loopback, 0)
-        tl.Start()
-        Dim url As String = "http://127.0.0.1:" & CType(tl.LocalEndpoint, IPEndPoint).Port & "/"
-        tl.Stop()
         Dim asked As New Concurrent.ConcurrentQueue(Of String)
-        Dim http As New HttpListener()
-        http.Prefixes.Add(url)
-        http.Start()
-        Dim t As New Threading.Thread(Sub()
-                                          Try
-                                              Do
-                                                  Dim ctx As HttpListenerContext = http.GetContext()
-                                                  asked.Enqueue(ctx.Request.RawUrl)
-                                                  Dim body As Byte() = Text.Encoding.UTF8.GetBytes(If(ctx.Request.RawUrl.StartsWith("/trigger"), "{""success"":true}", "ok"))
-                                                  ctx.Response.OutputStream.Write(body, 0, body.Length)
-                                                  ctx.Response.Close()
-                                              Loop
-                                          Catch
-                                          End Try
-                                      End Sub) With {.IsBackground = True}
-        t.Start()
+        Dim http As HttpListener = ServeHttp(Function(ctx)
+                                                 asked.Enqueue(ctx.Request.RawUrl)
+                                                 Return Text.Encoding.UTF8.GetBytes(If(ctx.Request.RawUrl.StartsWith("/trigger"), "{""success"":true}", "ok"))
+                                             End Function)
+        Dim url As String = http.Prefixes.First()
         Try
             ' HttpToTablet upper-cases the reply before it looks for OK, SendToTablet doesn't
             Assert.Contains("Result: OK", ScriptTests.Runs("vb HttpToTablet SendPush """ & url & "beep"""))

@@ -159,30 +159,17 @@ Public Class PortTests
     ' D8: a manual camera set up on the cameras page; listed, snapshot saved, panned, against a stand-in camera
     <Fact>
     Public Sub ManualCameraSnapshotAndPan()
-        Dim cam As New HttpListener()
-        Dim port As Integer = 18000 + New Random().Next(1000)
-        cam.Prefixes.Add("http://127.0.0.1:" & port & "/")
-        cam.Start()
         Dim jpeg As Byte()
         Using bmp As New Drawing.Bitmap(8, 8), ms As New MemoryStream()
             bmp.Save(ms, Drawing.Imaging.ImageFormat.Jpeg)
             jpeg = ms.ToArray()
         End Using
         Dim panned As New List(Of String)
-        Dim serve As New Threading.Thread(Sub()
-                                              Try
-                                                  Do
-                                                      Dim ctx As HttpListenerContext = cam.GetContext()
-                                                      Dim body As Byte() = If(ctx.Request.Url.AbsolutePath = "/snap.jpg", jpeg, Encoding.ASCII.GetBytes("ok"))
-                                                      If ctx.Request.Url.AbsolutePath = "/pan" Then SyncLock panned : panned.Add(ctx.Request.QueryString("dir")) : End SyncLock
-                                                      ctx.Response.OutputStream.Write(body, 0, body.Length)
-                                                      ctx.Response.Close()
-                                                  Loop
-                                              Catch
-                                              End Try
-                                          End Sub)
-        serve.IsBackground = True
-        serve.Start()
+        Dim cam As HttpListener = ServeHttp(Function(ctx)
+                                                If ctx.Request.Url.AbsolutePath = "/pan" Then SyncLock panned : panned.Add(ctx.Request.QueryString("dir")) : End SyncLock
+                                                Return If(ctx.Request.Url.AbsolutePath = "/snap.jpg", jpeg, Encoding.ASCII.GetBytes("ok"))
+                                            End Function)
+        Dim port As Integer = New Uri(cam.Prefixes.First()).Port
         Try
             Dim hex As String = BitConverter.ToString(Encoding.ASCII.GetBytes("Porch")).Replace("-", "")
             Dim base As String = "http://127.0.0.1:" & port

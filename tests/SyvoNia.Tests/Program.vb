@@ -121,6 +121,27 @@ Public Module ProgramPorts
         Return p
     End Function
 
+    ''' <summary>An HTTP server on 127.0.0.1 at a free port (its one prefix, ending in "/", is its URL): each request is
+    ''' answered with the body respond gives, or 404 when it gives Nothing. Stop it when done.</summary>
+    Public Function ServeHttp(respond As Func(Of HttpListenerContext, Byte())) As HttpListener
+        Dim http As New HttpListener()
+        http.Prefixes.Add("http://127.0.0.1:" & FreePort() & "/")
+        http.Start()
+        Dim t As New Threading.Thread(Sub()
+                                          Try
+                                              Do
+                                                  Dim ctx As HttpListenerContext = http.GetContext()
+                                                  Dim body As Byte() = respond(ctx)
+                                                  If body Is Nothing Then ctx.Response.StatusCode = 404 Else ctx.Response.OutputStream.Write(body, 0, body.Length)
+                                                  ctx.Response.Close()
+                                              Loop
+                                          Catch
+                                          End Try
+                                      End Sub) With {.IsBackground = True}
+        t.Start()
+        Return http
+    End Function
+
     Public Function Connect(Of T As Class)(Optional plugin As Object = Nothing) As HSCF.Communication.ScsServices.Client.IScsServiceClient(Of T)
         Dim client = HSCF.Communication.ScsServices.Client.ScsServiceClientBuilder.CreateClient(Of T)(New HSCF.Communication.Scs.Communication.EndPoints.Tcp.ScsTcpEndPoint("127.0.0.1", 10400), plugin)
         client.Connect()
