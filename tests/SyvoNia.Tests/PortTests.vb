@@ -253,6 +253,7 @@ Public Class PortTests
             save(port, "False")
             RunningProgram.WaitFor(Function() Not RunningProgram.PortOpen(11000), 10)
             save(port, "True")
+            RunningProgram.WaitFor(Function() RunningProgram.PortOpen(port), 10)
             Using a As New LineClient(port)
                 Assert.Equal("ok", a.Cmd("AU,default,default"))
             End Using
