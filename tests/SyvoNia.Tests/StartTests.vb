@@ -13,6 +13,13 @@ Public Class StartTests
             Next
             Assert.Contains("<html", prog.Http("/devices.html"))
             Assert.True(RunningProgram.PortOpen(10400))
+            ' an energy reading starts the energy worker, which must not keep the process alive at the stop
+            Using client = Connect(Of IHSApplication)()
+                Dim ed As New EnergyAPIModule.EnergyData(EnergyAPIModule.enumEnergyDirection.Consumed)
+                ed.dvRef = client.ServiceProxy.NewDeviceRef("Meter S1")
+                ed.Amount = 1
+                Assert.True(client.ServiceProxy.Energy_AddData(ed.dvRef, ed))
+            End Using
             Assert.True(prog.Stop())
             Assert.Contains("gLastShutdownOK=True", File.ReadAllText(Path.Combine(prog.Folder, "Config", "shutdown.ini")))
 

@@ -292,6 +292,7 @@ Module EnergyMod
 				If (makeThread = True) Then
 					Energy_DataProc_Thread = New Thread(AddressOf DataProc)
 					Energy_DataProc_Thread.Name = "EnergyDataProc_" & GTS()
+					Energy_DataProc_Thread.IsBackground = True
 					Energy_DataProc_Thread.Start()
 				End If
 			Catch ex As Exception																'chances are the exception was something happening to the thread itself while monitoring it.....
