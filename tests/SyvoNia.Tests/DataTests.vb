@@ -107,6 +107,59 @@ Public Class BackupTests
 
 End Class
 
+''' <summary>D11: a short while after the start, log entries older than gLogDaysToKeep, history rows older than their
+''' feature's history_days and rows of a feature that no longer exists are gone; newer rows stay, and a feature with
+''' history_days 0 keeps all of its rows.</summary>
+Public Class UpkeepTests
+
+    <Fact>
+    Public Sub OldLogAndHistoryRowsArePruned()
+        Using prog As New RunningProgram("gLogDaysToKeep=7")
+            Dim twoDays As Integer = AutomationTests.NewWebDevice(prog, "D11TwoDays")
+            Dim allDays As Integer = AutomationTests.NewWebDevice(prog, "D11AllDays")
+            For Each f As Integer In {twoDays, allDays}
+                Dim post As String = WebPageTests.FormPost(prog.Http("/devprop.html?ref=" & f & "&tab=history"), "history_mode")
+                prog.Http("/devprop.html", post.Replace("history_days=", "history_days=" & If(f = twoDays, 2, 0)))
+            Next
+            Assert.True(prog.Stop())
+            Dim logDb As String = Path.Combine(prog.Folder, "Logs", "HomeSeerLog.hsd")
+            Dim historyDb As String = Path.Combine(prog.Folder, "Data", "History", "History.hsd")
+            For Each d As Integer In {20, 0}
+                Sql(logDb, "INSERT INTO [Log] ([Log_DateTime], [Log_Entry]) VALUES (@p0, @p1)", Now.AddDays(-d).ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture), "d11 log " & d)
+            Next
+            ' rows of 10 days and 1 day ago for twoDays and allDays, and of 1 day ago for a ref no feature holds
+            For Each row In {(twoDays, 10, "a10"), (twoDays, 1, "a1"), (allDays, 10, "b10"), (allDays, 1, "b1"), (allDays + 1000, 1, "c1")}
+                Sql(historyDb, "INSERT INTO [History] ([ref], [ts], [str]) VALUES (@p0, @p1, @p2)", row.Item1, New DateTimeOffset(Now.AddDays(-row.Item2)).ToUnixTimeMilliseconds(), row.Item3)
+            Next
+
+            prog.Start()
+            RunningProgram.WaitFor(Function() Sql(logDb, "SELECT [Log_Entry] FROM [Log] WHERE [Log_Entry] = 'd11 log 20'") = "" AndAlso
+                                       Sql(historyDb, "SELECT [str] FROM [History] WHERE [str] IN ('a10', 'c1')") = "", 90)
+            Assert.Equal("d11 log 0", Sql(logDb, "SELECT [Log_Entry] FROM [Log] WHERE [Log_Entry] LIKE 'd11 log%'"))
+            Assert.Equal("a1,b1,b10", Sql(historyDb, "SELECT [str] FROM [History] WHERE [str] IN ('a10', 'a1', 'b10', 'b1', 'c1') ORDER BY [str]"))
+        End Using
+    End Sub
+
+    ''' <summary>Runs command on the SQLite file with the values as @p0, @p1, ...; gives the first column of its rows, comma-separated.</summary>
+    Private Shared Function Sql(file As String, command As String, ParamArray values() As Object) As String
+        Using cn As New Data.SQLite.SQLiteConnection("Data Source=" & file), cmd As Data.SQLite.SQLiteCommand = cn.CreateCommand()
+            cn.Open()
+            cmd.CommandText = command
+            For i As Integer = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            Dim rows As New List(Of String)
+            Using r = cmd.ExecuteReader()
+                While r.Read()
+                    rows.Add(CStr(r(0)))
+                End While
+            End Using
+            Return String.Join(",", rows)
+        End Using
+    End Function
+
+End Class
+
 ''' <summary>Servers on 127.0.0.1 that D5-D7 reach (HTTP for the update list and notifications, SMTP, POP3),
 ''' started before the program whose settings point at them.</summary>
 Public Class ServicesProgram

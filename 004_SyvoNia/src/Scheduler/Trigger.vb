@@ -73,6 +73,7 @@ Public Module Trigger
 
     Private Sub SchedulerLoop()
         Dim last As Date = SecondOf(Now)
+        Dim nextPrune As Date = last.AddSeconds(30)
         Do While Not SyvoNia.Global_Vars2.gInShutDown
             Try
                 Dim cur As Date = SecondOf(Now)
@@ -89,6 +90,10 @@ Public Module Trigger
                         SaveSettingWithFile("HomeSeer", "Settings", "last_event_time", DateToStringHSFormat(cur), "powerfail.ini")
                         SyvoNia.BackupManager.CheckTimeToBackup(cur)
                     End If
+                    If cur >= nextPrune Then
+                        nextPrune = cur.AddMinutes(10)
+                        ThreadPool.QueueUserWorkItem(AddressOf PruneDatabases)
+                    End If
                 End If
                 last = cur
             Catch ex As ThreadAbortException
@@ -98,6 +103,21 @@ Public Module Trigger
             End Try
             Thread.Sleep(Math.Max(10, 1005 - Now.Millisecond))
         Loop
+    End Sub
+
+    ''' <summary>
+    ''' Database upkeep, on a worker 30 seconds after the scheduler starts and then every 10 minutes:
+    ''' the log by days and size (none with a size of 0), the history when it needs it, the energy
+    ''' database by size.
+    ''' </summary>
+    Private Sub PruneDatabases(ByVal o As Object)
+        Try
+            If SyvoNia.Global_Vars.gLogSizeMB > 0 Then PruneHSLog()
+            If DBHistoryNeedsPrune() Then PruneHistoryDatabase()
+            PruneEnergyDatabase()
+        Catch ex As Exception
+            WriteMon("Error", "Exception in the database upkeep: " & ex.Message)
+        End Try
     End Sub
 
     Private Function SecondOf(ByVal d As Date) As Date
