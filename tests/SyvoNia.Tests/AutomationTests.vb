@@ -275,18 +275,52 @@ Public Class AutomationTests
         End Using
     End Sub
 
-    ''' <summary>What jQuery's serialize() gives for the form with this id on the page (named inputs, selected options), with the values typed as name=value.</summary>
+    ''' <summary>What jQuery's serialize() gives for the form with this id on the page (named inputs but image buttons, selected options), with the values typed as name=value.</summary>
     Private Shared Function Serialize(page As String, formId As String, ParamArray typed() As String) As String
-        Dim form As String = Regex.Match(page, "<form id=""" & formId & """.*?</form>", RegexOptions.Singleline).Value
+        Dim form As String = Regex.Match(page, "<form id=['""]" & formId & "['""].*?</form>", RegexOptions.Singleline).Value
         Assert.NotEqual("", form)
         Dim fields As New List(Of String)
-        For Each m As Match In Regex.Matches(form, "<input[^>]*\bname=['""]([^'""]+)['""][^>]*>|<select[^>]*\bname=['""]([^'""]+)['""].*?</select>", RegexOptions.Singleline)
+        For Each m As Match In Regex.Matches(form, "<input(?![^>]*type=""image"")[^>]*\bname=['""]([^'""]+)['""][^>]*>|<select[^>]*\bname=['""]([^'""]+)['""].*?</select>", RegexOptions.Singleline)
             Dim name As String = m.Groups(1).Value & m.Groups(2).Value
             Dim v As String = Regex.Match(m.Value, If(m.Value.StartsWith("<input"), "\bvalue=['""]([^'""]*)", "<option(?=[^>]*selected)[^>]*value=['""]([^'""]*)")).Groups(1).Value
             fields.Add(If(typed.FirstOrDefault(Function(t) t.StartsWith(name & "=")), name & "=" & Uri.EscapeDataString(Web.HttpUtility.HtmlDecode(v))))
         Next
         Return String.Join("&", fields)
     End Function
+
+    ''' <summary>
+    ''' W5: the old events page at /events, posted to as its controls post (their form's serialize() with the id of the
+    ''' control): New Event, its name box (an empty name is refused), "(Enter New Group Name)" and the name typed in the
+    ''' box it turns into, the IF row's "(Choose Another)" and a type from the trigger list, then Delete and its confirmation.
+    ''' </summary>
+    <Fact>
+    Public Sub W5_OldEventsPageMakesRenamesRegroupsAndDeletesAnEvent()
+        ' a group's tab, opened, holds its New Event button and its events' tab; a control posts its form's fields and,
+        ' but for a text box, its id
+        Dim grp As String = Regex.Match(prog.Http("/events"), "id='EventTabGroup_(\d+)'").Groups(1).Value
+        Dim add As String = Regex.Match(prog.Http("/events?EventTabGroup_" & grp & "=tab_open"), "id='(AddEventTo_\d+)_ID598385'").Groups(1).Value
+        Dim ev As String = Regex.Match(prog.Http("/Events", "&id=" & add & "_ID598385&" & add & "=Submit"), """PAGE_slidingtabopen"",""EventTab_(\d+)""").Groups(1).Value
+        Dim evForm As String = "EventSelect_" & ev, trig As String = "_" & ev & "_G0_T0"
+        Dim tab = Function() prog.Http("/events?EventsFor_" & grp & "=tab_open")
+        Dim post = Function(form As String, typed As String, id As String) prog.Http("/Events", Serialize(tab(), form, typed) & id)
+        post(evForm, "EventName_" & ev & "=W5Porch", "")
+        post(evForm, "EventName_" & ev & "=", "")
+        Assert.Contains("""Name"":""W5Porch"",""id"":" & ev, prog.Http("/JSON?request=getevents"))
+        post(evForm, "EventGroupName_" & ev & "=-1-1", "&id=EventGroupName_" & ev & "_ID598385")
+        post(evForm, "EventGroupNameText_" & ev & "=W5Garden", "")
+        Assert.Contains("""Group"":""W5Garden"",""Name"":""W5Porch""", prog.Http("/JSON?request=getevents"))
+        Assert.Contains("<h3>W5Garden</h3>", prog.Http("/events.html"))
+        grp = Regex.Match(prog.Http("/events"), "id='GroupName_(\d+)_ID598385'\s+name='\w+'\s+value='W5Garden'").Groups(1).Value
+        Assert.Contains("<option selected='selected' value='W5Garden'>", tab())
+        post("EventTrigForm" & trig, "SubTrig" & trig & "=-1", "&id=ID_SubTrig" & trig)
+        post("EventTrigForm" & trig, "Trig" & trig & "=8", "&id=ID_Trig" & trig)
+        Assert.Contains("<option value=""8"" selected>A Recurring Trigger Happens", prog.Http("/events.html?ref=" & ev & "&subpage=event.html"))
+        Dim dialog As String = Regex.Unescape(post(evForm, "", "&id=Delete_" & ev & "_ID598385&Delete_" & ev & "=Submit"))
+        Assert.Contains("""Name"":""W5Porch""", prog.Http("/JSON?request=getevents"))
+        prog.Http("/Events", Serialize(dialog, "eventdelate"))
+        Assert.DoesNotContain("""Name"":""W5Porch""", prog.Http("/JSON?request=getevents"))
+        Assert.DoesNotContain(">W5Porch<", prog.Http("/events.html"))
+    End Sub
 
     ''' <summary>A group's action set on group_actions.html (its device and control, then Save) runs when an event of the group runs "Run The Event Group Actions".</summary>
     <Fact>

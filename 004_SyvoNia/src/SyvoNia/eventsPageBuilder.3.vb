@@ -368,6 +368,7 @@ Partial Public Class eventsPageBuilder
                                         ' group selector.
                                         Case "EventGroupNameText"
                                             If StringIsNullOrEmpty(value) Then Exit Select
+                                            evlocal.ReassignGroupTextBoxMode = False
                                             If evlocal.EvGroup.Group.Trim = value.Trim Then Exit Select
                                             'this value cannot equal ungrouped, if it does the change should have already been made with the text box
                                             Dim old_group_name As String = evlocal.EvGroup.Group.Trim
