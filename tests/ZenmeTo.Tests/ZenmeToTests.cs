@@ -76,6 +76,8 @@ public class DashboardTests
         Assert.Equal("12", card.DeviceRef);
         Assert.Equal("Internal\\card_device.html", card.CardFile);
         Assert.Equal(new[] { 13, 14 }, card.AllFeatures.Values.OrderBy(f => f.Order).Select(f => f.Ref));
+        // The page's "copy card" keeps the card's features.
+        Assert.Equal(new[] { "13", "14" }, new DeviceWidget(card, kitchen.Id).AllFeatures.Keys);
     }
 
     private static WidgetFile Load(string json) => JsonConvert.DeserializeObject<WidgetFile>(json);

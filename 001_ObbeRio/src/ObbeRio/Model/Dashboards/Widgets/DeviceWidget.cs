@@ -210,6 +210,27 @@ namespace ObbeRio.Model.Dashboards.Widgets
             FeatureNameSize = widget.FeatureNameSize;
             FeatureStatusColor = widget.FeatureStatusColor;
             FeatureStatusSize = widget.FeatureStatusSize;
+            AllFeatures = new Dictionary<string, FeatureProperties>();
+            if (widget.AllFeatures != null)
+            {
+                foreach (var entry in widget.AllFeatures)
+                {
+                    var source = entry.Value;
+                    AllFeatures[entry.Key] = source == null ? null : new FeatureProperties
+                    {
+                        Ref = source.Ref,
+                        Order = source.Order,
+                        ShowFeature = source.ShowFeature,
+                        ShowName = source.ShowName,
+                        ShowStatusImage = source.ShowStatusImage,
+                        ShowStatusText = source.ShowStatusText,
+                        ShowControls = source.ShowControls
+                    };
+                }
+            }
+            _hidden_features = widget._hidden_features != null
+                ? new List<string>(widget._hidden_features)
+                : new List<string>();
         }
 
         protected bool Equals(DeviceWidget other)
