@@ -443,7 +443,7 @@ namespace ObbeRio.Model.Devices
 
         public bool IsParentRef(string devRef)
         {
-            return IsChildDevice && AssociatedDevices[0] == devRef;
+            return IsChildDevice && HasAssociatedDevices && AssociatedDevices[0] == devRef;
         }
 
         /// <summary>
@@ -566,7 +566,7 @@ namespace ObbeRio.Model.Devices
             var other = (HsDevice)obj;
             // Ref, Status and StatusImage must all match. ControlPairs are compared only when both
             // devices have a list.
-            bool isEqual = other.Ref.Equals(Ref) && other.Status.Equals(Status) && other.StatusImage.Equals(StatusImage);
+            bool isEqual = other.Ref.Equals(Ref) && string.Equals(other.Status, Status) && string.Equals(other.StatusImage, StatusImage);
             if (ControlPairs != null && other.ControlPairs != null)
             {
                 isEqual = isEqual && other.ControlPairs.Equals(ControlPairs);
