@@ -68,6 +68,9 @@ public class DashboardTests
         var user = mgr.GetUserDashboards(1);
         Assert.Equal("", user.NewDashboard("Kitchen", 1));
         user.AddDeviceToDashboard("12", "Kitchen", new[] { 13, 14 });
+        // Shared with user 2, who is gone at the next start.
+        user.GetDashboardByName("Kitchen").SharedUsers.Add(2);
+        user.SaveDashboards();
 
         var again = new DashboardManager(host.Hs, new List<int> { 1 });
         var kitchen = again.GetUserDashboard(1, "kitchen");

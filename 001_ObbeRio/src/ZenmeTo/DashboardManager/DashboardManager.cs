@@ -51,8 +51,8 @@ namespace ZenmeTo.DashboardManager
                     _hsapp.WriteLogDetail("Error", "Dashboard manager error: " + e.Message, "", 1, "HomeSeer", 0);
                 }
             }
-            // Runs once after every listed user is loaded, because the copy step indexes the
-            // target user directly and would throw for a user not yet present.
+            // Runs once after every listed user is loaded, because the copy step skips a target
+            // user not yet present.
             UpdateSharedDashboards();
         }
 
@@ -75,6 +75,9 @@ namespace ZenmeTo.DashboardManager
                     {
                         foreach (var shared_user_id in d.SharedUsers)
                         {
+                            if (!_user_dashboards.ContainsKey(shared_user_id))
+                                continue;
+
                             // add this dashboard to my current user
                             _user_dashboards[shared_user_id].AddDashboard(d);
 
