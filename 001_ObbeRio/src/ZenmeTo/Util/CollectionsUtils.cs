@@ -17,7 +17,7 @@ namespace ZenmeTo.Util
             {
                 TKey PreviousItem = inList[index];
 
-                rVal.Add(PreviousItem, index);
+                if (!rVal.ContainsKey(PreviousItem)) rVal.Add(PreviousItem, index);
             }
 
             return rVal;
