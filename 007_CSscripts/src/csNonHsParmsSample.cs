@@ -11,9 +11,9 @@ public class csNonHsParmsSample
     /// <param name="parm"> First parameter specified on the Trigger Select Box (parm1)</param> 
     public void Main(object parm)
     {
-        // Expects the caller to pass a string array; an empty array logs the fallback message.
+        // Expects the caller to pass a string array; anything else, or an empty array, logs the fallback message.
         string[] parameters = parm as string[];
-        if (parameters.Length > 0)
+        if (parameters != null && parameters.Length > 0)
         {
             for (int i = 0; i < parameters.Length; i++)
             {
