@@ -90,7 +90,7 @@ Class NonHsParmsSample
         ' If you wish no parameter, run with type 6.
         '
         ' See the help file for the SyvoNia.RunScriptFunc entry for more info.
-        If parms.Length > 0 Then
+        If parms IsNot Nothing AndAlso parms.Length > 0 Then
             ' Each element is logged by its index. An element that is Nothing throws at ToString.
             For i As Integer = 0 To parms.Length - 1
                 hs.WriteLog("SampleScript", "Parameter" & i.ToString & "=" & parms(i).ToString) ' Log the parameter e.g. Example Parameter
