@@ -8,7 +8,7 @@ Imports HomeSeer.PluginSdk.Devices.Controls
 Imports Xunit
 
 ''' <summary>
-''' H2, H7, H13, H14: a plug-in on 127.0.0.1 calls the application API over the plug-in port (TCP 10400, HSCF) for
+''' A plug-in on 127.0.0.1 calls the application API over the plug-in port (TCP 10400, HSCF) for
 ''' events, categories, mail and the network helpers.
 ''' </summary>
 <Collection("program")>
@@ -20,7 +20,7 @@ Public Class ApiGroupTests
         Me.prog = prog
     End Sub
 
-    ''' <summary>H2: an event made by a plug-in is found by name, runs its device action when triggered, and while
+    ''' <summary>An event made by a plug-in is found by name, runs its device action when triggered, and while
     ''' disabled its time trigger does not run it; it reads back with its action and is deleted; bad actions and unknown events are refused.</summary>
     <Fact>
     Public Sub EventsAreMadeFoundTriggeredAndDisabled()
@@ -63,7 +63,7 @@ Public Class ApiGroupTests
         End Using
     End Sub
 
-    ''' <summary>H7: a category is made once per name, holds the device refs added to it, renamed and deleted.</summary>
+    ''' <summary>A category is made once per name, holds the device refs added to it, renamed and deleted.</summary>
     <Fact>
     Public Sub CategoriesHoldDeviceRefs()
         Dim a As Integer = AutomationTests.NewWebDevice(prog, "H7A")
@@ -87,7 +87,7 @@ Public Class ApiGroupTests
         End Using
     End Sub
 
-    ''' <summary>H13: with the SMTP server set on the setup page, a plug-in's mail reaches it, sent from the
+    ''' <summary>With the SMTP server set on the setup page, a plug-in's mail reaches it, sent from the
     ''' configured sender when the plug-in gives none.</summary>
     <Fact>
     Public Sub SendEmailReachesTheSmtpServer()
@@ -144,7 +144,7 @@ Public Class ApiGroupTests
         End Try
     End Sub
 
-    ''' <summary>H14: GetURL fetches a page from a server on this machine (tags stripped when asked, an error text
+    ''' <summary>GetURL fetches a page from a server on this machine (tags stripped when asked, an error text
     ''' when nothing answers); ping reaches 127.0.0.1 and not an unknown host; the program names an IPv4 address.</summary>
     <Fact>
     Public Sub NetworkHelpersReachThisMachine()

@@ -7,7 +7,7 @@ Imports HSCF.Communication.ScsServices.Client
 Imports Xunit
 
 ''' <summary>
-''' A1-A3: devices made on devices.html and controlled through the JSON API, events run by the engine (time, manual,
+''' Devices made on devices.html and controlled through the JSON API, events run by the engine (time, manual,
 ''' device value, conditions), counters on timerscounters.html, webhooks from setup.html, the configuration kept
 ''' across a restart.
 ''' </summary>
@@ -36,7 +36,7 @@ Public Class AutomationTests
     End Function
 
     <Fact>
-    Public Sub A1_DeviceMadeOnTheWebIsControlledThroughCapi()
+    Public Sub DeviceMadeOnTheWebIsControlledThroughCapi()
         Dim reply As String = prog.Http("/devices.html", "action=new_device&device_type=virtual&virtual_device_name=A1Lamp")
         Dim parent As Integer = CInt(Regex.Match(reply, "ref=(\d+)").Groups(1).Value)
         Dim feature As Integer = CInt(Regex.Match(Status(prog, parent), """associated_devices"":\[(\d+)\]").Groups(1).Value)
@@ -52,7 +52,7 @@ Public Class AutomationTests
     End Sub
 
     <Fact>
-    Public Sub A2_TimedAndManualEventsRunTheirDeviceAction()
+    Public Sub TimedAndManualEventsRunTheirDeviceAction()
         Dim lamp As Integer = NewWebDevice(prog, "A2Lamp")
         Using c = Plugin()
             Dim hs As IHSApplication = c.ServiceProxy
@@ -73,7 +73,7 @@ Public Class AutomationTests
     ''' the trigger fires while the condition holds.
     ''' </summary>
     <Fact>
-    Public Sub A2_EventBuiltOnTheEventPageRuns()
+    Public Sub EventBuiltOnTheEventPageRuns()
         Dim sensor As Integer = NewWebDevice(prog, "A2PageSensor"), guard As Integer = NewWebDevice(prog, "A2PageGuard")
         Dim lamp As Integer = NewWebDevice(prog, "A2PageLamp")
         prog.Http("/Counters", "action=new_counter&countername=A2PageRuns")
@@ -130,7 +130,7 @@ Public Class AutomationTests
     End Sub
 
     <Fact>
-    Public Sub A3_CounterAndTimerMadeOnThePageRunAndAreReported()
+    Public Sub CounterAndTimerMadeOnThePageRunAndAreReported()
         Dim hex As String = BitConverter.ToString(Text.Encoding.ASCII.GetBytes("A3Visits")).Replace("-", "")
         prog.Http("/Counters", "action=new_counter&countername=A3Visits")
         ' the event engine takes a counter's new value after it has looked at the counter's triggers; a second change
@@ -148,7 +148,7 @@ Public Class AutomationTests
     End Sub
 
     <Fact>
-    Public Sub A3_WebhookFromSetupPostsDeviceChanges()
+    Public Sub WebhookFromSetupPostsDeviceChanges()
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
@@ -188,9 +188,9 @@ Public Class AutomationTests
         End Try
     End Sub
 
-    ' A2: a time trigger one second ahead fires, and its "run event" action, delayed by one second, runs the other event.
+    ' A time trigger one second ahead fires, and its "run event" action, delayed by one second, runs the other event.
     <Fact>
-    Public Sub A2_TriggerAtTheNextSecondAndOneSecondDelayFire()
+    Public Sub TriggerAtTheNextSecondAndOneSecondDelayFire()
         Dim lamp As Integer = NewWebDevice(prog, "A2Late")
         Using c = Plugin()
             Dim hs As IHSApplication = c.ServiceProxy
@@ -255,7 +255,7 @@ Public Class AutomationTests
     ''' and its Submit posts that form with the typed value, as page.js sends a widget's "Events" post.
     ''' </summary>
     <Fact>
-    Public Sub A2_PluginWidgetsPostFromTheEventPage()
+    Public Sub PluginWidgetsPostFromTheEventPage()
         Dim plugin As New WidgetPlugin()
         Using client = Connect(Of IHSApplication)(plugin)
             client.ServiceProxy.Connect(plugin.Name, "")
@@ -289,12 +289,12 @@ Public Class AutomationTests
     End Function
 
     ''' <summary>
-    ''' W5: the old events page at /events, posted to as its controls post (their form's serialize() with the id of the
+    ''' The old events page at /events, posted to as its controls post (their form's serialize() with the id of the
     ''' control): New Event, its name box (an empty name is refused), "(Enter New Group Name)" and the name typed in the
     ''' box it turns into, the IF row's "(Choose Another)" and a type from the trigger list, then Delete and its confirmation.
     ''' </summary>
     <Fact>
-    Public Sub W5_OldEventsPageMakesRenamesRegroupsAndDeletesAnEvent()
+    Public Sub OldEventsPageMakesRenamesRegroupsAndDeletesAnEvent()
         ' a group's tab, opened, holds its New Event button and its events' tab; a control posts its form's fields and,
         ' but for a text box, its id
         Dim grp As String = Regex.Match(prog.Http("/events"), "id='EventTabGroup_(\d+)'").Groups(1).Value
@@ -324,7 +324,7 @@ Public Class AutomationTests
 
     ''' <summary>A group's action set on group_actions.html (its device and control, then Save) runs when an event of the group runs "Run The Event Group Actions".</summary>
     <Fact>
-    Public Sub A2_GroupActionSetOnItsPageRuns()
+    Public Sub GroupActionSetOnItsPageRuns()
         Dim lamp As Integer = NewWebDevice(prog, "A2GroupLamp")
         prog.Http("/events.html", "action=new_group&groupname=A2Group")
         Dim grp As String = Regex.Match(prog.Http("/events.html"), "A2Group</h3>.*?group_actions\.html\?ref=(\d+)", RegexOptions.Singleline).Groups(1).Value
@@ -342,7 +342,7 @@ Public Class AutomationTests
 
 End Class
 
-''' <summary>A1/A3: devices, their parent/child links, counters and events are saved to the JSON configuration and loaded at the next start.</summary>
+''' <summary>Devices, their parent/child links, counters and events are saved to the JSON configuration and loaded at the next start.</summary>
 Public Class AutomationRestartTests
 
     <Fact>

@@ -5,7 +5,7 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
 Imports HSCF.Communication.ScsServices.Client
 Imports Xunit
 
-''' <summary>D2, D3: energy data from a plug-in graphed on energy.html; a device's changes recorded and read back.</summary>
+''' <summary>Energy data from a plug-in graphed on energy.html; a device's changes recorded and read back.</summary>
 <Collection("program")>
 Public Class DataTests
 
@@ -15,7 +15,7 @@ Public Class DataTests
         Me.prog = prog
     End Sub
 
-    ''' <summary>D2: a plug-in adds energy readings for a device; they are stored, summed and graphed on energy.html.</summary>
+    ''' <summary>A plug-in adds energy readings for a device; they are stored, summed and graphed on energy.html.</summary>
     <Fact>
     Public Sub EnergyDataIsStoredAndGraphed()
         Using client = Connect(Of IHSApplication)()
@@ -36,7 +36,7 @@ Public Class DataTests
         Assert.Contains("data:image/png;base64,", page)
     End Sub
 
-    ''' <summary>D3: with history on (device properties), value and string changes are recorded and read back as
+    ''' <summary>With history on (device properties), value and string changes are recorded and read back as
     ''' table and CSV; with history off nothing is recorded.</summary>
     <Fact>
     Public Sub DeviceChangesAreRecordedInHistory()
@@ -59,7 +59,7 @@ Public Class DataTests
         End Using
     End Sub
 
-    ''' <summary>D4: the JSON backup request hands back the configuration database packed in one zip, named for it.</summary>
+    ''' <summary>The JSON backup request hands back the configuration database packed in one zip, named for it.</summary>
     <Fact>
     Public Sub JsonBackupHandsBackConfiguration()
         Dim reply = Newtonsoft.Json.Linq.JObject.Parse(prog.Http("/json?request=backup&operation=start"))
@@ -73,7 +73,7 @@ Public Class DataTests
 
 End Class
 
-''' <summary>D4: backups made on schedule and on backup.html hold the configuration, the oldest pruned; restoring one is prepared at once and done at the next start.</summary>
+''' <summary>Backups made on schedule and on backup.html hold the configuration, the oldest pruned; restoring one is prepared at once and done at the next start.</summary>
 Public Class BackupTests
 
     <Fact>
@@ -107,7 +107,7 @@ Public Class BackupTests
 
 End Class
 
-''' <summary>D11: a short while after the start, log entries older than gLogDaysToKeep, history rows older than their
+''' <summary>A short while after the start, log entries older than gLogDaysToKeep, history rows older than their
 ''' feature's history_days and rows of a feature that no longer exists are gone; newer rows stay, and a feature with
 ''' history_days 0 keeps all of its rows.</summary>
 Public Class UpkeepTests
@@ -160,7 +160,7 @@ Public Class UpkeepTests
 
 End Class
 
-''' <summary>Servers on 127.0.0.1 that D5-D7 reach (HTTP for the update list and notifications, SMTP, POP3),
+''' <summary>Servers on 127.0.0.1 that mail, the updater and notifications reach (HTTP for the update list and notifications, SMTP, POP3),
 ''' started before the program whose settings point at them.</summary>
 Public Class ServicesProgram
     Implements IDisposable
@@ -300,7 +300,7 @@ Public Class ServicesProgram
     End Sub
 End Class
 
-''' <summary>D5-D7 against servers on this machine.</summary>
+''' <summary>Mail, updates and notifications against servers on this machine.</summary>
 Public Class ServicesTests
     Implements IClassFixture(Of ServicesProgram)
 
@@ -310,7 +310,7 @@ Public Class ServicesTests
         Me.svc = svc
     End Sub
 
-    ''' <summary>D7: an event's notification action adds one; refreshing notifications.html downloads the list from the URL
+    ''' <summary>An event's notification action adds one; refreshing notifications.html downloads the list from the URL
     ''' in the settings; both are kept in Data\notifications.json and shown unread until marked read.</summary>
     <Fact>
     Public Sub NotificationsAddRefreshAndMarkRead()
@@ -335,7 +335,7 @@ Public Class ServicesTests
         Assert.Contains("(1 unread)", svc.Prog.Http("/notifications.html"))
     End Sub
 
-    ''' <summary>D6: the update list from the URL in the settings is shown on shop.html; installing a package downloads
+    ''' <summary>The update list from the URL in the settings is shown on shop.html; installing a package downloads
     ''' its zip and copies its files as its install.txt says.</summary>
     <Fact>
     Public Sub PluginUpdateIsListedAndInstalled()
@@ -360,7 +360,7 @@ Public Class ServicesTests
         Assert.Equal("installed D6", File.ReadAllText(Path.Combine(svc.Prog.Folder, "d6.txt")))
     End Sub
 
-    ''' <summary>D5: an event with an email trigger and a send-email action, made on the event page. Mail already in the
+    ''' <summary>An event with an email trigger and a send-email action, made on the event page. Mail already in the
     ''' POP server at start is only taken in (its recipient read back); a new one from the sender fires the event, whose mail reaches the SMTP server.</summary>
     <Fact>
     Public Sub NewMailFiresEventThatSendsMail()
@@ -386,7 +386,7 @@ Public Class ServicesTests
         Assert.Contains("Lights are on", msg)
     End Sub
 
-    ''' <summary>D6: the program's own update check reads the control file from the URL in the settings.</summary>
+    ''' <summary>The program's own update check reads the control file from the URL in the settings.</summary>
     <Fact>
     Public Sub ProgramUpdateIsFound()
         ' a newer version without its file: reported, and no notification is added

@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>S2: the desktop start (005's VALBEDEX.exe under mono) creates the core and sets it going.</summary>
+''' <summary>The desktop start (005's VALBEDEX.exe under mono) creates the core and sets it going.</summary>
 Public Class DesktopStartTests
 
     <Fact>

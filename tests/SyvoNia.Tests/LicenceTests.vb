@@ -4,7 +4,7 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
 Imports HSCF.Communication.ScsServices.Client
 Imports Xunit
 
-''' <summary>D9: the licence state the program reads from its store, where users and plug-ins see it.</summary>
+''' <summary>The licence state the program reads from its store, where users and plug-ins see it.</summary>
 <Collection("program")>
 Public Class LicenceTests
 

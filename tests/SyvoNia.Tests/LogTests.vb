@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>D1: log lines written into the log database and read back on log.html, with its filters.</summary>
+''' <summary>Log lines written into the log database and read back on log.html, with its filters.</summary>
 <Collection("program")>
 Public Class LogTests
 

@@ -7,7 +7,7 @@ Imports HomeSeer.PluginSdk.Devices
 Imports Xunit
 
 ''' <summary>
-''' P1 and H1-H15: a plug-in process on 127.0.0.1 talks to the running program over the plug-in port (TCP 10400, HSCF)
+''' A plug-in process on 127.0.0.1 talks to the running program over the plug-in port (TCP 10400, HSCF)
 ''' as plug-ins do: it connects, registers, calls the application API and is called back.
 ''' </summary>
 <Collection("program")>
@@ -100,7 +100,7 @@ Public Class PluginApiTests
         RunningProgram.WaitFor(Function() calls.Any(Function(c) c.StartsWith(prefix)), 30)
     End Sub
 
-    ''' <summary>P1 + H1: SDK and legacy plug-ins register and are started; the SDK one makes a device, sets and
+    ''' <summary>SDK and legacy plug-ins register and are started; the SDK one makes a device, sets and
     ''' reads its feature's value, is called back on the value change, and gets the core's exceptions; the legacy one
     ''' gets the controls of the device whose interface it set.</summary>
     <Fact>
@@ -147,7 +147,7 @@ Public Class PluginApiTests
         End Using
     End Sub
 
-    ''' <summary>H9: a global variable keeps its value and type (counters: AutomationTests A3).</summary>
+    ''' <summary>A global variable keeps its value and type (counters: AutomationTests.CounterAndTimerMadeOnThePageRunAndAreReported).</summary>
     <Fact>
     Public Sub Variables()
         Using client = Connect(Of IHSApplication)()
@@ -158,7 +158,7 @@ Public Class PluginApiTests
         End Using
     End Sub
 
-    ''' <summary>H10: an ini setting saved by a plug-in lands in the program's Config folder and reads back;
+    ''' <summary>An ini setting saved by a plug-in lands in the program's Config folder and reads back;
     ''' a file name leading out of Config reads nothing.</summary>
     <Fact>
     Public Sub IniSettingsRoundTrip()
@@ -173,7 +173,7 @@ Public Class PluginApiTests
         End Using
     End Sub
 
-    ''' <summary>H4 + H11 + H15: a log line written by the plug-in is found again by type; sunrise comes before
+    ''' <summary>A log line written by the plug-in is found again by type; sunrise comes before
     ''' sunset today; a folder's files are listed (its own before its subfolders'), and zipped unzip to the same files.</summary>
     <Fact>
     Public Sub LogSunAndZip()
@@ -208,7 +208,7 @@ Public Class PluginApiTests
         End Using
     End Sub
 
-    ''' <summary>H5: a page link a plug-in registers is among the plug-in links until it is unregistered.</summary>
+    ''' <summary>A page link a plug-in registers is among the plug-in links until it is unregistered.</summary>
     <Fact>
     Public Sub RegisteredLinksAreListed()
         Using client = Connect(Of IHSApplication)()

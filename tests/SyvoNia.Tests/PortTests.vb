@@ -78,7 +78,7 @@ Public Class PortTests
         prog = p
     End Sub
 
-    ' P2: a telnet-like client logs in, reads a status and controls a device
+    ' A telnet-like client logs in, reads a status and controls a device
     <Fact>
     Public Sub AsciiPortControlsDevice()
         Using a As New LineClient(11000)
@@ -107,7 +107,7 @@ Public Class PortTests
         End Using
     End Sub
 
-    ' P3: a touch client connects, authenticates, lists devices and sets one
+    ' A touch client connects, authenticates, lists devices and sets one
     <Fact>
     Public Sub TouchClientListsAndControlsDevice()
         Using t As New LineClient(10200)
@@ -122,7 +122,7 @@ Public Class PortTests
         End Using
     End Sub
 
-    ' P3: a thermostat's heat setpoint feature, typed as a plug-in types it, is set by thermostatcommand and read back
+    ' A thermostat's heat setpoint feature, typed as a plug-in types it, is set by thermostatcommand and read back
     ' by getthermostatinfo (root, number, zone, temperature, heat setpoint, ...)
     <Fact>
     Public Sub TouchClientSetsThermostatSetpoint()
@@ -156,7 +156,7 @@ Public Class PortTests
         End Using
     End Sub
 
-    ' D8: a manual camera set up on the cameras page; listed, snapshot saved, panned, against a stand-in camera
+    ' A manual camera set up on the cameras page; listed, snapshot saved, panned, against a stand-in camera
     <Fact>
     Public Sub ManualCameraSnapshotAndPan()
         Dim jpeg As Byte()
@@ -198,14 +198,14 @@ Public Class PortTests
         End Try
     End Sub
 
-    ' D10: unregistered (licence ID 0), the tunnel client says so in the log and never reaches the stand-in server
+    ' Unregistered (licence ID 0), the tunnel client says so in the log and never reaches the stand-in server
     <Fact>
     Public Sub TunnelRefusesWithoutLicence()
         RunningProgram.WaitFor(Function() prog.Http("/log.html").Contains("Unable to connect to MyHS service, license ID is 0."), 30)
         Assert.False(PortsProgram.Tunnel.Pending())
     End Sub
 
-    ' P3: a touch client asks for an image at a smaller size and gets it resized
+    ' A touch client asks for an image at a smaller size and gets it resized
     <Fact>
     Public Sub TouchImageIsResized()
         Directory.CreateDirectory(Path.Combine(prog.Folder, "html", "images"))
@@ -223,7 +223,7 @@ Public Class PortTests
         End Using
     End Sub
 
-    ' P3/P4: speech to a panel's speaker reaches the panel as PLAYWAV, from the file a speaker client speaks it to
+    ' Speech to a panel's speaker reaches the panel as PLAYWAV, from the file a speaker client speaks it to
     <Fact>
     Public Sub SpeechReachesTouchPanel()
         Using sc = ScsServiceClientBuilder.CreateClient(Of ISpeechAPI)(New ScsTcpEndPoint("127.0.0.1", 10401), New ScriptTests.SpeakerClient()), t As New LineClient(10200)
@@ -242,7 +242,7 @@ Public Class PortTests
         End Using
     End Sub
 
-    ' P2: the port and the ASCII box saved on setup.html take effect at once
+    ' The port and the ASCII box saved on setup.html take effect at once
     <Fact>
     Public Sub AsciiPortFollowsSetup()
         Dim port As Integer = FreePort()
@@ -263,7 +263,7 @@ Public Class PortTests
         End Try
     End Sub
 
-    ' D8: with camera discovery off in the touch server's settings no camera search goes out
+    ' With camera discovery off in the touch server's settings no camera search goes out
     <Fact>
     Public Sub CameraDiscoveryOffSendsNoSearch()
         Assert.Equal(0, PortsProgram.Discovery.Available)

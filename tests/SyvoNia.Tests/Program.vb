@@ -22,7 +22,7 @@ Public Class RunningProgram
         Me.New(False, settings)
     End Sub
 
-    ''' <summary>S2: the desktop start, 005's VALBEDEX.exe under mono (needs DISPLAY), in place of the service.</summary>
+    ''' <summary>The desktop start, 005's VALBEDEX.exe under mono (needs DISPLAY), in place of the service.</summary>
     Public Shared Function Desktop(ParamArray settings() As String) As RunningProgram
         Return New RunningProgram(True, settings)
     End Function

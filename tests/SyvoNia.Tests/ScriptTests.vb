@@ -4,7 +4,7 @@ Imports HSCF.Communication.ScsServices.Client
 Imports Xunit
 
 ''' <summary>
-''' A4 scripts, A5 voice commands, P4 speaker clients, U1/U2 the user scripts of 006/007 through examples/ScriptHost:
+''' Scripts, voice commands, speaker clients, and the user scripts of 006/007 through examples/ScriptHost:
 ''' driven as plug-ins, speaker clients and web clients do, on the shared running program.
 ''' </summary>
 <Collection("program")>
@@ -81,7 +81,7 @@ End Function"
         End Using
     End Function
 
-    ' A4: a .vb and a .cs script in scripts\ run from the plug-in API with a parameter (named function, its result
+    ' A .vb and a .cs script in scripts\ run from the plug-in API with a parameter (named function, its result
     ' back) and from an event's run-script action.
     <Fact>
     Public Sub VbAndCsScriptsRunFromApiAndEvent()
@@ -102,7 +102,7 @@ End Function"
         WaitForLog("echo from event")
     End Sub
 
-    ' A4 error path: a script that doesn't compile logs the compiler's message (VB through vbnc, C# through CS-Script).
+    ' Error path: a script that doesn't compile logs the compiler's message (VB through vbnc, C# through CS-Script).
     <Fact>
     Public Sub CompileErrorsAreLogged()
         Dim scripts As String = Path.Combine(prog.Folder, "scripts")
@@ -141,7 +141,7 @@ End Function"
         End Function
     End Class
 
-    ' P4: a speaker client connects on 10401 and gets speak, speak-to-file and volume; it is not busy.
+    ' A speaker client connects on 10401 and gets speak, speak-to-file and volume; it is not busy.
     <Fact>
     Public Sub SpeakerClientReceivesSpeech()
         Dim speaker As New SpeakerClient
@@ -162,7 +162,7 @@ End Function"
         End Using
     End Sub
 
-    ' A5: spoken phrases (JSON voicecommand) find the device by location(s) and name, send its control and say its
+    ' Spoken phrases (JSON voicecommand) find the device by location(s) and name, send its control and say its
     ' status; an unknown device and a missing control are answered.
     <Fact>
     Public Sub SpokenPhrasesMatchDeviceCommands()
@@ -179,7 +179,7 @@ End Function"
         Assert.Contains("""value"":0", value())
     End Sub
 
-    ' U1: 006's VB scripts run through the example with hs/valbedex from the program: speech and log, SDK controls,
+    ' 006's VB scripts run through the example with hs/valbedex from the program: speech and log, SDK controls,
     ' tenGlobalMethods' feature lookup by full names (Xmas), device name lookups (HouseStatus, FindDuplicateNames).
     <Fact>
     Public Sub VbScriptsRunThroughExample()
@@ -204,7 +204,7 @@ End Function"
         Assert.Contains("Duplicate Refs for Device Name""JowiHue JowiHue Plug03"": " & ids("Plug03") & ",", Runs("vb FindDuplicateNames"))
     End Sub
 
-    ' U2: 007's C# scripts through the example: speech and log, and a toggle through CAPI control by use.
+    ' 007's C# scripts through the example: speech and log, and a toggle through CAPI control by use.
     <Fact>
     Public Sub CsScriptsRunThroughExample()
         Dim porch As Integer = MakeDevice("Outside|Front|Porch")
@@ -216,7 +216,7 @@ End Function"
         Assert.Contains("""value"":0", prog.Http("/JSON?request=getstatus&ref=" & porch))
     End Sub
 
-    ' A4: a .cs script with the Main the program writes for a new script (object[] parm) runs from hs.RunScript; a
+    ' A .cs script with the Main the program writes for a new script (object[] parm) runs from hs.RunScript; a
     ' statement typed on runscript.html runs whole.
     <Fact>
     Public Sub CsArrayMainAndTypedStatementRun()

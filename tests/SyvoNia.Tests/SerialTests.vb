@@ -4,7 +4,7 @@ Imports HSCF.Communication.ScsServices.Client
 Imports Xunit
 
 ''' <summary>
-''' D8 serial ports: socat makes a pseudo-terminal at /dev/ttyS76 (the program's COM77) and holds its other end on
+''' Serial ports: socat makes a pseudo-terminal at /dev/ttyS76 (the program's COM77) and holds its other end on
 ''' its own stdin/stdout; a plug-in opens COM77 through the application API, sends to it and receives from it.
 ''' </summary>
 <Collection("program")>

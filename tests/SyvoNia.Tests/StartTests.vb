@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>S1: the service starts, makes its folders and settings, serves its ports, stops, and starts again.</summary>
+''' <summary>The service starts, makes its folders and settings, serves its ports, stops, and starts again.</summary>
 Public Class StartTests
 
     <Fact>

@@ -5,7 +5,7 @@ Imports HomeSeer.PluginSdk
 Imports HomeSeer.PluginSdk.Devices
 Imports Xunit
 
-''' <summary>W2/W3: pages used as a browser uses them, each posting what its own form or script posts.</summary>
+''' <summary>Pages used as a browser uses them, each posting what its own form or script posts.</summary>
 <Collection("program")>
 Public Class WebPageTests
     Private ReadOnly prog As SharedProgram
@@ -35,7 +35,7 @@ Public Class WebPageTests
         Return String.Join("&", fields)
     End Function
 
-    ' W2: saving a feature's History tab, then its Settings tab as shown, keeps its controls and its category;
+    ' Saving a feature's History tab, then its Settings tab as shown, keeps its controls and its category;
     ' unticking the category on the Settings tab removes it.
     <Fact>
     Public Sub DeviceTabsKeepControlsAndCategories()
@@ -54,7 +54,7 @@ Public Class WebPageTests
         Assert.Contains("""Label"":""On""", prog.Http("/JSON?request=getcontrol&ref=" & f))
     End Sub
 
-    ' W2: bulk edit on the devices page: turned on, two devices ticked, both moved to another room in one post.
+    ' Bulk edit on the devices page: turned on, two devices ticked, both moved to another room in one post.
     <Fact>
     Public Sub BulkEditMovesTwoDevices()
         Dim a As Integer = WebTests.NewDevice(prog, "BulkLampA"), b As Integer = WebTests.NewDevice(prog, "BulkLampB")
@@ -76,7 +76,7 @@ Public Class WebPageTests
         End Try
     End Sub
 
-    ' W2: what the navbar's search box asks for (GET /search.html?phrase=) lists a device by its name; status images load,
+    ' What the navbar's search box asks for (GET /search.html?phrase=) lists a device by its name; status images load,
     ' as files and through the JSON getimage; a missing file answers 404.
     <Fact>
     Public Sub SearchFindsDeviceAndImagesLoad()
@@ -93,7 +93,7 @@ Public Class WebPageTests
         Assert.Equal(HttpStatusCode.NotFound, CType(ex.Response, HttpWebResponse).StatusCode)
     End Sub
 
-    ' A3: a global variable made over the plug-in API shows on /GlobalVariables.
+    ' A global variable made over the plug-in API shows on /GlobalVariables.
     <Fact>
     Public Sub GlobalVariableShowsOnItsPage()
         Using client = Connect(Of HomeSeerAPI.IHSApplication)()
@@ -103,7 +103,7 @@ Public Class WebPageTests
         Assert.Contains("<td>pagevar</td><td>value 4711</td>", prog.Http("/GlobalVariables"))
     End Sub
 
-    ' D1: the log page counts the entries it shows; a Type filter narrows them and its "any" option clears it.
+    ' The log page counts the entries it shows; a Type filter narrows them and its "any" option clears it.
     <Fact>
     Public Sub LogTypeFilterSetAndCleared()
         Dim entries = Function() Regex.Match(prog.Http("/log.html"), "Entries (\d+) - (\d+) of (\d+)").Groups.Cast(Of Group)().Skip(1).Select(Function(g) CInt(g.Value)).ToArray()
@@ -154,7 +154,7 @@ Public Class WebPageTests
         End Function
     End Class
 
-    ' W3: a plug-in's device-config tab opens on the device page and its Save reaches the plug-in; its device
+    ' A plug-in's device-config tab opens on the device page and its Save reaches the plug-in; its device
     ' inclusion page shows "Add plug-in device".
     <Fact>
     Public Sub PluginDeviceConfigTabSaves()

@@ -6,7 +6,7 @@ Imports HSCF.Communication.ScsServices.Client
 Imports HomeSeer.PluginSdk
 Imports Xunit
 
-''' <summary>W3: a plug-in connected over the plug-in port shows its pages through the web server and gets their posts.</summary>
+''' <summary>A plug-in connected over the plug-in port shows its pages through the web server and gets their posts.</summary>
 <Collection("program")>
 Public Class WebPluginTests
     Private ReadOnly prog As SharedProgram
@@ -82,7 +82,7 @@ Public Class WebPluginTests
 
 End Class
 
-''' <summary>W1: with IP blocking on, an address that failed to log in too often is refused (own program).</summary>
+''' <summary>With IP blocking on, an address that failed to log in too often is refused (own program).</summary>
 Public Class WebIPBlockTests
 
     ''' <summary>GET /devices.html with Basic "user:pass", sent to 127.0.0.1 from the loopback address

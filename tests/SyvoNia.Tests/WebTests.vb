@@ -3,7 +3,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>W1-W4: the web server, its template pages, their posts and the JSON API, on the shared program.</summary>
+''' <summary>The web server, its template pages, their posts and the JSON API, on the shared program.</summary>
 <Collection("program")>
 Public Class WebTests
     Private ReadOnly prog As SharedProgram
@@ -30,7 +30,7 @@ Public Class WebTests
         End Using
     End Function
 
-    ' W2: a post creates a device, the devices page (rendered from its template) lists it.
+    ' A post creates a device, the devices page (rendered from its template) lists it.
     <Fact>
     Public Sub DevicesPageListsADeviceMadeByItsPost()
         Dim ref As Integer = NewDevice(prog, "WebLampA")
@@ -41,7 +41,7 @@ Public Class WebTests
         Assert.DoesNotContain("Problem parsing", page)
     End Sub
 
-    ' W2: setup general saves a settings variable to settings.ini and the page shows it.
+    ' Setup general saves a settings variable to settings.ini and the page shows it.
     <Fact>
     Public Sub SetupGeneralSaveChangesTheSetting()
         prog.Http("/setup.html", "action=change_tab&id=general")
@@ -50,7 +50,7 @@ Public Class WebTests
         Assert.Contains("value=""Title4711""", prog.Http("/setup.html?tab=general"))
     End Sub
 
-    ' W1: a static file answers Range with 206 and If-Modified-Since with 304.
+    ' A static file answers Range with 206 and If-Modified-Since with 304.
     <Fact>
     Public Sub StaticFileRangeAndNotModified()
         Dim req As HttpWebRequest = CType(WebRequest.Create("http://127.0.0.1:" & prog.WebPort & "/js/page.js"), HttpWebRequest)
@@ -67,7 +67,7 @@ Public Class WebTests
 
 End Class
 
-''' <summary>W1: logins and rights, with passwords required on the local network (own program).</summary>
+''' <summary>Logins and rights, with passwords required on the local network (own program).</summary>
 Public Class WebLoginTests
 
     <Fact>

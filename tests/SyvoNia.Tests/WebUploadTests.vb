@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Net
 Imports Xunit
 
-''' <summary>W1: a file upload through the web server to a page's post handler, and logging out, on the shared program.</summary>
+''' <summary>A file upload through the web server to a page's post handler, and logging out, on the shared program.</summary>
 <Collection("program")>
 Public Class WebUploadTests
     Private ReadOnly prog As SharedProgram

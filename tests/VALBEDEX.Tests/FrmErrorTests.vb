@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.Threading
 Imports Xunit
 
-''' <summary>S2: the error dialog of the desktop start (needs DISPLAY; .ci/run starts Xvfb).</summary>
+''' <summary>The error dialog of the desktop start (needs DISPLAY; .ci/run starts Xvfb).</summary>
 Public Class FrmErrorTests
 
     ''' <summary>The desktop start's handler for an unhandled error (Startup.ShowError) shows the error's text in
