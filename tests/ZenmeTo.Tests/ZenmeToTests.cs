@@ -68,6 +68,9 @@ public class DashboardTests
         var user = mgr.GetUserDashboards(1);
         Assert.Equal("", user.NewDashboard("Kitchen", 1));
         user.AddDeviceToDashboard("12", "Kitchen", new[] { 13, 14 });
+        // Shared with user 2, who is gone at the next start.
+        user.GetDashboardByName("Kitchen").SharedUsers.Add(2);
+        user.SaveDashboards();
 
         var again = new DashboardManager(host.Hs, new List<int> { 1 });
         var kitchen = again.GetUserDashboard(1, "kitchen");
@@ -76,6 +79,8 @@ public class DashboardTests
         Assert.Equal("12", card.DeviceRef);
         Assert.Equal("Internal\\card_device.html", card.CardFile);
         Assert.Equal(new[] { 13, 14 }, card.AllFeatures.Values.OrderBy(f => f.Order).Select(f => f.Ref));
+        // The page's "copy card" keeps the card's features.
+        Assert.Equal(new[] { "13", "14" }, new DeviceWidget(card, kitchen.Id).AllFeatures.Keys);
     }
 
     private static WidgetFile Load(string json) => JsonConvert.DeserializeObject<WidgetFile>(json);
