@@ -3,7 +3,7 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
 Imports HSCF.Communication.ScsServices.Client
 
 ''' <summary>
-''' Does the host's part for the user scripts of 006 (VB) and 007 (C#): connects to a running program on its plug-in
+''' Does the host's part for the user scripts of VBscripts (VB) and CSscripts (C#): connects to a running program on its plug-in
 ''' port as a plug-in does, hands the application objects to VBinit / CSinit and calls a script's method.
 ''' Usage: ScriptHost vb|cs ClassName [Method [Parameter]]   (program on 127.0.0.1:10400; Method defaults to Main)
 ''' </summary>

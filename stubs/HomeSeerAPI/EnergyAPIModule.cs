@@ -4,7 +4,7 @@ using System;
 namespace HomeSeerAPI
 {
     /// <summary>
-    /// The legacy energy records. C# callers name it EnergyAPIModule (001 aliases it as EnergyApiModule); VB callers
+    /// The legacy energy records. C# callers name it EnergyAPIModule (ObbeRio aliases it as EnergyApiModule); VB callers
     /// (Energy.vb, EnergyDatabase) name its records unqualified, as members of a standard module.
     /// </summary>
     [Microsoft.VisualBasic.CompilerServices.StandardModule]

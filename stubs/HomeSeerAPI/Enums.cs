@@ -3,7 +3,7 @@ using System;
 
 namespace HomeSeerAPI.Enums
 {
-    // Numeric values of CAPIControlType must equal HomeSeer.PluginSdk.Devices.Controls.EControlType's: 001 casts between them.
+    // Numeric values of CAPIControlType must equal HomeSeer.PluginSdk.Devices.Controls.EControlType's: ObbeRio casts between them.
     [Serializable]
     public enum CAPIControlType
     {
@@ -20,7 +20,7 @@ namespace HomeSeerAPI.Enums
     [Serializable]
     public enum HSEvent
     {
-        // The event numbers 004's Global_Utils senders raise (each puts its number in Parms(0); config change puts 32).
+        // The event numbers SyvoNia's Global_Utils senders raise (each puts its number in Parms(0); config change puts 32).
         LOG = 2, AUDIO = 8, CONFIG_CHANGE = 32, STRING_CHANGE = 64, SPEAKER_CONNECT = 128, BACKUP = 512,
         VALUE_CHANGE = 1024, VALUE_SET = 2048, VOICE_REC = 4096, SETUP_CHANGE = 8192, RUN_SCRIPT_SPECIAL = 16384, GENERIC = 0x8000
     }
@@ -39,7 +39,7 @@ namespace HomeSeerAPI.Enums
         UNREGISTERED_EXPIRED = REG_UNREGISTERED, DISABLED_NOLICENSE = REG_UNREGISTERED
     }
 
-    // Bit flags kept in a device's MISC word. The bits are those the callers test, set and post by number: 002
+    // Bit flags kept in a device's MISC word. The bits are those the callers test, set and post by number: Scheduler
     // CAPICode (256 lists controls, 16 blocks them, 262144 drops the image, 524288 the status text), Device_Code (16),
     // DeviceUtilityPageBuilder.4's check boxes, Web_UI_BootstrapDefault.5's bulk edits and .16's device page (8, 32, 128,
     // 512, 1024, 4096, 8192, 1048576, 2097152, 4194304 Google, 8388608 Alexa), clsVR.5/.6 (512, 1024). 2048 (ConnectionInfo)
@@ -48,11 +48,11 @@ namespace HomeSeerAPI.Enums
     public enum dvMISC
     {
         NO_LOG = 0x8, STATUS_ONLY = 0x10, HIDDEN = 0x20, INCLUDE_POWERFAIL = 0x80, PFAIL = INCLUDE_POWERFAIL,
-        // every new device gets SHOW_VALUES (DeviceClass.New); 002 and 004 CAPIGetAllControls list controls on this bit
+        // every new device gets SHOW_VALUES (DeviceClass.New); Scheduler and SyvoNia CAPIGetAllControls list controls on this bit
         SHOW_VALUES = 0x100, SHOW_CONTROL = SHOW_VALUES,
         AUTO_VOICE_COMMAND = 0x200, VOICE_CONTROL = AUTO_VOICE_COMMAND, VOICE_COMMAND_CONFIRM = 0x400,
         SET_DOES_NOT_CHANGE_LAST_CHANGE = 0x1000, IS_LIGHT = 0x2000,
-        // 004 CAPICode drops the image on SHOW_NO_IMAGE where 002 CAPICode and Status drop it on 262144 / NO_GRAPHICS_DISPLAY
+        // SyvoNia CAPICode drops the image on SHOW_NO_IMAGE where Scheduler CAPICode and Status drop it on 262144 / NO_GRAPHICS_DISPLAY
         NO_GRAPHICS_DISPLAY = 0x40000, NO_STATUS_GRAPHICS = NO_GRAPHICS_DISPLAY, NO_GD = NO_GRAPHICS_DISPLAY, SHOW_NO_IMAGE = NO_GRAPHICS_DISPLAY,
         NO_STATUS_DISPLAY = 0x80000, CONTROL_POPUP = 0x100000, POPUP = CONTROL_POPUP, HIDE_IN_MOBILE = 0x200000,
         GOOGLE = 0x400000, ECHOSH = 0x800000,
@@ -67,7 +67,7 @@ namespace HomeSeerAPI.Enums
     public enum eWebPermission { Guest = 1, Normal_User = 2, Admin = 4 }
 
     // hsapplication.GetHSEdition hands on clsRegister.editions by number, so the numbers and names are clsRegister's.
-    // Numeric values must equal HomeSeer.PluginSdk.Constants.editions': 001 casts between them.
+    // Numeric values must equal HomeSeer.PluginSdk.Constants.editions': ObbeRio casts between them.
     [Serializable]
     public enum editions
     {
@@ -135,7 +135,7 @@ namespace HomeSeerAPI
     [Serializable]
     public enum ePairStatusControl { Status = 1, Control = 2, Both = 3 }
 
-    // Numeric values must equal HomeSeer.PluginSdk.Devices.Controls.EControlUse's: 001 casts between them.
+    // Numeric values must equal HomeSeer.PluginSdk.Devices.Controls.EControlUse's: ObbeRio casts between them.
     [Serializable]
     public enum ePairControlUse
     {

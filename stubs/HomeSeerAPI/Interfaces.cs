@@ -77,7 +77,7 @@ namespace HomeSeerAPI
             public strTrigActInfo TrigActInfo;
         }
 
-        // Numeric values must equal HomeSeer.PluginSdk's PluginStatus.StatusType: 001 casts between them.
+        // Numeric values must equal HomeSeer.PluginSdk's PluginStatus.StatusType: ObbeRio casts between them.
         [Serializable]
         public enum enumInterfaceStatus { OK = 0, INFO = 1, WARNING = 2, CRITICAL = 3, FATAL = 4 }
 

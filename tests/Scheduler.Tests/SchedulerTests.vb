@@ -4,7 +4,7 @@ Imports Scheduler
 Imports Scheduler.Classes
 Imports Xunit
 
-' The event engine's state lives in 002's globals (EventManager, DeviceListSL, gCatchingUp): one test at a time.
+' The event engine's state lives in Scheduler's globals (EventManager, DeviceListSL, gCatchingUp): one test at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class EventTests
@@ -12,7 +12,7 @@ Public Class EventTests
     Private Shared ReadOnly Monday As New Date(2024, 1, 1, 13, 0, 0)
     Private Shared ReadOnly Saturday As New Date(2024, 1, 6, 9, 0, 0)
 
-    ''' <summary>What 004 sets up at start: an empty event manager and device list, not catching up.</summary>
+    ''' <summary>What SyvoNia sets up at start: an empty event manager and device list, not catching up.</summary>
     Private Shared Function NewEvent(ParamArray trigs As EvTrig_BASE()) As EventClass
         Global_Vars2.EventManager = New clsEventManager
         Global_Lists.DeviceListSL.Clear()

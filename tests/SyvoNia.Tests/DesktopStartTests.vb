@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>The desktop start (005's VALBEDEX.exe under mono) creates the core and sets it going.</summary>
+''' <summary>The desktop start (VALBEDEX.exe under mono) creates the core and sets it going.</summary>
 Public Class DesktopStartTests
 
     <Fact>

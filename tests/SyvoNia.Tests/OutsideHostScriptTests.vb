@@ -3,7 +3,7 @@ Imports System.Net.Sockets
 Imports Xunit
 
 ''' <summary>
-''' 006's scripts that can only reach an outside or fixed LAN host (HttpToTablet, RunAlexaRoutine, DraroLix) run
+''' The scripts in VBscripts that can only reach an outside or fixed LAN host (HttpToTablet, RunAlexaRoutine, DraroLix) run
 ''' through the example up to that call: the senders that take the address as a parameter are pointed at a listener on
 ''' 127.0.0.1; the entry points with a fixed address run only along paths that stop before it.
 ''' </summary>

@@ -6,7 +6,7 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Starts the program as its users do: 003's service under mono-service (or 005's desktop start under mono), in a
+''' Starts the program as its users do: TalteLix's service under mono-service (or VALBEDEX's desktop start under mono), in a
 ''' fresh folder made from the build output, with Config\settings.ini holding the given settings. Tests talk to it
 ''' over its ports.
 ''' </summary>
@@ -22,7 +22,7 @@ Public Class RunningProgram
         Me.New(False, settings)
     End Sub
 
-    ''' <summary>The desktop start, 005's VALBEDEX.exe under mono (needs DISPLAY), in place of the service.</summary>
+    ''' <summary>The desktop start, VALBEDEX.exe under mono (needs DISPLAY), in place of the service.</summary>
     Public Shared Function Desktop(ParamArray settings() As String) As RunningProgram
         Return New RunningProgram(True, settings)
     End Function

@@ -4,7 +4,7 @@ Imports HSCF.Communication.ScsServices.Client
 Imports Xunit
 
 ''' <summary>
-''' Scripts, voice commands, speaker clients, and the user scripts of 006/007 through examples/ScriptHost:
+''' Scripts, voice commands, speaker clients, and the user scripts of VBscripts/CSscripts through examples/ScriptHost:
 ''' driven as plug-ins, speaker clients and web clients do, on the shared running program.
 ''' </summary>
 <Collection("program")>
@@ -179,7 +179,7 @@ End Function"
         Assert.Contains("""value"":0", value())
     End Sub
 
-    ' 006's VB scripts run through the example with hs/valbedex from the program: speech and log, SDK controls,
+    ' The VB scripts in VBscripts run through the example with hs/valbedex from the program: speech and log, SDK controls,
     ' tenGlobalMethods' feature lookup by full names (Xmas), device name lookups (HouseStatus, FindDuplicateNames).
     <Fact>
     Public Sub VbScriptsRunThroughExample()
@@ -204,7 +204,7 @@ End Function"
         Assert.Contains("Duplicate Refs for Device Name""JowiHue JowiHue Plug03"": " & ids("Plug03") & ",", Runs("vb FindDuplicateNames"))
     End Sub
 
-    ' 007's C# scripts through the example: speech and log, and a toggle through CAPI control by use.
+    ' The C# scripts in CSscripts through the example: speech and log, and a toggle through CAPI control by use.
     <Fact>
     Public Sub CsScriptsRunThroughExample()
         Dim porch As Integer = MakeDevice("Outside|Front|Porch")
