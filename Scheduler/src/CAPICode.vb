@@ -241,7 +241,7 @@ Module CAPICode
 
 
                         fn = fn.Replace(".gif", ".png")
-                        If IO.File.Exists(gExePath & "\html\" & fn) Then
+                        If IO.File.Exists(FixPath(gExePath & "\html\" & fn)) Then
                             CAPIGetStatus.ImageFile = fn
                             GoTo Gt2
                         End If
