@@ -122,8 +122,10 @@ Public Class CiniFile
                         ' Up to 5 attempts, 10 ms apart. After the fifth failure HasCache stays
                         ' false, so the next ReadINI tries again.
                         Dim retries As Integer = 0
+                        Dim readTime As Date
                         While True
                             Try
+                                readTime = File.GetLastWriteTime(resolvedPath)
                                 ' This open routine will open the file even if something else has it open for writing
                                 using fs as new IO.FileStream(resolvedPath, IO.FileMode.Open, IO.FileAccess.Read,
                                                               IO.FileShare.Read Or IO.FileShare.Write Or IO.FileShare.Delete)
@@ -184,9 +186,9 @@ Public Class CiniFile
                                 End If
                             Next
                         End If
-                        ' Timestamp is taken after parsing so the cache check above matches this
-                        ' read.
-                        State.LastWriteTime = File.GetLastWriteTime(resolvedPath)
+                        ' Timestamp is taken before reading, so a change made during the read
+                        ' makes the cache check above fail and the file is read again.
+                        State.LastWriteTime = readTime
                         State.HasCache = True
                     Catch ex As Exception
                         State.LoadFailed = True
@@ -355,7 +357,25 @@ Public Class CiniFile
     End Sub
 
     Public Sub AddSetting(ByVal sectionName As String, ByVal settingName As String)
-        WriteFile(sectionName, settingName, Nothing)
+        SyncLock InstanceLock
+            SyncLock State.SettingsLock
+                Try
+                    Dim lOrd As OrderedDictionary
+                    If AllSectionsKeyPairs.Contains(sectionName.ToLower.Trim) Then
+                        lOrd = AllSectionsKeyPairs.Item(sectionName.ToLower.Trim)
+                    Else
+                        lOrd = New OrderedDictionary()
+                        If Not AllSections.Contains(sectionName.ToLower.Trim) Then AllSections.Add(sectionName.ToLower.Trim, sectionName.Trim)
+                        AllSectionsKeyPairs.Add(sectionName.ToLower.Trim, lOrd)
+                    End If
+                    ' An existing key keeps its value; a missing key is added with an empty value.
+                    If lOrd.Contains(settingName.ToLower.Trim) Then Return
+                    lOrd.Add(settingName.ToLower.Trim, settingName & Chr(2))
+                Catch ex As Exception
+                End Try
+                SaveSettings()
+            End SyncLock
+        End SyncLock
     End Sub
 
     Public Sub DeleteSetting(ByVal sectionName As String, ByVal settingName As String)
