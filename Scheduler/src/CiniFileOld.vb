@@ -80,11 +80,13 @@ Public Class CiniFileOld
             If File.Exists(strInI) Then
                 Try
                     Dim i As Integer = 0
+                    Dim readTime As Date
                     ' Makes up to 100 attempts 50 ms apart, about 5 seconds in total, while
-                    ' another process holds the file. After that it returns with empty
-                    ' dictionaries and leaves the cache untouched.
+                    ' another process holds the file. After that it returns with no
+                    ' dictionaries, so later saves write nothing, and leaves the cache untouched.
                     While True
                         Try
+                            readTime = File.GetLastWriteTime(strInI)
                             Dim oStream As New FileStream(strInI, FileMode.Open, FileAccess.Read, FileShare.Read)
                             Dim oReader As New StreamReader(oStream)
                             sectionData = oReader.ReadToEnd()
@@ -95,6 +97,8 @@ Public Class CiniFileOld
                             Threading.Thread.Sleep(50)
                             i += 1
                             If i >= 100 Then
+                                AllSectionsKeyPairs = Nothing
+                                AllSections = Nothing
                                 Exit Sub
                             End If
                         End Try
@@ -110,7 +114,9 @@ Public Class CiniFileOld
                                 ' Lookups use its lowercase form, and AllSections keeps the
                                 ' original spelling for writing.
                                 strCurrentSection = strLine.Substring(1, strLine.IndexOf("]") - 1).Trim()
-                                AllSections.Add(strCurrentSection.ToLower(), strCurrentSection)
+                                If Not AllSections.Contains(strCurrentSection.ToLower()) Then
+                                    AllSections.Add(strCurrentSection.ToLower(), strCurrentSection)
+                                End If
                             Else 'inside a section
                                 ' Only the first character is checked, so an indented comment line
                                 ' is parsed as a key if it contains "=".
@@ -173,8 +179,10 @@ Public Class CiniFileOld
                         INISections = New SortedList
                     End Try
                     Try
+                        ' The time is taken before reading, so a change made during the read is
+                        ' seen by the next ReadINI.
                         Dim dt As Date
-                        dt = File.GetLastWriteTime(INIFile)
+                        dt = readTime
                         If INIFileDates.ContainsKey(INIFile) Then
                             Try
                                 INIFileDates.Remove(INIFile)
@@ -346,12 +354,24 @@ Public Class CiniFileOld
     End Sub
 
     Public Sub AddSetting(ByVal sectionName As String, ByVal settingName As String)
-
-        ' Nothing compares equal to "" in VB. This therefore takes the empty-value path in
-        ' WriteFile: an existing key is removed, a missing one is not added, and the file is
-        ' saved.
-        WriteFile(sectionName, settingName, Nothing)
-
+        Dim ss As Specialized.OrderedDictionary
+        Try
+            SyncLock SettingsLock
+                If AllSectionsKeyPairs.Contains(sectionName.ToLower().Trim()) Then
+                    ss = AllSectionsKeyPairs(sectionName.ToLower().Trim())
+                Else
+                    ss = New Specialized.OrderedDictionary
+                    If Not AllSections.Contains(sectionName.ToLower().Trim()) Then AllSections.Add(sectionName.ToLower().Trim(), sectionName.Trim())
+                    AllSectionsKeyPairs.Add(sectionName.ToLower().Trim(), ss)
+                End If
+                ' An existing key keeps its value; a missing key is added with an empty value.
+                If ss.Contains(settingName.ToLower().Trim()) Then Exit Sub
+                ss.Add(settingName.ToLower().Trim(), settingName + Chr(2))
+            End SyncLock
+        Catch ex As Exception
+        End Try
+        ' Save file
+        SaveSettings()
     End Sub
 
     Public Sub DeleteSetting(ByVal sectionName As String, ByVal settingName As String)
