@@ -16,6 +16,7 @@ Public Module CryptoAPI
 
     Private Declare Function CryptAcquireContext Lib "advapi32.dll" Alias "CryptAcquireContextA" (ByRef phProv As Integer, ByVal pszContainer As String, ByVal pszProvider As String, ByVal dwProvType As Integer, ByVal dwFlags As Integer) As Integer
     Private Declare Function CryptGetProvParam Lib "advapi32.dll" (ByVal hProv As Integer, ByVal dwParam As Integer, ByRef pbData As String, ByRef pdwDataLen As Integer, ByVal dwFlags As Integer) As Integer
+    Private Declare Function CryptGetProvParamBytes Lib "advapi32.dll" Alias "CryptGetProvParam" (ByVal hProv As Integer, ByVal dwParam As Integer, <MarshalAs(UnmanagedType.LPArray), [In], Out> ByVal pbData() As Byte, ByRef pdwDataLen As Integer, ByVal dwFlags As Integer) As Integer
     Private Declare Function CryptCreateHash Lib "advapi32.dll" (ByVal hProv As Integer, ByVal Algid As Integer, ByVal hKey As Integer, ByVal dwFlags As Integer, ByRef phHash As Integer) As Integer
     Private Declare Function CryptHashData Lib "advapi32.dll" (ByVal hHash As Integer, ByVal pbData As String, ByVal dwDataLen As Integer, ByVal dwFlags As Integer) As Integer
     Private Declare Function CryptDeriveKey Lib "advapi32.dll" (ByVal hProv As Integer, ByVal Algid As Integer, ByVal hBaseData As Integer, ByVal dwFlags As Integer, ByRef phKey As Integer) As Integer
@@ -122,7 +123,7 @@ Public Module CryptoAPI
         Dim pdwDataLen As Integer
         pdwDataLen = 1000
         ReDim pbData(pdwDataLen)
-        Result = CryptGetProvParam(hProv, PP_NAME, pbData(0), pdwDataLen, 0)
+        Result = CryptGetProvParamBytes(hProv, PP_NAME, pbData, pdwDataLen, 0)
 
         If Result Then
             GetCSPDetails = "Cryptographic Service Provider name: " & ByteToStr(pbData, pdwDataLen)
@@ -130,7 +131,7 @@ Public Module CryptoAPI
 
         pdwDataLen = 1000
         ReDim pbData(pdwDataLen)
-        Result = CryptGetProvParam(hProv, PP_CONTAINER, pbData(0), pdwDataLen, 0)
+        Result = CryptGetProvParamBytes(hProv, PP_CONTAINER, pbData, pdwDataLen, 0)
 
         If Result Then GetCSPDetails = GetCSPDetails & vbCrLf & "Key Container name: " & ByteToStr(pbData, pdwDataLen)
 
@@ -208,7 +209,7 @@ exit_routine:
 
         Dim IngCounter As Integer
         ByteToStr = ""
-        For IngCounter = LBound(ByteArray) To LBound(ByteArray) + lLength
+        For IngCounter = LBound(ByteArray) To LBound(ByteArray) + lLength - 1
             ByteToStr = ByteToStr & Chr(ByteArray(IngCounter))
         Next
 
