@@ -427,7 +427,7 @@ Public Class PluginHolder
     End Function
 
     Public Overrides Function TriggerTrue(trigInfo As HomeSeerAPI.IPlugInAPI.strTrigActInfo, Optional isCondition As Boolean = False) As Boolean
-        obj_ref.Condition(trigInfo) = isCondition
+        SetCondition(trigInfo, isCondition)
         Return obj_ref?.TriggerTrue(trigInfo)
     End Function
 
