@@ -356,7 +356,7 @@ Namespace Classes
                     For iSort As Integer = 0 To (sortedStrings.Count - 1)
                         sName = sortedStrings.GetByIndex(iSort)
                         If Global_Utils.StringIsNullOrEmpty(sName) = False Then
-                            If bSelected And sName.Trim.ToLower = sSelected.Trim.ToLower Then
+                            If bSelected And sName.Trim = sSelected.Trim Then
                                 jqDropList.AddItem(sName, sName, True)
                             Else
                                 jqDropList.AddItem(sName, sName, False)
@@ -418,15 +418,17 @@ Namespace Classes
                                     Case "TimerValue"
                                         'in trigger will always be absolute time based
                                         If Global_Utils.StringIsNullOrEmpty(sValue.Trim) = False Then
-                                            ' TryParse writes straight into mvarTrigger, and on
-                                            ' failure it sets that field to TimeSpan.Zero, so an
-                                            ' unreadable value both reports an error and clears
-                                            ' the stored time. TimeSpan rules apply: "1.02:03:04"
+                                            ' TryParse writes into a local first, so an unreadable
+                                            ' value reports an error and keeps the stored time.
+                                            ' TimeSpan rules apply: "1.02:03:04"
                                             ' is 1 day 2 h 3 min 4 s, "01:30:00" is 90 minutes,
                                             ' and a bare "5" is read as 5 days.
-                                            If TimeSpan.TryParse(sValue.Trim, mvarTrigger) = False Then
+                                            Dim tsValue As TimeSpan
+                                            If TimeSpan.TryParse(sValue.Trim, tsValue) = False Then
                                                 'ERROR
                                                 bldrError.Append("The time value " & sValue & " was not understood.")
+                                            Else
+                                                mvarTrigger = tsValue
                                             End If
                                         End If
                                     Case "TimerNameSelect", "TimerNameSelectTOO"
@@ -494,7 +496,7 @@ Namespace Classes
                                                     End If
 
                                                 Catch ex As Exception
-
+                                                    bldrError.Append("Exception adding the new timer: " & ex.Message)
                                                 End Try
                                             End If
                                         End If
@@ -897,6 +899,8 @@ Namespace Classes
         Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
             Get
                 If Me.Condition = True Then Return ""
+                ' A negative id means the currently stored sub type.
+                If iSubTrig < 0 Then iSubTrig = mvarTriggerSubType
                 ' The highest sub type is checked first because it has no category behind it.
                 If iSubTrig = SubTriggerCount Then
                     Return "Any Notification"
@@ -907,7 +911,7 @@ Namespace Classes
                     ' value passed to Enum.GetName.
                     If iSubTrig < 0 Then iType = mvarTriggerSubType Else iType = iSubTrig - 1
 
-                    If iType > SubTriggerCount Then
+                    If iType > SubTriggerCount - 2 Then
                         Return ""
                     Else
                         Return [Enum].GetName(GetType(ZenmeTo.NotificationManager.NotificationCategory), iType) & " Notification"
