@@ -2158,11 +2158,11 @@ Public Class DeviceClass
                     ' With one reference, the target must list us back, and then this device takes
                     ' the opposite of the target's relationship. Our list is emptied, and we stay
                     ' Standalone, in three cases: the target lists us but is neither Child nor
-                    ' Parent_Root, the target does not list us, or the ref is 0 or less.
+                    ' Parent_Root, the target does not list us or is missing, or the ref is 0 or less.
                     Dim RefField As Integer = Me.mvarAssDevs(0)
                     If (RefField > 0) Then
                         Dim testdev As DeviceClass = Global_Utils.GetDeviceByRef(RefField)
-                        If (testdev.HSAssociatedDevices IsNot Nothing) AndAlso (testdev.HSAssociatedDevices.Count > 0) Then
+                        If (testdev IsNot Nothing) AndAlso (testdev.HSAssociatedDevices IsNot Nothing) AndAlso (testdev.HSAssociatedDevices.Count > 0) Then
                             Dim hit As Boolean = False
                             For Each RefField2 In testdev.HSAssociatedDevices
                                 If (RefField2 = Me.HSRef) Then
@@ -2203,7 +2203,7 @@ Public Class DeviceClass
                     Dim allmychildren As Boolean = True
                     For Each ref1 In Me.mvarAssDevs
                         Dim d As DeviceClass = Global_Utils.GetDeviceByRef(ref1)
-                        If (d.HSAssociatedDevices IsNot Nothing) AndAlso (d.HSAssociatedDevices.Count = 1) Then
+                        If (d IsNot Nothing) AndAlso (d.HSAssociatedDevices IsNot Nothing) AndAlso (d.HSAssociatedDevices.Count = 1) Then
                             If (d.HSAssociatedDevices(0) <> Me.HSRef) Then
                                 allmychildren = False
                                 Exit For
