@@ -394,14 +394,17 @@ Public Class clsTriggersInEvent
             End If
         End If
 
-        SyncLock aT
-            If InsertAt >= 0 Then
-                ' A negative InsertAt appends. A value past the end of the group makes List.Insert
-                ' throw.
-                aT.Insert(InsertAt, Trig)
-            Else
-                aT.Add(Trig)
-            End If
+        SyncLock TrigGroups.SyncRoot
+            aT = Me.GetTrigGroup(Trig.TriggerGroupID)
+            SyncLock aT
+                If InsertAt >= 0 Then
+                    ' A negative InsertAt appends. A value past the end of the group makes List.Insert
+                    ' throw.
+                    aT.Insert(InsertAt, Trig)
+                Else
+                    aT.Add(Trig)
+                End If
+            End SyncLock
         End SyncLock
         If aT.Count > 0 Then
             Dim aT_Temp As EvTrig_BASE = Nothing
@@ -432,7 +435,7 @@ Public Class clsTriggersInEvent
         aT = Me.GetTrigGroup(TriggerGroup)
         ' An index outside the group returns without renumbering and without raising a
         ' configuration change.
-        If aT Is Nothing OrElse Index < 0 Or Index > aT.Count - 1 Then Return
+        If aT Is Nothing OrElse Index < 0 OrElse Index > aT.Count - 1 Then Return
         revT = Nothing
         Try
             revT = aT.Item(Index)
@@ -474,17 +477,17 @@ Public Class clsTriggersInEvent
         ' order, rewriting each trigger's TriggerGroupID, evRef and Condition. For example, keys
         ' K0, K1 (now empty) and K2 become K0 and K1, and the former K2 triggers get group 1.
         Try
-            Dim NewTrigs As New Collections.SortedList(New TrigComparer)
-            Dim trigTemp As List(Of EvTrig_BASE) = Nothing
-            For i As Integer = 0 To Me.TrigGroups.Count - 1
-                trigTemp = Me.TrigGroups.GetByIndex(i)
-                If trigTemp IsNot Nothing Then
-                    NewTrigs.Add(Me.TrigGroups.GetKey(i), trigTemp)
-                End If
-            Next
-            Me.TrigGroups = New Collections.SortedList(New TrigComparer)
-            Dim iTG As Integer = -1
-            SyncLock TrigGroups
+            SyncLock TrigGroups.SyncRoot
+                Dim NewTrigs As New Collections.SortedList(New TrigComparer)
+                Dim trigTemp As List(Of EvTrig_BASE) = Nothing
+                For i As Integer = 0 To Me.TrigGroups.Count - 1
+                    trigTemp = Me.TrigGroups.GetByIndex(i)
+                    If trigTemp IsNot Nothing Then
+                        NewTrigs.Add(Me.TrigGroups.GetKey(i), trigTemp)
+                    End If
+                Next
+                Me.TrigGroups.Clear()
+                Dim iTG As Integer = -1
                 For tg As Integer = 0 To NewTrigs.Count - 1
                     aT = NewTrigs.GetByIndex(tg)
                     If aT IsNot Nothing AndAlso aT.Count >= 1 Then
@@ -537,7 +540,7 @@ Public Class clsTriggersInEvent
     Public Function GetNextEmptyGroup() As Integer
         If TrigGroups Is Nothing Then Return 0
         Dim aT As List(Of EvTrig_BASE) = Nothing
-        SyncLock TrigGroups
+        SyncLock TrigGroups.SyncRoot
             If TrigGroups.Count < 1 Then Return 0
             Dim t As Integer
             For i As Integer = 0 To TrigGroups.Count - 1
@@ -581,7 +584,7 @@ Public Class clsTriggersInEvent
         Dim oT As New List(Of EvTrig_BASE)
         Dim aT As List(Of EvTrig_BASE) = Nothing
         If TrigGroups Is Nothing Then Return oT.ToArray
-        SyncLock TrigGroups
+        SyncLock TrigGroups.SyncRoot
             If TrigGroups.Count < 1 Then Return oT.ToArray
             For tg As Integer = 0 To TrigGroups.Count - 1
                 aT = TrigGroups.GetByIndex(tg)
