@@ -185,8 +185,8 @@ Public Class EvACT_CHANGE_AUDIO
     'Action Must be set for the defined action type
     Public ReadOnly Property ActionConfigured As Boolean Implements EvAct_BASE.ActionConfigured
         Get
-            'This function should show a fully configured event, by default, it is true
-            Dim bRes As Boolean = True
+            'This function should show a fully configured event, by default, it is false
+            Dim bRes As Boolean = False
             'if audio event selected then true
             If mvarAudioEvent >= CHANGE_AUDIO_EVENT.PAUSE_AUDIO And mvarAudioEvent <= CHANGE_AUDIO_EVENT.UNMUTE_AUDIO Then bRes = True
             ' Reading this property has a side effect: it sets or clears the ACTION_CONFIGURED bit
