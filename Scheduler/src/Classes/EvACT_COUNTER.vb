@@ -315,15 +315,13 @@ Public Class EvACT_COUNTER
                                                         ' posted again.
                                                         Case COUNTER_ACTION_TYPE.Increment, COUNTER_ACTION_TYPE.Decrement, COUNTER_ACTION_TYPE.Reset
                                                             mvarValueSet = False 'not applicable
-                                                        ' This assignment goes through the
-                                                        ' CounterActionValue setter, so it also sets
-                                                        ' mvarValueSet. For example, choosing "Increment
-                                                        ' by..." with no value stored turns 0 into 0 and
-                                                        ' marks it as set. ResetToValue is left alone here,
+                                                        ' This assignment writes the field directly, so
+                                                        ' it does not change mvarValueSet. ResetToValue is
+                                                        ' left alone here,
                                                         ' so any earlier value and its sign are kept.
                                                         Case COUNTER_ACTION_TYPE.IncrementByValue, COUNTER_ACTION_TYPE.DecrementByValue
                                                             'check value provided in next case
-                                                            CounterActionValue = Math.Abs(CounterActionValue)
+                                                            mvarValue = Math.Abs(mvarValue)
                                                     End Select
                                                 End If
                                             End If
