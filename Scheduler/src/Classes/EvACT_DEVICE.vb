@@ -1245,9 +1245,9 @@ Public Class EvACT_DEVICE
 
             For Each cc As CAPI.CAPIControl In c
 
-                ' Version 4 and later devices compare against the label resolved from the
+                ' Except for script buttons, version 4 and later devices compare against the label resolved from the
                 ' feature's status controls for that value, not the control's own label.
-                If dev.Version >= 4 Then
+                If dev.Version >= 4 And cc.ControlType <> CAPIControlType.Button_Script Then
                     'if can resolve against a feature then resolve.
 
                     Dim resolvedFeature As HomeSeer.PluginSdk.Devices.HsFeature = Scheduler.Util.Devices.Converters.ToModernFeature(dev)
