@@ -166,8 +166,8 @@ Public Class EvACT_NOTIFICATION
             ' The summary is three lines: the action name, then the title, then the message. A
             ' Nothing field concatenates as empty.
             Return " " & ActionName & "<br>" &
-                   "Title: " & mvarNotificationTitle & "<br>" &
-                   "Message: " & mvarNotificationMessage
+                   "Title: " & HttpUtility.HtmlEncode(mvarNotificationTitle) & "<br>" &
+                   "Message: " & HttpUtility.HtmlEncode(mvarNotificationMessage)
         Catch ex As Exception
         End Try
         Return ""
