@@ -291,9 +291,13 @@ Public Class EvACT_REM_DEL_DEVICE
                                                     If Devices.Contains(dvRef) = False Then
                                                         Devices.Add(dvRef)
                                                     End If
+                                                    If s.Contains("_dvRef") Then
+                                                        Dim oldRef As Integer = CInt(Val(s.Substring(s.IndexOf("_dvRef") + 6).Trim))
+                                                        If oldRef <> dvRef Then Devices.Remove(oldRef)
+                                                    End If
                                                 Else
-                                                    ' The key's "_dvRef" part is read only when the
-                                                    ' posted value is not positive.
+                                                    ' A value that is not positive removes the ref
+                                                    ' in the key's "_dvRef" part.
                                                     If s.Contains("_dvRef") Then
                                                         Dim remainder As String = ""
                                                         ' 6 is the length of "_dvRef": "..._xxx2_dvRef15"
