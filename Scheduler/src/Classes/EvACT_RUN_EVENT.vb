@@ -216,7 +216,7 @@ Namespace Classes
                             ' Leaves out the event that owns this action, matched by name without
                             ' regard to case. Other events with that name are left out too. If the
                             ' owner is not found, only events with an empty name are skipped.
-                            If ev.Name.ToLower = thisEvent.ToLower Then Continue For
+                            If ev.Name.ToLower = If(thisEvent, "").ToLower Then Continue For
                             Try
                                 evList.Add(tstring, ev)
                             Catch ex As Exception
@@ -251,7 +251,7 @@ Namespace Classes
 
                 End If
             Catch ex As Exception
-
+                WriteMon("Error", "Exception in Run Event Action/Event List: " & ex.Message, "", 0, "HomeSeer", 0, True)
             End Try
             Return pList
         End Get
@@ -306,7 +306,7 @@ Namespace Classes
 
                         ' Same rule as in EventList: every event whose name matches the owner's,
                         ' ignoring case, is left out.
-                        If ev.Name.ToLower = thisEvent.ToLower Then Continue For
+                        If ev.Name.ToLower = If(thisEvent, "").ToLower Then Continue For
                         Try
                             evList.Add(tstring, ev)
                         Catch ex As Exception
