@@ -280,7 +280,7 @@ Namespace Classes
                         stb.Append(Web_UI_Util.HTML_StartCell(, 20, HTML_Align.LEFT))
                         Dim sCode As String = ""
                         Dim bEncrypted As Boolean = False
-                        If IO.File.Exists(mvarScript.Trim) Then
+                        If IO.File.Exists(mvarScript.Trim) AndAlso IsInScriptsFolder(mvarScript.Trim) Then
                             ' load the file in for editing
                             sTmp = System.IO.Path.GetExtension(mvarScript.Trim).Trim.ToLower
                             If (sTmp = ".vben") OrElse (sTmp = ".vbh") OrElse (sTmp = ".jsh") Then bEncrypted = True
