@@ -156,11 +156,11 @@ Public Property Action_Order() As Integer Implements EvAct_BASE.Action_Order
             If gSMTPDefMess Is Nothing Then gSMTPDefMess = ""
 
             If email_attachment Is Nothing Then email_attachment = ""
-            ' An empty attachment is allowed. A set attachment must exist on disk at the stored
-            ' path, trimmed.
+            ' An empty attachment is allowed. A set attachment must exist on disk, trimmed, at
+            ' the stored path or resolved against gExePath as FormatUI does.
             If Not String.IsNullOrEmpty(email_attachment.Trim) Then
                 'check if attachment exists
-                If Not IO.File.Exists(email_attachment.Trim) Then
+                If Not IO.File.Exists(email_attachment.Trim) AndAlso Not IO.File.Exists(gExePath & email_attachment.Trim) Then
                     ActionConfigured = False
                 End If
             End If
@@ -638,14 +638,17 @@ Public Property Action_Order() As Integer Implements EvAct_BASE.Action_Order
                         Me.email_body = sValue
                     Case "SaveBody"
                     Case "EmailAttach"
-                        ' Stored attachment paths always begin with "/" before FixPath is applied.
+                        ' A posted attachment path is stored beginning with "/" before FixPath is
+                        ' applied; an empty one is stored as "".
                         ' FormatUI resolves any path not starting with gExePath against gExePath.
-                        If sValue.Trim.StartsWith("/") Then
+                        If sValue.Trim = "" Then
+                            Me.email_attachment = ""
+                        ElseIf sValue.Trim.StartsWith("/") Then
                             Me.email_attachment = sValue.Trim
                         Else
                             Me.email_attachment = "/" & sValue.Trim
                         End If
-                        Me.email_attachment = FixPath(Me.email_attachment)
+                        If Me.email_attachment <> "" Then Me.email_attachment = FixPath(Me.email_attachment)
 
                 End Select
             Next
