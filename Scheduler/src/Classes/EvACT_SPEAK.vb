@@ -387,7 +387,7 @@ Namespace Classes
                                 Try
                                     ' A missing file is reported, but the name is still stored.
                                     If Not IO.File.Exists(SpeakFileName) Then
-                                        stb.Append("The file " & SpeakFileName & " does not exist.")
+                                        stb.Append("The file " & Web.HttpUtility.HtmlEncode(SpeakFileName) & " does not exist.")
                                     End If
                                 Catch ex As Exception
                                 End Try
@@ -567,11 +567,14 @@ Namespace Classes
         End Function
 
         ''' <summary>
-        ''' If SCList is Nothing, the exception is swallowed and nothing is added.
+        ''' If SCList is Nothing, a new list is created before adding.
         ''' </summary>
         Public Sub AddDestination(ByVal sClient As clsSpeakerClientInfo)
             Try
                 Try
+                    If SCList Is Nothing Then
+                        SCList = New List(Of clsSpeakerClientInfo)
+                    End If
                     SCList.Add(sClient)
                 Catch ex As Exception
 
