@@ -347,12 +347,11 @@ Namespace Classes
 						End If
 
 						' Past this point a two-ended range counts as configured only when both
-						' ends are set and either the start is zero or more and below the end, or
-						' the start is negative and the end is below it. For example, 10 to 20
-						' passes, -5 to -10 passes, and -5 to 3 fails. This overrides the result
+						' ends are set and the start is below the end. For example, 10 to 20
+						' passes, -5 to 3 passes, and -5 to -10 fails. This overrides the result
 						' of the end-point lookup above.
 						If ValueStartSet And ValueEndSpecificSet Then
-							If (ValStart >= 0 And ValStart < ValEnd_Spec) Or (ValStart < 0 And ValEnd_Spec < ValStart) Then
+							If ValStart < ValEnd_Spec Then
 								bConfigured = True 'BOTH start and end OR...
 							Else
 								bConfigured = False
@@ -1432,9 +1431,8 @@ Namespace Classes
 									Dim dl2 As New jqDropList("DeviceValueEnd" & sUnique, "Events", True)
 									dl2.autoPostBack = True
 									dl2.submitForm = True
-									' The blank item posts "NOTHING". Val returns 0 for text with
-									' no leading number instead of throwing, so this is stored as
-									' an end of 0.
+									' The blank item posts "NOTHING", which the DeviceValueEnd
+									' handler treats as no specific value chosen.
 									dl2.AddItem(" ", "NOTHING", True)
 
 									Dim el As String
@@ -1815,7 +1813,9 @@ Namespace Classes
 								End If
 
 							Case "DeviceValueEnd"
-								If StringIsNullOrEmpty(sValue) = False Then
+								If sValue.Trim.ToUpper = "NOTHING" Then
+									ValueEndSpecificSet = False
+								ElseIf StringIsNullOrEmpty(sValue) = False Then
 									Dim bErr As Boolean = False
 									Dim dValStartSpecific As Double
 									Try
@@ -1836,11 +1836,13 @@ Namespace Classes
 
 					If bTimeSpanFound = True And StringIsNullOrEmpty(sTimeSpan) = False Then
 						Try
-							' TryParse writes dev_value_time directly and sets it to TimeSpan.Zero
-							' when parsing fails. A badly formatted entry therefore resets the
-							' hold time to zero as well as returning the message.
-							If TimeSpan.TryParse(sTimeSpan, dev_value_time) = False Then
+							' A badly formatted entry keeps the previous hold time and returns
+							' the message.
+							Dim tsParsed As TimeSpan
+							If TimeSpan.TryParse(sTimeSpan, tsParsed) = False Then
 								sb.Append("Time value of " & sTimeSpan & " is not formatted properly.")
+							Else
+								dev_value_time = tsParsed
 							End If
 						Catch ex As Exception
 							sb.Append("Exception parsing the value entered (" & sTimeSpan & "): " & ex.Message)
