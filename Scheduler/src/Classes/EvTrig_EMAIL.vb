@@ -499,6 +499,9 @@ Namespace Classes
       End If
 
     Catch ex As Exception
+      WriteMon("Error", "Exception processing email trigger settings: " & ex.Message)
+      If stb.Length > 0 Then stb.Append("<br>" & vbCrLf)
+      stb.Append("Error processing trigger settings: " & ex.Message)
     End Try
     Return stb.ToString
 
@@ -575,7 +578,7 @@ Namespace Classes
   End Property
 
   Public Function ExtractBody(ByVal page As String) As String
-    Return Regex.Replace(page, ".*<body[^>]*>(.*)</body>.*", "$1", RegexOptions.IgnoreCase)
+    Return Regex.Replace(page, ".*<body[^>]*>(.*)</body>.*", "$1", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
   End Function
 
   Public Function TriggerTrue(ByVal m As eMailEntry, ByVal TimeVal As Date) As Boolean
