@@ -358,7 +358,10 @@ Namespace Classes
                             ' two hours on, hence "other hour".
                             Dim TSAfterTop As New TimeSpan(0, RecurringInterval.Minutes, RecurringInterval.Seconds)
                             sRtn.Append("The event will automatically trigger every ")
+                            If TSAfterTop.TotalSeconds > 0 Then iHours += 1
                             If iHours = 1 Then
+                                sRtn.Append("hour at ")
+                            ElseIf iHours = 2 Then
                                 sRtn.Append("other hour at ")
                             Else
                                 sRtn.Append(iHours.ToString & " hours at ")
@@ -376,7 +379,10 @@ Namespace Classes
                             Dim iHours As Integer = RecurringInterval.Hours
                             Dim TSAfterTop As New TimeSpan(0, RecurringInterval.Minutes, RecurringInterval.Seconds)
                             sRtn.Append("The event will automatically trigger once every ")
+                            If TSAfterTop.TotalSeconds > 0 Then iHours += 1
                             If iHours = 1 Then
+                                sRtn.Append("hour at ")
+                            ElseIf iHours = 2 Then
                                 sRtn.Append("other hour at ")
                             Else
                                 sRtn.Append(iHours.ToString & " hours at ")
