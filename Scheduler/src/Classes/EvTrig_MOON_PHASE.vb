@@ -249,7 +249,7 @@ Public Class EvTrig_MOON_PHASE
         ' undefined enum value. It returns False before the moon data is read.
         If Not System.Enum.IsDefined(GetType(enumMOON_PHASE), iSubTrigger) Then Return False
 
-        Global_Utils.Moon_Real(Now, rise, set1, illum, phase)
+        Global_Utils.Moon_Real(TrigDate, rise, set1, illum, phase)
 
         Select Case iSubTrigger
             Case enumMOON_PHASE.a_WANING_CRESCENT
