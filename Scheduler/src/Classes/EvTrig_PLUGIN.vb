@@ -151,8 +151,7 @@ Namespace Classes
                 Dim bRes As Boolean = False
                 Try
                     Dim oPlug As AbstractPluginHolder = Me.Plug
-                    If oPlug Is Nothing Then Return False
-                    bRes = oPlug.TriggerConfigured(mvarTI, mvarCondition)
+                    If oPlug IsNot Nothing Then bRes = oPlug.TriggerConfigured(mvarTI, mvarCondition)
                 Catch
                     bRes = False
                 End Try
@@ -381,7 +380,7 @@ Namespace Classes
                     Try
                         If Plug() Is Nothing Then
                             If Not String.IsNullOrEmpty(Me.pi_Name.Trim()) Then
-                                Return "The plug-in " & Me.pi_Name & " is not running or is not connected to HomeSeer."
+                                Return "The plug-in " & System.Web.HttpUtility.HtmlEncode(Me.pi_Name) & " is not running or is not connected to HomeSeer."
                             Else
                                 Return "Error, could not get a reference to the plug-in. Plug-In name is empty."
                             End If
@@ -504,7 +503,7 @@ Namespace Classes
             Try
                 If Me.Plug Is Nothing Then
                     If Not String.IsNullOrEmpty(pi_Name.Trim()) Then
-                        sbReturn.Append("The trigger for " & Me.pi_Name & " cannot be displayed as the plug-in is not running or is not connected to HomeSeer.")
+                        sbReturn.Append("The trigger for " & System.Web.HttpUtility.HtmlEncode(Me.pi_Name) & " cannot be displayed as the plug-in is not running or is not connected to HomeSeer.")
                     Else
                         sbReturn.Append("The trigger for the plug-in cannot be displayed because the plug-in has not been chosen or set for use with this trigger.")
                     End If
@@ -520,7 +519,7 @@ Namespace Classes
                 End If
             Catch ex As Exception
                 If Not String.IsNullOrEmpty(pi_Name.Trim()) Then
-                    sbReturn.Append(" ERROR: The trigger for " & pi_Name.Trim() & " cannot be displayed due to this exception: " & ex.Message)
+                    sbReturn.Append(" ERROR: The trigger for " & System.Web.HttpUtility.HtmlEncode(pi_Name.Trim()) & " cannot be displayed due to this exception: " & ex.Message)
                 Else
                     sbReturn.Append(" ERROR: The trigger for a plug-in cannot be displayed due to this exception: " & ex.Message)
                 End If
