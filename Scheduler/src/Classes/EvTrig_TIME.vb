@@ -784,7 +784,8 @@ Public Class EvTrig_TIME
 
                 Select Case mvarTriggerSubType
                     Case 1 'the time is at
-                        If TimeSpan.Equals(TS1, TSTime) Then Return True
+                        ' A security shift past midnight is compared as a time of day.
+                        If TimeSpan.Equals(TimeSpan.FromTicks(((TS1.Ticks Mod TimeSpan.TicksPerDay) + TimeSpan.TicksPerDay) Mod TimeSpan.TicksPerDay), TSTime) Then Return True
                     Case 2 'the time is before
                         If mvarCondition Then
                             'return true if the time now is at or before trigger time
@@ -942,7 +943,7 @@ Public Class EvTrig_TIME
                             If iToSeconds <= iFromSeconds Then
                                 ' range crosses midnight
 
-                                If iTvSeconds >= iFromSeconds And iTvSeconds < 86340 Then ' 24 * 60 * 60 - 60
+                                If iTvSeconds >= iFromSeconds And iTvSeconds < 86400 Then ' 24 * 60 * 60
                                     ' Event fired between ev_between_time_from and midnight
                                     Return True
                                 ElseIf iTvSeconds >= 0 And iTvSeconds < iToSeconds Then
