@@ -70,14 +70,9 @@ Namespace Classes
             If value = 2 Or value = 3 Then value = 1
             If value = 5 Then value = 4
 
-            ' Voice commands are rebuilt only when the subtype changes. Failures are ignored, so
-            ' the new subtype is still stored.
-            If value <> mvarTriggerSubType Then
-                Try
-                    CreateVoiceCommands()
-                Catch
-                End Try
-            End If
+            ' Voice commands are rebuilt only when the subtype changes, after the new state is
+            ' stored. Failures are ignored.
+            Dim bChanged As Boolean = (value <> mvarTriggerSubType)
 
             mvarTriggerSubType = value
 
@@ -89,6 +84,13 @@ Namespace Classes
                     VoiceCommandType = 1
                     VoiceCommand = ""
             End Select
+
+            If bChanged Then
+                Try
+                    CreateVoiceCommands()
+                Catch
+                End Try
+            End If
         End Set
     End Property
     Public ReadOnly Property SubTriggerCount As Integer Implements EvTrig_BASE.SubTriggerCount
@@ -126,10 +128,6 @@ Namespace Classes
             Dim bRet As Boolean = True
             'Parameter options are dependent upon the type of voice rec trigger
 
-            If [Enum].IsDefined(GetType(HomeSeerAPI.Enums.enumVCMDType), VoiceCommandType) = False Then
-                bRet = False
-            End If
-
             Select Case mvarTriggerSubType
                 Case 1, 2, 3
                     'There needs to be a phrase to wait for
@@ -154,6 +152,10 @@ Namespace Classes
                     bRet = False
 
             End Select
+
+            If [Enum].IsDefined(GetType(HomeSeerAPI.Enums.enumVCMDType), VoiceCommandType) = False Then
+                bRet = False
+            End If
 
             If bRet = True Then
                 ' Reading this property updates the TRIGGER_CONFIGURED bit in the misc word as a
@@ -376,7 +378,7 @@ Namespace Classes
                         sb.Append("'")
                         sb.Append(HTML_Font("", "", "event_Txt_Selection"))
                     End If
-                    sb.Append(IIf(String.IsNullOrEmpty(VoiceCommand), "(No Phrase Configured)", VoiceCommand))
+                    sb.Append(IIf(String.IsNullOrEmpty(VoiceCommand), "(No Phrase Configured)", HttpUtility.HtmlEncode(VoiceCommand)))
                     sb.Append("</font>")
                     If Not String.IsNullOrEmpty(VoiceCommand) Then sb.Append("'")
                     sb.Append(" was recognized.")
