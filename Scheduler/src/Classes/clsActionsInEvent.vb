@@ -179,17 +179,19 @@ Namespace Classes
             End If
 
             ' A negative order means append after the current highest order.
-            If Act.Action_Order < 0 Then
-                Dim ord As Integer = GenerateActionOrder()
-                Act.Action_Order = ord
-                mvarActions.Add("K" & ord.ToString, Act)
-            Else
-                ' An occupied order is freed by shifting later actions up by one. The order is
-                ' then used as the insert index, which assumes the orders run 0..Count-1. An index
-                ' above Count throws and is logged by the outer handler.
-                If mvarActions.Contains("K" & Act.Action_Order.ToString) Then RenumberActions(Act.Action_Order)
-                mvarActions.Insert(Act.Action_Order, "K" & Act.Action_Order.ToString, Act)
-            End If
+            SyncLock actionLock
+                If Act.Action_Order < 0 Then
+                    Dim ord As Integer = GenerateActionOrder()
+                    Act.Action_Order = ord
+                    mvarActions.Add("K" & ord.ToString, Act)
+                Else
+                    ' An occupied order is freed by shifting later actions up by one. The order is
+                    ' then used as the insert index, which assumes the orders run 0..Count-1. An index
+                    ' above Count throws and is logged by the outer handler.
+                    If mvarActions.Contains("K" & Act.Action_Order.ToString) Then RenumberActions(Act.Action_Order)
+                    mvarActions.Insert(Act.Action_Order, "K" & Act.Action_Order.ToString, Act)
+                End If
+            End SyncLock
 
             ' Sent only when nothing above threw.
             Scheduler.SyvoNiaEvents.SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.kEvent, 0, Me.mvarevRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.kAction, "Event Action Added")
@@ -371,7 +373,7 @@ Namespace Classes
 
     Public Sub RemoveConditionAt(ByVal Index As Integer)
 
-        SyncLock mvarConditions
+        SyncLock conditionLock
             Dim itm As EvTrig_BASE = Nothing
 
             ' An index out of range leaves the list unchanged and sends no config change.
