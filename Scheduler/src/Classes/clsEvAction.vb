@@ -361,7 +361,7 @@ Namespace Classes
             ' A stored name whose plug-in cannot be found returns plain text, not the red markup.
             If Plug() Is Nothing Then
               If mvarPlugName IsNot Nothing AndAlso String.IsNullOrEmpty(mvarPlugName) = False Then
-                Return "The plug-in " & mvarPlugName & " is not running or is not connected to HomeSeer."
+                Return "The plug-in " & Web.HttpUtility.HtmlEncode(mvarPlugName) & " is not running or is not connected to HomeSeer."
               Else
                 Return "Error, could not get a reference to the plug-in. Plug-In name is empty."
               End If
@@ -456,7 +456,7 @@ Namespace Classes
             End If
           Catch ex As Exception
             sb.Length = 0
-            sb.Append("Error, Exception calling Action Post UI in plug-in: " & mvarPlugName & ": " & ex.Message)
+            sb.Append("Error, Exception calling Action Post UI in plug-in: " & Web.HttpUtility.HtmlEncode(mvarPlugName) & ": " & ex.Message)
           End Try
         End If
       Catch ex As Exception
@@ -479,7 +479,7 @@ Namespace Classes
 
         If Plug() Is Nothing Then
           If mvarPlugName IsNot Nothing AndAlso String.IsNullOrEmpty(mvarPlugName) = False Then
-            sb.Append("The action for " & mvarPlugName & " cannot be displayed as the plug-in is not running or is not connected to HomeSeer.")
+            sb.Append("The action for " & Web.HttpUtility.HtmlEncode(mvarPlugName) & " cannot be displayed as the plug-in is not running or is not connected to HomeSeer.")
           Else
             sb.Append("The action for the plug-in cannot be displayed because the plug-in has not been chosen or set for use with this action.")
           End If
@@ -493,7 +493,7 @@ Namespace Classes
       Catch ex As Exception
         If mvarPlugName IsNot Nothing AndAlso String.IsNullOrEmpty(mvarPlugName) = False Then
           WriteMon("Error", "Exception in Plug-In(" & mvarPlugName & ")/Format UI: " & ex.Message, "", 0, "HomeSeer", 0, True)
-          sb.Append("Exception in Plug-In(" & mvarPlugName & ")/Format UI: " & ex.Message)
+          sb.Append("Exception in Plug-In(" & Web.HttpUtility.HtmlEncode(mvarPlugName) & ")/Format UI: " & ex.Message)
         Else
           WriteMon("Error", "Exception in Plug-In/Format UI: " & ex.Message, "", 0, "HomeSeer", 0, True)
           sb.Append("Exception in Plug-In/Format UI: " & ex.Message)
