@@ -1016,7 +1016,7 @@ TryAgain:
                                             If Filtered Then
                                                 If gSelectors.MatchesSelectors(ev, UserName) = True Then
                                                     'add the trigger to the main list
-                                                    If sEvents.ContainsKey(ev.Name) Then
+                                                    If sEvents.ContainsKey(ev.Name.Trim.ToLower) Then
                                                         'add a marker see if we have used that
                                                         gType += 1
                                                         Try
@@ -1035,7 +1035,7 @@ TryAgain:
                                                     End If
                                                 End If
                                             Else
-                                                If sEvents.ContainsKey(ev.Name) Then
+                                                If sEvents.ContainsKey(ev.Name.Trim.ToLower) Then
                                                     'add a marker see if we have used that
                                                     gType += 1
                                                     Try
@@ -1072,7 +1072,7 @@ TryAgain:
                                     ' even when the user's selectors do not match.
                                     If gSelectors.MatchesSelectors(ev, UserName) = True Or ev.EvGroup.Group.ToLower.StartsWith("new group") Then
                                         'add the trigger to the main list
-                                        If sEvents.ContainsKey(ev.Name) Then
+                                        If sEvents.ContainsKey(ev.Name.Trim.ToLower) Then
                                             'add a marker see if we have used that
                                             gType += 1
                                             Try
@@ -1087,7 +1087,7 @@ TryAgain:
                                         End If
                                     End If
                                 Else
-                                    If sEvents.ContainsKey(ev.Name) Then
+                                    If sEvents.ContainsKey(ev.Name.Trim.ToLower) Then
                                         'add a marker see if we have used that
                                         gType += 1
                                         Try
@@ -1141,7 +1141,7 @@ TryAgain:
                     If Filtered Then
                         If gSelectors.MatchesSelectors(ev, UserName) = True Then
                             'add the trigger to the main list
-                            If sEvents.ContainsKey(ev.Name) Then
+                            If sEvents.ContainsKey(ev.Name.Trim.ToLower) Then
                                 'add a marker see if we have used that
                                 gType += 1
                                 Try
@@ -1156,7 +1156,7 @@ TryAgain:
                             End If
                         End If
                     Else
-                        If sEvents.ContainsKey(ev.Name) Then
+                        If sEvents.ContainsKey(ev.Name.Trim.ToLower) Then
                             'add a marker see if we have used that
                             gType += 1
                             Try
@@ -2686,7 +2686,7 @@ TryAgain:
             Me.colEvents.Remove("K" & evRef.ToString)
 
             'Remove from alpha sorted list
-            Me.colEVE_Sorted.Remove(e.Name.ToLower)
+            Me.colEVE_Sorted.Remove(e.Name.Trim.ToLower)
 
             ' The database delete and the change notice come before the trigger and action refs
             ' are dropped. Failures in those later steps are only logged.
@@ -2858,6 +2858,10 @@ TryAgain:
 
             If colTrigRefs.Count > 0 Then
                 colTrigRefs.Clear()
+            End If
+
+            If colActRefs.Count > 0 Then
+                colActRefs.Clear()
             End If
 
         Catch ex As Exception
@@ -3864,11 +3868,12 @@ STARTTIMERS:
 
         Dim e As EventClass = GetEvent(ref)
         If Not e Is Nothing Then
+            If colEVE_Sorted.Contains(NewName.Trim.ToLower) AndAlso NewName.Trim.ToLower <> OldName.Trim.ToLower Then Exit Sub
             e.Name = NewName
-            If colEVE_Sorted.Contains(OldName.ToLower) Then
-                colEVE_Sorted.Remove(OldName.ToLower)
+            If colEVE_Sorted.Contains(OldName.Trim.ToLower) Then
+                colEVE_Sorted.Remove(OldName.Trim.ToLower)
             End If
-            colEVE_Sorted.Add(NewName.ToLower, e)
+            colEVE_Sorted.Add(NewName.Trim.ToLower, e)
         End If
     End Sub
 
