@@ -214,6 +214,9 @@ Namespace Classes
                 ElseIf ((Pair.RangeEnd >= fPair.RangeStart) And (Pair.RangeEnd <= fPair.RangeEnd)) Then
                     'End of this range is already inside the other entire range
                     Return False
+                ElseIf ((Pair.RangeStart <= fPair.RangeStart) And (Pair.RangeEnd >= fPair.RangeEnd)) Then
+                    'This range entirely contains the other entire range
+                    Return False
                 End If
             End If
         End If
