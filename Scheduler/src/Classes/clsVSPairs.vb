@@ -306,12 +306,13 @@ Public Class clsVSPairs
             If ehh = True Then
 
 
+                Dim clearAt As Double = If(Pair.PairType = VSVGPairs.VSVGPairType.SingleRange, Pair.RangeStart, Pair.Value)
                 If Pair.ControlStatus = ePairStatusControl.Status Then
-                    ClearStatusOnlyValue(Pair.Value)
+                    ClearStatusOnlyValue(clearAt)
                 ElseIf Pair.ControlStatus = ePairStatusControl.Control Then
-                    ClearControlOnlyValue(Pair.Value)
+                    ClearControlOnlyValue(clearAt)
                 Else
-                    ClearBothOnlyValue(Pair.Value)
+                    ClearBothOnlyValue(clearAt)
                 End If
 
                 ' Set before AddAPair, because AddAPair_Util picks the key prefix from the pair's
@@ -880,6 +881,10 @@ Public Class clsVSPairs
                     Return False
                 End If
             ElseIf Pair.RangeEnd >= fPair.RangeStart And Pair.RangeEnd <= fPair.RangeEnd Then
+                If Pair.ControlStatus = fPair.ControlStatus Or fPair.ControlStatus = ePairStatusControl.Both Then
+                    Return False
+                End If
+            ElseIf Pair.RangeStart <= fPair.RangeStart And Pair.RangeEnd >= fPair.RangeEnd Then
                 If Pair.ControlStatus = fPair.ControlStatus Or fPair.ControlStatus = ePairStatusControl.Both Then
                     Return False
                 End If
