@@ -860,6 +860,7 @@ Namespace Classes
                 Next
 
             Catch ex As Exception
+                retMsg.Append("The posted values failed to be processed.  Exception=" & ex.Message)
             End Try
             ' Messages are joined with no separator, and "" means every posted value was accepted.
             ' An exception ends the loop early but keeps the values already applied.
@@ -2254,9 +2255,9 @@ Namespace Classes
                                 End If
                             Case enumDAY_IS_TYPE.FIFTH
                                 If dtm.DayOfWeek = DayOfWeek.Saturday Then
-                                    dtm = DateAdd(DateInterval.Day, 15, dtm)
+                                    dtm = DateAdd(DateInterval.Day, 14, dtm)
                                 ElseIf dtm.DayOfWeek = DayOfWeek.Sunday Then
-                                    dtm = DateAdd(DateInterval.Day, 20, dtm)
+                                    dtm = DateAdd(DateInterval.Day, 14, dtm)
                                 End If
                             Case enumDAY_IS_TYPE.LAST
                         End Select
