@@ -268,6 +268,7 @@ NextFind:
                                         ' Every sibling above the gap moves down by one.
                                         For Each dvRef As Integer In array
                                             Dim dev2 As DeviceClass = GetDeviceByRef(dvRef)
+                                            If dev2 Is Nothing Then Continue For
                                             If dev2.DisplayIndex > prev + 1 Then
                                                 dev2.DisplayIndex -= 1
                                             End If
@@ -504,7 +505,7 @@ Cheers:
         If dv.VSPairs.CountStatus > 0 Then
             'can be negative
             If dv.VSPairs.MatchString(str, newval, dv.HSScaleText, dv.HSAdditionalDisplayData) Then
-                Call UpdateValueMarkChange(dv, 19, newval <> 0)
+                Call UpdateValueMarkChange(dv, newval, newval <> 0)
                 isvstat = True
             End If
         End If
@@ -1265,7 +1266,7 @@ Cheers:
                     Else
                         sOut = FindReplace(sOut, "$$DSR:" & dev_addr & ":", "Device Not Found")
                     End If
-                    sOut = FindReplace(sOut, "$$DSR:" & dev_addr & ":", fd.ToString)
+                    sOut = FindReplace(sOut, "$$DSR:" & dev_addr & ":", If(dev Is Nothing, "Device Not Found", If(UseHTML, cps.StatusHTML, cps.Status)))
                 Catch ex As Exception
                     'Do Nothing, exception here is due to overrunning the string
                     Exit While
@@ -1419,7 +1420,7 @@ Cheers:
                     Else
                         sOut = FindReplace(sOut, "$$DTR:" & dev_addr & ":", "Device Not Found")
                     End If
-                    sOut = FindReplace(sOut, "$$DTR:" & dev_addr & ":", fd.ToString)
+                    sOut = FindReplace(sOut, "$$DTR:" & dev_addr & ":", If(dev Is Nothing, "Device Not Found", StringControl))
                 Catch ex As Exception
                     Exit While
                 End Try
@@ -2594,7 +2595,7 @@ Cheers:
 
             ' A missing fifth occurrence also moves the search to the next month, whether or not
             ' GetNext is set. The recursion passes GetNext as False.
-            If DateDiff(DateInterval.DayOfYear, CDate(Now.ToLongDateString), lastday, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) < 0 Or ii > jj Then
+            If DateDiff(DateInterval.DayOfYear, CDate(Now.ToLongDateString), lastday, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) < 0 Or (ii > jj And inst <> enumDAY_IS_TYPE.LAST) Then
                 Return GetSpecialDay_Real(DOW, inst, DateAdd(DateInterval.Month, 1, ForMonth), False)
             Else
                 Return lastday
