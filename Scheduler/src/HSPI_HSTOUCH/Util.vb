@@ -58,6 +58,14 @@ Namespace HSPI_HSTOUCH
                 MyBase.New(info, context)
             End Sub
 
+            Public Overrides Sub OnDeserialization(sender As Object)
+                MyBase.OnDeserialization(sender)
+                KeyIndex = New Collection
+                For Each k As String In MyBase.Keys
+                    KeyIndex.Add(k, k)
+                Next
+            End Sub
+
             Public Sub Add(value As Object, Key As String)
                 If Not ContainsKey(Key) Then
                     MyBase.Add(Key, value)
@@ -211,9 +219,19 @@ Namespace HSPI_HSTOUCH
             Do
                 i = InStr(i, sEncoded, "%")
                 If i = 0 Then Exit Do
-                Mid$(sEncoded, i, 1) = Chr(CType("&H" & Mid$(sEncoded, i + 1, 2), Integer))
-                sEncoded = Left$(sEncoded, i) & Mid$(sEncoded, i + 3)
-                i = i + 1
+                Dim bytes As New List(Of Byte)
+                Dim j As Integer = i
+                Do While Mid$(sEncoded, j, 1) = "%"
+                    bytes.Add(CByte(CType("&H" & Mid$(sEncoded, j + 1, 2), Integer)))
+                    j = j + 3
+                Loop
+                Dim sDec As String = ""
+                For Each b As Byte In bytes
+                    sDec &= Chr(b)
+                Next
+                sDec = New System.Text.UTF8Encoding(False, True).GetString(bytes.ToArray())
+                sEncoded = Left$(sEncoded, i - 1) & sDec & Mid$(sEncoded, j)
+                i = i + Len(sDec)
             Loop
             UrlDecode = sEncoded
 
