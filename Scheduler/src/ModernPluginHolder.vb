@@ -265,7 +265,7 @@ Public Class ModernPluginHolder
         If PluginInterface IsNot Nothing Then
             legacyStatus = ZenmeTo.PluginLegacyTypeUtil.ToLegacyType(PluginInterface.OnStatusCheck())
         End If
-        Return legacyStatus.Value
+        Return legacyStatus.GetValueOrDefault()
     End Function
 
     Public Overrides Function Name() As String
