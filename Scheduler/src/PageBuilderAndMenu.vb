@@ -116,16 +116,30 @@ Public Module PageBuilderAndMenu
             Try
 
                 'Build Collection
-                Dim local_divToUpdate As New ArrayList(Me.divToUpdate.col)
-                Dim local_pageCommandsPre As New ArrayList(Me.pageCommandsPre.col)
-                Dim local_pageCommands As New ArrayList(Me.pageCommands.col)
-                Dim local_propertySet As New ArrayList(Me.propertySet.col)
+                Dim local_divToUpdate As ArrayList
+                Dim local_pageCommandsPre As ArrayList
+                Dim local_pageCommands As ArrayList
+                Dim local_propertySet As ArrayList
+                SyncLock postDataLock
+                    SyncLock Me.divToUpdate.col.SyncRoot
+                        SyncLock Me.pageCommandsPre.col.SyncRoot
+                            SyncLock Me.pageCommands.col.SyncRoot
+                                SyncLock Me.propertySet.col.SyncRoot
+                                    local_divToUpdate = New ArrayList(Me.divToUpdate.col)
+                                    local_pageCommandsPre = New ArrayList(Me.pageCommandsPre.col)
+                                    local_pageCommands = New ArrayList(Me.pageCommands.col)
+                                    local_propertySet = New ArrayList(Me.propertySet.col)
 
-                'Clear Collections
-                Me.divToUpdate.Clear()
-                Me.pageCommandsPre.Clear()
-                Me.pageCommands.Clear()
-                Me.propertySet.Clear()
+                                    'Clear Collections
+                                    Me.divToUpdate.Clear()
+                                    Me.pageCommandsPre.Clear()
+                                    Me.pageCommands.Clear()
+                                    Me.propertySet.Clear()
+                                End SyncLock
+                            End SyncLock
+                        End SyncLock
+                    End SyncLock
+                End SyncLock
 
                 'Combine pageCommandsPre, divToUpdate, pageCommands, propertySet collections
                 For Each command As clsKeyValue In local_pageCommandsPre
@@ -608,8 +622,7 @@ Public Module PageBuilderAndMenu
         Public Function AddAjaxHandlerPost(ByVal postData As String, page As String) As String
             Dim sb As StringBuilder = New StringBuilder
             sb.Append("<script>" & vbCrLf)
-            ' cbnum is not advanced here; the number changes only in AddAjaxHandler and
-            ' AddAjaxRefresh.
+            ' cbnum is advanced at the end, so each call gets its own function name.
             sb.Append("function ajaxPost" & cbnum.ToString & "() {" & vbCrLf)
             Me.ajaxCallbackFunctions &= "ajaxPost" & cbnum.ToString & "();" & vbCrLf
             ' Data holding "$" is emitted as a JavaScript expression evaluated at call time, such
@@ -621,6 +634,7 @@ Public Module PageBuilderAndMenu
             End If
             sb.Append("}" & vbCrLf)
             sb.Append("</script>" & vbCrLf)
+            cbnum += 1
             Return sb.ToString
         End Function
 
