@@ -53,7 +53,8 @@ Public Module Controls
 
 		Dim fromGraphicCollection = cdi.StatusGraphics?.ToStatusOnlyVsPairs()
 
-		If fromGraphicCollection?.Count <= 0 Then Return fromControlCollection
+		If fromGraphicCollection Is Nothing OrElse fromGraphicCollection.Count <= 0 Then Return fromControlCollection
+		If fromControlCollection Is Nothing Then fromControlCollection = New Classes.clsVSPairs
 
 		For Each sovPair In fromGraphicCollection
 			' Each failing pair is logged and skipped, so one bad pair does not drop the rest.
