@@ -45,7 +45,7 @@ Public Module Status
                     shtml = dv.HSdevString
                     If String.IsNullOrWhiteSpace(shtml) Then
                         If dv.VSPairs?.CountStatus > 0 Then
-                            shtml = dv.VSPairs.GetString(dv.HSdevValue, dv.HSScaleText, dv.HSAdditionalDisplayData)
+                            shtml = If(dv.VSPairs.GetString(dv.HSdevValue, dv.HSScaleText, dv.HSAdditionalDisplayData), "")
                             ' A leading "~" is dropped from the pair text before display.
                             If shtml.StartsWith("~") Then shtml = shtml.Substring(1)
                         End If
@@ -502,7 +502,7 @@ Public Module Status
                                 returnStatus.ImageFile = "/images/HomeSeer/ui/" & sFile
                             Else
                                 sFile = sFile.Replace(".gif", ".png")
-                                If System.IO.File.Exists(gExePath & "\html\" & sFile) Then
+                                If System.IO.File.Exists(FixPath(gExePath & "\html\" & sFile)) Then
                                     returnStatus.ImageFile = sFile
                                 ElseIf System.IO.File.Exists(FixPath(gExePath & "/html/images/" & sFile)) Then
                                     returnStatus.ImageFile = "/images/" & sFile
@@ -608,7 +608,7 @@ Public Module Status
         End If
 
         If dv.VSPairs?.CountStatus > 0 Then
-            shtml = dv.VSPairs.GetString(dv.HSdevValue, dv.HSScaleText, dv.HSAdditionalDisplayData)
+            shtml = If(dv.VSPairs.GetString(dv.HSdevValue, dv.HSScaleText, dv.HSAdditionalDisplayData), "")
             If shtml.StartsWith("~") Then shtml = shtml.Substring(1)
         End If
 
