@@ -98,7 +98,7 @@ Module VR_Utilities
 		If VRMatch.VRPhrase <> "" Then
 			If VRMatch.PhraseCount = 1 Then
 				If evRef > 0 Then
-					parsed_phrase = parsed_phrase.Replace(VRMatch.VRPhrase, "EVREF:" & evRef)
+					parsed_phrase = Replace(parsed_phrase, VRMatch.VRPhrase, "EVREF:" & evRef, 1, -1, CompareMethod.Text)
 				End If
 
 				FinalPhrase = True
