@@ -21,7 +21,9 @@ Imports System.Runtime.Serialization.Formatters.Binary
     End Property
 
     Private Sub CheckNamed()
-        If Me.Ncol Is Nothing Then Ncol = New SortedList
+        SyncLock Me
+            If Me.Ncol Is Nothing Then Ncol = New SortedList
+        End SyncLock
     End Sub
     Public Function NamedCount() As Integer
         If Ncol Is Nothing Then
@@ -99,8 +101,10 @@ Imports System.Runtime.Serialization.Formatters.Binary
                 Return Nothing
             End If
             CheckNamed()
-            If Index > Ncol.Count - 1 Then Return Nothing
-            Return Ncol.GetByIndex(Index)
+            SyncLock Ncol.SyncRoot
+                If Index > Ncol.Count - 1 Then Return Nothing
+                Return Ncol.GetByIndex(Index)
+            End SyncLock
         Catch ex As Exception
             Return Nothing
         End Try
@@ -113,7 +117,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
             If Index < 0 Then Return ""
 
             CheckNamed()
-            SyncLock Ncol
+            SyncLock Ncol.SyncRoot
                 If Index > Ncol.Count - 1 Then Return ""
                 Return Ncol.GetKey(Index).ToString
             End SyncLock
@@ -130,11 +134,11 @@ Imports System.Runtime.Serialization.Formatters.Binary
             Dim keyList As List(Of String)
             SyncLock Ncol.SyncRoot
                 keys = Ncol.GetKeyList
+                keyList = New List(Of String)()
+                For i As Integer = 0 To keys.Count - 1
+                    keyList.Add(keys(i).ToString)
+                Next
             End SyncLock
-            keyList = New List(Of String)()
-            For i As Integer = 0 To keys.Count - 1
-                keyList.Add(keys(i).ToString)
-            Next
             Return keyList.ToArray
         Catch ex As Exception
             Return Nothing
