@@ -381,7 +381,7 @@ Public Class clsJQuery
 
             If p_droppable = True Then
 
-                sb.Append(" $( '#" & p_id & "' ).droppable({hoverClass:'" & p_hover_class & "',accept:'" & IIf(p_accept = "", "", p_accept) & "'," & vbCrLf)
+                sb.Append(" $( '#" & p_id & "' ).droppable({hoverClass:'" & p_hover_class & "',accept:'" & IIf(p_accept = "", "*", p_accept) & "'," & vbCrLf)
 
                 sb.Append(" drop: function( event, ui ) {" & vbCrLf)
                 sb.Append("   var dropID=$(this).attr('id');" & vbCrLf)
@@ -648,7 +648,7 @@ Public Class clsJQuery
                 If value Is Nothing Then value = ""
                 If String.IsNullOrEmpty(value.Trim) = True Then value = "images/HomeSeer/ui/spinner.gif"
                 Me.image = value
-                If Me.image.Trim.ToLower = "images/homeSeer/ui/spinner.gif" Then Me.iWidth = 16
+                If Me.image.Trim.ToLower = "images/homeseer/ui/spinner.gif" Then Me.iWidth = 16
             End Set
         End Property
 
@@ -1070,6 +1070,7 @@ Public Class clsJQuery
             Dim sb As New System.Text.StringBuilder
 
             Me.defaultText = Me.defaultText.TrimEnd(","c)
+            If Me.listSeperatorChar <> "" AndAlso Me.defaultText.EndsWith(Me.listSeperatorChar) Then Me.defaultText = Me.defaultText.Substring(0, Me.defaultText.Length - Me.listSeperatorChar.Length)
 
             sb.Append(vbCrLf & "<!-- jqSelector " & Me.id & "-->" & vbCrLf)
 
@@ -1079,8 +1080,8 @@ Public Class clsJQuery
             sb.Append("var theForm;" & vbCrLf)
             sb.Append("$(function() {" & vbCrLf)
 
-            sb.Append("$('#buttonmoveright').button();" & vbCrLf)
-            sb.Append("$('#buttonmoveleft').button();" & vbCrLf)
+            sb.Append("$('#" & id & "_buttonmoveright').button();" & vbCrLf)
+            sb.Append("$('#" & id & "_buttonmoveleft').button();" & vbCrLf)
 
             If defaultDisplayUseButton Then
                 sb.Append("$('#" & Me.id & "').button();" & vbCrLf)
@@ -1100,12 +1101,12 @@ Public Class clsJQuery
             sb.Append(" $('#" & id & "_normal" & "').append(selectedItems);" & vbCrLf)
             sb.Append(" });" & vbCrLf)
 
-            sb.Append(" $('#buttonmoveright').click(function() {" & vbCrLf)
+            sb.Append(" $('#" & id & "_buttonmoveright').click(function() {" & vbCrLf)
             sb.Append(" var selectedItems = $('#" & id & "_normal" & "' + ' :selected').toArray();" & vbCrLf)
             sb.Append(" $('#" & id & "_selected" & "').append(selectedItems);" & vbCrLf)
             sb.Append(" });" & vbCrLf)
 
-            sb.Append(" $('#buttonmoveleft').click(function() {" & vbCrLf)
+            sb.Append(" $('#" & id & "_buttonmoveleft').click(function() {" & vbCrLf)
             sb.Append(" var selectedItems = $('#" & id & "_selected" & "' + ' :selected').toArray();" & vbCrLf)
             sb.Append(" $('#" & id & "_normal" & "').append(selectedItems);" & vbCrLf)
             sb.Append(" });" & vbCrLf)
@@ -1214,9 +1215,9 @@ Public Class clsJQuery
             sb.Append("</td>")
 
             sb.Append(Web_UI_Util.HTML_StartCell("", 1, HTML_Align.CENTER, False, 0, "", HTML_VertAlign.NOT_SET, 0, ""))
-            sb.Append("<button id='buttonmoveright' class='selectorbuttonmoveright' >-></button>" & vbCrLf)
+            sb.Append("<button id='" & id & "_buttonmoveright' class='selectorbuttonmoveright' >-></button>" & vbCrLf)
             sb.Append("<br><br>")
-            sb.Append("<button id='buttonmoveleft' class='selectorbuttonmoveleft' ><-</button>" & vbCrLf)
+            sb.Append("<button id='" & id & "_buttonmoveleft' class='selectorbuttonmoveleft' ><-</button>" & vbCrLf)
             sb.Append("</td>")
 
             sb.Append(Web_UI_Util.HTML_StartCell("", 1, HTML_Align.NOT_SET, False, 0, "", HTML_VertAlign.NOT_SET, 0, ""))
@@ -1857,7 +1858,7 @@ Public Class clsJQuery
             sb.Append(script)
 
             If Me.left <> -1 Then
-                sb.Append("<div style='left:" & left & "; top:" & Me.top & "; position:absolute;'>" & vbCrLf)
+                sb.Append("<div style='left:" & left & "px; top:" & Me.top & "px; position:absolute;'>" & vbCrLf)
             End If
 
             If enabled Then
@@ -1952,7 +1953,7 @@ Public Class clsJQuery
                 sb.Append("</script>" & vbCrLf)
             End If
             If Me.left <> -1 Then
-                sb.Append("<div style='left:" & left & "; top:" & Me.top & "; position:absolute;'>" & vbCrLf)
+                sb.Append("<div style='left:" & left & "px; top:" & Me.top & "px; position:absolute;'>" & vbCrLf)
             End If
 
             If Me.label <> "" Then
@@ -2065,7 +2066,7 @@ Public Class clsJQuery
 
             sb.Append(Me.script)
             If Me.left <> -1 Then
-                sb.Append("<div style='left:" & left & "; top:" & Me.top & "; position:absolute;'>" & vbCrLf)
+                sb.Append("<div style='left:" & left & "px; top:" & Me.top & "px; position:absolute;'>" & vbCrLf)
             End If
             If editable = False Then
                 sb.Append(label & "<input size='" & size.ToString & "' " & Me.buildDefaultAttrs() & " type='text' value='" & defaultValue & "' readonly='readonly'>" & vbCrLf)
@@ -2106,6 +2107,9 @@ Public Class clsJQuery
             Dim jqueryFormat As String = ""
 
             GetDateFormats(System.Globalization.CultureInfo.CurrentCulture, csharpFormat, jqueryFormat)
+            Dim shownDate As String = Me.defaultDate
+            Dim parsedDate As Date
+            If Date.TryParse(Me.defaultDate, parsedDate) Then shownDate = parsedDate.ToString(csharpFormat, System.Globalization.CultureInfo.InvariantCulture)
 
             AddScript(vbCrLf & "<!-- jqDatePicker " & Me.id & "-->" & vbCrLf)
             AddScript("<script>" & vbCrLf)
@@ -2138,10 +2142,10 @@ Public Class clsJQuery
             sb.Append(Me.script)
 
             If Me.left <> -1 Then
-                sb.Append("<div style='left:" & left & "; top:" & Me.top & "; position:absolute;'>" & vbCrLf)
+                sb.Append("<div style='left:" & left & "px; top:" & Me.top & "px; position:absolute;'>" & vbCrLf)
             End If
 
-            sb.Append(Me.label & "<input size='" & size.ToString & "' " & Me.buildDefaultAttrs() & " type='text' value='" & Me.defaultDate & "'>" & vbCrLf)
+            sb.Append(Me.label & "<input size='" & size.ToString & "' " & Me.buildDefaultAttrs() & " type='text' value='" & shownDate & "'>" & vbCrLf)
 
             If Me.left <> -1 Then sb.Append("</div>" & vbCrLf)
 
@@ -2215,7 +2219,7 @@ Public Class clsJQuery
             AddScript(" ""Submit""" & ": function() {" & vbCrLf)
             AddScript("  var errors = 0;" & vbCrLf)
 
-            AddScript("  if($('#" & id & "hours').val() > 59 || $('#" & id & "minutes').val() > 59 || $('#" & id & "seconds').val() > 59) {" & vbCrLf)
+            AddScript("  if($('#" & id & "hours').val() > 23 || $('#" & id & "minutes').val() > 59 || $('#" & id & "seconds').val() > 59) {" & vbCrLf)
             AddScript("   alert('Please enter a value less than 60');" & vbCrLf)
             AddScript("   errors = 1;" & vbCrLf)
             AddScript("  }" & vbCrLf)
@@ -2283,7 +2287,7 @@ Public Class clsJQuery
             sb.Append("</div>" & vbCrLf)
 
             If Me.left <> -1 Then
-                sb.Append("<div style='left:" & left & "; top:" & Me.top & "; position:absolute;'>" & vbCrLf)
+                sb.Append("<div style='left:" & left & "px; top:" & Me.top & "px; position:absolute;'>" & vbCrLf)
             End If
             sb.Append("<span class='timespan-content'>" & vbCrLf)
 
@@ -2599,7 +2603,7 @@ Public Class clsJQuery
             sb.Append("});" & vbCrLf)
             sb.Append("</script>" & vbCrLf)
             If Me.left <> -1 Then
-                sb.Append("<span style='left:" & left & "; top:" & Me.top & "; position:absolute;'>" & vbCrLf)
+                sb.Append("<span style='left:" & left & "px; top:" & Me.top & "px; position:absolute;'>" & vbCrLf)
             End If
             sb.Append("<span " & Me.buildDefaultAttrs & " style=" & IIf(Me.orientation = jqSliderOrientation.horizontal, "'width:", "'height:") & Me.heightWidth & "px; display:inline-block;'>" & "&nbsp&nbsp</span>" & vbCrLf)
             If Me.left <> -1 Then sb.Append("</span>" & vbCrLf)
@@ -3141,11 +3145,12 @@ Public Class clsJQuery
             sb.Append("var allItems = [];" & vbCrLf)
             Dim v As String
             For Each v In items
+                Dim rawValue As String = v
                 v = Replace(v, "'", "\'")
                 v = HttpUtility.HtmlEncode(v)
                 sb.Append("var lbi=new MyListBoxItem" & Me.id & "('" & v & "','" & Me.id & "','" & Me.name & "');" & vbCrLf)
                 sb.Append("allItems.push(lbi);" & vbCrLf)
-                If Me.SelectedValue = v Then
+                If Me.SelectedValue = rawValue Then
                     sb.Append("window." & id & ".setSelectedItem(lbi);" & vbCrLf)
                 End If
             Next
@@ -3219,6 +3224,7 @@ Public Class clsJQuery
 
             sb.Append("onClick: function() {" & vbCrLf)
             sb.Append("var $this = $(this);" & vbCrLf)
+            sb.Append("var that = this;" & vbCrLf)
             If Me.UseBothClickEvents Then
                 sb.Append("     if (clicktimer) clearTimeout(clicktimer);" & vbCrLf)
                 sb.Append("     clicktimer = setTimeout(function() {" & vbCrLf)
@@ -3231,9 +3237,9 @@ Public Class clsJQuery
                 sb.Append("   var formid = $('#" & Me.id & "').closest('form').attr('id');" & vbCrLf)
                 sb.Append("   var theform =$('#'+formid);" & vbCrLf)
                 sb.Append("   var theData = theform.serialize();" & vbCrLf)
-                sb.Append("   theData = theData+'&id='+this.id+'&'+this.name+'='+this.value" & vbCrLf)
+                sb.Append("   theData = theData+'&id='+that.id+'&'+that.name+'='+that.value" & vbCrLf)
             Else
-                sb.Append("    var theData='id='+this.id+'&'+this.name+'='+this.value" & vbCrLf)
+                sb.Append("    var theData='id='+that.id+'&'+that.name+'='+that.value" & vbCrLf)
             End If
             sb.Append("    commonAjaxPost(theData,'" & page & "');" & vbCrLf)
 
