@@ -161,10 +161,10 @@ Public Class clsSelector
             Do
                 Try
                     ' Timer is the number of seconds since midnight, so the key is the rounded
-                    ' time of day: at 13:30:00.6 it is 48600.6, which gives key 48601. Retries
-                    ' stop once the key is free or after 50 tries, and the last value is used
-                    ' either way.
-                    VD.DataKey = Convert.ToInt32(Timer)
+                    ' time of day: at 13:30:00.6 it is 48600.6, which gives key 48601. Each retry
+                    ' adds the retry count to it. Retries stop once the key is free or after 50
+                    ' tries, and the last value is used either way.
+                    VD.DataKey = Convert.ToInt32(Timer) + i
                 Catch ex As Exception
 
                 End Try
@@ -208,10 +208,12 @@ Public Class clsSelector
 
     Public Function SDGet(Key As Integer) As clsViewSortStateData
         If colSelectorData Is Nothing Then colSelectorData = New SortedList : Return Nothing
-        If colSelectorData.ContainsKey("K" & Key.ToString) = False Then Return Nothing
         Dim o As clsViewSortStateData = Nothing
         Try
-            o = colSelectorData("K" & Key.ToString)
+            SyncLock colSelectorData.SyncRoot
+                If colSelectorData.ContainsKey("K" & Key.ToString) = False Then Return Nothing
+                o = colSelectorData("K" & Key.ToString)
+            End SyncLock
         Catch ex As Exception
             o = Nothing
         End Try
@@ -505,11 +507,13 @@ nextentry:
             Try
                 If SerializeObject(SD, b) = False Then Exit Sub
             Catch ex As Exception
+                WriteMon("Error", "Unable to save device selectors: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                Exit Sub
             End Try
             Try
                 My.Computer.FileSystem.WriteAllBytes(fp, b, False)
             Catch ex As Exception
-
+                WriteMon("Error", "Unable to save device selectors: " & ex.Message, "", 0, "HomeSeer", 0, True)
             End Try
         Else
             SD = Nothing
@@ -525,11 +529,13 @@ nextentry:
             Try
                 If SerializeObject(SD, b) = False Then Exit Sub
             Catch ex As Exception
+                WriteMon("Error", "Unable to save event selectors: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                Exit Sub
             End Try
             Try
                 My.Computer.FileSystem.WriteAllBytes(fp, b, False)
             Catch ex As Exception
-
+                WriteMon("Error", "Unable to save event selectors: " & ex.Message, "", 0, "HomeSeer", 0, True)
             End Try
         End If
     End Sub
@@ -551,11 +557,13 @@ nextentry:
         Try
             If SerializeObject(SD, b) = False Then Exit Sub
         Catch ex As Exception
+            WriteMon("Error", "Unable to save selectors: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            Exit Sub
         End Try
         Try
             My.Computer.FileSystem.WriteAllBytes(fp, b, False)
         Catch ex As Exception
-
+            WriteMon("Error", "Unable to save selectors: " & ex.Message, "", 0, "HomeSeer", 0, True)
         End Try
     End Sub
 
