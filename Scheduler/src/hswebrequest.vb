@@ -157,6 +157,7 @@ Public Class hswebrequest
                     WriteMon("Error", "In URLAction " & action & ": " & Replace(Replace(ex.Message.ToLower, "regseer.homeseer.com", "registration server"), "homeseer.net", "registration server"), "", 0, "HomeSeer", 0, True)
                 Else
                     HomeSeer = ex.Message
+                    If BadHSCertificate Then HomeSeer = "CertificateError"
                     WriteMon("Error", "In URLAction " & action & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
                 End If
             End If
