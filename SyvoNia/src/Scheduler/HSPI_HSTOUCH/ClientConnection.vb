@@ -154,6 +154,7 @@ Public Class ClientConnection
         Try
             _Stream.BeginRead(readBuffer, 0, readBuffer.Length, AddressOf StreamReceiver, Me)
         Catch ex As Exception
+            If Not MyTCPClient Is Nothing Then Disconnect()
         End Try
     End Sub
 
@@ -182,6 +183,8 @@ Public Class ClientConnection
                             Disconnect()
                             Return False
                         End If
+                    Else
+                        Return False
                     End If
                     Exit Do
                 Catch ex As SocketException
@@ -330,7 +333,7 @@ Public Class ClientConnection
                             .parms = .dataArray(3)
                         End If
                     Catch ex As Exception
-
+                        .parms = ""
                     End Try
                     RaiseEvent LineReceived(Me, CmdData)
                 Next
@@ -347,6 +350,11 @@ Public Class ClientConnection
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                Try
+                    If Not _Stream Is Nothing Then _Stream.Close()
+                    If Not MyTCPClient Is Nothing Then MyTCPClient.Close()
+                Catch ex As Exception
+                End Try
             End If
         End If
         Me.disposedValue = True
