@@ -86,11 +86,11 @@ Partial Public Class HSTServer
                                         Dim eWorkType As Devices.Identification.TypeInfo = PluginLegacyTypeUtil.ToModernType(wrkdev.HSDeviceType)
                                         If eWorkType.Type = 17 Then
                                             Select Case eWorkType.SubType
-                                                Case 2
+                                                Case 1
                                                     HasHeatSet = True
-                                                Case 3
+                                                Case 2
                                                     HasCoolSet = True
-                                                Case 15
+                                                Case 10
                                                     HasAutoHeatCoolSet = True
                                             End Select
                                         End If
