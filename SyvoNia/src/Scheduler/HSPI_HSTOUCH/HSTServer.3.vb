@@ -166,6 +166,7 @@ Partial Public Class HSTServer
 						If SyvoNia.Global_Vars2.hsiface.CAPIControlHandler(CAPIControl) = HomeSeerAPI.CAPI.CAPIControlResponse.All_Success = False Then
 							SyvoNia.Global_Utils.WriteMon("HSTouch Server", "Error, could not control device with ref number " & devRef.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
 						End If
+						ccWasControlled = True
 						Exit Select
 					Else
 						'found a dim control at dimVal.
@@ -195,7 +196,7 @@ Partial Public Class HSTServer
 							End If
 						End If
 					Next
-					If cc Is Nothing = False Then Exit Select
+					If ccWasControlled Then Exit Select
 					'no control with on actions associated, look for something else to turn on
 					'look for dimming_pairs
 					Dim maxDimVal As Integer = GetMaxDimValue(devRef)
@@ -207,6 +208,7 @@ Partial Public Class HSTServer
 						If SyvoNia.Global_Vars2.hsiface.CAPIControlHandler(CAPIControl) <> HomeSeerAPI.CAPI.CAPIControlResponse.All_Success Then
 							SyvoNia.Global_Utils.WriteMon("HSTouch Server", "Error, could not control device with ref number " & devRef.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
 						End If
+						ccWasControlled = True
 						Exit Select
 					End If
 				Case "off"
@@ -224,7 +226,7 @@ Partial Public Class HSTServer
 							End If
 						Next
 					End If
-					If cc Is Nothing = False Then Exit Select
+					If ccWasControlled Then Exit Select
 					'no control with off actions associated, look for something else to turn off
 					'look for dimming_pairs
 					Dim minDimVal As Integer = GetMinDimValue(devRef)
@@ -235,6 +237,7 @@ Partial Public Class HSTServer
 						If SyvoNia.Global_Vars2.hsiface.CAPIControlHandler(CAPIControl) <> HomeSeerAPI.CAPI.CAPIControlResponse.All_Success Then
 							SyvoNia.Global_Utils.WriteMon("HSTouch Server", "Error, could not control device with ref number " & devRef.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
 						End If
+						ccWasControlled = True
 						Exit Select
 					End If
 				Case "toggleonoff"
@@ -447,7 +450,7 @@ Partial Public Class HSTServer
 		End Try
 
 		Try
-			Dim imageMemory As Image = SyvoNia.Global_Vars2.hsiface.Energy_GetGraph(deviceReference, maxDataPoints, startTicks, endTicks, dataTickType)
+			Using imageMemory As Image = SyvoNia.Global_Vars2.hsiface.Energy_GetGraph(deviceReference, maxDataPoints, startTicks, endTicks, dataTickType)
 			If Not imageMemory Is Nothing Then
 				Dim converter As New ImageConverter
 				' Base64 output contains no "|" or ChrW(2), so the image cannot break the reply
@@ -457,6 +460,7 @@ Partial Public Class HSTServer
 			Else
 				Command_Args.sender.SendData(Command_Args.id & "|" & ChrW(2))
 			End If
+			End Using
 		Catch ex As Exception
 			Command_Args.sender.SendData(Command_Args.id & "|" & ChrW(2))
 		End Try
