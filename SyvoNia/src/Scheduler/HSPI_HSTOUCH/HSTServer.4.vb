@@ -117,7 +117,7 @@ Namespace Scheduler.HSPI_HSTOUCH
                         builder.Append(Convert.ToInt32(Command_Args.dv.Relationship(Nothing)).ToString & Chr(3))
                         builder.Append(associatedDevices & Chr(3))
                         builder.Append(SyvoNia.Global_Utils.FormatDate(Command_Args.dv.Last_Change(Nothing), True))
-                        builder.Append(associatedDevices & Chr(3))
+                        builder.Append(Chr(3))
 
                         ' add categories the device is in
                         Try
@@ -189,6 +189,7 @@ Namespace Scheduler.HSPI_HSTOUCH
                             csData = Nothing
                             Continue For
                         End Try
+                        If csData Is Nothing Then Continue For
 
                         sImage = csData.ImageFile
                         If Not sImage Is Nothing Then
@@ -250,7 +251,7 @@ Namespace Scheduler.HSPI_HSTOUCH
                 Try
                     For Each ccobj In ccData
                         If Not ccobj Is Nothing Then
-                            If Not Command_Args.sRet.Trim() = "" Then Command_Args.sRet = Command_Args.sRet & Chr(6)
+                            If Not tempStr = "" Then tempStr = tempStr & Chr(6)
                             If Not ccobj.Label Is Nothing Then
                                 tempStr = tempStr & ccobj.Label & Chr(3)
                                 If ccobj.Label.ToLower = "off" Or ccobj.Label.ToLower = "on" Or (ccobj.ControlUse = ePairControlUse._On) Or (ccobj.ControlUse = ePairControlUse._Off) Then
@@ -340,7 +341,7 @@ Namespace Scheduler.HSPI_HSTOUCH
                         builder.Append(dv_ref.ToString())
                         For Each ccobj In ccData
                             If Not ccobj Is Nothing Then
-                                If Not bFirstLoop Then
+                                If builder.Length > 0 Then
                                     builder.Append(Chr(6))
                                     bFirstLoop = False
                                 End If
