@@ -226,6 +226,7 @@ Partial Public Class HSTServer
         Dim CamCommand As String = ""
         Dim CamMac As String = ""
         Dim camDesc As FoscamFinder.CamDesc
+        Dim camAction As Integer
         Try
             Command_Args.dataArray = Split(Command_Args.parms, "|")
         Catch ex As Exception
@@ -272,6 +273,7 @@ Partial Public Class HSTServer
 
         Try
             CamCommand = Command_Args.dataArray(1).Trim.ToLower
+            camAction = CInt(CamCommand)
         Catch ex As Exception
             WriteMon("HSTouch Server Error", "CameraCommand was given an invalid command parameter.", "", 0, "HomeSeer", 0, True, 0, 0)
             Command_Args.sender.SendData(Command_Args.id & "|CameraCommand was given an invalid command parameter." & Chr(2))
@@ -280,7 +282,7 @@ Partial Public Class HSTServer
 
         ' The second field must be the integer value of a CameraActions member. Manual cameras are
         ' also panned through FoscamAccess.
-        If Not FoscamAccess.PanCamera(CType(CInt(CamCommand), FoscamFinder.CameraActions), CamMac) Then
+        If Not FoscamAccess.PanCamera(CType(camAction, FoscamFinder.CameraActions), CamMac) Then
             Command_Args.sender.SendData(Command_Args.id & "|Error attempting to control the camera" & Chr(2))
             Exit Sub
         End If
