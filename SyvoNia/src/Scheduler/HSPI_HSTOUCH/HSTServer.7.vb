@@ -423,7 +423,7 @@ Partial Public Class HSTServer
             Command_Args.sender.SendData(Command_Args.id & "|ERROR" & Chr(2))
             Exit Sub
         End If
-        If Command_Args.dataArray.Length < 7 Then
+        If Command_Args.dataArray.Length < 10 Then
             Command_Args.sender.SendData(Command_Args.id & "|ERROR - Need all 8 music parameters" & Chr(2))
             Exit Sub
         End If
