@@ -84,6 +84,10 @@ Namespace Scheduler.HSPI_HSTOUCH
                                 client = ce.Value
                                 If client.Name = Command_Args.sender.Name And client.RemoteIPAddress.ToString = Command_Args.sender.RemoteIPAddress.ToString And client.ConnectionKey <> Command_Args.sender.ConnectionKey Then
                                     WriteDebug("This client was already connected, removing old connection.")
+                                    Try
+                                        client.Disconnect()
+                                    Catch ex As Exception
+                                    End Try
                                     ClientTable.Remove(client.ConnectionKey)
                                     Exit For
                                 End If
@@ -229,13 +233,13 @@ Namespace Scheduler.HSPI_HSTOUCH
                                             Try
                                                 MusicCommand_PlayerGetList(Command_Args)
                                             Catch ex As Exception
-                                                Command_Args.sender.SendData(Command_Args.id & "|" & "Error")
+                                                Command_Args.sender.SendData(Command_Args.id & "|" & "Error" & Chr(2))
                                             End Try
 
 
                                     End Select
                                 Else
-                                    Command_Args.sender.SendData(Command_Args.id & "|" & "Unauthorized")
+                                    Command_Args.sender.SendData(Command_Args.id & "|" & "Unauthorized" & Chr(2))
                                     WriteMon("HSTouch Server ERROR", Command_Args.sender.Name & " command refused.  Client is not logged in.")
                                 End If
                         End Select 'Client command parameter
