@@ -145,7 +145,7 @@ Namespace Scheduler.HSPI_HSTOUCH
             If Not ActInfo.DataIn Is Nothing Then
 
                 Try
-                    Util.DeSerializeObjectHST(ActInfo.DataIn, consObj, "")
+                    If Not Util.DeSerializeObjectHST(ActInfo.DataIn, consObj, "") Then consObj = Nothing
                 Catch ex As Exception
                     WriteDebug("Error in ActionBuildUI: " & ex.Message)
                     action = New Util.action
@@ -255,6 +255,7 @@ Namespace Scheduler.HSPI_HSTOUCH
                         addclass = ""
                         checked = ""
                         Dim client_name As String = client.Value
+                        Dim html_name As String = System.Net.WebUtility.HtmlEncode(client_name)
                         If current_client <> "" Then
                             ' Matching is against whole parts, so with "Kitchen|Den" stored, a
                             ' client named "Ken" is not ticked.
@@ -270,12 +271,12 @@ Namespace Scheduler.HSPI_HSTOUCH
                         sb.Append("<div class='hs-toggle'>")
                         sb.Append("<span class='hs-toggle-control'>")
                         sb.Append("<span class='form-check form-check-inline hs-toggle-checkbox'>")
-                        sb.Append("<input type='checkbox' onclick='if (this.checked) $("".checkall" & UID & """).prop(""checked"", false);' class='form-check-input " & addclass & "' id='" & client_name & UID & "' name='client_" & client_name & "-" & UID & sUnique & "' " & checked & ">")
-                        sb.Append("<label class='form-check-label hs-toggle-checkbox-label' for='" & client_name & UID & "'></label>")
+                        sb.Append("<input type='checkbox' onclick='if (this.checked) $("".checkall" & UID & """).prop(""checked"", false);' class='form-check-input " & addclass & "' id='" & html_name & UID & "' name='client_" & html_name & "-" & UID & sUnique & "' " & checked & ">")
+                        sb.Append("<label class='form-check-label hs-toggle-checkbox-label' for='" & html_name & UID & "'></label>")
                         sb.Append("</input>")
                         sb.Append("</span>")
                         sb.Append("</span>")
-                        sb.Append("<label class='hs-toggle-text' for='" & client_name & UID & "'>" & client_name & "</label>")
+                        sb.Append("<label class='hs-toggle-text' for='" & html_name & UID & "'>" & html_name & "</label>")
                         sb.Append("</div>")
                         sb.Append("</div>")
                         sb.Append("</div>")
@@ -419,7 +420,7 @@ Namespace Scheduler.HSPI_HSTOUCH
                         data_present = False
                     End If
                 Case ActionSubType.set_url
-                    If client = "" Or URL = "" Then
+                    If client = "" Or URL = "" Or element = "" Then
                         data_present = False
                     End If
                 Case ActionSubType.sim_press, ActionSubType.sim_release
@@ -459,7 +460,7 @@ Namespace Scheduler.HSPI_HSTOUCH
             If Not ActInfo.DataIn Is Nothing Then
 
                 Try
-                    Util.DeSerializeObjectHST(ActInfo.DataIn, consObj, "")
+                    If Not Util.DeSerializeObjectHST(ActInfo.DataIn, consObj, "") Then consObj = Nothing
                 Catch ex As Exception
 
                     action = New Util.action
@@ -557,7 +558,7 @@ Namespace Scheduler.HSPI_HSTOUCH
             If Not ActInfo.DataIn Is Nothing Then
 
                 Try
-                    Util.DeSerializeObjectHST(ActInfo.DataIn, consObj, "")
+                    If Not Util.DeSerializeObjectHST(ActInfo.DataIn, consObj, "") Then consObj = Nothing
                 Catch ex As Exception
 
                     action = New Util.action
@@ -583,8 +584,9 @@ Namespace Scheduler.HSPI_HSTOUCH
                 current_key = key
                 If key.StartsWith("client_") Then
                     'lets get the device ref from the name
-                    singleClient = key.Split("-")(1)
-                    Dim tempClient = key.Split("-")(0).Split("_")(1)
+                    Dim sepPos As Integer = key.LastIndexOf("-")
+                    singleClient = key.Substring(sepPos + 1)
+                    Dim tempClient = key.Substring("client_".Length, sepPos - "client_".Length)
                     If tempClient = "all" Then
 
                         action.Add("All Clients", "client-" & singleClient)
