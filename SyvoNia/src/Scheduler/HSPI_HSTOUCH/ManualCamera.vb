@@ -216,6 +216,8 @@ Namespace Scheduler.HSPI_HSTOUCH
 
                         hres = GetSettingWithFile("", "Settings", "hres", "320", "hspi_HSTouch.ini")
                         vres = GetSettingWithFile("", "Settings", "vres", "240", "hspi_HSTouch.ini")
+                        hor_res = Convert.ToInt32(hres)
+                        vert_res = Convert.ToInt32(vres)
                     End If
 
                     ' The controller is created only once per camera. If the constructor throws,
