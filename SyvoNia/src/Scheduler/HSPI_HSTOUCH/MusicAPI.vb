@@ -294,8 +294,7 @@ Public Class MusicAPI
                 If Tracks.Length > 0 Then
                     ReDim Entries(Tracks.GetUpperBound(0))
                     For i = 0 To Tracks.GetUpperBound(0)
-                        ' Fallback tracks use the integer key, so any string key is dropped.
-                        Entries(i) = Tracks(i).Title & Chr(31) & Tracks(i).Key.iKey.ToString
+                        Entries(i) = Tracks(i).Title & Chr(31) & If(Tracks(i).Key.sKey <> "", Tracks(i).Key.sKey, Tracks(i).Key.iKey.ToString)
                     Next
                 End If
             End If
@@ -342,7 +341,7 @@ Public Class MusicAPI
             Tracks(i).artist = LibEntry.Artist
             Tracks(i).length = LibEntry.LengthSeconds
             Tracks(i).name = LibEntry.Title
-            Tracks(i).key = LibEntry.Key.iKey.ToString
+            Tracks(i).key = If(LibEntry.Key.sKey <> "", LibEntry.Key.sKey, LibEntry.Key.iKey.ToString)
 		Next
 		Return Tracks
 	End Function
