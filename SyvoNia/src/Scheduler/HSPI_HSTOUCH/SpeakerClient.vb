@@ -51,15 +51,16 @@ Public Class SpeakerClient
                     client_id = Convert.ToInt64(res)
                 Else
                     SyvoNia.Global_Vars2.hsiface.WriteLog("HSTouch Server", "Error, Unable to connect speaker client interface: " + res)
-                    ' Only a second non-numeric reply releases the connection and makes Init
+                    ' A second non-numeric reply releases the connection and makes Init
                     ' return False.
                     DisconnectNow()
                     Return False
                 End If
             End If
         Catch ex As Exception
-            ' Exceptions are only written to the console, so Init still returns True.
+            ' Exceptions are written to the console and Init returns False.
             Console.WriteLine("HSTouch error connecting speaker client: " + ex.Message)
+            Return False
         End Try
         Return True
     End Function
