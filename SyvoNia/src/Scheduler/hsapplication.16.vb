@@ -499,7 +499,7 @@ nextitem:
             If zt.IsAlive = False Then Exit Do
             If za.Finished = True Then Exit Do
             ' At this point za.Finished is False, because the line above exits when it is True.
-            If (zt.ThreadState = System.Threading.ThreadState.Running) Or (zt.ThreadState = System.Threading.ThreadState.WaitSleepJoin) Or (za.Finished = False) Or (System.Math.Abs(DateDiff(DateInterval.Minute, t1, Now)) > 10) Then
+            If ((zt.ThreadState = System.Threading.ThreadState.Running) Or (zt.ThreadState = System.Threading.ThreadState.WaitSleepJoin) Or (za.Finished = False)) AndAlso Not (System.Math.Abs(DateDiff(DateInterval.Minute, t1, Now)) > 10) Then
                 ' Pumps pending Windows messages while the unzip thread runs, instead of sleeping.
                 SyvoNia.Global_Utils.Application.DoEvents()
 
