@@ -248,8 +248,9 @@ Partial Public Class hsapplication
 
 			Dim buffer() As Byte = Serialize
 			' The buffer is split into 16-bit words. A 32-byte payload gives 40 bytes and 20
-			' words. With an odd total, such as a 5-byte payload giving 13 bytes, the last byte
-			' falls outside the words passed to the checksum.
+			' words. With an odd total, such as a 5-byte payload giving 13 bytes, a zero byte is
+			' appended so the last byte is part of the words passed to the checksum.
+			If buffer.Length Mod 2 = 1 Then ReDim Preserve buffer(buffer.Length)
 			Dim UBuffer(buffer.Length \ 2 - 1) As UShort
 
 			For i = 0 To UBuffer.Length - 1
