@@ -53,9 +53,9 @@ Partial Public Class hsapplication
 
 			' Keys are display priorities, so features come out sorted by them. A feature with
 			' priority 0 is keyed by the current entry count instead. With features of priority 0,
-			' 0, then 1, the keys are 0, 1, then 1 again. SortedDictionary.Add throws on that
-			' repeated key and the whole call fails.
-			Dim ordList As New SortedDictionary(Of Integer, Integer)
+			' 0, then 1, the keys are 0, 1, then 1 again. A stable sort keeps repeated keys in the
+			' order the features were read.
+			Dim ordList As New List(Of KeyValuePair(Of Integer, Integer))
 
 			For Each featRef As Integer In modernDev.AssociatedDevices
 				Try
@@ -64,9 +64,9 @@ Partial Public Class hsapplication
 
 					' sort the features by preserving their priority
 					If feature.DisplayPriority = 0 Then
-						ordList.Add(ordList.Count, feature.Ref)
+						ordList.Add(New KeyValuePair(Of Integer, Integer)(ordList.Count, feature.Ref))
 					Else
-						ordList.Add(feature.DisplayPriority, feature.Ref)
+						ordList.Add(New KeyValuePair(Of Integer, Integer)(feature.DisplayPriority, feature.Ref))
 					End If
 
 					modernDev.Features.Add(feature)
@@ -80,7 +80,7 @@ Partial Public Class hsapplication
 			Next
 
 			' set the feature priority
-			modernDev.FeatureDisplayPriority = ordList.Values.ToList()
+			modernDev.FeatureDisplayPriority = ordList.OrderBy(Function(p) p.Key).Select(Function(p) p.Value).ToList()
 
 			' Called after the features and the priority list are filled in, so that data counts
 			' as the loaded state and not as pending edits.
