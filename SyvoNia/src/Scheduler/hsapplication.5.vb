@@ -256,8 +256,8 @@ Partial Public Class hsapplication
         Catch ex As Exception
             ' The log entry and the rethrown message carry the same text, and the original
             ' exception is kept as the inner one so callers can still inspect its type.
-            WriteMon(ELogType.Error, plugId, $"Error while executing PluginFunction {procName} with {params.Length} parameters - {ex.Message}")
-            Throw New AggregateException($"Error while executing PluginFunction {procName} with {params.Length} parameters - {ex.Message}", ex)
+            WriteMon(ELogType.Error, plugId, $"Error while executing PluginFunction {procName} with {If(params?.Length, 0)} parameters - {ex.Message}")
+            Throw New AggregateException($"Error while executing PluginFunction {procName} with {If(params?.Length, 0)} parameters - {ex.Message}", ex)
         End Try
     End Function
     Public Function LegacyPluginFunction(plugName As String, plugInstance As String, procName As String, params As Object()) As Object Implements IHsController.LegacyPluginFunction
@@ -391,6 +391,7 @@ Partial Public Class hsapplication
         Return gCategories.AddCategoryByName(name, image)
     End Function
     Public Function GetAllCategories() As Dictionary(Of String, String) Implements IHsController.GetAllCategories
+        If gCategories Is Nothing Then Return New Dictionary(Of String, String)
         Return gCategories.GetAllCategoriesByID()
     End Function
     Public Function GetCategoryNameById(id As String) As String Implements IHsController.GetCategoryNameById
