@@ -306,10 +306,10 @@ Partial Public Class hsapplication
                 WriteDebugLog("===============================", 4096, True, False, False, False, False)
             End If
             If (Value And 8192) = 8192 Then
-                sResult = sResult & "EMAIL "
-                WriteDebugLog("===============================", 4096, True, False, False, False, False)
-                WriteDebugLog("=========== STARTED ===========", 4096, True, False, False, False, False)
-                WriteDebugLog("===============================", 4096, True, False, False, False, False)
+                sResult = sResult & "CAMERA "
+                WriteDebugLog("===============================", 8192, True, False, False, False, False)
+                WriteDebugLog("=========== STARTED ===========", 8192, True, False, False, False, False)
+                WriteDebugLog("===============================", 8192, True, False, False, False, False)
             End If
             If (Value And 16384) = 16384 Then
                 sResult = sResult & "MYHS "
@@ -424,9 +424,10 @@ Partial Public Class hsapplication
         Try
             ' With no devices at all, no enumeration is requested.
             If DeviceListSync.Count = 0 Then Exit Sub
+            Dim Tried As New Generic.List(Of Integer)
 ' Every match restarts the scan with a fresh enumeration instead of continuing the old one. The
-' sub therefore returns only after a full pass finds no device for this plug-in and instance, or
-' the list is empty. Each removal costs another walk over the list.
+' sub therefore returns only after a full pass finds no untried device for this plug-in and
+' instance, or the list is empty. Each removal costs another walk over the list.
 Rescan:
             Dim enumDevs As Classes.clsDeviceEnumeration = DV_Request(Classes.DeviceList_Request.Get_Enumerator, "")
 
@@ -436,7 +437,8 @@ Rescan:
                     Try
                         ' Name and instance are both trimmed and compared without case, so "ZWave
                         ' " and "zwave" select the same devices.
-                        If ((dv.HSInterface.Trim.ToLower = pluginName.Trim.ToLower) And (dv.HSInterfaceInstance.Trim.ToLower = pluginInstance.Trim.ToLower)) Then
+                        If ((dv.HSInterface.Trim.ToLower = pluginName.Trim.ToLower) And (dv.HSInterfaceInstance.Trim.ToLower = pluginInstance.Trim.ToLower)) And Not Tried.Contains(dv.HSRef) Then
+                            Tried.Add(dv.HSRef)
                             Try
                                 RemoveDeviceFromHomeSeer(dv)
                             Catch
