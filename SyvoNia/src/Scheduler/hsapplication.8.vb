@@ -535,7 +535,10 @@ Partial Public Class hsapplication
 			hs = dv.ButtonScripts
 			' If the device has no button table yet, a new one is created.
 			If hs Is Nothing Then hs = New Hashtable
-			If hs.ContainsKey(Label.ToLower) Then Return False
+			For Each existing As Object In hs.Values
+				Dim ebs As DeviceButtonScript = TryCast(existing, DeviceButtonScript)
+				If ebs IsNot Nothing AndAlso ebs.Label IsNot Nothing AndAlso ebs.Label.ToLower = Label.ToLower Then Return False
+			Next
 
 			bs.ButtonColumn = Column
 			bs.ButtonColumnSpan = ColumnSpan
