@@ -11,11 +11,9 @@ Namespace SyvoNia
 Friend Class ASCIIControl
     Const PORT_NUM As Integer = 11000
 
-    Dim _Buffer(4095) As Byte
     Public ASCIIPortNumber As Integer               'Port number
     Protected ListenerThread As Thread              'Listener thread object
     Protected Listener As TcpListener               'Used to listen for connect requests
-    Protected sReceivedCommand As String = ""       'accumulates data as it comes in over the network until terminator found
     Private AuthorizedIPS As New SortedList
 
     Private clients As New ArrayList
@@ -34,6 +32,12 @@ Friend Class ASCIIControl
             ' stop listening for new connection requests
             Me.Listener.Stop()
             Me.Listener = Nothing
+            ' close the connected clients
+            SyncLock clients.SyncRoot
+                For Each c As TcpClient In clients.ToArray()
+                    If c IsNot Nothing Then c.Close()
+                Next
+            End SyncLock
         Catch ex As Exception
 
         End Try
@@ -67,8 +71,14 @@ Friend Class ASCIIControl
         ' Finish the connection
         Try
             client = Me.Listener.EndAcceptTcpClient(result)
-            clients.Add(client)
+            SyncLock clients.SyncRoot
+                clients.Add(client)
+            End SyncLock
         Catch ex As Exception
+            Try
+                Me.Listener.BeginAcceptTcpClient(AddressOf DoAcceptClient, Nothing)
+            Catch
+            End Try
             Exit Sub
         End Try
 
@@ -79,27 +89,32 @@ Friend Class ASCIIControl
         End Try
         ' Start the reader
         Try
-            client.GetStream.BeginRead(_Buffer, 0, _Buffer.Length, AddressOf DoReadData, client)
+            Dim buf(4095) As Byte
+            client.GetStream.BeginRead(buf, 0, buf.Length, AddressOf DoReadData, New Object() {client, buf, ""})
         Catch ex As Exception
         End Try
     End Sub
 
     Private Sub DoReadData(ByVal result As IAsyncResult)
+        Dim state() As Object = result.AsyncState
+        Dim client As TcpClient = state(0)
         Try
-
-            Dim client As TcpClient = result.AsyncState
+            Dim buf() As Byte = state(1)
             If Not client.Connected Then Exit Sub
             ' We finished reading data from the client
             Dim numberOfBytesRead As Integer = client.GetStream.EndRead(result)
             If numberOfBytesRead > 0 Then
                 ' Convert the buffer to a string
-                sReceivedCommand += Text.Encoding.Default.GetString(_Buffer, 0, numberOfBytesRead)
+                Dim sCommands As String = state(2) & Text.Encoding.Default.GetString(buf, 0, numberOfBytesRead)
                 ' remove <lf>
-                sReceivedCommand = sReceivedCommand.Replace(Convert.ToChar(10), "")
-                If sReceivedCommand.EndsWith(Convert.ToChar(13)) Then
-                    ProcessCommand(sReceivedCommand, client)
-                    sReceivedCommand = ""
-                End If
+                sCommands = sCommands.Replace(Convert.ToChar(10), "")
+                Dim iEnd As Integer = sCommands.IndexOf(Convert.ToChar(13))
+                While iEnd >= 0
+                    ProcessCommand(sCommands.Substring(0, iEnd + 1), client)
+                    sCommands = sCommands.Substring(iEnd + 1)
+                    iEnd = sCommands.IndexOf(Convert.ToChar(13))
+                End While
+                state(2) = sCommands
 
             Else
                 'no data read, so client probably disconnected
@@ -109,9 +124,13 @@ Friend Class ASCIIControl
 
 
             ' Kick off another read to keep the ball rolling
-            client.GetStream.BeginRead(_Buffer, 0, _Buffer.Length, AddressOf DoReadData, client)
+            client.GetStream.BeginRead(buf, 0, buf.Length, AddressOf DoReadData, state)
         Catch ex As Exception
-            ' ignore errors
+            ' the connection failed, so release it
+            client.Close()
+            SyncLock clients.SyncRoot
+                clients.Remove(client)
+            End SyncLock
         End Try
 
     End Sub
@@ -155,7 +174,11 @@ Friend Class ASCIIControl
     End Function
 
     Public Sub DeviceChange(ByRef dv As DeviceClass, newval As Double, oldval As Double)
-        For Each client As TcpClient In clients
+        Dim snapshot As ArrayList
+        SyncLock clients.SyncRoot
+            snapshot = New ArrayList(clients)
+        End SyncLock
+        For Each client As TcpClient In snapshot
             If Not client Is Nothing Then
                 If client.Connected Then
                     SendToClient("DC," & dv.HSRef.ToString & "," & newval.ToString & "," & oldval.ToString, client)
@@ -164,12 +187,14 @@ Friend Class ASCIIControl
         Next
         Dim i As Integer
         Try
-            For Each client As TcpClient In clients
-                If client Is Nothing OrElse Not client.Connected Then
-                    clients.RemoveAt(i)
-                End If
-                i = i + 1
-            Next
+            SyncLock clients.SyncRoot
+                For i = clients.Count - 1 To 0 Step -1
+                    Dim client As TcpClient = clients(i)
+                    If client Is Nothing OrElse Not client.Connected Then
+                        clients.RemoveAt(i)
+                    End If
+                Next
+            End SyncLock
         Catch ex As Exception
             'just in case
         End Try
@@ -224,6 +249,7 @@ Friend Class ASCIIControl
                             SendToClient("error, format error", client)
                         End If
                     Catch ex As Exception
+                        SendToClient("error, format error", client)
                     End Try
                 Case "GC" ' get controls on one dev or all
                     If sCommand.Contains(",") Then
