@@ -70,11 +70,11 @@ Public Class AlvoTrabaseOld
         sTaskName = "Load Config"
         Dim sDevicesError As String
 
-        If (Not Has_DB_Integrity(filename)) Then
+        If IO.File.Exists(filename) AndAlso (Not Has_DB_Integrity(filename)) Then
             WriteMon("Error", "Configuration file is corrupt, attempting to restore from backup")
-            ' The replace is case-sensitive and rewrites every ".hsd" in the path. For example,
+            ' The backup name puts ".last" before the file's extension. For example,
             ' config.hsd becomes config.last.hsd.
-            Dim filenamelast As String = filename.Replace(".hsd", ".last.hsd")
+            Dim filenamelast As String = IO.Path.ChangeExtension(filename, ".last" & IO.Path.GetExtension(filename))
             ' Without a backup file nothing is changed, and loading goes on with the damaged file;
             ' later stages report their own errors.
             If IO.File.Exists(filenamelast) Then
@@ -108,7 +108,7 @@ Public Class AlvoTrabaseOld
         Try
 
             emessage = filename.Trim
-            ' This test ignores case, unlike the backup rename above, so "Config.HSD" passes here.
+            ' This test ignores case, so "Config.HSD" passes here.
             If Right(emessage.ToUpper, 4) = ".HSD" Then
                 ' A missing file returns False without creating anything in this branch, and SetDB
                 ' is not called.
@@ -526,8 +526,8 @@ Public Class AlvoTrabaseOld
 
     ''' <summary>
     ''' An explicit path overrides mDBFileName. A failed open is retried 4 times 5 seconds apart,
-    ''' then tried once more after deleting the "-journal" file, then Nothing is returned: 6
-    ''' attempts and about 20 seconds of waiting at most. The caller must close and dispose the
+    ''' then tried once more after a further wait, then Nothing is returned: 6
+    ''' attempts and about 25 seconds of waiting at most. The caller must close and dispose the
     ''' connection.
     ''' </summary>
     Private Function GetConnectionADODB(ByVal Mode As DBOpenMode, Optional ByVal sDBFilename As String = "") As SQLiteConnection
@@ -572,14 +572,11 @@ Public Class AlvoTrabaseOld
                             DBConErrorRetryCount += 1
                             Continue Do
                         End If
-                        ' The journal delete happens at most once per call, only after all 4
+                        ' The extra wait happens at most once per call, only after all 4
                         ' retries have failed.
                         If bForcedJournal = False Then
-                            'something may have the database open ... delete the journal file
-                            Try
-                                System.IO.File.Delete(strDBFileName & "-journal")
-                            Catch ex1 As Exception
-                            End Try
+                            ' the rollback journal is kept so SQLite can recover from it; wait once more
+                            Threading.Thread.Sleep(5000)
                             bForcedJournal = True
                             Continue Do
                         End If
@@ -1242,7 +1239,7 @@ Public Class AlvoTrabaseOld
             WriteMon("Error", "Exception adding event record to the database: " & ex.Message)
             Return False
         Finally
-            SQLt.Dispose()
+            If SQLt IsNot Nothing Then SQLt.Dispose()
             SQLC.Dispose()
             DBG.Close()
             DBG.Dispose()
@@ -1312,7 +1309,7 @@ Public Class AlvoTrabaseOld
             WriteMon("Error", "Exception updating event record in the database: " & ex.Message)
             Return False
         Finally
-            SQLt.Dispose()
+            If SQLt IsNot Nothing Then SQLt.Dispose()
             SQLC.Dispose()
             DBG.Close()
             DBG.Dispose()
@@ -1598,7 +1595,7 @@ Public Class AlvoTrabaseOld
                     If StringIsNullOrEmpty(dbID) Then
                         fDEBUG_DATABASE("A counter was read from the database that does not have a name - it cannot be used.")
                         WriteMon("Error", "A counter was read from the database that does not have a name - it cannot be used.", "#FF0000", 0, "GetCounterTriggers")
-                        Return Nothing
+                        Continue While
                     End If
                     cv = New clsCOUNTER(dbID.Trim)
                     For i As Integer = 0 To SQLreader.FieldCount - 1
@@ -1694,8 +1691,7 @@ Public Class AlvoTrabaseOld
                     If StringIsNullOrEmpty(dbID) Then
                         fDEBUG_DATABASE("A timer was read from the database that does not have a name - it cannot be used.")
                         WriteMon("Error", "A timer was read from the database that does not have a name - it cannot be used.", "#FF0000", 0, "GetCounterTriggers")
-                        SQLreader.Close()
-                        Return Nothing
+                        Continue While
                     End If
                     tv = New clsTIMER(dbID.Trim)
                     For i As Integer = 0 To SQLreader.FieldCount - 1
