@@ -33,9 +33,8 @@ Partial Friend Class EnergyDatabase
             WriteDebugLog("GetADOConnection: " & fName, 256, False, False, False, False, False)
         End If
 
-        ' Open sequence: a first failure waits 5 s and retries. A second failure deletes the
-        ' -journal file once and retries. A third failure renames the file to -bad.hsd and returns
-        ' Nothing.
+        ' Open sequence: a first failure waits 5 s and retries. A second failure waits once more
+        ' and retries. A third failure renames the file to -bad.hsd and returns Nothing.
         Do
             Try
                 GetConnectionADODB = Nothing
@@ -61,13 +60,9 @@ Partial Friend Class EnergyDatabase
                             Continue Do
                         Else
                             If DeleteTried = False Then
-                                Try
-                                    ' Deleting the journal discards any rollback data SQLite would
-                                    ' otherwise replay on open. Delete errors are ignored.
-                                    System.IO.File.Delete(fName & "-journal")
-                                Catch
-
-                                End Try
+                                ' The journal is kept so SQLite can replay its rollback data on
+                                ' open; wait once more.
+                                System.Threading.Thread.Sleep(5000)
                                 DeleteTried = True
                                 Continue Do
                             End If
@@ -464,12 +459,13 @@ cedata_done:
 
         Dim SqlCreated As Boolean = False
         Dim appendstring As String = ""
+        Dim CountBefore As Integer
 
         ' This runs once, before the first pass, not on each loop.
         ReProcessEnergyDates()
 
-' Each pass vacuums, measures and merges the last four months again. The loop ends only when the
-' file is within gEnergySizeMB or an error exits the function.
+' Each pass vacuums, measures and merges the last four months again. The loop ends when the
+' file is within gEnergySizeMB, when a pass removes no records, or when an error exits the function.
 pass66:
 
         VacuumEnergyDB()
@@ -484,6 +480,7 @@ pass66:
             Return False
         Else
             WriteMon("Energy DB", "Database is " & SingleSize - gEnergySizeMB & " MB larger than required and will have the data compacted.", "", 0, "HomeSeer", 0, True, 0, 0)
+            CountBefore = CountEnergyDetail()
         End If
 
         'Get the current date format of the server
@@ -521,7 +518,10 @@ pass66:
 
         dt = ProcessSQL(sSql)
 
-        If dt.Rows.Count > 0 Then
+        If dt.Rows.Count > 0 AndAlso (IsDBNull(dt.Rows(0)("TimeTotal")) OrElse CLng(dt.Rows(0)("Total")) = 0) Then
+            WriteMon("Energy DB", "No readings in the last four months to compact.", "", 0, "HomeSeer", 0, True, 0, 0)
+            Return False
+        ElseIf dt.Rows.Count > 0 Then
             ' Block length is twice the mean record duration over the last four months, rounded up
             ' to whole minutes and held in seconds. Example: 36000 s over 1200 rows gives a 30 s
             ' mean, ×2 = 60, so the blocks are 60 s. Each pass rereads the table, so once rows are
@@ -606,7 +606,7 @@ pass66:
                             If (RecordCounted Mod 100) = 0 Or RecordCounted = 0 Then
                                 mySql.Append("INSERT INTO [EnergyData] ([dvRef],[Direction],[Amount],[Amount_Start],[Amount_End],[Duration],[Rate],[UserCode]) VALUES ")
                             End If
-                            mySql.Append("(" & ref & ",1," & TotalAmount & ",'" & ImportDate.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','" & DateAdd(DateInterval.Second, TimeBlock, ImportDate).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & TotalDuration & "," & TotalRate & ",0)")
+                            mySql.Append("(" & ref & ",1," & TotalAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",'" & ImportDate.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','" & DateAdd(DateInterval.Second, TimeBlock, ImportDate).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & TotalDuration.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & TotalRate.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",0)")
                             RecordCounted += 1
 
                             ' The statement is closed with ";" after every 100th row. It is also
@@ -638,7 +638,7 @@ pass66:
                         If appendstring <> "," Then
                             mySql.Append("INSERT INTO [EnergyData] ([dvRef],[Direction],[Amount],[Amount_Start],[Amount_End],[Duration],[Rate],[UserCode]) VALUES ")
                         End If
-                        mySql.Append("(" & ref & ",1," & TotalAmount & ",'" & ImportDate.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','" & DateAdd(DateInterval.Second, TimeBlock, ImportDate).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & TotalDuration & "," & TotalRate & ",0);")
+                        mySql.Append("(" & ref & ",1," & TotalAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",'" & ImportDate.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','" & DateAdd(DateInterval.Second, TimeBlock, ImportDate).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & TotalDuration.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & TotalRate.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",0);")
                     Else
                         ' With no leftover row, a trailing comma would leave an unfinished
                         ' statement, so it is replaced by ";".
@@ -688,6 +688,11 @@ pass66:
         End Try
 
         WriteMon("Energy DB", "Compaction of remaining data completed, rechecking database size...", "", 0, "HomeSeer", 0, True, 0, 0)
+
+        If CountEnergyDetail() >= CountBefore Then
+            WriteMon("Energy DB", "No further records could be compacted.", "", 0, "HomeSeer", 0, True, 0, 0)
+            Return False
+        End If
 
         GoTo pass66
 
