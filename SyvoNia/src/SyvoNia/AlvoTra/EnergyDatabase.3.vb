@@ -45,7 +45,7 @@ Namespace SyvoNia.AlvoTra
                             ' the invariant culture, so every row ends in one fixed-width form
                             ' that sorts chronologically as text. The string comparisons in the
                             ' delete routines rely on this.
-                            sbSQL.Append("(" & dr.Item("dvRef") & ",1," & dr.Item("Amount") & ",'" & CDate(dr.Item("Amount_Start")).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) & "','" & CDate(dr.Item("Amount_End")).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) & "'," & dr.Item("Duration") & "," & dr.Item("Rate") & ",0)")
+                            sbSQL.Append("(" & dr.Item("dvRef") & "," & dr.Item("Direction") & "," & Convert.ToString(dr.Item("Amount"), CultureInfo.InvariantCulture) & ",'" & CDate(dr.Item("Amount_Start")).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) & "','" & CDate(dr.Item("Amount_End")).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) & "'," & Convert.ToString(dr.Item("Duration"), CultureInfo.InvariantCulture) & "," & Convert.ToString(dr.Item("Rate"), CultureInfo.InvariantCulture) & "," & dr.Item("UserCode") & ")")
                         End If
                         cnt += 1
                         ' A ';' ends the statement after every 100th row and after the last row.
@@ -69,6 +69,7 @@ Namespace SyvoNia.AlvoTra
                                     command.ExecuteNonQuery()
                                 Catch ex As Exception
                                     WriteMon("Error", "Exception editing record(s) in the ENERGY database(" & Erl.ToString & "): " & ex.Message)
+                                    Exit Sub
                                 Finally
                                     command.Dispose()
                                     sConn.Close()
@@ -181,7 +182,7 @@ Namespace SyvoNia.AlvoTra
                         If ((ED.Amount_Start.Subtract(NewRec.Amount_Start)).Ticks >= 0) Then
                             If (NewRec.Amount_End.Subtract(ED.Amount_Start)).Ticks >= 0 Then
                                 NewRecAdded = True
-                            ElseIf ED.Amount_End.Subtract(NewRec.Amount_End).Ticks >= 0 Then
+                            ElseIf NewRec.Amount_End.Subtract(ED.Amount_End).Ticks >= 0 Then
                                 NewRecAdded = True
                             End If
                         End If
@@ -200,6 +201,7 @@ Namespace SyvoNia.AlvoTra
                         End If
                     End If
                 Next
+                If Not NewRec Is Nothing Then Compact_Energy_Data_Util_StartNew(NewRec, Nothing, Interval, ToDelete)
             Catch ex As Exception
                 WriteMon("Error", "Exception in main energy database compaction utility for Interval = " & Interval.ToString & ":=" & ex.Message)
                 Return False
