@@ -155,9 +155,6 @@ Partial Class EnergyDatabase
 		Dim criteria As String = ""
 		Dim ret As List(Of Integer) = Nothing
 
-		cn = GetConnectionADODB(DBOpenMode.Read)
-		If cn Is Nothing Then Return Nothing
-
 		' The EndDate filter is added only when StartDate is also given. Dates use the fixed
 		' invariant format yyyy-MM-dd HH:mm:ss, so comparing them as text sorts them in date
 		' order. An unparseable date throws to the caller, because this runs before the Try.
@@ -167,6 +164,9 @@ Partial Class EnergyDatabase
 				criteria &= " AND [Amount_End] < '" & CDate(EndDate).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
 			End If
 		End If
+
+		cn = GetConnectionADODB(DBOpenMode.Read)
+		If cn Is Nothing Then Return Nothing
 
 		SyncLock DBLock
 
@@ -357,6 +357,7 @@ Partial Class EnergyDatabase
 					sb2.Append(CInt(98).ToString(P) & ",")
 					sb2.Append("0")
 					sb2.Append(") ;")
+					cmd.Dispose()
 					cmd = cn.CreateCommand
 					strSQL = sb2.ToString
 					cmd.CommandText = strSQL
@@ -486,7 +487,7 @@ Partial Class EnergyDatabase
 				WriteMon("Error", "Exception adding record(s) to the ENERGY database(" & Erl() & "): " & ex.Message & " SQL=" & strSQL)
 				Return False
 			Finally
-				trc.Dispose()
+				If trc IsNot Nothing Then trc.Dispose()
 				cmd.Dispose()
 				cn.Close()
 				cn.Dispose()
