@@ -75,7 +75,7 @@ Partial Class EnergyDatabase
                 WriteMon("Error", "Exception updating energy record in the ENERGY database: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
                 Return False
             Finally
-                trans.Dispose()
+                If trans IsNot Nothing Then trans.Dispose()
                 command.Dispose()
 
                 dbConnection.Close()
@@ -433,6 +433,7 @@ Partial Class EnergyDatabase
                     command.Parameters.AddWithValue("@Name", If(Data.Name, ""))
                     command.Parameters.AddWithValue("@dvRefs", If(Data.dvRefs, ""))
                     command.ExecuteNonQuery()
+                    command.Dispose()
 
                     ' The new ID is read on the same connection, right after the insert, while
                     ' DBLock is still held.
@@ -553,6 +554,7 @@ Partial Class EnergyDatabase
                     command.Parameters.AddWithValue("@Name", If(Data.Name, ""))
                     command.Parameters.AddWithValue("@dvRefs", If(Data.dvRefs, ""))
                     command.ExecuteNonQuery()
+                    command.Dispose()
 
                     SQL = "SELECT MAX(ID) as NewID FROM GraphData"
                     command = dbConnection.CreateCommand
