@@ -164,6 +164,7 @@ Partial Class EnergyDatabase
                 ' method returns False.
                 For Each I In Col
                     sSql = "INSERT INTO LinkedGraphs(PrimaryID,LinkedID) VALUES (" & ID & "," & I & ")"
+                    cmd.Dispose()
                     cmd = conn.CreateCommand
                     cmd.CommandText = sSql
                     cmd.ExecuteNonQuery()
@@ -177,6 +178,7 @@ Partial Class EnergyDatabase
                     sSql = "UPDATE Graphs SET MultiLayered = 0 WHERE ID=" & ID
                 End If
 
+                cmd.Dispose()
                 cmd = conn.CreateCommand
                 cmd.CommandText = sSql
                 cmd.ExecuteNonQuery()
@@ -217,6 +219,7 @@ Partial Class EnergyDatabase
                 ' Only rows naming this graph as PrimaryID are removed. Rows where another graph
                 ' links to this ID through LinkedID are left in place.
                 sSql = "DELETE FROM LinkedGraphs WHERE PrimaryID=" & ID
+                cmd.Dispose()
                 cmd = conn.CreateCommand
                 cmd.CommandText = sSql
                 cmd.ExecuteNonQuery()
@@ -254,6 +257,7 @@ Partial Class EnergyDatabase
                 ' Series are attached to graphs through LinkedID, so removing a series also
                 ' removes it from every graph that links to it.
                 sSql = "DELETE FROM LinkedGraphs WHERE LinkedID=" & ID
+                cmd.Dispose()
                 cmd = conn.CreateCommand
                 cmd.CommandText = sSql
                 cmd.ExecuteNonQuery()
