@@ -57,6 +57,7 @@ Namespace SyvoNia.AlvoTra
 
                     'Get the id of this dataset
                     SQL = "SELECT MAX(ID) as NewID FROM GraphData"
+                    cmd.Dispose()
                     cmd = aConn.CreateCommand
                     cmd.CommandText = SQL
                     reader = cmd.ExecuteReader()
@@ -70,6 +71,7 @@ Namespace SyvoNia.AlvoTra
                     End If
                     'grab first id for graphID
                     If i = 0 Then GraphID = ids(i)
+                    cmd.Dispose()
                 Next
 
                 'create Graph
@@ -96,6 +98,7 @@ Namespace SyvoNia.AlvoTra
                     cmd.ExecuteNonQuery()
                     'Get the id of this dataset
                     SQL = "SELECT MAX(ID) as NewID FROM Graphs"
+                    cmd.Dispose()
                     cmd = aConn.CreateCommand
                     cmd.CommandText = SQL
                     reader = cmd.ExecuteReader()
@@ -142,6 +145,7 @@ Namespace SyvoNia.AlvoTra
                         End Select
                         For j = 0 To linkedIDs.GetUpperBound(0)
                             SQL = "INSERT INTO LinkedGraphs (PrimaryID,LinkedID) VALUES (" & GraphID & "," & linkedIDs(j) & ")"
+                            cmd.Dispose()
                             cmd = aConn.CreateCommand
                             cmd.CommandText = SQL
                             cmd.ExecuteNonQuery()
@@ -151,6 +155,7 @@ Namespace SyvoNia.AlvoTra
                         'failed?
                         reader.Close()
                     End If
+                    cmd.Dispose()
                 Next
 
             Catch ex As Exception
@@ -182,6 +187,7 @@ Namespace SyvoNia.AlvoTra
 
                     If SetNewDefault Then
                         SQL = "UPDATE Graphs SET DefaultGraph = 1 WHERE ID = " & ID
+                        cmd.Dispose()
                         cmd = aConn.CreateCommand
                         cmd.CommandText = SQL
                         cmd.ExecuteNonQuery()
@@ -189,9 +195,11 @@ Namespace SyvoNia.AlvoTra
                 Catch ex As Exception
                     WriteMon("ERROR", "Error in SetDefaultGraphData:" & ex.Message, "", 0, "BravoBex", 0, True, 0, 0)
                 Finally
-                    cmd.Dispose()
-                    aConn.Close()
-                    aConn.Dispose()
+                    If cmd IsNot Nothing Then cmd.Dispose()
+                    If aConn IsNot Nothing Then
+                        aConn.Close()
+                        aConn.Dispose()
+                    End If
                 End Try
 
             End SyncLock
@@ -254,6 +262,7 @@ Namespace SyvoNia.AlvoTra
                             lEndDate = DateAdd(DateInterval.Second, -1, lEndDate)
 
                         Case eGraphStat.Yesterday
+                            sStartDate = DateAdd(DateInterval.Hour, -sStartDate.Hour, sStartDate)
                             sStartDate = DateAdd(DateInterval.Day, -1, sStartDate)
 
                             'lEnd is last second of the day
@@ -262,13 +271,15 @@ Namespace SyvoNia.AlvoTra
 
 
                         Case eGraphStat.ThisMonth, eGraphStat.ProjectedMonth
-                            sStartDate = DateAdd(DateInterval.Day, -sStartDate.Day, sStartDate)
+                            sStartDate = DateAdd(DateInterval.Hour, -sStartDate.Hour, sStartDate)
+                            sStartDate = DateAdd(DateInterval.Day, -(sStartDate.Day - 1), sStartDate)
 
                             lEndDate = DateAdd(DateInterval.Month, 1, sStartDate)
                             lEndDate = DateAdd(DateInterval.Second, -1, lEndDate)
 
                         Case eGraphStat.LastMonth
-                            sStartDate = DateAdd(DateInterval.Day, -sStartDate.Day, sStartDate)
+                            sStartDate = DateAdd(DateInterval.Hour, -sStartDate.Hour, sStartDate)
+                            sStartDate = DateAdd(DateInterval.Day, -(sStartDate.Day - 1), sStartDate)
                             sStartDate = DateAdd(DateInterval.Month, -1, sStartDate)
 
                             lEndDate = DateAdd(DateInterval.Month, 1, sStartDate)
@@ -276,7 +287,9 @@ Namespace SyvoNia.AlvoTra
 
 
                         Case eGraphStat.ThisYear
-                            sStartDate = DateAdd(DateInterval.Month, -sStartDate.Month, sStartDate)
+                            sStartDate = DateAdd(DateInterval.Hour, -sStartDate.Hour, sStartDate)
+                            sStartDate = DateAdd(DateInterval.Day, -(sStartDate.Day - 1), sStartDate)
+                            sStartDate = DateAdd(DateInterval.Month, -(sStartDate.Month - 1), sStartDate)
 
                             lEndDate = DateAdd(DateInterval.Year, 1, sStartDate)
                             lEndDate = DateAdd(DateInterval.Second, -1, lEndDate)
