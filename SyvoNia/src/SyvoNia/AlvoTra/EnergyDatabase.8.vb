@@ -207,6 +207,7 @@ Partial Class EnergyDatabase
                 ecmd = conn.CreateCommand
                 ecmd.CommandText = sSQL
                 ecmd.ExecuteNonQuery()
+                ecmd.Dispose()
 
                 sSQL = "DELETE FROM EnergyData"
                 ecmd = conn.CreateCommand
