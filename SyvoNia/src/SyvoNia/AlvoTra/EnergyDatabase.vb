@@ -335,7 +335,10 @@ Partial Friend Class EnergyDatabase
         SyncLock DBLock
             ' Only opening a ReadWrite connection is tested. Corruption inside the file is not
             ' detected here.
-            If GetConnectionADODB(DBOpenMode.ReadWrite) Is Nothing Then Return True ' It is if the connection fails
+            Dim checkConn As SQLiteConnection = GetConnectionADODB(DBOpenMode.ReadWrite)
+            If checkConn Is Nothing Then Return True ' It is if the connection fails
+            checkConn.Close()
+            checkConn.Dispose()
             Return False
         End SyncLock
 
@@ -361,6 +364,7 @@ Partial Friend Class EnergyDatabase
         SyncLock DBLock                             ' Will block on other threads trying to alter or access the database
 
             SQLConnect = GetConnectionADODB(DBOpenMode.ReadWrite)
+            If SQLConnect Is Nothing Then Return "|Error|"
 
             Try
 
@@ -372,7 +376,9 @@ Partial Friend Class EnergyDatabase
                     ' Six columns means the Energy table has no ParentRef yet. After the ALTER it
                     ' has seven, so later runs skip this step. Databases from CreateEnergyDB
                     ' already have seven columns.
-                    If SQLReader.FieldCount = 6 Then
+                    Dim energyCols As Integer = SQLReader.FieldCount
+                    SQLReader.Close()
+                    If energyCols = 6 Then
                         Try
                             sSQL = "ALTER TABLE Energy ADD COLUMN ParentRef integer;"
                             SQLCmd2 = SQLConnect.CreateCommand
@@ -399,7 +405,9 @@ Partial Friend Class EnergyDatabase
                     SQLReader = SQLCmd.ExecuteReader
                     ' Two columns means Control has no CCUpdated yet. Adding it makes three, so
                     ' this runs once per database.
-                    If SQLReader.FieldCount = 2 Then
+                    Dim controlCols As Integer = SQLReader.FieldCount
+                    SQLReader.Close()
+                    If controlCols = 2 Then
                         Try
                             sSQL = "ALTER TABLE control ADD COLUMN CCUpdated integer;"
                             SQLCmd2 = SQLConnect.CreateCommand
