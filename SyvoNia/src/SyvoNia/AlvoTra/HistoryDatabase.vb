@@ -251,7 +251,7 @@ Namespace SyvoNia.AlvoTra
             End If
 
             ' Retry policy: the first four failed opens each sleep 5 seconds and go round again.
-            ' The fifth failure deletes the "-journal" file once and tries again, and a failure
+            ' The fifth failure waits once more and tries again, and a failure
             ' after that returns Nothing. Every caller holds SyncOBJ through this loop, so other
             ' history calls wait for about 20 seconds or more.
             Do
@@ -278,11 +278,8 @@ Namespace SyvoNia.AlvoTra
                                 ErrCount += 1
                                 Continue Do
                             ElseIf Not DBDeletedJournal Then
-                                ' rollback journal can cause file to be locked, try deleting it
-                                Try
-                                    IO.File.Delete(dbFile & "-journal")
-                                Catch
-                                End Try
+                                ' the rollback journal is kept so SQLite can recover from it; wait once more
+                                Threading.Thread.Sleep(5000)
                                 DBDeletedJournal = True
                                 Continue Do
                             Else
