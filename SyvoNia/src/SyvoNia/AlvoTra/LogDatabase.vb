@@ -89,6 +89,7 @@ Namespace SyvoNia.AlvoTra
                         sQuery &= ") VALUES ("
                         sQuery &= "1, " & DBVER.ToString
                         sQuery &= ");"
+                        ADOcmd.Dispose()
                         ADOcmd = ADOcn.CreateCommand
                         ADOcmd.CommandText = sQuery
                         ADOcmd.ExecuteNonQuery()
@@ -120,6 +121,7 @@ Namespace SyvoNia.AlvoTra
                         sQuery &= "CREATE INDEX [IX_Log_ClassColor] ON [Log] ([Log_ClassColor]);"
                         sQuery &= "CREATE INDEX [IX_Log_DevID] ON [Log] ([Log_DevID]);"
                         sQuery &= "CREATE INDEX [IX_Log_EventID] ON [Log] ([Log_EventID]);"
+                        ADOcmd.Dispose()
                         ADOcmd = ADOcn.CreateCommand
                         ADOcmd.CommandText = sQuery
                         ADOcmd.ExecuteNonQuery()
@@ -357,21 +359,18 @@ Namespace SyvoNia.AlvoTra
                             ADOcn.Open()
                         Catch ex As Exception
                             ' Up to four retries, five seconds apart. The caller holds SyncOBJ, so
-                            ' other calls on this instance wait up to 20 seconds.
+                            ' other calls on this instance wait up to 25 seconds.
                             If RepairAttempt < 4 Then
                                 WriteMon("Warning", "Log Database failed to open, waiting then retrying..." & ex.Message, "", 0, "BravoBex", 0, True, 0, 0)
                                 System.Threading.Thread.Sleep(5000)
                                 RepairAttempt += 1
                                 Continue Do
                             Else
-                                ' After the retries the rollback journal is deleted once and one
-                                ' more open is tried. Any interrupted transaction recorded in that
-                                ' journal is then not rolled back.
+                                ' After the retries one more open is tried after a further wait.
+                                ' The rollback journal is kept so SQLite can roll back any
+                                ' interrupted transaction recorded in it.
                                 If JournalAttempt = False Then
-                                    Try
-                                        System.IO.File.Delete(DBFile & "-journal")
-                                    Catch ex2 As Exception
-                                    End Try
+                                    System.Threading.Thread.Sleep(5000)
                                     JournalAttempt = True
                                     Continue Do
                                 Else
@@ -566,13 +565,13 @@ Namespace SyvoNia.AlvoTra
                     End If
                     Try
                         ADOcmd = ADOcn.CreateCommand
-                        ADOcmd.CommandText = "SELECT last_insert_rowid()"
+                        ADOcmd.CommandText = "SELECT MAX([ID]) AS MaxID FROM [Log]"
                         ADOdr = ADOcmd.ExecuteReader()
                         If ADOdr.HasRows Then
                             While ADOdr.Read
                                 Dim column As Integer
                                 For column = 0 To ADOdr.FieldCount - 1
-                                    If ADOdr.GetName(column).ToLower = "last_insert_rowid()" Then
+                                    If ADOdr.GetName(column).ToLower = "maxid" Then
                                         If IsNumeric(ADOdr.Item(column)) Then
                                             LogID = Convert.ToInt32(ADOdr.Item(column))
                                         Else
@@ -820,7 +819,7 @@ Namespace SyvoNia.AlvoTra
                             WriteMon("Error", "Exception adding record(s) to the LOG database(" & Erl.ToString & "): " & ex.Message & " SQL=" & sSQL, "", 0, "BravoBex", 0, True, 0, 0)
                             Return False
                         Finally
-                            myTrans.Dispose()
+                            If myTrans IsNot Nothing Then myTrans.Dispose()
                             ADOcmd.Dispose()
                             ADOcn.Close() : ADOcn.Dispose()
                         End Try
@@ -863,7 +862,7 @@ Namespace SyvoNia.AlvoTra
                     sWhereSQL = " WHERE [ID] >= " & StartID.ToString(P)
                 End If
             End If
-            If (EndID > -1 And EndID >= StartID) Then
+            If (EndID > -1 And (EndID >= StartID Or Reverse)) Then
                 If StringIsNullOrEmpty(sWhereSQL) Then
                     sWhereSQL = " WHERE "
                 Else
@@ -924,7 +923,7 @@ Namespace SyvoNia.AlvoTra
                     Else
                         sWhereSQL &= " AND "
                     End If
-                    sWhereSQL &= "[Log_Priority] = 0"
+                    sWhereSQL &= "([Log_Priority] = 0"
                 End If
             End If
             If Log_Pri_Start > -1 Then
@@ -944,6 +943,9 @@ Namespace SyvoNia.AlvoTra
                     sWhereSQL &= " AND "
                 End If
                 sWhereSQL &= "[Log_Priority] <= " & Log_Pri_End.ToString(P)
+            End If
+            If Not (Log_Pri_Start < 0 And Log_Pri_End < 0) And Log_Pri_Show_Zero Then
+                sWhereSQL &= ")"
             End If
 
             ' ErrorCode above 0 matches that code exactly. 0 matches any entry with a positive
@@ -1044,7 +1046,7 @@ Namespace SyvoNia.AlvoTra
 
             If Not (Log_Pri_Start < 0 And Log_Pri_End < 0) Then
                 If Log_Pri_Show_Zero Then
-                    sWhereSQL &= " AND [Log_Priority] = 0"
+                    sWhereSQL &= " AND ([Log_Priority] = 0"
                 End If
             End If
             If Log_Pri_Start > -1 Then
@@ -1059,6 +1061,9 @@ Namespace SyvoNia.AlvoTra
             End If
             If Log_Pri_End > -1 And Log_Pri_End >= Log_Pri_Start Then
                 sWhereSQL &= " AND [Log_Priority] <= " & Log_Pri_End.ToString(P)
+            End If
+            If Not (Log_Pri_Start < 0 And Log_Pri_End < 0) And Log_Pri_Show_Zero Then
+                sWhereSQL &= ")"
             End If
 
             If ErrorCode > 0 Then
@@ -1119,10 +1124,13 @@ Namespace SyvoNia.AlvoTra
                             ' BETWEEN includes both ends. With the default -1 and -1 no rowid
                             ' matches, so paging callers must pass both bounds.
                             sSQL = "SELECT * FROM FILTEREDLOG WHERE ROWID BETWEEN " & StartID & " AND " & EndID
-                            ' GetLogUtil takes SyncOBJ again while this method holds it. .NET
-                            ' monitors are re-entrant on the same thread, so this does not
-                            ' deadlock.
-                            ds = GetLogUtil(sSQL)
+                            ' The temp table is visible only on this connection, so it is read
+                            ' through ADOcn.
+                            Dim ADOda As New SQLiteDataAdapter(sSQL, ADOcn)
+                            ds = New DataSet
+                            ADOda.MissingSchemaAction = MissingSchemaAction.AddWithKey
+                            ADOda.Fill(ds, "Log")
+                            ADOda.Dispose()
                             ADOcmd.CommandText = "DROP TABLE IF EXISTS FILTEREDLOG"
                             ADOcmd.ExecuteNonQuery()
                         Else
