@@ -262,7 +262,7 @@ Public Module CAPICode
 							CS.ImageFile = "/images/HomeSeer/ui/" & sFileS
 						Else
 							sFileS = sFileS.Replace(".gif", ".png")
-							If IO.File.Exists(gExePath & "\html\" & sFileS) Then
+							If IO.File.Exists(FixPath(gExePath & "\html\" & sFileS)) Then
 								CS.ImageFile = sFileS
 							ElseIf IO.File.Exists(FixPath(gExePath & "/html/images/" & sFileS)) Then
 								CS.ImageFile = "/images/" & sFileS
