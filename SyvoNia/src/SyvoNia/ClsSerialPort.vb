@@ -168,6 +168,7 @@ Friend Class ClsSerialPort
         Success = ClsSerialPort.GetCommState(hSerialPort, MyDCB)
 
         If Not Success Then
+            ClsSerialPort.CloseHandle(hSerialPort)
             Throw New CommException("Unable to retrieve the current control settings")
         End If
 
@@ -184,6 +185,7 @@ Friend Class ClsSerialPort
         Success = ClsSerialPort.SetCommState(hSerialPort, MyDCB)
 
         If Not Success Then
+            ClsSerialPort.CloseHandle(hSerialPort)
             Throw New CommException("Unable to reconfigure COM port")
         End If
 
@@ -191,6 +193,7 @@ Friend Class ClsSerialPort
         Success = ClsSerialPort.GetCommTimeouts(hSerialPort, MyCommTimeouts)
 
         If Not Success Then
+            ClsSerialPort.CloseHandle(hSerialPort)
             Throw New CommException("Unable to retrieve current time-out settings")
         End If
 
@@ -206,6 +209,7 @@ Friend Class ClsSerialPort
         Success = ClsSerialPort.SetCommTimeouts(hSerialPort, MyCommTimeouts)
 
         If Not Success Then
+            ClsSerialPort.CloseHandle(hSerialPort)
             Throw New CommException("Unable to reconfigure the time-out settings")
         End If
 
@@ -275,7 +279,9 @@ Friend Class ClsSerialPort
     End Sub
 
     Public Sub Write(ByRef data() As Byte, ByVal offset As Integer, ByVal count As Integer)
-        Success = ClsSerialPort.WriteFile(hSerialPort, data, count, Me.BytesWritten, IntPtr.Zero)
+        Dim segment As Byte() = New Byte(count - 1) {}
+        Array.Copy(data, offset, segment, 0, count)
+        Success = ClsSerialPort.WriteFile(hSerialPort, segment, count, Me.BytesWritten, IntPtr.Zero)
         If Not Success Then
             Throw New CommException("Unable to write to COM port")
         End If
@@ -295,6 +301,9 @@ Friend Class ClsSerialPort
             ReDim RBuffer(bytes_to_read - 1)
             If dev IsNot Nothing Then RBytesRead = dev.Read(RBuffer, 0, bytes_to_read) Else _
             Success = ClsSerialPort.ReadFile(hSerialPort, RBuffer, bytes_to_read, RBytesRead, IntPtr.Zero)
+            If dev Is Nothing AndAlso Not Success Then
+                Throw New CommException("Unable to read from COM port")
+            End If
 
             If RBytesRead > 0 Then
                 ' Trims the buffer to the bytes actually received, so requesting 16 and receiving
@@ -303,7 +312,7 @@ Friend Class ClsSerialPort
                 ReDim Preserve RBuffer(RBytesRead - 1)
             End If
         Catch ex As Exception
-
+            Throw
         End Try
         Return RBytesRead
     End Function
@@ -314,6 +323,8 @@ Friend Class ClsSerialPort
             Success = ClsSerialPort.CloseHandle(hSerialPort)
         Catch e As Exception
         End Try
+        hSerialPort = IntPtr.Zero
+        IsOpen = False
     End Sub
 
     Public WriteOnly Property RtsEnable As Boolean
