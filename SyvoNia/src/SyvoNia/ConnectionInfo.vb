@@ -70,6 +70,7 @@ Public Class ConnectionInfo
 
 
         Catch ex As Exception
+            If Not _Client Is Nothing Then _Client.Close()
             _Client = Nothing
             If ErrorConnecting = False Then
                 WriteMon("Error", "Creating connection to MyHS service, there may be a problem with the server or the Internet connection. The connection will be attempted again shortly.")
@@ -423,7 +424,7 @@ ProcessBytes:
 
                                 Dim conn As WebServerConnectionInfo = _HSWebServerClients(message.ID)
                                 If Not conn Is Nothing Then
-                                    conn.Client.Close()
+                                    If Not conn.Client Is Nothing Then conn.Client.Close()
                                     Try
                                         Dim d As WebServerConnectionInfo = Nothing
                                         _HSWebServerClients.TryRemove(message.ID, d)
@@ -623,6 +624,7 @@ ProcessBytes:
     Public Sub SendDeviceChangeAll()
         Try
 
+            SyncLock (device_change_lock)
             DC.All = True
 
             DC.License = clsRegister.GetLicenseID("valbedex").ToString
@@ -665,6 +667,7 @@ ProcessBytes:
 
                 End If
             Loop
+            End SyncLock
 
             SendDeviceChange()
         Catch ex As Exception
@@ -908,7 +911,7 @@ ProcessBytes:
                     Do
                         read = fs.Read(buffer, 0, CHUNK_SIZE)
                         totbytes += read
-                        If read < CHUNK_SIZE Or read = 0 Then
+                        If read < CHUNK_SIZE Or read = 0 Or totbytes = fl Then
                             f.chunk = -1
                             ReDim Preserve buffer(read - 1)
                         End If
@@ -962,7 +965,13 @@ ProcessBytes:
                 message.Data = System.Text.Encoding.UTF8.GetBytes(jsonstr)
                 LastChunkAck = -1000
                 StreamMessage(message)
+                Dim acktimer As New Stopwatch
+                acktimer.Start()
                 Do
+                    If acktimer.ElapsedMilliseconds > 10000 Then
+                        Console.WriteLine("Error, no ACK for file upload after waiting 10 seconds")
+                        Return False
+                    End If
                     Threading.Thread.Sleep(100)
 
                     If Not LastChunkAck = f.chunk Then
