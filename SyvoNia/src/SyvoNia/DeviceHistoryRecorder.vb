@@ -134,19 +134,21 @@ Namespace SyvoNia
                 If History_ARE Is Nothing Then History_ARE = New System.Threading.AutoResetEvent(False)
                 History_ARE.Set()
 
-                Dim blnNeedNew As Boolean = False
-                If History_Thread Is Nothing Then
-                    blnNeedNew = True
-                Else
-                    If Not History_Thread.IsAlive Then blnNeedNew = True
-                End If
+                SyncLock mQueueLock
+                    Dim blnNeedNew As Boolean = False
+                    If History_Thread Is Nothing Then
+                        blnNeedNew = True
+                    Else
+                        If Not History_Thread.IsAlive Then blnNeedNew = True
+                    End If
 
-                If blnNeedNew AndAlso Not mShuttingDown Then
-                    History_Thread = New System.Threading.Thread(New System.Threading.ThreadStart(AddressOf DataProc))
-                    History_Thread.Name = "HistoryDataProc_" & GTS()
-                    History_Thread.IsBackground = True
-                    History_Thread.Start()
-                End If
+                    If blnNeedNew AndAlso Not mShuttingDown Then
+                        History_Thread = New System.Threading.Thread(New System.Threading.ThreadStart(AddressOf DataProc))
+                        History_Thread.Name = "HistoryDataProc_" & GTS()
+                        History_Thread.IsBackground = True
+                        History_Thread.Start()
+                    End If
+                End SyncLock
             Catch ex As Exception
                 fDEBUG_STATUS_CHANGE("Exception starting the device history thread: " & ex.Message)
             End Try
