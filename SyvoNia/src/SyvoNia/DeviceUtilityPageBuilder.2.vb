@@ -86,8 +86,8 @@ Partial Public Class DeviceUtilityPageBuilder
 			If collection IsNot Nothing Then
 				If collection.Count > 0 Then
 					For i = 0 To collection.Count - 1
-						key = System.Web.HttpUtility.UrlDecode(collection.GetKey(i))
-						val = System.Web.HttpUtility.UrlDecode(collection.Item(key).Trim)
+						key = collection.GetKey(i)
+						val = collection.Item(key).Trim
 						If val Is Nothing Then val = ""
 
 						If Not StringIsNullOrEmpty(key) Then
@@ -135,8 +135,8 @@ Partial Public Class DeviceUtilityPageBuilder
 				If collection IsNot Nothing Then
 					If collection.Count > 0 Then
 						For i = 0 To collection.Count - 1
-							key = System.Web.HttpUtility.UrlDecode(collection.GetKey(i))
-							val = System.Web.HttpUtility.UrlDecode(collection.Item(key).Trim)
+							key = collection.GetKey(i)
+							val = collection.Item(key).Trim
 							If val Is Nothing Then val = ""
 
 							If Not StringIsNullOrEmpty(key) Then
@@ -227,17 +227,19 @@ Partial Public Class DeviceUtilityPageBuilder
 				labelName = "*.*"
 
 				Dim Directory As String = System.Web.HttpUtility.UrlDecode(collection("dir"))
-				labelName = System.Web.HttpUtility.UrlDecode(collection("ext"))
+				If collection("ext") IsNot Nothing Then labelName = System.Web.HttpUtility.UrlDecode(collection("ext"))
 				Dim dInfo As DirectoryInfo = Nothing
 				Try
 					dInfo = New DirectoryInfo(FixPath(Directory))
 					sb.Append("<ul class=""jqueryFileTree"" style=""display: none;"">" + vbLf)
 
 					For Each d As DirectoryInfo In dInfo.GetDirectories()
-						sb.Append("" + vbTab + "<li class=""directory collapsed""><a href=""#"" rel=""" & Directory & d.Name & "/"">" & d.Name & "</a></li>" + vbLf)
+						sb.Append("" + vbTab + "<li class=""directory collapsed""><a href=""#"" rel=""" & System.Web.HttpUtility.HtmlEncode(Directory & d.Name & "/") & """>" & System.Web.HttpUtility.HtmlEncode(d.Name) & "</a></li>" + vbLf)
 					Next
 
 				Catch ex As Exception
+					PostBusy = False
+					Return ""
 				End Try
 				For Each k As String In Split(labelName, ",")
 
@@ -250,7 +252,7 @@ Partial Public Class DeviceUtilityPageBuilder
 						End If
 						Dim rel As String = Directory
 						If Not f.Name.Contains("_64_64") Then
-							sb.Append("" + vbTab + "<li class=""file ext_" + exten + """><a href=""#"" rel=""" + rel + f.Name + """>" + f.Name + "</a></li>" + vbLf)
+							sb.Append("" + vbTab + "<li class=""file ext_" + exten + """><a href=""#"" rel=""" + System.Web.HttpUtility.HtmlEncode(rel + f.Name) + """>" + System.Web.HttpUtility.HtmlEncode(f.Name) + "</a></li>" + vbLf)
 						End If
 					Next
 				Next
@@ -732,31 +734,34 @@ Partial Public Class DeviceUtilityPageBuilder
 				Case "polling"
 					If pollBusy Then Exit Select
 					pollBusy = True
-					Dim swPoll As New Stopwatch
-					Dim dev As DeviceClass
-					Dim sb As New StringBuilder
-					swPoll.Start()
-					Do
-						If pollDeviceCollection IsNot Nothing AndAlso pollDeviceCollection.Count > 0 Then
-							dev = CType(pollDeviceCollection.Dequeue, DeviceClass)
-							If dev IsNot Nothing Then
-								' poll single device here
-								sb.Append("<br>" & vbCrLf & pollDeviceCollection.Count.ToString & " @ " & RM.GS("Polling") & " <b>" & DeviceName(dev) & "</b>")
-								sb.Append(RM.GS("Stat") & gHSPI.PollPluginDevice(dev) & ")")
-							End If
-							If pollDeviceCollection.Count < 1 Then
-								sb.Append("<br>Done<br>")
+					Try
+						Dim swPoll As New Stopwatch
+						Dim dev As DeviceClass
+						Dim sb As New StringBuilder
+						swPoll.Start()
+						Do
+							If pollDeviceCollection IsNot Nothing AndAlso pollDeviceCollection.Count > 0 Then
+								dev = CType(pollDeviceCollection.Dequeue, DeviceClass)
+								If dev IsNot Nothing Then
+									' poll single device here
+									sb.Append("<br>" & vbCrLf & pollDeviceCollection.Count.ToString & " @ " & RM.GS("Polling") & " <b>" & DeviceName(dev) & "</b>")
+									sb.Append(RM.GS("Stat") & gHSPI.PollPluginDevice(dev) & ")")
+								End If
+								If pollDeviceCollection.Count < 1 Then
+									sb.Append("<br>Done<br>")
+									pageCommands.Add("stoptimer", "")
+									Exit Do
+								End If
+							Else
 								pageCommands.Add("stoptimer", "")
 								Exit Do
 							End If
-						Else
-							pageCommands.Add("stoptimer", "")
-							Exit Do
-						End If
-					Loop While swPoll.ElapsedMilliseconds <= 1000
-					swPoll.Stop()
-					propertySet.Add("pollcontent", "appenddiv=" & sb.ToString)
-					pollBusy = False
+						Loop While swPoll.ElapsedMilliseconds <= 1000
+						swPoll.Stop()
+						propertySet.Add("pollcontent", "appenddiv=" & sb.ToString)
+					Finally
+						pollBusy = False
+					End Try
 
 				Case "pluginpost"
 					Dim plugName As String = collection("plugin")
@@ -1172,6 +1177,7 @@ Partial Public Class DeviceUtilityPageBuilder
 						pageCommands.Add("newpage", collection("set_location2"))
 					Case "add_virtual_device"
 						pageCommands.Add("newpage", "/deviceutility?edit=1")
+						PostBusy = False
 						Exit Try
 					Case "wide_screen_on"
 						gWideScreen = True
@@ -1419,6 +1425,7 @@ Partial Public Class DeviceUtilityPageBuilder
 			PostBusy = False
 
 		Catch ex As Exception
+			PostBusy = False
 			WriteMon("Error", "In device utility postback: " & ex.Message)
 		End Try
 
