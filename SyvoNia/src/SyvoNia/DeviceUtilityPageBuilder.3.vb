@@ -167,7 +167,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
                 Dim iRef As Integer
                 ' A missing ref gives 0 and a missing justplugins gives False. A malformed value
-                ' throws, and the catch below leaves the body without device properties.
+                ' throws, and the catch below shows an error in place of the device properties.
                 iRef = Convert.ToInt32(parts.Item("ref"))
                 Dim justPlugins As Boolean = Convert.ToBoolean(parts.Item("justplugins"))
 
@@ -197,7 +197,8 @@ Partial Public Class DeviceUtilityPageBuilder
 
                 stb.Append(DeviceProperties(iRef, state.UserName, state.UserRights, tab, justPlugins, addDefault, parts("plugname")))
             Catch ex As Exception
-
+                WriteMon("Error", "In device utility page: " & ex.Message)
+                stb.Append("Error building device properties.")
             End Try
 
         Else
