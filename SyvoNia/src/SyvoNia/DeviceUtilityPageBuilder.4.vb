@@ -349,9 +349,9 @@ Partial Public Class DeviceUtilityPageBuilder
         For Each userEntry As DictionaryEntry In Scheduler.Global_Lists.UserList
             Dim hsu As Users = CType(userEntry.Value, Users)
 
-            ' The access string is pipe-separated, but it is tested with Contains on the whole
-            ' string rather than per entry.
-            If (sUserAccess.Contains(hsu.username)) Then
+            ' The access string is pipe-separated, and the user name is matched against each
+            ' whole entry.
+            If (sUserAccess.Split("|"c).Contains(hsu.username)) Then
                 bSelected = True
             Else
                 bSelected = False
