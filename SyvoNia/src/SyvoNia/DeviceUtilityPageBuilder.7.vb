@@ -126,7 +126,7 @@ Partial Public Class DeviceUtilityPageBuilder
                     ' logged, the pair is not added, and the list is still redrawn.
                     Dim clone_needed_timer As New Stopwatch()
                     clone_needed_timer.Start()
-                    While Not dv.VSPairs.GetPairByValue(v.Value, v.ControlStatus) Is Nothing
+                    While Not dv.VSPairs.GetPairByValue(v.RangeStart, v.ControlStatus) Is Nothing
                         v.RangeStart += 1.0
                         v.RangeEnd += 1.0
 
@@ -292,7 +292,6 @@ Partial Public Class DeviceUtilityPageBuilder
                     dv.VSPairs.GetAllPairs(index).ControlUse = CInt(getValue("controluse", parts))
 
                 Case "SetControlUse"
-                    dv.VSPairs.GetAllPairs(index).Status = getValue("controluse", parts)
                     dv.VSPairs.GetAllPairs(index).ControlUse = CInt(getValue("controluse", parts))
 
                 Case "setrangestart"
@@ -330,8 +329,6 @@ Partial Public Class DeviceUtilityPageBuilder
                     dv.VSPairs.GetAllPairs(index).HasScale = Convert.ToBoolean(IIf(getValue("HasScale", parts) = "checked", True, False))
 
                 Case "ControlType"
-
-                    dv.VSPairs.GetAllPairs(index).Render = getValue("controltype", parts)
 
                     If (dv.VSPairs.GetAllPairs(index).ControlStatus = ePairStatusControl.Both) Or (dv.VSPairs.GetAllPairs(index).ControlStatus = ePairStatusControl.Control) Then
                         dv.VSPairs.GetAllPairs(index).Render = getValue("controltype", parts)
