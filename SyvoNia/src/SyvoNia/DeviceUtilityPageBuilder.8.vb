@@ -29,15 +29,14 @@ Partial Public Class DeviceUtilityPageBuilder
 
             Try
 
-                ' NO_STATUS_GRAPHICS suppresses only the status text table; the graphics part
-                ' below is still built.
-                If Not dv.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_STATUS_GRAPHICS) Then
-
-
                 If dv Is Nothing Then
                     stb.Append("Bad or missing device reference was passed to this page.")
                     Return stb.ToString
                 End If
+
+                ' NO_STATUS_GRAPHICS suppresses only the status text table; the graphics part
+                ' below is still built.
+                If Not dv.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_STATUS_GRAPHICS) Then
 
 
                 ' The notice needs both the protected flag and a non-blank interface name; a
@@ -84,7 +83,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
                         ' display in value order
 
-                        Dim vsplist = dv.VSPairs.GetAllPairs()
+                        Dim vsplist = If(dv.VSPairs Is Nothing, Nothing, dv.VSPairs.GetAllPairs())
                         If Not vsplist Is Nothing Then
                             If vsplist.Count > 0 Then
                                 ' Keyed by value (or range start) plus a role letter, so pairs
@@ -387,7 +386,7 @@ Partial Public Class DeviceUtilityPageBuilder
                 ' status pairs.
                 index = 0
 
-                Dim l As VSVGPairs.VGPair() = dv.VGPairs.GetAllPairs
+                Dim l As VSVGPairs.VGPair() = If(dv.VGPairs Is Nothing, Nothing, dv.VGPairs.GetAllPairs())
                 If Not l Is Nothing Then
                     ' Keys here are the numbers themselves, value or range start, with no role
                     ' letter added.
