@@ -52,96 +52,97 @@ Module EnergyMod
 			Dim Cost As Double
 			If Not (mvarCol Is Nothing) Then
 				If (mvarCol.Count >= 1) Then													'if this specific device has 1 or more entries in the energy data accumulation collection
-					For Each E As EnergyData In mvarCol											'this data accumulation collection for this device is in ascending sequence of "event end" date/time
-						If Not (E Is Nothing) Then												'ignore any "null" collection entries
-							' Entries whose start is after their end are skipped entirely.
-							If E.Amount_Start <= E.Amount_End Then								'a non-null collection entry for this device, ensure that this entry indicates a "meter reading span" that ends after it starts
-								' An entry counts if its start or its end falls inside the window.
-								' An entry that starts before eStart and ends after eEnd matches
-								' neither test and adds nothing.
-								If ((E.Amount_Start >= eStart) And (E.Amount_Start <= eEnd)) Or ((E.Amount_End <= eEnd) And (E.Amount_End >= eStart)) Then
-																								'this "collection entry for this device" means something if any portion of either the "start of the event that is recorded" was recorded during the most current "range" window - OR
-																								'the end of this specific "individual event for this device" was recorded during the most current range window
-									If ((E.Amount_Start >= eStart) And (E.Amount_End <= eEnd)) Then
-																								'the entry for this device, entry affects the energy calculation COMPLETELY with respect to the most current "range" window
-										Dim Amount As Double = 1 * (Cost = 0)													'the "amount of watts expended as a result of this event" is the amount of watts expended calculated inclusively every hour the event takes times the duration of the event therefore:
-										' The computed duration is written back onto the shared
-										' entry, so later calls reuse it.
-										If E.Duration = 0 Then																	'0 is not allowed for the duration of any device energy event, calculate duration as the total seconds between the start and end of the event
-											Try
-												E.Duration = Convert.ToInt64(E.Amount_End.Subtract(E.Amount_Start).TotalSeconds)
-											Catch exOne As Exception
-											End Try																				'record the duration (event duration) only result in nothing in the case the event had not end or non-sensible start and end dates
-										End If
-										If E.Duration = 0 Then																	'if still no duration something is wrong
-											Amount = E.Amount * E.Amount_End.Subtract(E.Amount_Start).TotalHours				'be sure not to divide by 0 calculating amount here, even if it means the event energy is 0
-										Else
-											' Amount is watts times hours, giving watt-hours.
-											' Example: 1500 W over 1200 s gives 1500 * 1200 / 3600
-											' = 500 Wh.
-											Amount = E.Amount * (E.Duration / 3600)												'the energy expended during this event is the amount of watts in one hour that where expended in this event (the ratio of time that the actual event took vs the time that it would have taken had the full hour passed) times the actual reported watts in this event
-										End If
-										' Example: 500 Wh at Rate 0.12 gives 0.5 * 0.12 = 0.06.
-										' Entries added through AddData keep a Rate of 0, so they
-										' add energy but no cost.
-										Cost = (Amount / 1000) * E.Rate															'the cost of watts is the kilowatts expedned during this event muliplied by the energy rate charged by the power company per kilowatt that was expended at this time
-										' Zero or negative amounts are ignored. The sign of the
-										' contribution comes only from Direction.
-										If (Amount > 0) Then																	'if there is no "amount" for this record, then it is not seriously reporting data, skip it, and if there is an amount, and it counts postively then...
-											If E.Direction = enumEnergyDirection.Consumer Then									'increase the total of the energy calculator by the energy expended and cost incurred by the device during this event
-												ECD.mvAmount += Amount															'if it is a consumption direction device (default is "consumer"), increase the amount consumer in this range
-												ECD.mvCost += Cost																'if is is a consumption direction device increase the amount of cost incurred by this range
-											Else
-												' Producer entries subtract, so the totals can go
-												' below zero when production exceeds consumption.
-												ECD.mvAmount -= Amount															'if it is a production (typically solar) decrease the consumer usage by what this production based device energy accumulated
-												ECD.mvCost -= Cost
+					SyncLock (mvarCol)
+						For Each E As EnergyData In mvarCol											'this data accumulation collection for this device is in ascending sequence of "event end" date/time
+							If Not (E Is Nothing) Then												'ignore any "null" collection entries
+								' Entries whose start is after their end are skipped entirely.
+								If E.Amount_Start <= E.Amount_End Then								'a non-null collection entry for this device, ensure that this entry indicates a "meter reading span" that ends after it starts
+									' An entry counts if its start or its end falls inside the window,
+									' or if it starts before eStart and ends after eEnd.
+									If ((E.Amount_Start >= eStart) And (E.Amount_Start <= eEnd)) Or ((E.Amount_End <= eEnd) And (E.Amount_End >= eStart)) Or ((E.Amount_Start < eStart) And (E.Amount_End > eEnd)) Then
+																									'this "collection entry for this device" means something if any portion of either the "start of the event that is recorded" was recorded during the most current "range" window - OR
+																									'the end of this specific "individual event for this device" was recorded during the most current range window
+										If ((E.Amount_Start >= eStart) And (E.Amount_End <= eEnd)) Then
+																									'the entry for this device, entry affects the energy calculation COMPLETELY with respect to the most current "range" window
+											Dim Amount As Double = 1 * (Cost = 0)													'the "amount of watts expended as a result of this event" is the amount of watts expended calculated inclusively every hour the event takes times the duration of the event therefore:
+											' The computed duration is written back onto the shared
+											' entry, so later calls reuse it.
+											If E.Duration = 0 Then																	'0 is not allowed for the duration of any device energy event, calculate duration as the total seconds between the start and end of the event
+												Try
+													E.Duration = Convert.ToInt64(E.Amount_End.Subtract(E.Amount_Start).TotalSeconds)
+												Catch exOne As Exception
+												End Try																				'record the duration (event duration) only result in nothing in the case the event had not end or non-sensible start and end dates
 											End If
-										End If
-									Else
-										If E.Duration = 0 Then																	'0 is not allowed for the duration of any device energy event, calculate duration as the total seconds between the start and end of the event
-											Try
-												E.Duration = Convert.ToInt64(E.Amount_End.Subtract(E.Amount_Start).TotalSeconds)
-											Catch exOne As Exception
-											End Try																				'record the duration (event duration) only result in nothing in the case the event had not end or non-sensible start and end dates
-										End If
-										' Only the part inside the window counts. Example: 1000 W,
-										' starting 30 minutes before eEnd and ending after it,
-										' gives 1000 * 0.5 = 500 Wh.
-										If (E.Amount_Start >= eStart) And (E.Amount_End > eEnd) Then							'the indiviudal event started on or after the start of the most current range window, but did NOT end on or before the end of the most current range window (i.e., the event lasted longer than the current "range" window time frame),	therefore:
-											Dim Amount As Double = 1 * (Cost = 0)												'the "amount of watts expended as a result of this event" is the amount of watts expended calculated inclusively every hour the event takes times the duration of the event therefore:
-											Amount = E.Amount * eEnd.Subtract(E.Amount_Start).TotalHours						'be sure not to divide by 0 calculating amount here, even if it means the event energy is 0
-											Cost = (Amount / 1000) * E.Rate														'the cost of watts is the kilowatts expedned during this event muliplied by the energy rate charged by the power company per kilowatt that was expended at this time
-											If (Amount > 0) Then																'if there is no "amount" for this record, then it is not seriously reporting data, skip it, and if there is an amount, and it counts postively then...
-												If E.Direction = enumEnergyDirection.Consumer Then								'increase the total of the energy calculator by the energy expended and cost incurred by the device during this event
-													ECD.mvAmount += Amount														'if it is a consumption direction device (default is "consumer"), increase the amount consumer in this range
-													ECD.mvCost += Cost															'if is is a consumption direction device increase the amount of cost incurred by this range
+											If E.Duration = 0 Then																	'if still no duration something is wrong
+												Amount = E.Amount * E.Amount_End.Subtract(E.Amount_Start).TotalHours				'be sure not to divide by 0 calculating amount here, even if it means the event energy is 0
+											Else
+												' Amount is watts times hours, giving watt-hours.
+												' Example: 1500 W over 1200 s gives 1500 * 1200 / 3600
+												' = 500 Wh.
+												Amount = E.Amount * (E.Duration / 3600)												'the energy expended during this event is the amount of watts in one hour that where expended in this event (the ratio of time that the actual event took vs the time that it would have taken had the full hour passed) times the actual reported watts in this event
+											End If
+											' Example: 500 Wh at Rate 0.12 gives 0.5 * 0.12 = 0.06.
+											' Entries added through AddData keep a Rate of 0, so they
+											' add energy but no cost.
+											Cost = (Amount / 1000) * E.Rate															'the cost of watts is the kilowatts expedned during this event muliplied by the energy rate charged by the power company per kilowatt that was expended at this time
+											' Zero or negative amounts are ignored. The sign of the
+											' contribution comes only from Direction.
+											If (Amount > 0) Then																	'if there is no "amount" for this record, then it is not seriously reporting data, skip it, and if there is an amount, and it counts postively then...
+												If E.Direction = enumEnergyDirection.Consumer Then									'increase the total of the energy calculator by the energy expended and cost incurred by the device during this event
+													ECD.mvAmount += Amount															'if it is a consumption direction device (default is "consumer"), increase the amount consumer in this range
+													ECD.mvCost += Cost																'if is is a consumption direction device increase the amount of cost incurred by this range
 												Else
-													ECD.mvAmount -= Amount														'if it is a production (typically solar) decrease the consumer usage by what this production based device energy accumulated
+													' Producer entries subtract, so the totals can go
+													' below zero when production exceeds consumption.
+													ECD.mvAmount -= Amount															'if it is a production (typically solar) decrease the consumer usage by what this production based device energy accumulated
 													ECD.mvCost -= Cost
 												End If
 											End If
-										ElseIf (E.Amount_Start < eStart) And (E.Amount_End <= eEnd) Then						'the indiviudal event started before the start of the most current range window, but ended on or before the end of the most current range window (i.e., the event started in the previous window),	therefore:
-											Dim Amount As Double = 1 * (Cost = 0)												'the "amount of watts expended as a result of this event" is the amount of watts expended calculated inclusively every hour the event takes times the duration of the event therefore:
-											' Same clipping at the window start. Example: 1000 W
-											' ending 15 minutes after eStart gives 250 Wh.
-											Amount = E.Amount * E.Amount_End.Subtract(eStart).TotalHours						'be sure not to divide by 0 calculating amount here, even if it means the event energy is 0
-											Cost = (Amount / 1000) * E.Rate														'the cost of watts is the kilowatts expedned during this event muliplied by the energy rate charged by the power company per kilowatt that was expended at this time
-											If (Amount > 0) Then																'if there is no "amount" for this record, then it is not seriously reporting data, skip it, and if there is an amount, and it counts postively then...
-												If E.Direction = enumEnergyDirection.Consumer Then								'increase the total of the energy calculator by the energy expended and cost incurred by the device during this event
-													ECD.mvAmount += Amount														'if it is a consumption direction device (default is "consumer"), increase the amount consumer in this range
-													ECD.mvCost += Cost															'if is is a consumption direction device increase the amount of cost incurred by this range
-												Else
-													ECD.mvAmount -= Amount														'if it is a production (typically solar) decrease the consumer usage by what this production based device energy accumulated
-													ECD.mvCost -= Cost
+										Else
+											If E.Duration = 0 Then																	'0 is not allowed for the duration of any device energy event, calculate duration as the total seconds between the start and end of the event
+												Try
+													E.Duration = Convert.ToInt64(E.Amount_End.Subtract(E.Amount_Start).TotalSeconds)
+												Catch exOne As Exception
+												End Try																				'record the duration (event duration) only result in nothing in the case the event had not end or non-sensible start and end dates
+											End If
+											' Only the part inside the window counts. Example: 1000 W,
+											' starting 30 minutes before eEnd and ending after it,
+											' gives 1000 * 0.5 = 500 Wh.
+											If (E.Amount_Start >= eStart) And (E.Amount_End > eEnd) Then							'the indiviudal event started on or after the start of the most current range window, but did NOT end on or before the end of the most current range window (i.e., the event lasted longer than the current "range" window time frame),	therefore:
+												Dim Amount As Double = 1 * (Cost = 0)												'the "amount of watts expended as a result of this event" is the amount of watts expended calculated inclusively every hour the event takes times the duration of the event therefore:
+												Amount = E.Amount * eEnd.Subtract(E.Amount_Start).TotalHours						'be sure not to divide by 0 calculating amount here, even if it means the event energy is 0
+												Cost = (Amount / 1000) * E.Rate														'the cost of watts is the kilowatts expedned during this event muliplied by the energy rate charged by the power company per kilowatt that was expended at this time
+												If (Amount > 0) Then																'if there is no "amount" for this record, then it is not seriously reporting data, skip it, and if there is an amount, and it counts postively then...
+													If E.Direction = enumEnergyDirection.Consumer Then								'increase the total of the energy calculator by the energy expended and cost incurred by the device during this event
+														ECD.mvAmount += Amount														'if it is a consumption direction device (default is "consumer"), increase the amount consumer in this range
+														ECD.mvCost += Cost															'if is is a consumption direction device increase the amount of cost incurred by this range
+													Else
+														ECD.mvAmount -= Amount														'if it is a production (typically solar) decrease the consumer usage by what this production based device energy accumulated
+														ECD.mvCost -= Cost
+													End If
+												End If
+											ElseIf (E.Amount_Start < eStart) Then						'the indiviudal event started before the start of the most current range window, and may end before, on or after the end of the most current range window (i.e., the event started in the previous window),	therefore:
+												Dim Amount As Double = 1 * (Cost = 0)												'the "amount of watts expended as a result of this event" is the amount of watts expended calculated inclusively every hour the event takes times the duration of the event therefore:
+												' Same clipping at the window start. Example: 1000 W
+												' ending 15 minutes after eStart gives 250 Wh.
+												Amount = E.Amount * (If(E.Amount_End > eEnd, eEnd, E.Amount_End)).Subtract(eStart).TotalHours						'be sure not to divide by 0 calculating amount here, even if it means the event energy is 0
+												Cost = (Amount / 1000) * E.Rate														'the cost of watts is the kilowatts expedned during this event muliplied by the energy rate charged by the power company per kilowatt that was expended at this time
+												If (Amount > 0) Then																'if there is no "amount" for this record, then it is not seriously reporting data, skip it, and if there is an amount, and it counts postively then...
+													If E.Direction = enumEnergyDirection.Consumer Then								'increase the total of the energy calculator by the energy expended and cost incurred by the device during this event
+														ECD.mvAmount += Amount														'if it is a consumption direction device (default is "consumer"), increase the amount consumer in this range
+														ECD.mvCost += Cost															'if is is a consumption direction device increase the amount of cost incurred by this range
+													Else
+														ECD.mvAmount -= Amount														'if it is a production (typically solar) decrease the consumer usage by what this production based device energy accumulated
+														ECD.mvCost -= Cost
+													End If
 												End If
 											End If
 										End If
 									End If
 								End If
 							End If
-						End If
-					Next
+						Next
+					End SyncLock
 				End If
 			End If
 		End Sub
@@ -233,12 +234,14 @@ Module EnergyMod
 			If (mvarNotSaved Is Nothing) Then mvarNotSaved = New Queue
 			If mvarCol Is Nothing Then mvarCol = New List(Of EnergyData)
 			Try
-				' The same object goes into both collections. The queue feeds database writes and
-				' the list feeds the calculators.
-				mvarNotSaved.Enqueue(Data)															'don't add the pointer to the queue to object. It messes everything up returning bad data. Add it to the next line....
-				' Add appends without sorting, so the ascending Amount_End order the list requires
-				' depends on callers adding readings in time order.
-				mvarCol.Add(Data)
+				SyncLock (mvarCol)
+					' The same object goes into both collections. The queue feeds database writes and
+					' the list feeds the calculators.
+					mvarNotSaved.Enqueue(Data)															'don't add the pointer to the queue to object. It messes everything up returning bad data. Add it to the next line....
+					' Add appends without sorting, so the ascending Amount_End order the list requires
+					' depends on callers adding readings in time order.
+					mvarCol.Add(Data)
+				End SyncLock
 			Catch ex As Exception																	'anytihing goes worng with the addition / enqueuing of this data report
 				WriteMon("Error", "Exception adding energy data: " & ex.Message, "#FF0000", 0, "HomeSeer", 0, True, 0, 0)					'report a general error to the monitor
 				Return False																		'indicate back to the caller that the addition was not a sucess
@@ -263,10 +266,12 @@ Module EnergyMod
 					If Data.Amount_Start = Date.MaxValue Then Data.Amount_Start = Now
 					If Data.Amount_End = Nothing Then Data.Amount_End = Now
 					If Data.Amount_End = Date.MaxValue Then Data.Amount_End = Now
-					' Only this path replaces a zero Rate with 1.
-					If Data.Rate = 0 Then Data.Rate = 1									 			'1 is the default energy cost rate for non-specified rate devices
-					mvarNotSaved.Enqueue(Data)													  	'don't add the pointer to the queue to object. It messes everything up returning bad data. Add it to the next line....
-					mvarCol.Add(Data)
+					SyncLock (mvarCol)
+						' Only this path replaces a zero Rate with 1.
+						If Data.Rate = 0 Then Data.Rate = 1									 			'1 is the default energy cost rate for non-specified rate devices
+						mvarNotSaved.Enqueue(Data)													  	'don't add the pointer to the queue to object. It messes everything up returning bad data. Add it to the next line....
+						mvarCol.Add(Data)
+					End SyncLock
 				Catch ex As Exception
 					WriteMon("Error", "Exception adding energy data element from array: " & ex.Message, "#FF0000", 0, "HomeSeer", 0, True, 0, 0)
 					haderror = True
@@ -320,16 +325,22 @@ Module EnergyMod
 							Dim DE As EnergyData = Nothing
 							' The whole queue is drained into one batch for a single
 							' AddDataRecords call. Null entries are dropped.
-							Do
-								DE = mvarNotSaved.Dequeue
-								If Not (DE Is Nothing) Then
-									dvDEs.Add(DE)
-								End If
-							Loop Until mvarNotSaved.Count <= 0
+							SyncLock (mvarCol)
+								Do
+									DE = mvarNotSaved.Dequeue
+									If Not (DE Is Nothing) Then
+										dvDEs.Add(DE)
+									End If
+								Loop Until mvarNotSaved.Count <= 0
+							End SyncLock
 							If HSDBEnergy.AddDataRecords(dvDEs) = False Then
 								If errorNoted = False Then WriteMon("Error", "Energy data failed to be added to the energy database - see the log for possible reasons.", "#FF0000", 0, "HomeSeer", 0, True, 0, 0)
 								errorNoted = True
-								mvarNotSaved.Enqueue(DE)																	'if there was any error at all trying to save this energy data to the data base, add it back onto the non-save collection
+								SyncLock (mvarCol)
+									For Each failed As EnergyData In dvDEs
+										mvarNotSaved.Enqueue(failed)													'if there was any error at all trying to save this energy data to the data base, add it back onto the non-save collection
+									Next
+								End SyncLock
 							End If
 						End If
 						If Not (mvInstances Is Nothing) AndAlso (mvInstances.Count >= 1) Then
@@ -485,12 +496,14 @@ Module EnergyMod
 			Dim bOK As Boolean = False
 			' If any reading in memory starts at or before the oldest window start, memory already
 			' reaches back far enough.
-			For Each dvData As EnergyData In mvarCol											'first, see if the earliest data "oldest date" we need is still in the current database collection
-				If Not (dvData Is Nothing) AndAlso (dvData.Amount_Start <= earliest) Then
-					bOK = True																 	'if so, mark it so we do not need to load data to the instances from the database
-					Exit For
-				End If
-			Next
+			SyncLock (mvarCol)
+				For Each dvData As EnergyData In mvarCol										'first, see if the earliest data "oldest date" we need is still in the current database collection
+					If Not (dvData Is Nothing) AndAlso (dvData.Amount_Start <= earliest) Then
+						bOK = True																 	'if so, mark it so we do not need to load data to the instances from the database
+						Exit For
+					End If
+				Next
+			End SyncLock
 			If bOK = False Then																					'if need be, load data from the database table to the current collection
 				If (HSDBEnergy Is Nothing) = True Then Return ""
 				' Reloads from one hour before the oldest window start up to now. If the query
