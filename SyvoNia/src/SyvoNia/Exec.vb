@@ -608,23 +608,25 @@ Module Exec
         If eva Is Nothing Then Exit Function
         If eva.MiscCheck(evActMISC.Disabled) Then Exit Function
         If Not eva.ActionConfigured AndAlso Not ev.MiscCheck(evMISC.Disabled) Then
-            If Not NotConfiguredLog.ContainsKey(ev.evRef) Then
-                WriteMon("Event", "Event " & EventName(ev) & ", Action of " & eva.ActionName & " could not be carried out because its configuration is not complete.")
-                Try
-                    NotConfiguredLog.Add(ev.evRef, Now)
-                Catch ex As Exception
+            SyncLock NotConfiguredLog
+                If Not NotConfiguredLog.ContainsKey(ev.evRef) Then
+                    WriteMon("Event", "Event " & EventName(ev) & ", Action of " & eva.ActionName & " could not be carried out because its configuration is not complete.")
+                    Try
+                        NotConfiguredLog.Add(ev.evRef, Now)
+                    Catch ex As Exception
 
-                End Try
-            Else
-                Try
-                    Dim myDate As Date = CType(NotConfiguredLog.Item(ev.evRef), Date)
-                    If Now > myDate.AddMinutes(5) Then
-                        NotConfiguredLog.Remove(ev.evRef)
-                    End If
-                Catch ex As Exception
-                    ' did it get removed automatically?
-                End Try
-            End If
+                    End Try
+                Else
+                    Try
+                        Dim myDate As Date = CType(NotConfiguredLog.Item(ev.evRef), Date)
+                        If Now > myDate.AddMinutes(5) Then
+                            NotConfiguredLog.Remove(ev.evRef)
+                        End If
+                    Catch ex As Exception
+                        ' did it get removed automatically?
+                    End Try
+                End If
+            End SyncLock
             Exit Function
         End If
 
@@ -1169,7 +1171,7 @@ Module Exec
                 For Each evItem As EventClass In events
                     If evItem Is Nothing Then Continue For
                     If evItem.evRef = eva2.evRef_Remove Then Continue For
-                    If evItem.Name.ToLower.Contains(RemName.ToLower) AndAlso evItem.Name.ToLower.Contains("(delayed event)") Then
+                    If evItem.Name.ToLower.StartsWith(RemName.ToLower & " (delayed event)") Then
                         ae.Add(evItem)
                     End If
                 Next
@@ -1874,6 +1876,7 @@ Module Exec
                 Dim dev_action As EvACT_DEVICE.clsDevAction
                 Dim TRD As EvTrig_TIME
                 Dim NewDateTime As Date
+                Dim dvLast As DeviceClass = Nothing
 
                 delayEvent = New EvACT_DEVICE
 
@@ -1918,6 +1921,7 @@ Module Exec
 
                     ' we made it this far then add the action to the event
                     delayEvent.DVAdd(dev_action)
+                    dvLast = dv
                 Next
 
                 ' add data to the event
@@ -1956,7 +1960,7 @@ Module Exec
                     devEvent.SetEvGroup = EvG.Ref
                 End If
                 If Not EventManager Is Nothing Then EventManager.EvGroupChangeCheck(devEvent, "")
-                devEvent.Name = EventManager.MakeNameUnique(dv.HSName & " (Delayed Action)")
+                devEvent.Name = EventManager.MakeNameUnique(dvLast.HSName & " (Delayed Action)")
 
                 EventManager.AddEvent(devEvent, True)
                 DoDBConfigItem(DBDoWhat.ConfiguredTemporaryEvent, devEvent, 0)
