@@ -4,43 +4,44 @@ Imports Microsoft.VisualBasic.FileIO
 Imports HomeSeerAPI.ABPanels
 Imports Scheduler
 Imports Scheduler.Classes
+Imports System.Runtime.InteropServices
 
 Namespace SyvoNia
 
 Module GMT_Time
     Private Structure SYSTEMTIME
-        <VBFixedArray(2)> Public wYear() As Byte
-        <VBFixedArray(2)> Public wMonth() As Byte
-        <VBFixedArray(2)> Public wDayOfWeek() As Byte
-        <VBFixedArray(2)> Public wDay() As Byte
-        <VBFixedArray(2)> Public wHour() As Byte
-        <VBFixedArray(2)> Public wMinute() As Byte
-        <VBFixedArray(2)> Public wSecond() As Byte
-        <VBFixedArray(2)> Public wMilliseconds() As Byte
+        <VBFixedArray(1), MarshalAs(UnmanagedType.ByValArray, SizeConst:=2)> Public wYear() As Byte
+        <VBFixedArray(1), MarshalAs(UnmanagedType.ByValArray, SizeConst:=2)> Public wMonth() As Byte
+        <VBFixedArray(1), MarshalAs(UnmanagedType.ByValArray, SizeConst:=2)> Public wDayOfWeek() As Byte
+        <VBFixedArray(1), MarshalAs(UnmanagedType.ByValArray, SizeConst:=2)> Public wDay() As Byte
+        <VBFixedArray(1), MarshalAs(UnmanagedType.ByValArray, SizeConst:=2)> Public wHour() As Byte
+        <VBFixedArray(1), MarshalAs(UnmanagedType.ByValArray, SizeConst:=2)> Public wMinute() As Byte
+        <VBFixedArray(1), MarshalAs(UnmanagedType.ByValArray, SizeConst:=2)> Public wSecond() As Byte
+        <VBFixedArray(1), MarshalAs(UnmanagedType.ByValArray, SizeConst:=2)> Public wMilliseconds() As Byte
         Public Sub Initialize()
-            ReDim wYear(2)
-            ReDim wMonth(2)
-            ReDim wDayOfWeek(2)
-            ReDim wDay(2)
-            ReDim wHour(2)
-            ReDim wMinute(2)
-            ReDim wSecond(2)
-            ReDim wMilliseconds(2)
+            ReDim wYear(1)
+            ReDim wMonth(1)
+            ReDim wDayOfWeek(1)
+            ReDim wDay(1)
+            ReDim wHour(1)
+            ReDim wMinute(1)
+            ReDim wSecond(1)
+            ReDim wMilliseconds(1)
         End Sub
     End Structure
 
     Private Structure TIME_ZONE_INFORMATION
         Public bias As Integer
-        <VBFixedArray(64)> Public StandardName() As Byte
+        <VBFixedArray(63), MarshalAs(UnmanagedType.ByValArray, SizeConst:=64)> Public StandardName() As Byte
         Public StandardDate As SYSTEMTIME
         Public StandardBias As Integer
-        <VBFixedArray(64)> Public DaylightName() As Byte
+        <VBFixedArray(63), MarshalAs(UnmanagedType.ByValArray, SizeConst:=64)> Public DaylightName() As Byte
         Public DaylightDate As SYSTEMTIME
         Public DaylightBias As Integer
         Public Sub Initialize()
-            ReDim StandardName(64)
+            ReDim StandardName(63)
             StandardDate.Initialize()
-            ReDim DaylightName(64)
+            ReDim DaylightName(63)
             DaylightDate.Initialize()
         End Sub
     End Structure
@@ -77,9 +78,9 @@ Module GMT_Time
         ltime = System.DateTime.Now
         ltime = ltime.AddDays(1) ' eh can't sync accurate using GMT all sites seem to do it this way maybe something in the HTTP header?
 
-        ' One day past local time, shifted by bias minus 60 minutes. With bias 300, local 10:00
-        ' becomes 14:00 the next day.
-        Dim endtime As DateTime = ltime.AddMinutes(tzi.bias - 60) 'an hour is added automatically
+        ' One day past local time, shifted by bias plus the standard or daylight bias in effect. With
+        ' bias 300 and daylight bias -60, local 10:00 becomes 14:00 the next day.
+        Dim endtime As DateTime = ltime.AddMinutes(tzi.bias + If(rc = TIME_ZONE_ID_DAYLIGHT, tzi.DaylightBias, tzi.StandardBias))
         ' ddd and MMM follow the current culture, so day and month names change with the system
         ' language.
         GetGMTTime = endtime.ToString("ddd, dd-MMM-yyyy HH:mm:ss ") + "GMT"
