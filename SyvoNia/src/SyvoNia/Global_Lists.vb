@@ -63,7 +63,7 @@ Module Global_Lists
                                     ' "12-5" becomes "40-9" when action 5 of event 12 is copied as
                                     ' action 9 of event 40. A failure here is logged, and the next
                                     ' action is still processed.
-                                    DataText = DataText.Replace(String.Format("{0}-{1}", src.evRef, OldActUID), String.Format("{0}-{1}", des.evRef, PlugAct.mvarAI.UID))
+                                    DataText = System.Text.RegularExpressions.Regex.Replace(DataText, String.Format("(?<!\d){0}(?!\d)", System.Text.RegularExpressions.Regex.Escape(String.Format("{0}-{1}", src.evRef, OldActUID))), String.Format("{0}-{1}", des.evRef, PlugAct.mvarAI.UID))
                                     PlugAct.mvarAI.DataIn = System.Text.Encoding.UTF8.GetBytes(DataText)
                                 Catch ex As Exception
                                     Global_Utils.WriteMon(ELogType.Warning, "Event Copy", String.Format("Source Event:{0} Error while attempting to fix JUI IDs while copying event actions - {1}", src.evRef, ex.Message))
@@ -98,7 +98,7 @@ Module Global_Lists
                         If PlugTrig.IsJUIPlugin() Then
                             Try
                                 Dim DataText As String = System.Text.Encoding.UTF8.GetString(PlugTrig.mvarTI.DataIn)
-                                DataText = DataText.Replace(String.Format("{0}-{1}", src.evRef, OldTrigUID), String.Format("{0}-{1}", des.evRef, PlugTrig.mvarTI.UID))
+                                DataText = System.Text.RegularExpressions.Regex.Replace(DataText, String.Format("(?<!\d){0}(?!\d)", System.Text.RegularExpressions.Regex.Escape(String.Format("{0}-{1}", src.evRef, OldTrigUID))), String.Format("{0}-{1}", des.evRef, PlugTrig.mvarTI.UID))
                                 PlugTrig.mvarTI.DataIn = System.Text.Encoding.UTF8.GetBytes(DataText)
                             Catch ex As Exception
                                 Global_Utils.WriteMon(ELogType.Warning, "Event Copy", String.Format("Source Event:{0} Error while attempting to fix JUI IDs while copying event triggers or conditions - {1}", src.evRef, ex.Message))
