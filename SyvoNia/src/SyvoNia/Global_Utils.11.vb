@@ -50,22 +50,33 @@ Partial Module Global_Utils
             myBReader = myAssembly.GetManifestResourceStream("Scheduler." & resname)
         Catch ex As Exception
             strerr = "Creating resource file stream for " & resname & ", Error returned is " & ex.Message
+            myBWriter.Close()
             Return strerr
         End Try
+        If myBReader Is Nothing Then
+            strerr = "Creating resource file stream for " & resname & ", the resource was not found"
+            myBWriter.Close()
+            Return strerr
+        End If
         ' ReDim 0 To n makes n + 1 elements.
-        ReDim Data(0 To CInt(myBReader.Length))
+        ReDim Data(0 To CInt(myBReader.Length) - 1)
         Try
             myBReader.Read(Data, 0, CInt(myBReader.Length))
         Catch ex As Exception
             strerr = "Reading resource stream from " & resname & ", Error returned is " & ex.Message
+            myBReader.Close()
+            myBWriter.Close()
             Return strerr
         End Try
         Try
             outfile.Write(Data, 0, Data.Length)
         Catch ex As Exception
             strerr = "Writing file from stream resource " & resname & ", Error returned is " & ex.Message
+            myBReader.Close()
+            myBWriter.Close()
             Return strerr
         End Try
+        myBReader.Close()
         myBWriter.Close()
         outfile.Close()
         Return strerr
@@ -84,12 +95,14 @@ Partial Module Global_Utils
             WriteMon("Error", "Creating resource file stream for " & resname & ", Error returned is " & ex.Message)
             Return False
         End Try
-        ' brData has Length + 1 elements, and all of them are decoded.
-        ReDim brData(0 To CInt(myBReader.Length))
+        If myBReader Is Nothing Then Return False
+        ' brData has Length elements, and all of them are decoded.
+        ReDim brData(0 To CInt(myBReader.Length) - 1)
         Try
             myBReader.Read(brData, 0, CInt(myBReader.Length))
         Catch ex As Exception
             WriteMon("Error", "Reading resource stream from " & resname & ", Error returned is " & ex.Message)
+            myBReader.Close()
             Return False
         End Try
 
@@ -97,6 +110,7 @@ Partial Module Global_Utils
             Data &= System.Text.Encoding.ASCII.GetString(brData, 0, brData.Length)
         Catch ex As Exception
             WriteMon("Error", "Writing bytes from stream resource " & resname & ", Error returned is " & ex.Message)
+            myBReader.Close()
             Return False
         End Try
         Try
@@ -118,7 +132,8 @@ Partial Module Global_Utils
             WriteMon("Error", "Creating resource file stream for " & resname & ", Error returned is " & ex.Message)
             Return False
         End Try
-        ReDim Data(0 To CInt(myBReader.Length))
+        If myBReader Is Nothing Then Return False
+        ReDim Data(0 To CInt(myBReader.Length) - 1)
         Try
             myBReader.Read(Data, 0, CInt(myBReader.Length))
         Catch ex As Exception
@@ -301,6 +316,7 @@ GoBadLen:
                 dpos = dpos - 1
             Loop While dpos > 0
             ifile = Mid(fname, 1, dpos) & ifile
+            If base <> "" AndAlso ifile.StartsWith(base) Then ifile = ifile.Substring(base.Length)
             Return ReadScript(base & ifile, base)
         Else
             Return ln & vbCrLf
@@ -330,9 +346,9 @@ GoBadLen:
             Else
                 Do
                     Try
-                        ' An exception from GetEvents skips Exit Do and the loop calls it again,
-                        ' so this repeats until GetEvents returns. An exception while scanning the
-                        ' list only ends the scan, keeping whatever match was already found.
+                        ' An exception from GetEvents ends the loop with no match found. An
+                        ' exception while scanning the list only ends the scan, keeping whatever
+                        ' match was already found.
                         EL = Scheduler.Global_Vars2.EventManager.GetEvents("All Groups", "All Types")
                         Try
                             For Each EV In EL
@@ -348,7 +364,7 @@ GoBadLen:
                         End Try
                         Exit Do
                     Catch ex As Exception
-
+                        Exit Do
                     End Try
                 Loop
                 If bFound Then
@@ -660,7 +676,7 @@ GoBadLen:
             WriteMon("Error", "FTP Error(" & Erl.ToString & "): " & ex.Message)
             errStr = "Error: FTP(" & Erl.ToString & "): " & ex.Message
         Finally
-            If fc.flag_bool Then
+            If fc IsNot Nothing AndAlso fc.flag_bool Then
                 fc.CloseConnection()
             End If
         End Try
