@@ -30,7 +30,7 @@ Partial Module Global_Utils
         ' Parts compare as numbers through Val, so "1.10" is higher than "1.9", and a part with no
         ' leading digits counts as 0. The first differing part decides: 1 if the first version is
         ' higher, -1 if the second.
-        For i = 0 To UBound(Pos1)
+        For i = 0 To CShort(Math.Min(UBound(Pos1), UBound(Pos2)))
             If Val(Pos1(i)) > Val(Pos2(i)) Then
                 Compar = 1
             ElseIf Val(Pos1(i)) < Val(Pos2(i)) Then
@@ -38,7 +38,8 @@ Partial Module Global_Utils
             End If
             If Compar <> 0 Then Exit For
         Next
-        If UBound(Pos2) > UBound(Pos1) And Val(Pos2(UBound(Pos2))) <> 0 Then Compar = -1
+        If Compar = 0 AndAlso UBound(Pos2) > UBound(Pos1) AndAlso Val(Pos2(UBound(Pos2))) <> 0 Then Compar = -1
+        If Compar = 0 AndAlso UBound(Pos1) > UBound(Pos2) AndAlso Val(Pos1(UBound(Pos1))) <> 0 Then Compar = 1
         CompareFileVersion = CShort(Compar)
     End Function
 
@@ -105,6 +106,8 @@ Partial Module Global_Utils
     End Function
 
 
+    Private ReadOnly whthLock As New Object
+
     Public Sub SendEventWebbHookStatusValueChange(ByVal ref As Integer)
         Try
             ' With no webhooks registered, changes are not queued at all, so none are replayed
@@ -116,10 +119,12 @@ Partial Module Global_Utils
                 whqueue.Enqueue(ref)
                 ' The worker thread is created on the first queued change and runs until
                 ' gInShutDown ends its loop.
-                If whth Is Nothing Then
-                    whth = New Thread(AddressOf WebHookThreadProc)
-                    whth.Start()
-                End If
+                SyncLock whthLock
+                    If whth Is Nothing Then
+                        whth = New Thread(AddressOf WebHookThreadProc)
+                        whth.Start()
+                    End If
+                End SyncLock
                 whev.Set()
             End If
 
@@ -189,9 +194,10 @@ Partial Module Global_Utils
                                     httpWebRequest.ContentLength = postBytes.Length
                                     httpWebRequest.ContentType = "application/json"
 
-                                    Dim requestStream As IO.Stream = httpWebRequest.GetRequestStream
-                                    requestStream.Write(postBytes, 0, postBytes.Length)
-                                    requestStream.Close()
+                                    Using requestStream As IO.Stream = httpWebRequest.GetRequestStream
+                                        requestStream.Write(postBytes, 0, postBytes.Length)
+                                        requestStream.Close()
+                                    End Using
                                     ' Closing the response releases its pooled connection. Without
                                     ' this, later posts to the same host would wait for a free
                                     ' connection.
@@ -200,6 +206,8 @@ Partial Module Global_Utils
                                     ' URL is logged again.
                                     WebHookErrorMessageDisplayed(wh1.url) = False
                                 Catch ex As Exception
+                                    Dim wex As WebException = TryCast(ex, WebException)
+                                    If wex IsNot Nothing AndAlso wex.Response IsNot Nothing Then wex.Response.Close()
                                     ' Only the first failure per URL is logged, so an endpoint
                                     ' that keeps failing does not flood the log.
                                     If Not WebHookErrorMessageDisplayed.ContainsKey(wh1.url) OrElse Not WebHookErrorMessageDisplayed(wh1.url) Then
