@@ -270,7 +270,7 @@ Partial Module Global_Utils
                 firstDT = DateTime.Parse(DateStringReplaceWildcards(dates(ctr).Trim))
                 firstString = dates(ctr).Trim
             Else
-                curr = DateTime.Parse(DateStringReplaceWildcards(dates(ctr).Trim))
+                If Not DateTime.TryParse(DateStringReplaceWildcards(dates(ctr).Trim), curr) Then Continue For
                 ' DateDiff counts day boundaries, and only a strictly earlier day replaces the
                 ' current first. On a tie, the entry seen first is kept.
                 diff = CType(DateDiff(DateInterval.Day, firstDT, curr), Integer)
