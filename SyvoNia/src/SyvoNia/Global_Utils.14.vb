@@ -88,10 +88,8 @@ Partial Module Global_Utils
                         End Select
                     Next
                 Else
-                    ' An event with no triggers is skipped here, so any group, name or note match
-                    ' already recorded for it is dropped and the event is never returned. An event
-                    ' with no actions can still be returned.
-                    Continue For
+                    ' An event with no triggers has no trigger fields to check. Any group, name or
+                    ' note match already recorded for it is kept, as for an event with no actions.
                 End If
 
                 '  - Check Actions
@@ -555,10 +553,13 @@ Partial Module Global_Utils
             End If
 
             'Make a prefix BitArray
-            Dim SubnetMask = New BitArray(IPPrefix, True)
-            ' The constructor sets the first IPPrefix entries to True, and raising Length pads the
-            ' rest with False. For example, prefix 24 on IPv4 gives 24 True entries then 8 False.
-            SubnetMask.Length = ipLength
+            Dim SubnetMask = New BitArray(ipLength, False)
+            ' Entries follow the address bit order, lowest bit of each byte first, so the top
+            ' IPPrefix bits of the address are set. For example, prefix 24 on IPv4 gives 24 True
+            ' entries then 8 False.
+            For k As Integer = 0 To ipLength - 1
+                SubnetMask(k) = ((k \ 8) * 8 + 7 - (k Mod 8)) < IPPrefix
+            Next
 
             ' Get Bit Arrays for the local and target address
             Dim lhs As BitArray = New BitArray(LocalIPAddress.GetAddressBytes())
