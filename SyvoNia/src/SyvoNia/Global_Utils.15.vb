@@ -271,7 +271,7 @@ Partial Module Global_Utils
         ' the rest stay unchanged.
         Try
             Mem = proc.WorkingSet64
-            VMem = proc.VirtualMemorySize
+            VMem = proc.VirtualMemorySize64
             VMemAlloc = proc.VirtualMemorySize64
             Modules = proc.Modules.Count
             Threads = proc.Threads.Count
@@ -368,11 +368,12 @@ Partial Module Global_Utils
             ' Load the image and create the new bitmap
             Dim stream_image As New IO.MemoryStream(image_data, 0, image_data.Length)
             Dim img As System.Drawing.Image = Drawing.Image.FromStream(stream_image, True)
-            stream_image.Close()
 
             ' The bitmap is stretched to exactly new_width by new_height; callers must keep the
             ' aspect ratio themselves.
             Dim bmp As New System.Drawing.Bitmap(img, new_width, new_height)
+            img.Dispose()
+            stream_image.Close()
             Dim io_stream_for_resized_image As New IO.MemoryStream()
 
             'Saving the Bitmap Information:
@@ -390,6 +391,7 @@ Partial Module Global_Utils
 
             ' Overwrites pathToSaveFile. On any failure the error is logged and False is returned.
             IO.File.WriteAllBytes(pathToSaveFile, io_stream_for_resized_image.ToArray)
+            bmp.Dispose()
             Return True
         Catch ex As Exception
             WriteMon("Error", "Resizing image: " & ex.Message)
@@ -461,7 +463,11 @@ Partial Module Global_Utils
                 dv.HSImageLarge = "images/Devices/" & s
                 ext = System.IO.Path.GetExtension(remotelarge)
                 dv.HSImage = "images/devices/" & s
-                dv.HSImage = dv.HSImage.Replace(ext, "_small" & ext)
+                If ext = "" Then
+                    dv.HSImage = dv.HSImage & "_small"
+                Else
+                    dv.HSImage = dv.HSImage.Replace(ext, "_small" & ext)
+                End If
             End If
             ' An empty large image falls back to the small one. If both are empty, the device gets
             ' the not-selected placeholder pair.
@@ -480,7 +486,11 @@ Partial Module Global_Utils
                 localSmall = localLarge
                 ext = System.IO.Path.GetExtension(localSmall)
                 Try
-                    localSmall = localLarge.Replace(ext, "_small" & ext)
+                    If ext = "" Then
+                        localSmall = localLarge & "_small"
+                    Else
+                        localSmall = localLarge.Replace(ext, "_small" & ext)
+                    End If
                 Catch lrr
                 End Try
                 If (Not File.Exists(localSmall)) And (force_create_small) Then
@@ -509,6 +519,7 @@ Partial Module Global_Utils
                             Dim img As System.Drawing.Image = Drawing.Image.FromStream(ms2, True)
                             im_w = img.Width
                             im_h = img.Height
+                            img.Dispose()
                             ms2.Close()
                         Catch
                         End Try
@@ -578,6 +589,7 @@ Partial Module Global_Utils
                             Dim img As System.Drawing.Image = Drawing.Image.FromStream(ms2, True)
                             im_w = img.Width
                             im_h = img.Height
+                            img.Dispose()
                             ms2.Close()
                         Catch
                         End Try
@@ -689,7 +701,7 @@ Partial Module Global_Utils
             If oThread Is Nothing Then Exit While
             If Not oThread.IsAlive Then Exit While
             If z.Finished Then Exit While
-            If Not (oThread.ThreadState = System.Threading.ThreadState.Running Or oThread.ThreadState = System.Threading.ThreadState.WaitSleepJoin Or z.Finished = False Or Math.Abs(DateDiff(Microsoft.VisualBasic.DateInterval.Minute, waitUntil, Now)) > 10) Then
+            If Not (oThread.ThreadState = System.Threading.ThreadState.Running Or oThread.ThreadState = System.Threading.ThreadState.WaitSleepJoin Or z.Finished = False) Or Math.Abs(DateDiff(Microsoft.VisualBasic.DateInterval.Minute, waitUntil, Now)) > 10 Then
                 Exit While
             End If
             ' Pumps window messages while waiting, so UI events, and reentrant calls into this
