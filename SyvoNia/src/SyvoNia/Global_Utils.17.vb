@@ -67,6 +67,7 @@ Partial Module Global_Utils
                 If params IsNot Nothing AndAlso params.Contains("HS4Sentry") Then
                     HS4SentryProcessID = myProcess.Id
                 End If
+                If myProcess IsNot Nothing Then myProcess.Dispose()
             Catch ex As Exception
                 ' Start failures are logged as a warning and not rethrown, so the calling thread
                 ' carries on.
@@ -276,21 +277,25 @@ Partial Module Global_Utils
                 Dim query As String = "SELECT MACAddress, IPAddress FROM Win32_NetworkAdapterConfiguration WHERE IPEnabled = True"
 
                 Using searcher As New Management.ManagementObjectSearcher(query)
-                    For Each mo As Management.ManagementObject In searcher.Get()
-                        Dim ips = TryCast(mo("IPAddress"), String())
-                        If ips Is Nothing Then Continue For
+                    Using results As Management.ManagementObjectCollection = searcher.Get()
+                        For Each mo As Management.ManagementObject In results
+                            Using mo
+                                Dim ips = TryCast(mo("IPAddress"), String())
+                                If ips Is Nothing Then Continue For
 
-                        ' Ordinal, exact match: ipString must be in the same text form WMI reports
-                        ' and is not trimmed.
-                        If ips.Any(Function(s) String.CompareOrdinal(s, ipString) = 0) Then
-                            Dim mac = TryCast(mo("MACAddress"), String)
-                            If Not String.IsNullOrEmpty(mac) Then
-                                ' The MAC keeps the separators WMI gives and is only upper-cased,
-                                ' so it need not match the FormatMac form.
-                                Return mac.ToUpperInvariant()
-                            End If
-                        End If
-                    Next
+                                ' Ordinal, exact match: ipString must be in the same text form WMI reports
+                                ' and is not trimmed.
+                                If ips.Any(Function(s) String.CompareOrdinal(s, ipString) = 0) Then
+                                    Dim mac = TryCast(mo("MACAddress"), String)
+                                    If Not String.IsNullOrEmpty(mac) Then
+                                        ' The MAC keeps the separators WMI gives and is only upper-cased,
+                                        ' so it need not match the FormatMac form.
+                                        Return mac.ToUpperInvariant()
+                                    End If
+                                End If
+                            End Using
+                        Next
+                    End Using
                 End Using
             Catch
             End Try
