@@ -57,14 +57,21 @@ Partial Module Global_Utils
                 If c = 999 Then
                     first = True
                     '## Allow code 999 (#MODERef) to start on a new line so the comma separator from code 888 (#USERRef) doesn't appear broken to the end-user - Fix for Issue #8603
+                    If Codes(x, c) = True AndAlso CodeLength > 0 Then
+                        If RangeStart And lastCode <> ranges Then temp.Append("-" & ranges.ToString)
+                        RangeStart = False
+                        temp.Append("<br>" & vbCrLf & AddNBSP(4))
+                        CodeLength = 0
+                    End If
                 End If
 
                 If Codes(x, c) = True Then
                     If first = True Then
                         If Codes(x, c) = True And c <> 1 Then
-                            ' The end of a contiguous run is written only when the next run
-                            ' begins: a dash and the previous run's last code, held in ranges, go
-                            ' out before the comma and the new code.
+                            ' The end of a contiguous run is written when the next run begins
+                            ' (code 999 and the end of the letter also close it): a dash and the
+                            ' previous run's last code, held in ranges, go out before the comma
+                            ' and the new code.
                             If RangeStart And lastCode = ranges Then
                                 RangeStart = False
                             End If
@@ -83,14 +90,15 @@ Partial Module Global_Utils
                             End If
                         End If
 
-                        ' lastCode is 1 only before the first item of a letter, so that item gets
+                        ' CodeLength is 0 only before the first item of a letter, so that item gets
                         ' no leading comma; code 999 is also kept free of a comma here.
-                        If lastCode <> 1 AndAlso c <> 999 Then
+                        ' lastCode holds the first code of the current item.
+                        If CodeLength > 0 AndAlso c <> 999 Then
                             temp.Append("," & AddNBSP(1))
                             CodeLength += 2
                             lastCode = c
                         Else
-                            lastCode = 999999
+                            lastCode = c
                         End If
 
                         '## If this code series becomes too long, wrap lines 
@@ -113,7 +121,7 @@ Partial Module Global_Utils
                         first = False
                     Else
                         ' Inside a run only the latest set code is kept; it becomes the range end
-                        ' written when the next run starts.
+                        ' written when the run closes.
                         ranges = c
                     End If
                 Else
@@ -124,6 +132,7 @@ Partial Module Global_Utils
                 ' gets a chance to run.
                 If CodeLength > 100 Then first = True
             Next
+            If RangeStart And lastCode <> ranges Then temp.Append("-" & ranges.ToString)
             temp.Append("<br>" & vbCrLf)
             '## Display letters on new lines -- Fix for Issue #8603
         Next x
@@ -375,6 +384,10 @@ Partial Module Global_Utils
         Catch ex As Exception
             WriteMon("Error", "Reporting of all threads error " & ex.Message)
         End Try
+
+        For Each proc As Diagnostics.Process In AllProcessCollection
+            proc.Dispose()
+        Next
 
         If ReturnString Then
             ' Lines are returned only in string mode. Otherwise everything went to the monitor log
