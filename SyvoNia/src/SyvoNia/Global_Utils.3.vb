@@ -193,6 +193,8 @@ Partial Module Global_Utils
 			Return DefaultAns
 		Catch ex As Exception
 			Return DefaultAns
+		Finally
+			If pic IsNot Nothing Then pic.Dispose()
 		End Try
 	End Function
 
@@ -509,9 +511,9 @@ Partial Module Global_Utils
 
 				Catch ex As Exception
 					' If scanning the event list throws, the matches found so far are dropped and
-					' the whole scan starts again. A partial list is never acted on.
+					' the scan ends. A partial list is never acted on.
 					Coll = New Collection
-					Continue Do
+					Exit Do
 				End Try
 				Exit Do
 			Loop
