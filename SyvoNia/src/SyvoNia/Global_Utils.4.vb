@@ -160,11 +160,12 @@ err:
 			Try
 				' File log each entry as event occurs, not at end of program.
 				' Open file and seek to end of file.
-				Dim objWriter As IO.StreamWriter = IO.File.AppendText(FixPath(path))
-				' Add to file Write method.
-				objWriter.Write(txt)
-				'clean up.
-				objWriter.Close()
+				Using objWriter As IO.StreamWriter = IO.File.AppendText(FixPath(path))
+					' Add to file Write method.
+					objWriter.Write(txt)
+					'clean up.
+					objWriter.Close()
+				End Using
 
 			Catch e As Exception
 				' After a write failure the general log is switched off.
@@ -287,7 +288,7 @@ err:
             'thjs may well be overkill, but someone may have the size set really large or delete any log size maintence
             size = HSDBLog.GetSizeWithoutFreePages()
             Dim tsize As Double = size / (1024 * 1024)
-            If tsize > gLogSizeMB Then
+            If gLogSizeMB > 0 AndAlso tsize > gLogSizeMB Then
 
                 'continue to delete day for day until the physical database size is under the max size set
                 Dim TotalDeleted As Integer = 0
@@ -619,7 +620,7 @@ err:
             If tsize <= gEnergySizeMB Then GoTo done
 
             Dim LastRec As HomeSeerAPI.EnergyAPIModule.EnergyData = HSDBEnergy.GetEnergyLast()
-            If LastRec Is Nothing Then Exit Sub
+            If LastRec Is Nothing Then GoTo done
 
             ' Deletion starts one hour after Amount_End of the record from GetEnergyLast. Each
             ' pass moves one hour forward until it reaches now.
