@@ -100,7 +100,7 @@ Partial Module Global_Utils
             If CC Is Nothing Then Continue For
             If CC.ControlUse = ePairControlUse._Dim And CC.ControlValue = value Then Return CC
             If CC.Range IsNot Nothing Then
-                If Between(CC.Range.RangeStart, CC.Range.RangeEnd, value) Then Return CC
+                If Between(value, CC.Range.RangeStart, CC.Range.RangeEnd) Then Return CC
             End If
         Next
         CC = GetDeviceCAPIControlMatch(dv, value)
