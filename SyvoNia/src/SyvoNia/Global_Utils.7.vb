@@ -152,6 +152,7 @@ Partial Module Global_Utils
                 'DO NOT CHANGE THE LINE BELOW.  It is tied to system registry key CLSID
                 Dim t As Type = System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(New Guid("0E59F1D5-1FBE-11D0-8FF2-00A0D10038BC"))
                 sc = CType(Activator.CreateInstance(t), MSScriptControl.ScriptControl)
+                sc.Language = "vbscript"
                 Return sc
             Catch exx As Exception
                 WriteMon("Error", "Running script '" & name & "', cannot access the scripting engine 'msscript.ocx', scripting will not function: " & exx.Message, "", 0, "HomeSeer", 0, True, 0, 0)
@@ -387,16 +388,18 @@ Partial Module Global_Utils
     End Function
 
     Public Sub SaveToFileBinary(ByVal fname As String, ByRef data As Byte())
-        Dim stream As FileStream
+        Dim stream As FileStream = Nothing
 
         Try
-            ' File.OpenWrite does not truncate, so an existing longer file keeps its bytes beyond
-            ' data.Length. Errors are logged, not rethrown.
-            stream = File.OpenWrite(FixPath(fname))
+            ' File.Create truncates an existing file, so only data is left in it. Errors are
+            ' logged, not rethrown.
+            stream = File.Create(FixPath(fname))
             stream.Write(data, 0, data.Length)
             stream.Close()
         Catch ex As Exception
             WriteMon("Error", "Error in SaveToFileBinary: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
+        Finally
+            If stream IsNot Nothing Then stream.Close()
         End Try
     End Sub
 
@@ -510,7 +513,7 @@ Partial Module Global_Utils
         Do
             If (lcur = lnum) Then
                 ptr = InStr(lptr, st, vbLf)
-                If (ptr > lptr) Then
+                If (ptr >= lptr) Then
                     FindLine = Mid$(st, lptr, ptr - lptr)
                 Else
                     FindLine = Mid$(st, lptr)
@@ -568,7 +571,11 @@ Partial Module Global_Utils
 		begin = InStr(1, tagstr, "<")
 		If begin Then
 			fin = InStr(begin, tagstr, ">")
-			em = Mid(tagstr, begin, fin - begin + 1)
+			If fin Then
+				em = Mid(tagstr, begin, fin - begin + 1)
+			Else
+				em = ""
+			End If
 		Else
 			em = ""
 		End If
@@ -599,7 +606,7 @@ Partial Module Global_Utils
     Public Function StripHTMLScript(ByRef retbuf As String, Optional ByVal LeaveVBCrLF As Boolean = False) As String
         If StringIsNullOrEmpty(retbuf) Then Return ""
         Try
-            Return Regex.Replace(retbuf, "((<[\s\/]*script\b[^>]*>)([^>]*)(<\/script>))", "")
+            Return Regex.Replace(retbuf, "((<[\s\/]*script\b[^>]*>)([^>]*)(<\/script>))", "", RegexOptions.IgnoreCase)
         Catch ex As Exception
             WriteMon("Error", "Removing Script HTML from a string resulted in an exception: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
             fDEBUG_SERVER("Error, removing Script HTML from a string resulted in an exception.  Source = " & retbuf)
@@ -822,6 +829,8 @@ Partial Module Global_Utils
             If expire.Trim <> "" Then s = s & " expires=" & expire & ";"
 
             s = s & " path=" & path & ";"
+
+            If secure Then s = s & " secure;"
 
 
             s = s & """>"
