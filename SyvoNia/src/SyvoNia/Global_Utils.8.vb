@@ -44,7 +44,7 @@ Partial Module Global_Utils
 			Return "Yesterday"
 		ElseIf DateDiff(DateInterval.Day, dt.Date, Today) = -1 Then
 			Return "Tomorrow"
-		ElseIf DateDiff(DateInterval.Day, dt.Date, Today) < 7 Then
+		ElseIf Math.Abs(DateDiff(DateInterval.Day, dt.Date, Today)) < 7 Then
 			Return c.GetDayOfWeek(dt).ToString
 		End If
 		Return ""
@@ -220,8 +220,8 @@ Partial Module Global_Utils
 			Return Math.Abs(secs).ToString
 		Else
 			T = New TimeSpan(0, 0, Math.Abs(secs))
-			If T.Hours > 0 Then
-				sec = T.Hours.ToString & ":"
+			If T.TotalHours >= 1 Then
+				sec = CInt(Math.Floor(T.TotalHours)).ToString & ":"
 				sec = sec & IIf(Len(T.Minutes.ToString) = 1, "0" & T.Minutes.ToString, T.Minutes.ToString) & ":"
 				sec = sec & IIf(Len(T.Seconds.ToString) = 1, "0" & T.Seconds.ToString, T.Seconds.ToString)
 			ElseIf T.Minutes > 0 Then
@@ -387,6 +387,7 @@ Partial Module Global_Utils
 	''' <remarks></remarks>
 	Public Function DecodeHex(ByRef txt As String, Optional culture As System.Globalization.CultureInfo = Nothing) As String
 		Dim s As String = ""
+		Dim orig As System.Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
 		Try
 			If String.IsNullOrEmpty(txt) Then Return ""
 			If Strings.Len(txt) > 15 Then
@@ -399,7 +400,6 @@ Partial Module Global_Utils
 			' This gives Len/2 bytes for even-length input: "4869" becomes 2 bytes.
 			Dim barr(CInt((Strings.Len(txt) - 2) / 2)) As Byte
 			Dim i As Integer
-			Dim orig As System.Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
 			If Not IsNothing(culture) Then
 				Threading.Thread.CurrentThread.CurrentCulture = culture
 			End If
@@ -419,6 +419,7 @@ Partial Module Global_Utils
 			End If
 			Threading.Thread.CurrentThread.CurrentCulture = orig
 		Catch ex As Exception
+			Threading.Thread.CurrentThread.CurrentCulture = orig
 			' Text that is not valid hex is returned unchanged instead of raising an error.
 			Return txt
 		End Try
@@ -439,24 +440,27 @@ Partial Module Global_Utils
 		If Not IsNothing(culture) Then
 			Threading.Thread.CurrentThread.CurrentCulture = culture
 		End If
-		If txt Is Nothing Then
-			Throw New System.ArgumentException("Invalid (null) value passed", "txt")
-		End If
-		'Check it is a correctly encoded string
-		If Strings.Left(txt, 16) <> "FF00FF11FF22FFAA" Then
-			Throw New System.ArgumentException("Invalid Encoding", "txt")
-		End If
-		'Check the contents are of correct length
-		If Strings.Len(txt) Mod 4 <> 0 Then
-			Throw New System.ArgumentException("Invalid encoded string length", "txt")
-		End If
-		' After the 16-character marker, each group of 4 hex digits is one UTF-16 code unit. For
-		' example, "FF00FF11FF22FFAA0041" decodes to "A".
-		For i = 17 To Strings.Len(txt) - 1 Step 4
-			C = Convert.ToInt32(Strings.Mid(txt, i, 4), 16)
-			s.Add(Strings.ChrW(C).ToString)
-		Next
-		Threading.Thread.CurrentThread.CurrentCulture = orig
+		Try
+			If txt Is Nothing Then
+				Throw New System.ArgumentException("Invalid (null) value passed", "txt")
+			End If
+			'Check it is a correctly encoded string
+			If Strings.Left(txt, 16) <> "FF00FF11FF22FFAA" Then
+				Throw New System.ArgumentException("Invalid Encoding", "txt")
+			End If
+			'Check the contents are of correct length
+			If Strings.Len(txt) Mod 4 <> 0 Then
+				Throw New System.ArgumentException("Invalid encoded string length", "txt")
+			End If
+			' After the 16-character marker, each group of 4 hex digits is one UTF-16 code unit. For
+			' example, "FF00FF11FF22FFAA0041" decodes to "A".
+			For i = 17 To Strings.Len(txt) - 1 Step 4
+				C = Convert.ToInt32(Strings.Mid(txt, i, 4), 16)
+				s.Add(Strings.ChrW(C).ToString)
+			Next
+		Finally
+			Threading.Thread.CurrentThread.CurrentCulture = orig
+		End Try
 		Return s.value
 	End Function
 	Function TimePart(ByRef dtInput) As String
@@ -472,11 +476,11 @@ Partial Module Global_Utils
 		Else
 			ms = Convert.ToString(m)
 		End If
-		If h < 13 Then
+		If h < 12 Then
 			If h = 0 Then h = 12
 			TimePart = Convert.ToString(h) & ":" & ms & " AM"
 		Else
-			h = h - 12
+			If h > 12 Then h = h - 12
 			TimePart = Convert.ToString(h) & ":" & ms & " PM"
 		End If
 	End Function
