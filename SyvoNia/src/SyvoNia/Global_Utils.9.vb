@@ -78,7 +78,7 @@ Partial Module Global_Utils
                 i = Len(attr)
             Else
                 s = Mid$(attr, b + 1, l - b - 1).Trim
-                i = l - 1
+                i = l
             End If
             If Mid$(s, 2, 1) = "=" Then
                 Select Case UCase$(Left$(s, 1))
@@ -320,7 +320,8 @@ Partial Module Global_Utils
             Next
             u.id = id
             Try
-                If Not UserList.ContainsKey(u.username) Then UserList.Add(u.username, u)
+                If UserList.ContainsKey(u.username) Then Return 0
+                UserList.Add(u.username, u)
             Catch ex As Exception
             End Try
             SaveUsers()
