@@ -46,6 +46,9 @@ Partial Module Global_Utils
     'return = 0 on error
     Private Declare Function TerminateProcess Lib "kernel32" (ByVal hProcess As Integer, ByVal uExitCode As Integer) As Integer
 
+    'return = 0 on error
+    Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As Integer) As Integer
+
     'DO NOT USE - Reboot required....
     'Deletes a URL from the internet explorer cache
     'returns 0 if failed
@@ -383,7 +386,9 @@ Partial Module Global_Utils
         GetWindowThreadProcessId(hwnd, pid) ' get the process ID from the window handle hwnd
         ' If the handle is invalid, pid stays 0, OpenProcess returns 0 and TerminateProcess fails;
         ' the log line below is written either way.
-        TerminateProcess(OpenProcess(&H1F0FFF, 0, pid), 0)
+        Dim hProc As Integer = OpenProcess(&H1F0FFF, 0, pid)
+        TerminateProcess(hProc, 0)
+        If hProc <> 0 Then CloseHandle(hProc)
         WriteMon("System", "Killed HomeSeer Phone process", "", 0, "HomeSeer", 0, True, 0, 0)
     End Sub
 
