@@ -320,7 +320,7 @@ Partial Module Global_UtilsVALBEDEX
                                 ' Main links were given a leading "/" when they were added above,
                                 ' so a config link "cfg.html" matches an existing "/cfg.html"
                                 ' entry and is then not added a second time.
-                                If items.sLink = ("/" & submenu_item.sLink) Then
+                                If items.sLink = submenu_item.sLink OrElse items.sLink = ("/" & submenu_item.sLink) Then
                                     config_found = True
                                     Exit For
                                 End If
@@ -377,7 +377,13 @@ Partial Module Global_UtilsVALBEDEX
                             m.sub_menu_text = plugin_name
                             ' Here the id is the plugin id, or the name when no id was given,
                             ' while the full menu below uses the plugin name as id.
-                            m.sub_menu_id = submenu_item.id
+                            m.sub_menu_id = plugin_name
+                            For Each idItem As plug_menu_info In subMenuList
+                                If Not idItem Is Nothing AndAlso Not String.IsNullOrEmpty(idItem.id) Then
+                                    m.sub_menu_id = idItem.id
+                                    Exit For
+                                End If
+                            Next
 
                             For Each smi As plug_menu_info In subMenuList
                                 If smi Is Nothing Then Continue For
@@ -542,7 +548,7 @@ Partial Module Global_UtilsVALBEDEX
                     End If
                 End If
 
-                Dim devPlugin As String = device.HSInterface
+                Dim devPlugin As String = If(device Is Nothing, "", device.HSInterface)
 
 
                 If Not device Is Nothing Then
