@@ -277,6 +277,7 @@ Partial Module Global_UtilsVALBEDEX
                                 Catch ex As Exception
 
                                 End Try
+                                Continue For
                             End If
 
 
