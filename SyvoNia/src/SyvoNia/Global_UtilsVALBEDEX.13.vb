@@ -80,9 +80,9 @@ Partial Module Global_UtilsVALBEDEX
                         Try
                             Dim hsdevice As Scheduler.Classes.DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(l.LogDevID)
                             Dim new_link As String = ""
-                            ' A Parent_Root device links to its own page. Any other device links
-                            ' to the page of its first associated device.
-                            If hsdevice.HSRelationship = Enums.eRelationship.Parent_Root Then
+                            ' A Parent_Root device, or one with no associated devices, links to its
+                            ' own page. Any other device links to the page of its first associated device.
+                            If hsdevice Is Nothing OrElse hsdevice.HSRelationship = Enums.eRelationship.Parent_Root OrElse hsdevice.HSAssociatedDevices Is Nothing OrElse hsdevice.HSAssociatedDevices.Length = 0 Then
                                 new_link = "/devices.html?refnum=" & l.LogDevID.ToString
                             Else
                                 new_link = "/devices.html?refnum=" & hsdevice.HSAssociatedDevices(0).ToString
@@ -194,7 +194,7 @@ Partial Module Global_UtilsVALBEDEX
 
         Shared Function camera_supports_panning(camid As String) As Boolean
             Try
-                If Scheduler.Global_Vars2.HST_Server.FoscamAccess.CamList.Count > 0 Then
+                If Scheduler.Global_Vars2.HST_Server.FoscamAccess IsNot Nothing AndAlso Scheduler.Global_Vars2.HST_Server.FoscamAccess.CamList.Count > 0 Then
                     For Each dic_item As DictionaryEntry In Scheduler.Global_Vars2.HST_Server.FoscamAccess.CamList
                         Dim cd As HSPI_HSTOUCH.FoscamFinder.CamDesc = CType(dic_item.Value, HSPI_HSTOUCH.FoscamFinder.CamDesc)
                         If cd.CamMAC = camid AndAlso cd.CamSupportsPanTilt = True Then Return True
