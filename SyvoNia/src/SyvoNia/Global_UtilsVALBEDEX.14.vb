@@ -31,9 +31,9 @@ Partial Module Global_UtilsVALBEDEX
                     ' the result to False. Example: "lock zwave" needs both words to hit. Doubled
                     ' spaces give empty words, which are skipped.
                     For Each s In selected_plugin_search.Split(" ")
-                        CheckPluginFilterMatch = False
                         s = s.Trim
                         If s = "" Then Continue For
+                        CheckPluginFilterMatch = False
                         s = s.ToLower
                         If ui.PackageName.ToLower.Contains(s) Then CheckPluginFilterMatch = True : Continue For
                         If ui.ShortDescription.ToLower.Contains(s) Then CheckPluginFilterMatch = True : Continue For
@@ -43,10 +43,9 @@ Partial Module Global_UtilsVALBEDEX
                                 If t.ToLower.Contains(s) Then CheckPluginFilterMatch = True : Exit For
                                 If ui.ID = "" AndAlso t.ToLower.Contains(s) Then CheckPluginFilterMatch = True : Exit For
                             Next
-                            ' A word that hit no field ends the search with False. This check only
-                            ' runs when the item has tags.
-                            If Not CheckPluginFilterMatch Then Return False
                         End If
+                        ' A word that hit no field ends the search with False.
+                        If Not CheckPluginFilterMatch Then Return False
                     Next
                 End If
             Catch ex As Exception
@@ -157,16 +156,18 @@ Partial Module Global_UtilsVALBEDEX
                             hpitem.EXEFile = CurrentItem.LineSource(1)
                             hpitem.Price = CurrentItem.LineSource(10)
                             hpitem.StoreURL = hpitem.Price
-                            If hpitem.StoreURL.Contains("href") Then
+                            If hpitem.StoreURL.Contains("href=") Then
                                 hpitem.StoreURL = hpitem.StoreURL.Substring(hpitem.StoreURL.IndexOf("href=") + 6)
-                                hpitem.StoreURL = hpitem.StoreURL.Substring(0, hpitem.StoreURL.IndexOf("'"))
+                                Dim q As Integer = hpitem.StoreURL.IndexOfAny(New Char() {"'"c, """"c})
+                                hpitem.StoreURL = If(q >= 0, hpitem.StoreURL.Substring(0, q), "")
                             Else
                                 hpitem.StoreURL = ""
                             End If
                             If hpitem.Price.Contains("$") Then
-                                ' Keeps the five characters after the first "$". Example: "$12.50
+                                ' Keeps up to five characters after the first "$". Example: "$12.50
                                 ' each" gives "12.50".
-                                hpitem.Price = hpitem.Price.Substring(hpitem.Price.IndexOf("$") + 1, 5)
+                                Dim p As Integer = hpitem.Price.IndexOf("$") + 1
+                                hpitem.Price = hpitem.Price.Substring(p, Math.Min(5, hpitem.Price.Length - p))
                             Else
                                 hpitem.Price = "Free"
                             End If
