@@ -199,7 +199,7 @@ Partial Module Global_UtilsVALBEDEX
                                     Try
                                         l = fe.StatusControls.Item(control.ControlValue).GetLabelForValue(control.ControlValue, fe.AdditionalStatusData.ToArray())
                                     Catch ex As Exception
-
+                                        l = control.Label
                                     End Try
 
                                 Else
@@ -536,6 +536,7 @@ Partial Module Global_UtilsVALBEDEX
                 If DateTime.TryParse(restore_date_selected, source) = False Then
                     Console.WriteLine("Unable to parse date in cloud_restore_files_for_date, source: " & restore_date_selected)
 
+                    Return out
                 End If
 
                 Return BackupManager.GetRestoreList(source)
@@ -561,6 +562,7 @@ Partial Module Global_UtilsVALBEDEX
                 If DateTime.TryParse(restore_date_selected, source) = False Then
                     Console.WriteLine("Unable to parse date in cloud_restore_files_for_date, source: " & restore_date_selected)
 
+                    Return out
                 End If
 
                 out = BackupManager.GetCloudRestoreList(source)
