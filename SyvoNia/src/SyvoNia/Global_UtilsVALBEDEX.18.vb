@@ -268,9 +268,10 @@ Partial Module Global_UtilsVALBEDEX
                 Global_Utils.GetUserID(user))
             Dim d As Dashboard = dashboards.GetDashboardByName(dashboard_name)
             Dim cw As List(Of ObbeRio.Model.Dashboards.Widgets.Widget) = dashboards.WidgetsForDashboard(d.Id)
-            For Each widget As DeviceWidget In cw
-                If widget.Id = widget_id Then
-                    Return widget.AllFeatures(fref)
+            For Each widget As Widget In cw
+                Dim dev_widget As DeviceWidget = TryCast(widget, DeviceWidget)
+                If dev_widget IsNot Nothing AndAlso dev_widget.Id = widget_id Then
+                    Return dev_widget.AllFeatures(fref)
                 End If
             Next
 
