@@ -218,7 +218,7 @@ Partial Module Global_UtilsVALBEDEX
                 ' If no posted values were set, Length throws and the caught exception returns "".
                 ' Only the first matching name is used.
                 For i = 0 To _postback_name_values.Length - 1
-                    If state.tPair(i).Name = varname Then
+                    If _postback_name_values(i).Name = varname Then
                         ' Surrounding whitespace is removed from the returned value.
                         Return _postback_name_values(i).Value.Trim
                     End If
