@@ -411,12 +411,14 @@ Public Class EvACT_TIMER
 
                                             If Not StringIsNullOrEmpty(sTemp.Trim) Then
 
-                                                ' On failure TryParse sets TimerActionResetTo to
-                                                ' TimeSpan.Zero, so an unreadable value also clears
-                                                ' the stored span. A value such as "1.02:03:04"
-                                                ' reads as 1 day, 2 hours, 3 minutes and 4 seconds.
-                                                If TimeSpan.TryParse(sTemp.Trim, TimerActionResetTo) = True Then
+                                                ' TryParse writes into a local first, so an
+                                                ' unreadable value keeps the stored span. A value
+                                                ' such as "1.02:03:04" reads as 1 day, 2 hours, 3
+                                                ' minutes and 4 seconds.
+                                                Dim tsValue As TimeSpan
+                                                If TimeSpan.TryParse(sTemp.Trim, tsValue) = True Then
 
+                                                    TimerActionResetTo = tsValue
                                                     mvarTimeSpanSet = True
 
                                                 Else
