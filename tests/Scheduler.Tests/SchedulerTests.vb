@@ -293,6 +293,9 @@ Public Class PageTests
             Assert.Contains("<option  value='Bath'>Bath</option>", html)
             Assert.Contains("TimerValue_1", html)
             Assert.EndsWith("</html>" & vbCrLf, html)
+            ' a time that can't be read is reported and leaves the trigger's time as it was
+            Assert.Contains("not understood", trig.ProcessPostUI("TimerValue_G0_T1=5%20min", 1))
+            Assert.Equal(TimeSpan.FromMinutes(5), CType(trig, EvTrig_TIMER).Trigger_Time)
 
             Assert.Same(page, PageBuilderAndMenu.clsPageBuilder.findRegisteredPage("/timeredit?ref=3"))
             page.divToUpdate.Add("msg", "Saved")

@@ -361,16 +361,18 @@ Public Class ServicesTests
     End Sub
 
     ''' <summary>An event with an email trigger and a send-email action, made on the event page. Mail already in the
-    ''' POP server at start is only taken in (its recipient read back); a new one from the sender fires the event, whose mail reaches the SMTP server.</summary>
+    ''' POP server at start is only taken in (its recipient read back); a new one from the sender fires the event, whose mail reaches the SMTP server.
+    ''' The action's attachment is named relative to the program's folder.</summary>
     <Fact>
     Public Sub NewMailFiresEventThatSendsMail()
+        File.WriteAllText(Path.Combine(svc.Prog.Folder, "d5.txt"), "D5 attachment")
         Using client = Connect(Of IHSApplication)()
             Dim ev As Integer = client.ServiceProxy.NewEventEx("D5Mail", "D5", "")
             Dim f As String = "&ref=" & ev & "&index=0&groupindex=0"
             svc.Prog.Http("/event.html", "action=select_trigger&value=18&actcond=false" & f)
             svc.Prog.Http("/event.html", "action=edit_if&actcond=false&email_from=alice@example.com&email_subject=Lights%20on" & f)
             svc.Prog.Http("/event.html", "action=select_action&value=7" & f)
-            svc.Prog.Http("/event.html", "action=edit_then&email_to=bob@example.com&email_subject=D5%20reply&email_body=Lights%20are%20on" & f)
+            svc.Prog.Http("/event.html", "action=edit_then&email_to=bob@example.com&email_subject=D5%20reply&email_body=Lights%20are%20on&email_attachment=/d5.txt" & f)
             RunningProgram.WaitFor(Function() client.ServiceProxy.MailMsgCount() = 1, 30)
             Assert.Equal({"home@example.com", "Home"}, {client.ServiceProxy.MailTo(0), client.ServiceProxy.MailToDisplay(0).Trim(" "c, """"c)})
         End Using
