@@ -129,6 +129,13 @@ Public Class PluginApiTests
             twoParents.Feature(EProperty.InterfaceInstance) = ""
             Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() hs.CreateFeatureForDevice(twoParents))
             Assert.Contains("only be associated with one device", ex.Message)
+
+            ' The first feature placed at 1 and a second one not yet placed: the device reads back with both.
+            Dim mode As New NewFeatureData With {.Feature = FeatureFactory.CreateFeature(plugin.Id).WithName("P1 mode").PrepareForHs()}
+            mode.Feature(EProperty.AssociatedDevices_New) = New HashSet(Of Integer)({devRef})
+            Dim modeRef As Integer = hs.CreateFeatureForDevice(mode)
+            hs.UpdateFeatureByRef(featRef, New Dictionary(Of EProperty, Object) From {{EProperty.DisplayIndex, 1}})
+            Assert.Equal({featRef, modeRef}, hs.GetDeviceWithFeaturesByRef(devRef).FeatureDisplayPriority)
         End Using
 
         ' The legacy plug-in makes a device, sets its interface to itself, and gets the device's controls.
