@@ -90,7 +90,8 @@ Public Class PortTests
         End Using
     End Sub
 
-    ' ASCII rules: nothing before AU, a bad password refused, a command in two packets, LO ends the rights, bad format
+    ' ASCII rules: nothing before AU, a bad password refused, a command in two packets, two commands in one, LO ends the rights,
+    ' bad format
     <Fact>
     Public Sub AsciiPortAuthorisationAndParsing()
         Using a As New LineClient(11000)
@@ -102,12 +103,14 @@ Public Class PortTests
             Threading.Thread.Sleep(300)
             Assert.StartsWith(prog.LampRef & ",", a.Cmd("S," & prog.LampRef))
             Assert.Equal("error, bad format", a.Cmd("GS,abc"))
+            a.Send("GS," & prog.LampRef & vbCr & "GC," & prog.LampRef & vbCr)
+            Assert.StartsWith(prog.LampRef & "," & (prog.LampRef - 1) & ",", a.ReadTo(",On=100,Off=0" & vbCrLf))
             Assert.Equal("ok", a.Cmd("LO"))
             Assert.Equal("error, not authorized", a.Cmd("GS," & prog.LampRef))
         End Using
     End Sub
 
-    ' A touch client connects, authenticates, lists devices and sets one
+    ' A touch client connects, authenticates, lists devices, sets one and reads its controls
     <Fact>
     Public Sub TouchClientListsAndControlsDevice()
         Using t As New LineClient(10200)
@@ -119,6 +122,8 @@ Public Class PortTests
             Assert.Equal("4|ok", t.Frame("COMMAND|4|setdevicevalue|" & prog.LampRef & "|0"))
             Assert.Equal("5|0", t.Frame("COMMAND|5|getdevicevalue|" & prog.LampRef))
             Assert.Equal("6|" & prog.WebPort, t.Frame("COMMAND|6|getinisetting|Settings|gWebSvrPort|settings.ini"))
+            ' On, Off and the added Toggle On/Off, each a record of its own
+            Assert.Equal(3, t.Frame("COMMAND|7|getdevicecontrol|" & prog.LampRef).Split(ChrW(6)).Length)
         End Using
     End Sub
 
@@ -151,7 +156,7 @@ Public Class PortTests
             Threading.Thread.Sleep(300)
             Assert.Equal("1|ok", t.Frame("ECT|1|x|split:panel"))
             t.Send("COMMAND|2|authenticate|default::wrong" & ChrW(2) & "COMMAND|3|getdevicevalue|" & prog.LampRef & ChrW(2))
-            Assert.Equal("2|Bad user/pass" & ChrW(2) & "3|Unauthorized", t.ReadTo("Unauthorized"))
+            Assert.Equal("2|Bad user/pass" & ChrW(2) & "3|Unauthorized" & ChrW(2), t.ReadTo("Unauthorized" & ChrW(2)))
             Assert.Equal("4|", t.Frame("COMMAND|4|getinisetting|Settings|gWebSvrPort|../../etc/passwd"))
         End Using
     End Sub
