@@ -30,6 +30,11 @@ Public Class DataTests
             RunningProgram.WaitFor(Function() hs.Energy_GetData(dvRef, Now.AddHours(-1), Now.AddMinutes(1)).Count = 1, 30)
             Assert.Equal(2.5, hs.Energy_GetData(dvRef, Now.AddHours(-1), Now.AddMinutes(1)).Single().Amount)
             RunningProgram.WaitFor(Function() hs.Energy_GetEnergyRefs(False).ContainsKey(dvRef), 60)
+            ' a reading that spans a calculator's whole window (2 to 1 hours ago) counts for the hour inside it
+            Dim span As New EnergyAPIModule.EnergyData(EnergyAPIModule.enumEnergyDirection.Consumed) With {.dvRef = dvRef, .Amount = 1000, .Amount_Start = Now.AddHours(-3), .Amount_End = Now.AddMinutes(-30)}
+            Assert.True(hs.Energy_AddData(dvRef, span))
+            Assert.Equal("", hs.Energy_AddCalculator(dvRef, "D2 window", TimeSpan.FromHours(1), TimeSpan.FromHours(2)))
+            Assert.Equal(1000.0, hs.Energy_GetCalcByName(dvRef, "D2 window").mvAmount, 3)
         End Using
         Dim page As String = prog.Http("/energy.html")
         Assert.Contains("Energy meter D2", page)
