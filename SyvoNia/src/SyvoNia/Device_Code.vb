@@ -180,7 +180,8 @@ Module Device_Code
         If (VSPairs Is Nothing) Then Return False
         Dim LPair As VSVGPairs.VSPair = Nothing
         Try
-            LPair = VSPairs.GetPairByValue(Pair.Value, Pair.ControlStatus)
+            Dim PairKey As Double = If(Pair.PairType = VSVGPairs.VSVGPairType.Range, Pair.RangeStart, Pair.Value)
+            LPair = VSPairs.GetPairByValue(PairKey, Pair.ControlStatus)
             If (LPair IsNot Nothing) Then
                 'Update the Pair which is already defined
                 If (LPair.ControlStatus = ePairStatusControl.Both And (Pair.ControlStatus <> ePairStatusControl.Both)) Then
@@ -203,10 +204,10 @@ Module Device_Code
                 ElseIf (LPair.ControlStatus = ePairStatusControl.Control) Then
                     ' An existing single-role pair is cleared first so the new pair is stored in
                     ' its place.
-                    VSPairs.ClearControlOnlyValue(Pair.Value)
+                    VSPairs.ClearControlOnlyValue(PairKey)
                     Return VSPairs.SetValue(Pair)
                 ElseIf (LPair.ControlStatus = ePairStatusControl.Status) Then
-                    VSPairs.ClearStatusOnlyValue(Pair.Value)
+                    VSPairs.ClearStatusOnlyValue(PairKey)
                     Return VSPairs.SetValue(Pair)
                 End If
             Else
