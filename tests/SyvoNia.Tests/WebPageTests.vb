@@ -54,6 +54,13 @@ Public Class WebPageTests
         Assert.Contains("""Label"":""On""", prog.Http("/JSON?request=getcontrol&ref=" & f))
     End Sub
 
+    ' "Add New Range Value" on the device utility page adds a range pair beside the Off (0) and On (100) pairs.
+    <Fact>
+    Public Sub DeviceUtilityAddsARangePair()
+        Dim f As Integer = AutomationTests.NewWebDevice(prog, "PageLampR")
+        Assert.Contains("setrangestart_", prog.Http("/deviceutility", "ref=" & f & "&id=addvsprange"))
+    End Sub
+
     ' Bulk edit on the devices page: turned on, two devices ticked, both moved to another room in one post.
     <Fact>
     Public Sub BulkEditMovesTwoDevices()
