@@ -81,7 +81,7 @@ End Function"
         End Using
     End Function
 
-    ' A .vb and a .cs script in scripts\ run from the plug-in API with a parameter (named function, its result
+    ' A .vb (also one with #INCLUDE) and a .cs script in scripts\ run from the plug-in API with a parameter (named function, its result
     ' back) and from an event's run-script action.
     <Fact>
     Public Sub VbAndCsScriptsRunFromApiAndEvent()
@@ -90,9 +90,12 @@ End Function"
             "Function Twice(parm As Object) As Object" & vbLf & "  hs.WriteLog(""VbScript"", ""twice "" & parm)" & vbLf & "  Return CInt(parm) * 2" & vbLf & "End Function")
         File.WriteAllText(Path.Combine(scripts, "Echo.cs"),
             "public object Echo(object parm)" & vbLf & "{" & vbLf & "  hs.WriteLog(""CsScript"", ""echo "" + parm);" & vbLf & "  return ""cs:"" + parm;" & vbLf & "}")
+        File.WriteAllText(Path.Combine(scripts, "Thrice.vb"), "#INCLUDE TimesThree.vb" & vbLf & "Function Thrice(parm As Object) As Object" & vbLf & "  Return TimesThree(CInt(parm))" & vbLf & "End Function")
+        File.WriteAllText(Path.Combine(scripts, "TimesThree.vb"), "Function TimesThree(n As Integer) As Integer" & vbLf & "  Return n * 3" & vbLf & "End Function")
         Using c = Plugin()
             Dim hs As IHSApplication = c.ServiceProxy
             Assert.Equal("42", Convert.ToString(hs.RunScriptFunc("Twice.vb", "Twice", "21", True, False)))
+            Assert.Equal("63", Convert.ToString(hs.RunScriptFunc("Thrice.vb", "Thrice", "21", True, False)))
             Assert.Equal("cs:abc", Convert.ToString(hs.RunScriptFunc("Echo.cs", "Echo", "abc", True, False)))
             Dim ev As Integer = hs.NewEventGetRef("ScriptTests run script", "ScriptTests", "")
             hs.AddActionRunScript(ev, "Echo.cs", "Echo", "from event")
