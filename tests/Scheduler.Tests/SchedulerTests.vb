@@ -49,6 +49,20 @@ Public Class EventTests
         Assert.False(trig.TriggerTrue(New Date(2024, 3, 5, 7, 30, 1)))
     End Sub
 
+    ' A security shift that moves the time past midnight fires at that time of the next day.
+    <Fact>
+    Public Sub TimeTrigger_SecurityShiftPastMidnight()
+        Dim t = TimeTrig(1, "23:50:00")
+        NewEvent(t).Misc_Set(evMISC.SECURITY)
+        t.security_offset = 20
+        Global_Vars2.gSecurityMode = True
+        Try
+            Assert.True(t.TriggerTrue(New Date(2024, 3, 5, 0, 10, 0)))
+        Finally
+            Global_Vars2.gSecurityMode = False
+        End Try
+    End Sub
+
     <Theory>
     <InlineData(2, True, "11:59:00", True)>
     <InlineData(2, True, "12:00:00", False)>
@@ -57,6 +71,7 @@ Public Class EventTests
     <InlineData(16, False, "23:00:00", True)>
     <InlineData(16, False, "05:59:59", True)>
     <InlineData(16, False, "06:00:00", False)>
+    <InlineData(16, False, "23:59:30", True)>
     Public Sub TimeTrigger_Subtypes(subType As Integer, asCondition As Boolean, now As String, expected As Boolean)
         Dim t = TimeTrig(subType, "12:00:00")
         t.ev_between_time_from = Date.Parse("2000-01-01 22:00")
@@ -98,6 +113,25 @@ Public Class EventTests
         If dates <> "" Then t.AddDateToList(Date.Parse(dates))
         Assert.Equal(onMonday, t.TriggerTrue(Monday))
         Assert.Equal(onSaturday, t.TriggerTrue(Saturday))
+    End Sub
+
+    ' The fifth weekend day of January: the month's weekend days are counted from its first one.
+    <Fact>
+    Public Sub DateTrigger_FifthWeekendDay()
+        Dim t As New EvTrig_DATE_DAY With {.TriggerSubType = EvTrig_DATE_DAY.enumDATE_Subtrigger.SPECIFIC_DAY}
+        t.mvarHSDOW = EvTrig_DATE_DAY.HSDAY.Weekends
+        t.mvarHSMonth = EvTrig_DATE_DAY.enumHSMonth.January
+        t.mvarDayType = enumDAY_IS_TYPE.FIFTH
+        Dim weekend = Enumerable.Range(1, 31).Select(Function(d) New Date(Now.Year, 1, d)).Where(Function(d) d.DayOfWeek = DayOfWeek.Saturday OrElse d.DayOfWeek = DayOfWeek.Sunday).ToList()
+        Assert.True(t.TriggerTrue(weekend(4)))
+        Assert.False(t.TriggerTrue(weekend(5)))
+    End Sub
+
+    <Fact>
+    Public Sub MoonTrigger_PhaseOfTheDateAsked()
+        Dim t As New EvTrig_MOON_PHASE With {.TriggerSubType = EvTrig_MOON_PHASE.enumMOON_PHASE.d_FULL_MOON}
+        Assert.True(t.TriggerTrue(New Date(2024, 1, 25, 21, 0, 0)))
+        Assert.False(t.TriggerTrue(New Date(2024, 1, 11, 21, 0, 0)))
     End Sub
 
     Private Shared Function DeviceEvent(subType As Integer, start As Double, Optional rangeEnd As Double = Double.NaN) As EvTrig_DEVICE_VALUE
