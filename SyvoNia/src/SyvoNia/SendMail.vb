@@ -102,6 +102,8 @@ Friend Class SendMail
             msg.Subject = m.mSubject
             msg.Body = m.mMessage
             If m.mAttach.Trim <> "" Then
+                ' An event's attachment may be stored relative to the program folder.
+                If Not IO.File.Exists(m.mAttach.Trim) AndAlso IO.File.Exists(Scheduler.Global_Vars2.gExePath & m.mAttach.Trim) Then m.mAttach = Scheduler.Global_Vars2.gExePath & m.mAttach.Trim
                 If IO.File.Exists(m.mAttach.Trim) Then
                     msg.Attachments.Add(New Attachment(m.mAttach.Trim))
                 Else
