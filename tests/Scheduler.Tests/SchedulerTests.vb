@@ -290,6 +290,9 @@ Public Class StoreTests
         Assert.Equal(100, v)
         Assert.Equal(4, p.Count)
         Assert.Equal(3, p.CountStatus)
+        Dim dv As New DeviceClass With {.VSPairs = p}
+        Global_Utils.SetDevString(dv, "On", True)
+        Assert.Equal(100, dv.NewDevValue)
     End Sub
 
     <Fact>

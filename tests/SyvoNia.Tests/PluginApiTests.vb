@@ -181,7 +181,7 @@ Public Class PluginApiTests
     End Sub
 
     ''' <summary>A log line written by the plug-in is found again by type; sunrise comes before
-    ''' sunset today; a folder's files are listed (its own before its subfolders'), and zipped unzip to the same files.</summary>
+    ''' sunset today; a month's last Monday is found; a folder's files are listed (its own before its subfolders'), and zipped unzip to the same files.</summary>
     <Fact>
     Public Sub LogSunAndZip()
         Using client = Connect(Of IHSApplication)()
@@ -199,6 +199,7 @@ Public Class PluginApiTests
 
             Assert.True(hs.SunriseDt < hs.SunsetDt)
             Assert.Equal(Today, hs.SunriseDt.Date)
+            Assert.Equal(New Date(2099, 1, 26), hs.GetSpecialDay(DayOfWeek.Monday, CD_DAY_IS_TYPE.Last, New Date(2099, 1, 1), True))
 
             Dim src As String = Path.Combine(prog.Folder, "p1zip", "src")
             Directory.CreateDirectory(Path.Combine(src, "sub"))
