@@ -391,6 +391,7 @@ Public Class ServicesTests
         Assert.Contains("Subject: D5 reply", msg)
         Assert.Contains("bob@example.com", msg)
         Assert.Contains("Lights are on", msg)
+        Assert.Contains("d5.txt", msg)
     End Sub
 
     ''' <summary>The program's own update check reads the control file from the URL in the settings.</summary>
