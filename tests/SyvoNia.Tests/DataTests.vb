@@ -30,6 +30,11 @@ Public Class DataTests
             RunningProgram.WaitFor(Function() hs.Energy_GetData(dvRef, Now.AddHours(-1), Now.AddMinutes(1)).Count = 1, 30)
             Assert.Equal(2.5, hs.Energy_GetData(dvRef, Now.AddHours(-1), Now.AddMinutes(1)).Single().Amount)
             RunningProgram.WaitFor(Function() hs.Energy_GetEnergyRefs(False).ContainsKey(dvRef), 60)
+            ' a reading that spans a calculator's whole window (2 to 1 hours ago) counts for the hour inside it
+            Dim span As New EnergyAPIModule.EnergyData(EnergyAPIModule.enumEnergyDirection.Consumed) With {.dvRef = dvRef, .Amount = 1000, .Amount_Start = Now.AddHours(-3), .Amount_End = Now.AddMinutes(-30)}
+            Assert.True(hs.Energy_AddData(dvRef, span))
+            Assert.Equal("", hs.Energy_AddCalculator(dvRef, "D2 window", TimeSpan.FromHours(1), TimeSpan.FromHours(2)))
+            Assert.Equal(1000.0, hs.Energy_GetCalcByName(dvRef, "D2 window").mvAmount, 3)
         End Using
         Dim page As String = prog.Http("/energy.html")
         Assert.Contains("Energy meter D2", page)
@@ -361,16 +366,18 @@ Public Class ServicesTests
     End Sub
 
     ''' <summary>An event with an email trigger and a send-email action, made on the event page. Mail already in the
-    ''' POP server at start is only taken in (its recipient read back); a new one from the sender fires the event, whose mail reaches the SMTP server.</summary>
+    ''' POP server at start is only taken in (its recipient read back); a new one from the sender fires the event, whose mail reaches the SMTP server.
+    ''' The action's attachment is named relative to the program's folder.</summary>
     <Fact>
     Public Sub NewMailFiresEventThatSendsMail()
+        File.WriteAllText(Path.Combine(svc.Prog.Folder, "d5.txt"), "D5 attachment")
         Using client = Connect(Of IHSApplication)()
             Dim ev As Integer = client.ServiceProxy.NewEventEx("D5Mail", "D5", "")
             Dim f As String = "&ref=" & ev & "&index=0&groupindex=0"
             svc.Prog.Http("/event.html", "action=select_trigger&value=18&actcond=false" & f)
             svc.Prog.Http("/event.html", "action=edit_if&actcond=false&email_from=alice@example.com&email_subject=Lights%20on" & f)
             svc.Prog.Http("/event.html", "action=select_action&value=7" & f)
-            svc.Prog.Http("/event.html", "action=edit_then&email_to=bob@example.com&email_subject=D5%20reply&email_body=Lights%20are%20on" & f)
+            svc.Prog.Http("/event.html", "action=edit_then&email_to=bob@example.com&email_subject=D5%20reply&email_body=Lights%20are%20on&email_attachment=/d5.txt" & f)
             RunningProgram.WaitFor(Function() client.ServiceProxy.MailMsgCount() = 1, 30)
             Assert.Equal({"home@example.com", "Home"}, {client.ServiceProxy.MailTo(0), client.ServiceProxy.MailToDisplay(0).Trim(" "c, """"c)})
         End Using
@@ -384,6 +391,7 @@ Public Class ServicesTests
         Assert.Contains("Subject: D5 reply", msg)
         Assert.Contains("bob@example.com", msg)
         Assert.Contains("Lights are on", msg)
+        Assert.Contains("d5.txt", msg)
     End Sub
 
     ''' <summary>The program's own update check reads the control file from the URL in the settings.</summary>

@@ -129,6 +129,13 @@ Public Class PluginApiTests
             twoParents.Feature(EProperty.InterfaceInstance) = ""
             Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() hs.CreateFeatureForDevice(twoParents))
             Assert.Contains("only be associated with one device", ex.Message)
+
+            ' The first feature placed at 1 and a second one not yet placed: the device reads back with both.
+            Dim mode As New NewFeatureData With {.Feature = FeatureFactory.CreateFeature(plugin.Id).WithName("P1 mode").PrepareForHs()}
+            mode.Feature(EProperty.AssociatedDevices_New) = New HashSet(Of Integer)({devRef})
+            Dim modeRef As Integer = hs.CreateFeatureForDevice(mode)
+            hs.UpdateFeatureByRef(featRef, New Dictionary(Of EProperty, Object) From {{EProperty.DisplayIndex, 1}})
+            Assert.Equal({featRef, modeRef}, hs.GetDeviceWithFeaturesByRef(devRef).FeatureDisplayPriority)
         End Using
 
         ' The legacy plug-in makes a device, sets its interface to itself, and gets the device's controls.
@@ -174,7 +181,7 @@ Public Class PluginApiTests
     End Sub
 
     ''' <summary>A log line written by the plug-in is found again by type; sunrise comes before
-    ''' sunset today; a folder's files are listed (its own before its subfolders'), and zipped unzip to the same files.</summary>
+    ''' sunset today; a month's last Monday is found; a folder's files are listed (its own before its subfolders'), and zipped unzip to the same files.</summary>
     <Fact>
     Public Sub LogSunAndZip()
         Using client = Connect(Of IHSApplication)()
@@ -192,6 +199,7 @@ Public Class PluginApiTests
 
             Assert.True(hs.SunriseDt < hs.SunsetDt)
             Assert.Equal(Today, hs.SunriseDt.Date)
+            Assert.Equal(New Date(2099, 1, 26), hs.GetSpecialDay(DayOfWeek.Monday, CD_DAY_IS_TYPE.Last, New Date(2099, 1, 1), True))
 
             Dim src As String = Path.Combine(prog.Folder, "p1zip", "src")
             Directory.CreateDirectory(Path.Combine(src, "sub"))
