@@ -909,7 +909,7 @@ Namespace Classes
 
                     ' iSubTrig is 1-based, so it is shifted down by one to reach the category
                     ' value passed to Enum.GetName.
-                    If iSubTrig < 0 Then iType = mvarTriggerSubType Else iType = iSubTrig - 1
+                    iType = iSubTrig - 1
 
                     If iType > SubTriggerCount - 2 Then
                         Return ""

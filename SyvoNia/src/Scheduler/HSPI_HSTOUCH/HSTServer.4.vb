@@ -323,7 +323,6 @@ Namespace Scheduler.HSPI_HSTOUCH
             End If
             Command_Args.sRet = ""
             Dim dv_ref As Integer
-            Dim bFirstLoop As Boolean = True
             For Each Dv In DevEnum.LocalCopy()
                 If Not Dv Is Nothing Then dv_ref = Dv.Ref(Nothing)
                 Try
@@ -341,10 +340,7 @@ Namespace Scheduler.HSPI_HSTOUCH
                         builder.Append(dv_ref.ToString())
                         For Each ccobj In ccData
                             If Not ccobj Is Nothing Then
-                                If builder.Length > 0 Then
-                                    builder.Append(Chr(6))
-                                    bFirstLoop = False
-                                End If
+                                builder.Append(Chr(6))
                                 If Not ccobj.Label Is Nothing Then
                                     builder.Append(ccobj.Label & Chr(3))
                                     If ccobj.Label.ToLower = "off" Or ccobj.Label.ToLower = "on" Or (ccobj.ControlUse = ePairControlUse._On) Or (ccobj.ControlUse = ePairControlUse._Off) Then
