@@ -199,8 +199,8 @@ Partial Module Global_UtilsVALBEDEX
                         all_device_refs = thisDevice.HSAssociatedDevices
                     End If
                 End If
-                ' An event can appear more than once when both the device and one of its features
-                ' are in it, because each matching cache item adds its own entry.
+                ' Each event appears at most once, taken from its first matching cache item, even
+                ' when both the device and one of its features are in it.
                 For Each te In DevicesInEventsCache
                     For Each dv In te.Value
                         'A double loop. yuck, but it's only being run once per event
@@ -217,6 +217,7 @@ Partial Module Global_UtilsVALBEDEX
                             ' The item is added even when the group or event lookup fails, keeping
                             ' only the fields set before the failure.
                             l.Add(itm)
+                            Exit For
                         End If
                     Next
                 Next
@@ -277,7 +278,9 @@ Partial Module Global_UtilsVALBEDEX
                 ' From here until the rebuild ends, the cache is partial.
                 ' check_device_in_any_event answers True while CacheIsBuilding is set, and an
                 ' abort at the pending-rebuild check leaves it partial until the next pass.
-                DevicesInEventsCache.Clear()
+                SyncLock DevicesInEventsCacheLock
+                    DevicesInEventsCache.Clear()
+                End SyncLock
                 For Each kvp In DeviceListSync
                     If DeviceInEventsCacheNeedsRebuild Then
                         CacheIsBuilding = False
@@ -322,7 +325,9 @@ Partial Module Global_UtilsVALBEDEX
             Try
                 Dim refdevcls As New Classes.PluginReferencedDevices
                 If DevicesInEventsCache.ContainsKey(th_parms.evref) Then
-                    DevicesInEventsCache.Remove(th_parms.evref)
+                    SyncLock DevicesInEventsCacheLock
+                        DevicesInEventsCache.Remove(th_parms.evref)
+                    End SyncLock
                     For Each kvp As DictionaryEntry In DeviceListSync
                         Dim dv As Classes.DeviceClass = CType(kvp.Value, Classes.DeviceClass)
                         AddDeviceToEvent(EventManager.GetEvent(th_parms.evref), dv.HSRef, refdevcls)
@@ -334,7 +339,6 @@ Partial Module Global_UtilsVALBEDEX
                     If (evt IsNot Nothing) Then
                         For Each kvp In DeviceListSync
                             If DeviceInEventsCacheNeedsRebuild Then
-                                CacheIsBuilding = False
                                 Return
                             End If
                             find_device_in_events_real(CType(kvp.Value, Classes.DeviceClass).HSRef, evt, refdevcls)
@@ -458,11 +462,13 @@ Partial Module Global_UtilsVALBEDEX
                 itm.device = devref
                 itm.groupid = groupref
                 itm.is_global = isglobal
-                If Not DevicesInEventsCache.ContainsKey(evref) Then DevicesInEventsCache.Add(evref, New List(Of event_cache_item))
-                For Each itms In DevicesInEventsCache(evref)
-                    If itms.device = devref Then Return
-                Next
-                DevicesInEventsCache(evref).Add(itm)
+                SyncLock DevicesInEventsCacheLock
+                    If Not DevicesInEventsCache.ContainsKey(evref) Then DevicesInEventsCache.Add(evref, New List(Of event_cache_item))
+                    For Each itms In DevicesInEventsCache(evref)
+                        If itms.device = devref Then Return
+                    Next
+                    DevicesInEventsCache(evref).Add(itm)
+                End SyncLock
 
             Catch ex As Exception
 

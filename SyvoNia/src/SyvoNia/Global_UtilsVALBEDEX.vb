@@ -133,6 +133,7 @@ Partial Module Global_UtilsVALBEDEX
 #Region "Events In Cache"
         ' These are Devices and Variables
         Private Shared DevicesInEventsCache As New Dictionary(Of Integer, List(Of event_cache_item))
+        Private Shared ReadOnly DevicesInEventsCacheLock As New Object
         Public Shared DeviceInEventsCacheNeedsRebuild As Boolean = True
         Private Shared CacheIsBuilding As Boolean
 
