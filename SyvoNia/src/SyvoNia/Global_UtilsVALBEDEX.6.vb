@@ -203,7 +203,7 @@ Partial Module Global_UtilsVALBEDEX
                             suffix = suffix & suffix
                         End While
                         Try
-                            dict.Add(item.RangeEnd.ToString & "_" & suffix & "R", s)
+                            dict.Add(item.RangeStart.ToString & "_" & suffix & "R", s)
                         Catch ex As Exception
                             Console.WriteLine("Error in sort_vspairs adding pair  Pair value " & item.Value.ToString & " :" & ex.Message)
                         End Try
