@@ -148,10 +148,10 @@ Partial Module Global_UtilsVALBEDEX
                 ' siblings.
                 If dv.HSRelationship = Enums.eRelationship.Child Then dv = Scheduler.Global_Utils.GetDeviceByRef(dv.HSAssociatedDevices(0))
                 If Not dv Is Nothing Then
-                    ' The root stands in as its own child only when its associated list exists and
-                    ' is empty and include_standalone is set. In every other case the children
-                    ' loop below runs, and an empty list there adds nothing but the root rules.
-                    If Not dv.HSAssociatedDevices Is Nothing AndAlso dv.HSAssociatedDevices.Count = 0 AndAlso include_standalone = True Then
+                    ' The root stands in as its own child only when its associated list is missing
+                    ' or empty and include_standalone is set. In every other case the children
+                    ' loop below runs, and an empty or missing list there adds nothing but the root rules.
+                    If (dv.HSAssociatedDevices Is Nothing OrElse dv.HSAssociatedDevices.Count = 0) AndAlso include_standalone = True Then
                         'no children, use root as child
                         Dim build_device As Boolean = True
                         ' Only controls returned for this device decide whether the root is listed
@@ -159,8 +159,7 @@ Partial Module Global_UtilsVALBEDEX
                         If with_controls_only = True Then
                             'check if root has valid controls
                             pac = CAPICode.CAPIGetAllControls(dv, True)
-                            If pac Is Nothing Then build_device = False
-                            If pac.Count = 0 Then build_device = False
+                            If pac Is Nothing OrElse pac.Count = 0 Then build_device = False
                         End If
                         If build_device = True Then
                             Dim current_devicedc As New devicedesc
@@ -177,28 +176,30 @@ Partial Module Global_UtilsVALBEDEX
                         End If
                     Else
                         'build the list of children
-                        For Each i As Integer In dv.HSAssociatedDevices
-                            Dim cd As Scheduler.Classes.DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(i)
-                            If Not cd Is Nothing Then
-                                ' When only controls are wanted, features with no controls are
-                                ' left out entirely.
-                                If with_controls_only = True Then
-                                    pac = CAPICode.CAPIGetAllControls(cd, True)
-                                    If pac Is Nothing Then Continue For
-                                    If pac.Count = 0 Then Continue For
+                        If Not dv.HSAssociatedDevices Is Nothing Then
+                            For Each i As Integer In dv.HSAssociatedDevices
+                                Dim cd As Scheduler.Classes.DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(i)
+                                If Not cd Is Nothing Then
+                                    ' When only controls are wanted, features with no controls are
+                                    ' left out entirely.
+                                    If with_controls_only = True Then
+                                        pac = CAPICode.CAPIGetAllControls(cd, True)
+                                        If pac Is Nothing Then Continue For
+                                        If pac.Count = 0 Then Continue For
+                                    End If
+                                    Dim current_devicedc As New devicedesc
+                                    current_devicedc.location = cd.HSLocation
+                                    current_devicedc.location2 = cd.HSLocation2
+                                    current_devicedc.ref = cd.HSRef
+                                    current_devicedc.relationship = cd.HSRelationship
+                                    current_devicedc.name = cd.HSName
+                                    current_devicedc.vspairs = cd.VSPairs.GetAllPairs
+                                    current_devicedc.vgpairs = cd.VGPairs.GetAllPairs
+                                    current_devicedc.display_index = cd.DisplayIndex
+                                    c_list.Add(current_devicedc)
                                 End If
-                                Dim current_devicedc As New devicedesc
-                                current_devicedc.location = cd.HSLocation
-                                current_devicedc.location2 = cd.HSLocation2
-                                current_devicedc.ref = cd.HSRef
-                                current_devicedc.relationship = cd.HSRelationship
-                                current_devicedc.name = cd.HSName
-                                current_devicedc.vspairs = cd.VSPairs.GetAllPairs
-                                current_devicedc.vgpairs = cd.VGPairs.GetAllPairs
-                                current_devicedc.display_index = cd.DisplayIndex
-                                c_list.Add(current_devicedc)
-                            End If
-                        Next
+                            Next
+                        End If
 
                         ' Root inclusion checks the flags in order: always_include_root wins, then
                         ' include_root_if_has_controls. include_root_if_has_values is only checked
