@@ -87,6 +87,7 @@ Partial Module Global_UtilsVALBEDEX
 				hscode = BuildControls(mainDev.HSRef.ToString, 0, True, True, Value, False)
 				Return hscode
 			Catch ex As Exception
+				Return ""
 			End Try
 		End Function
 
@@ -102,7 +103,7 @@ Partial Module Global_UtilsVALBEDEX
 				hscode = BuildControls(mainDev.HSRef.ToString, 0, True, False, Value, False)
 				Return hscode
 			Catch ex As Exception
-
+				Return ""
 			End Try
 		End Function
 
