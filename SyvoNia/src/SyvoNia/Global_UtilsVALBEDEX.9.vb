@@ -190,8 +190,7 @@ Partial Module Global_UtilsVALBEDEX
                         End If
                     End If
 
-                    ' ctrl_nbr is the list-mode slot index. In grid mode only colour pickers
-                    ' advance it.
+                    ' ctrl_nbr is the list-mode slot index. In grid mode it is not used.
                     Dim ctrl_nbr As Integer = 0 'not using this when honor_row_col is true
                     ' col_max and col_row are the reflow cursor used when col_full is set.
                     Dim col_max As Integer = 0, col_row As Integer = 0
@@ -406,7 +405,7 @@ Partial Module Global_UtilsVALBEDEX
                                     End If
                                 End If
                                 Dim col_control As New col_item
-                                col_control.control_html.Append("<input type='range' class='custom-range flex-fill' id='slider_" & ref & "' ref='" & ref & "' ccindex='" & c.CCIndex.ToString & "' action='control' min='" & c.Range.RangeStart.ToString & "' max='" & c.Range.RangeEnd.ToString & "' step='1' value='" & dblnewpos.ToString & "'/>")
+                                col_control.control_html.Append("<input type='range' class='custom-range flex-fill' id='slider_" & ref & "' ref='" & ref & "' ccindex='" & c.CCIndex.ToString & "' action='control' " & If(c.Range Is Nothing, "", "min='" & c.Range.RangeStart.ToString & "' max='" & c.Range.RangeEnd.ToString & "' ") & "step='1' value='" & dblnewpos.ToString & "'/>")
                                 col_control.CC = c
                                 If honor_row_col Then
                                     If col_full Then
@@ -512,11 +511,19 @@ Partial Module Global_UtilsVALBEDEX
                                         ctrl_nbr += 1
                                     End If
                                 Else
-                                    ' In grid mode the picker ignores its assigned row and column
-                                    ' and goes into slot ctrl_nbr of column 0.
+                                    ' In grid mode the picker takes its assigned row and column,
+                                    ' or the reflow cursor when col_full is set.
                                     col_control.control_html.Append("<button onclick='ShowColorPicker(" & ref & "," & c.CCIndex.ToString & ");' type='button' id='color-picker-control_" & ref.ToString & "' class='hscolor-picker btn btn-default' value='#" & color_string & "'>Color</button>" & vbCrLf)
-                                    col_array(ctrl_nbr, 0) = col_control
-                                    ctrl_nbr += 1
+                                    If col_full Then
+                                        col_array(col_row, col_max) = col_control
+                                        col_max += 1
+                                        If col_max > 3 Then
+                                            col_max = 0 'reset col_max
+                                            col_row += 1 'next row
+                                        End If
+                                    Else
+                                        col_array(c.ControlLoc_Row - 1, c.ControlLoc_Column - 1) = col_control
+                                    End If
                                 End If
                             ' Other types, such as Radio_Option, produce no markup.
                             Case Else
@@ -533,7 +540,7 @@ Partial Module Global_UtilsVALBEDEX
                         ' For row 0, the first grid row is counted to size sliders.
                         If first_col = 0 Then first_col = 1
                         Dim col_row_cnt As Integer = 0
-                        For i As Integer = 0 To max_col - 1
+                        For i As Integer = 0 To max_col
                             Dim t_item As col_item = Nothing
                             Try
                                 t_item = col_array(first_col - 1, i)
@@ -561,7 +568,7 @@ Partial Module Global_UtilsVALBEDEX
                             For k As Integer = 0 To max_row - 1
                                 ' Each grid row becomes its own centred flex row.
                                 result.Append("<div class='row no-gutters justify-content-center align-items-center'>")
-                                For i As Integer = 0 To max_col - 1
+                                For i As Integer = 0 To max_col
                                     Dim t_item As col_item = col_array(k, i)
                                     If Not t_item Is Nothing Then
                                         If t_item.CC.ControlType = HomeSeerAPI.Enums.CAPIControlType.ValuesRangeSlider Then
@@ -576,7 +583,7 @@ Partial Module Global_UtilsVALBEDEX
                                 result.Append("</div>")
                             Next
                         Else
-                            For i As Integer = 0 To max_col - 1
+                            For i As Integer = 0 To max_col
                                 Dim t_item As col_item = Nothing
                                 Try
                                     ' Out-of-range cells are treated as empty.
