@@ -436,11 +436,17 @@ Public Module Global_Vars
                 json = File.ReadAllText(fn)
                 ' Replaces the list object rather than filling it, so any reference taken to the
                 ' old list before loading no longer sees the hooks. A file holding only "null" or
-                ' nothing at all leaves WebHookList as Nothing.
-                WebHookList = JsonConvert.DeserializeObject(Of List(Of WebHook))(json, ser)
+                ' nothing at all gives an empty list.
+                Dim loaded As List(Of WebHook) = JsonConvert.DeserializeObject(Of List(Of WebHook))(json, ser)
+                If loaded Is Nothing Then loaded = New List(Of WebHook)
+                WebHookList = loaded
             End If
         Catch ex As Exception
             Console.WriteLine("error loading web hook data: " & ex.Message)
+            Try
+                If File.Exists(fn) Then File.Copy(fn, fn & ".bad", True)
+            Catch
+            End Try
         End Try
     End Sub
 
