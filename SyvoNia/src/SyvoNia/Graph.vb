@@ -81,7 +81,9 @@ Namespace SyvoNia
 				Case Else
 					f = Drawing.Imaging.ImageFormat.Jpeg
 			End Select
-			_masterPane.GetImage(_masterPane.IsAntiAlias).Save(FileName, f)
+			Using img As Drawing.Image = _masterPane.GetImage(_masterPane.IsAntiAlias)
+				img.Save(FileName, f)
+			End Using
 		End Sub
 	End Class
 End Namespace
