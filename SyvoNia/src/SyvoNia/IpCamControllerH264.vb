@@ -174,6 +174,7 @@ Public Class IpCamControllerH264
 			Select Case _camtype
 				Case Else
 					' Every camera type uses the same decoder. Each call starts a new thread.
+					_last_image_read_time = Date.Now
 					decodeth = New Thread(AddressOf DecodeLiveStreamUrl)
 					decodeth.Start()
 			End Select
