@@ -77,6 +77,7 @@ Namespace SyvoNia
                     Global_Utils.WriteMon(ELogType.Info, "HomeSeer", "Upgrade detected, configuration backed up to " & backupnewname)
                 End If
             Catch ex As Exception
+                WriteMon("Error", $"Unable to back up configuration before upgrade: {ex.Message}", "", 0, "HomeSeer", 0, True, 0, 0)
             End Try
         End Sub
 
@@ -84,8 +85,6 @@ Namespace SyvoNia
             Dim loaded As Boolean
 
             WriteMon(ELogType.Info, "HomeSeer", $"Loading configuration: {folderName}")
-
-            BackupConfigForUpdate(folderName)
 
             gAutomationEnginePaused = True   ' shut down automations
             Global_UtilsVALBEDEX.functions.ResetAllEventFilters()
@@ -105,6 +104,8 @@ Namespace SyvoNia
             If Not (folderName.Contains("/") Or folderName.Contains("\")) Then
                 folderName = Global_Utils.FixPath(gExePath & "\Data\" & folderName)
             End If
+
+            BackupConfigForUpdate(folderName)
 
             If File.Exists(folderName) Then 'we want to run from a single database file (.HSD or .JSON)
 
@@ -204,7 +205,7 @@ Namespace SyvoNia
 
                 End If
             Catch ex As Exception
-
+                WriteMon("Error", $"Error while importing HSD file {filename} : {ex.Message}", "", 0, "HomeSeer", 0, True, 0, 0)
             End Try
         End Function
 
@@ -404,7 +405,7 @@ Namespace SyvoNia
 
         Friend Sub QueueTimerSave(whatToDo As DBDoWhat)
             Select Case whatToDo
-                Case DBDoWhat.DBUpdateDevices, DBDoWhat.DBSaveItem, DBDoWhat.DBUpdateItem
+                Case DBDoWhat.DBResetTimer, DBDoWhat.DBUpdateTimers
                     AddSaveToQueue(whatToDo)
 
                 Case Else
@@ -420,9 +421,11 @@ Namespace SyvoNia
                     whatToDo = DBDoWhat.DBUpdateDevices
             End Select
 
-            If Not _dataEventTasks.Contains(whatToDo) Then
-                _dataEventTasks.Enqueue(whatToDo)
-            End If
+            SyncLock _dataEventTasks
+                If Not _dataEventTasks.Contains(whatToDo) Then
+                    _dataEventTasks.Enqueue(whatToDo)
+                End If
+            End SyncLock
         End Sub
 
         Private Sub SaveItemThreadProc()
@@ -448,7 +451,7 @@ Namespace SyvoNia
                                 Case DBDoWhat.DBUpdateDevices
                                     dbResult = WriteDevicesToFile()
                                 Case DBDoWhat.DBUpdateEvents
-                                    dbResult = WriteEventsToFile(False) And WriteEventGroupsToFile(gInShutDown)
+                                    dbResult = WriteEventsToFile(gInShutDown) And WriteEventGroupsToFile(gInShutDown)
                                 Case DBDoWhat.DBUpdateCounters, DBDoWhat.DBResetCounters
                                     dbResult = WriteCountersToFile()
                                 Case DBDoWhat.DBResetTimer, DBDoWhat.DBUpdateTimers
@@ -529,8 +532,10 @@ Namespace SyvoNia
                             End If
                         Loop
 
-                        unprocessedItems = New Queue(Of DBDoWhat)(_dataEventTasks)
-                        _dataEventTasks.Clear()
+                        SyncLock _dataEventTasks
+                            unprocessedItems = New Queue(Of DBDoWhat)(_dataEventTasks)
+                            _dataEventTasks.Clear()
+                        End SyncLock
                         If Not gInShutDown Then ' do not reset these when shutting down (events may trigger on this!)
                             DoDBConfigItem(DBDoWhat.DBResetCounters, gConfigFilename, 0)
                             DoDBConfigItem(DBDoWhat.DBResetTimer, gConfigFilename, 0)
@@ -664,7 +669,7 @@ Namespace SyvoNia
 
                 'now read it back and make sure it was saved properly
                 Dim tempDevices As SortedList(Of String, DeviceClass) = ReadDevicesFromFile(False, tempFileName)
-                If devices.Count <> tempDevices.Count Then Return True
+                If devices.Count <> tempDevices.Count Then Return False
 
                 'now rotate between main file and backup
                 Dim backupFileName As String = GetDeviceFile() & ".bak"
@@ -790,7 +795,24 @@ Namespace SyvoNia
                     End If
 
                     Dim eventFile As String = GetEventFile()
-                    Dim json As String = SerializeToJsonObject(eventList, eventFile)
+                    Dim tempFileName As String = eventFile & ".temp"
+                    Dim json As String = SerializeToJsonObject(eventList, tempFileName)
+
+                    'now read it back and make sure it was saved properly
+                    Dim tempEvents As List(Of EventClass) = DeserializeFromJsonString(Of List(Of EventClass))(File.ReadAllText(tempFileName))
+                    If tempEvents Is Nothing OrElse eventList.Count <> tempEvents.Count Then Return False
+
+                    'now rotate between main file and backup
+                    Dim backupFileName As String = eventFile & ".bak"
+                    Try
+                        File.Delete(backupFileName)
+                    Catch ex As Exception
+                    End Try
+                    Try
+                        File.Move(eventFile, backupFileName)
+                    Catch ex As Exception
+                    End Try
+                    File.Move(tempFileName, eventFile)
                     Return True
                 Catch ex As Exception
                     WriteMon("Error", $"Error while writing events.json : {ex.Message}", "", 0, "HomeSeer", 0, True, 0, 0)
@@ -956,7 +978,7 @@ Namespace SyvoNia
 
                 'now read it back and make sure it was saved properly
                 Dim tempEvents As List(Of EventGroup) = ReadEventGroupsFromFile(False, tempFileName)
-                If eventGroupList.Count <> tempEvents.Count Then Return True
+                If eventGroupList.Count <> tempEvents.Count Then Return False
 
                 'now rotate between main file and backup
                 Dim backupFilename As String = GetEventGroupFile() & ".bak"
