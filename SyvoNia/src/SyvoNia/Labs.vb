@@ -30,9 +30,10 @@ Module Labs
 			' Writes the configuration only after both passes finish.
 			AlvoTra.Database_Utils.DoDBConfigItem(Classes.DBDoWhat.WRITETHISDB, gConfigFilename, 0)
 		Catch ex As Exception
-
+			Throw
+		Finally
+			Scheduler.Global_Vars.gParentChildFixEnable = False
 		End Try
-		Scheduler.Global_Vars.gParentChildFixEnable = False
 	End Sub
 End Module
 End Namespace
