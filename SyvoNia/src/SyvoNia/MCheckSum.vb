@@ -26,11 +26,12 @@ Module MCheckSum
         End While
 
         ' Add the 2 16 bit halves and the carry that might occur
-        checksum.w32 = checksum.msw.w16 + checksum.lsw.w16 + checksum.msw.w16
+        checksum.w32 = (checksum.w32 >> 16) + (checksum.w32 And &HFFFF)
+        checksum.w32 += (checksum.w32 >> 16)
 
         ' The bit-wise inverse of the above is the checksum.
 
-        Return Convert.ToUInt16(checksum.lsw.w16 Xor &HFFFF)
+        Return Convert.ToUInt16((checksum.w32 And &HFFFF) Xor &HFFFF)
 
     End Function
     ''' <summary>
