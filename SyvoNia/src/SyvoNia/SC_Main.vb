@@ -2289,8 +2289,11 @@ Public Class SC_Main
         Try
 
             Dim myWebClient As System.Net.WebClient = New System.Net.WebClient()
-            myWebClient.DownloadData("https://find.example" & url)
-            myWebClient.Dispose()
+            Try
+                myWebClient.DownloadData("https://find.example" & url)
+            Finally
+                myWebClient.Dispose()
+            End Try
         Catch ex As Exception
         End Try
 
@@ -2600,6 +2603,11 @@ Public Class SC_Main
                     Thread.Sleep(500)
                     t += 1
                 Loop While RestartThread
+                Try
+                    MyHSThread.Abort()
+                Catch ex As Exception
+
+                End Try
                 MyHSThread = Nothing
             End If
 
@@ -2635,8 +2643,8 @@ Public Class SC_Main
                     t += 1
                 Loop While RestartThread
                 Try
-                    ' The stop path aborts the thread after the handshake wait. The start path
-                    ' only drops its reference and relies on the thread exiting by itself.
+                    ' Both the stop path and the start path abort the thread after the
+                    ' handshake wait.
                     MyHSThread.Abort()
                 Catch ex As Exception
 
