@@ -59,7 +59,7 @@ Namespace SyvoNia
 
             If fieldInfo Is Nothing Then Exit Sub 'Not Found!
             ' The value is converted to the field's type before SetValue. If conversion fails, the
-            ' catch below swallows it and neither the field nor the INI file changes. Other field
+            ' catch below logs it and neither the field nor the INI file changes. Other field
             ' types get the value exactly as passed.
             If fieldInfo.FieldType Is GetType(Boolean) Then
                 varValue = CBool(varValue)
@@ -97,6 +97,7 @@ Namespace SyvoNia
                 Scheduler.SaveConfigSetting("", section, [var], varValue, True, inifile)
             End If
         Catch ex As Exception
+            WriteMon("Error", "In SettingManager setVar (" & [var] & "):" & ex.Message, "", 0, "HubServer", 0, True, 0, 0)
         End Try
     End Sub
 
