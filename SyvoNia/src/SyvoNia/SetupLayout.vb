@@ -62,7 +62,7 @@ Module SetupLayout
 		Dim ThisLine As String = ""
 		Dim Parts() As String
 		Dim Ver As String
-		Dim LineCount As Int16
+		Dim LineCount As Integer
 		Dim Out As New List(Of dropPair)
 		If FileExists(FixPath(Scheduler.gExePath & "\Config\locations.csv")) Then
 			location_file = FixPath(Scheduler.gExePath & "\Config\locations.csv")
@@ -88,7 +88,7 @@ Module SetupLayout
 			Dim dp As New dropPair("(Manually enter Latitude and Longitude)", "(Manually enter Latitude and Longitude)")
 			Out.Add(dp)
 
-			' LineCount is an Int16, so it cannot count past 32767.
+			' LineCount is an Integer, so it cannot count past 2147483647.
 			LineCount = 0
 			Ver = ""
 			Do Until f.EndOfStream
@@ -112,6 +112,7 @@ Module SetupLayout
 			f.Close()
 
 		Catch ex As Exception
+			f.Close()
 			WriteMon("Error", "Build locations list: " & ex.Message)
 		End Try
 
