@@ -96,7 +96,7 @@ Friend Class UpdaterV2
             DownloadUpdates()
 
             For Each MyPlugin As Functions.plug_item In Functions.plugins_installed
-                If MyPlugin.UpdateAvailable Or MyPlugin.BetaUpdateAvailable Then
+                If MyPlugin.UpdateAvailable Or (MyPlugin.BetaUpdateAvailable And MyPlugin.is_beta) Then
                     If MyPlugin.is_beta Then
                         gNotificationManager.AddNotification(ZenmeTo.NotificationManager.NotificationCategory.Update, "Update Available for " & MyPlugin.Name, "A plugin Beta update is available for plugin " & MyPlugin.Name & "<br>Current version: " & MyPlugin.Version & "<br>New version: " & MyPlugin.VersionAvailable)
                     Else
@@ -104,7 +104,7 @@ Friend Class UpdaterV2
                     End If
 
                 End If
-                If MyPlugin.BetaUpdateAvailable Then
+                If MyPlugin.BetaUpdateAvailable And Not MyPlugin.is_beta Then
                     gNotificationManager.AddNotification(ZenmeTo.NotificationManager.NotificationCategory.Update, "Update Available for " & MyPlugin.Name, "A plugin Beta update is available for your released plugin " & MyPlugin.Name & "<br>Current version: " & MyPlugin.Version & "<br>New version: " & MyPlugin.BetaVersionAvailable & "<br>Please make sure you back up your system before applying any beta version.")
                 End If
             Next
@@ -121,7 +121,7 @@ Friend Class UpdaterV2
 
             For Each i In UpdaterPackages.Packages
                 If Not IsHomeSeerInternal(i) Then
-                    If CompareFileVersion(i.Version, PlugVersion) = 0 And i.beta = False Then Return False
+                    If i.ID = ID And CompareFileVersion(i.Version, PlugVersion) = 0 And i.beta = False Then Return False
                 End If
             Next i
 
@@ -294,7 +294,7 @@ Friend Class UpdaterV2
                 Try
                     Console.WriteLine("source:" & IO.Path.GetFileName(target_path))
                     Console.WriteLine("dest  :" & target_path)
-                    IO.File.Copy(IO.Path.GetFileName(target_path), target_path)
+                    IO.File.Copy(myPackage.ZipFile, target_path)
                 Catch ex As Exception
                     Return "Error copying local file: " & ex.Message
                 End Try
@@ -373,7 +373,7 @@ Friend Class UpdaterV2
             WriteMon(ELogType.Info, "Plugin Updater", "Plugin " & myPackage.PackageName & " installed successfully.")
             Return ""
         Catch ex As Exception
-
+            Return "Error installing package: " & ex.Message
         End Try
 
         Return ""
