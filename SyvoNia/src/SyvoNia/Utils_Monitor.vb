@@ -358,7 +358,7 @@ Partial Public NotInheritable Class functions
         ''' Cards default to deletable unless whoever builds the entry sets this to False.
         ''' </summary>
         Public can_be_deleted As Boolean = True
-        Public preview_image As String = "Dashboards/Cards/Custom/Common/missing_image.png'"
+        Public preview_image As String = "Dashboards/Cards/Custom/Common/missing_image.png"
         Public internal_type As String = ""
         Public save_items As New List(Of String)
     End Class
