@@ -67,6 +67,7 @@ Partial Module VR_Utilities
                     End Try
                     If dv Is Nothing Then
                         response.ResponseType = eResponseType.DEVICE_NOT_FOUND
+                        response.Errored = True
                         fDEBUG_VR("Exiting VoiceCommandDevice, dv is nothing, device not found.")
                         Exit Select
                     End If
@@ -173,25 +174,27 @@ Partial Module VR_Utilities
 
                             End Try
                         Case "january", "february", "march", "april", "may", "june", "july", "august", "september", "october", "november", "december"
-                            ' Enum.Parse is called without ignoreCase, so the token must match an
-                            ' eMonth member name exactly. The marker carries the enum's value as
-                            ' text, and the date block reads only its first two characters.
-                            words(i) = "mnth:" & CType([Enum].Parse(GetType(eMonth), words(i)), eMonth)
+                            ' The token is lowered to match the eMonth member names. The marker
+                            ' carries the enum's value as text, and the date block reads only its
+                            ' first two characters.
+                            words(i) = "mnth:" & CType([Enum].Parse(GetType(eMonth), words(i).ToLower), eMonth)
                             ' Handles both "june the fifth" and "june fifth". A day spoken as two
-                            ' words is stored as both converted words separated by a space, and
+                            ' words is stored as the sum of both converted words, and
                             ' the emptied tokens are collapsed when the command is rejoined.
-                            If words(i + 1) = "the" Then
-                                If IsANumber(words(i + 3), True) Then
-                                    words(i + 1) = "day:" & WordToNumber(words(i + 2), True) & " " & WordToNumber(words(i + 3), True)
+                            If i + 1 >= words.Count() Then
+                                ' No day follows the month.
+                            ElseIf words(i + 1) = "the" Then
+                                If i + 3 < words.Count() AndAlso IsANumber(words(i + 3), True) Then
+                                    words(i + 1) = "day:" & (CInt(WordToNumber(words(i + 2), True)) + CInt(WordToNumber(words(i + 3), True)))
                                     words(i + 2) = ""
                                     words(i + 3) = ""
-                                Else
+                                ElseIf i + 2 < words.Count() Then
                                     words(i + 1) = "day:" & WordToNumber(words(i + 2), True)
                                     words(i + 2) = ""
                                 End If
                             Else
-                                If IsANumber(words(i + 2), True) Then
-                                    words(i + 1) = "day:" & WordToNumber(words(i + 1), False) & " " & WordToNumber(words(i + 2), True)
+                                If i + 2 < words.Count() AndAlso IsANumber(words(i + 2), True) Then
+                                    words(i + 1) = "day:" & (CInt(WordToNumber(words(i + 1), False)) + CInt(WordToNumber(words(i + 2), True)))
                                     words(i + 2) = ""
                                 Else
                                     words(i + 1) = "day:" & WordToNumber(words(i + 1), True)
@@ -233,6 +236,7 @@ Partial Module VR_Utilities
 
                 If dv Is Nothing Then
                     response.ResponseType = eResponseType.DEVICE_NOT_FOUND
+                    response.Errored = True
                     Exit Select
                 End If
 
@@ -330,9 +334,8 @@ future_date_time:
                                 ' 1) see a numeral rather than a word.
                                 sS(ii + 1) = WordToNumber(sS(ii + 1), False)
                                 ' The Contains test only prefilters; the exact Select below
-                                ' decides. A singular "second" passes neither check, so only
-                                ' "seconds" is accepted.
-                                If sS(ii + 2).ToLower.Contains("seconds") Or sS(ii + 2).ToLower.Contains("minute") Or sS(ii + 2).ToLower.Contains("hour") Or sS(ii + 2).ToLower.Contains("day") Then
+                                ' decides.
+                                If sS(ii + 2).ToLower.Contains("second") Or sS(ii + 2).ToLower.Contains("minute") Or sS(ii + 2).ToLower.Contains("hour") Or sS(ii + 2).ToLower.Contains("day") Then
                                     'Make sure the next token is a valid period
                                     'Make sure a value greater then zero
                                     Dim delayDelay As Integer = Convert.ToInt32(Val(sS(ii + 1).Trim))
@@ -341,7 +344,7 @@ future_date_time:
                                     If delayDelay < 1 Then Continue For
                                     'We will act on this in a bit
                                     Select Case sS(ii + 2).Trim.ToLower
-                                        Case "seconds"
+                                        Case "seconds", "second"
                                             timeSpan = New TimeSpan(0, 0, delayDelay)
                                             activityTime = Now.Add(timeSpan)
                                         Case "minutes", "minute"
@@ -372,7 +375,7 @@ future_date_time:
                             'If this is the last word, exit
                             If UBound(sS) < ii + 2 Then Continue For
                             'Make sure the next token is a integer 
-                            If IsANumber(sS(ii + 1).Trim, False) And (sS(ii + 2).ToLower.Contains("seconds") Or sS(ii + 2).ToLower.Contains("minute") Or sS(ii + 2).ToLower.Contains("hour") Or sS(ii + 2).ToLower.Contains("day")) Then
+                            If IsANumber(sS(ii + 1).Trim, False) And (sS(ii + 2).ToLower.Contains("second") Or sS(ii + 2).ToLower.Contains("minute") Or sS(ii + 2).ToLower.Contains("hour") Or sS(ii + 2).ToLower.Contains("day")) Then
                                 sS(ii + 1) = WordToNumber(sS(ii + 1), False)
                                 'Make sure the next token is a valid period
                                 'Make sure a value greater then zero
@@ -380,7 +383,7 @@ future_date_time:
                                 If delayDelay < 1 Then Continue For
                                 'We will act on this in a bit
                                 Select Case sS(ii + 2).Trim.ToLower
-                                    Case "seconds"
+                                    Case "seconds", "second"
                                         timeSpan_Stop = New TimeSpan(0, 0, delayDelay)
                                         If activityTime > DateTime.MinValue Then
                                             activityTime_Stop = activityTime.Add(timeSpan_Stop)
@@ -803,6 +806,7 @@ Increase_Decrease:
 
                     If dv Is Nothing Then
                         response.ResponseType = eResponseType.DEVICE_NOT_FOUND
+                        response.Errored = True
                         Exit Select
                     End If
 
@@ -848,20 +852,20 @@ Increase_Decrease:
                     ' Removes command verbs and filler words. Longer phrases such as "the lights"
                     ' go before their parts, and "the" goes after "of the", "on the" and "in the",
                     ' so that no stray words are left behind.
-                    phrase_raw = Replace(phrase_raw, "turn", "")
-                    phrase_raw = Replace(phrase_raw, "shut", "")
-                    phrase_raw = Replace(phrase_raw, "all", " ")
-                    phrase_raw = Replace(phrase_raw, "the lights", "")
-                    phrase_raw = Replace(phrase_raw, "lights", "")
-                    phrase_raw = Replace(phrase_raw, "the doors", "")
-                    phrase_raw = Replace(phrase_raw, "doors", "")
-                    phrase_raw = Replace(phrase_raw, "the lamps", "")
-                    phrase_raw = Replace(phrase_raw, "lamps", "")
-                    phrase_raw = Replace(phrase_raw, "of the", "")
-                    phrase_raw = Replace(phrase_raw, "on the", "")
-                    phrase_raw = Replace(phrase_raw, "in the", "")
-                    phrase_raw = Replace(phrase_raw, "the", "")
-                    phrase_raw = Replace(phrase_raw, "to", "")
+                    phrase_raw = Regex.Replace(phrase_raw, "\bturn\b", "")
+                    phrase_raw = Regex.Replace(phrase_raw, "\bshut\b", "")
+                    phrase_raw = Regex.Replace(phrase_raw, "\ball\b", " ")
+                    phrase_raw = Regex.Replace(phrase_raw, "\bthe lights\b", "")
+                    phrase_raw = Regex.Replace(phrase_raw, "\blights\b", "")
+                    phrase_raw = Regex.Replace(phrase_raw, "\bthe doors\b", "")
+                    phrase_raw = Regex.Replace(phrase_raw, "\bdoors\b", "")
+                    phrase_raw = Regex.Replace(phrase_raw, "\bthe lamps\b", "")
+                    phrase_raw = Regex.Replace(phrase_raw, "\blamps\b", "")
+                    phrase_raw = Regex.Replace(phrase_raw, "\bof the\b", "")
+                    phrase_raw = Regex.Replace(phrase_raw, "\bon the\b", "")
+                    phrase_raw = Regex.Replace(phrase_raw, "\bin the\b", "")
+                    phrase_raw = Regex.Replace(phrase_raw, "\bthe\b", "")
+                    phrase_raw = Regex.Replace(phrase_raw, "\bto\b", "")
                     phrase_raw = Replace(phrase_raw, "    ", " ")
                     phrase_raw = Replace(phrase_raw, "   ", " ")
                     phrase_raw = Replace(phrase_raw, "  ", " ")
