@@ -133,19 +133,19 @@ Partial Module VR_Utilities
                     Catch ex As Exception
                     End Try
                 Case "january", "february", "march", "april", "may", "june", "july", "august", "september", "october", "november", "december"
-                    Words(n) = "mnth:" & CStr(CInt([Enum].Parse(GetType(eMonth), Words(n))))
-                    If Words(n + 1) = "the" Then
-                        If IsANumber(Words(n + 3), True) Then
-                            Words(n + 1) = "day:" & WordToNumber(Words(n + 2), True) & " " & WordToNumber(Words(n + 3), True)
+                    Words(n) = "mnth:" & CStr(CInt([Enum].Parse(GetType(eMonth), Words(n).ToLower)))
+                    If n + 2 < Words.Count AndAlso Words(n + 1) = "the" Then
+                        If n + 3 < Words.Count AndAlso IsANumber(Words(n + 3), True) Then
+                            Words(n + 1) = "day:" & (WordToNumber(Words(n + 2), True) + WordToNumber(Words(n + 3), True))
                             Words(n + 2) = ""
                             Words(n + 3) = ""
                         Else
                             Words(n + 1) = "day:" & WordToNumber(Words(n + 2), True)
                             Words(n + 2) = "" 'only day # number used 
                         End If
-                    Else
-                        If IsANumber(Words(n + 2), True) Then
-                            Words(n + 1) = "day:" & WordToNumber(Words(n + 1), False) & " " & WordToNumber(Words(n + 2), True)
+                    ElseIf n + 1 < Words.Count Then
+                        If n + 2 < Words.Count AndAlso IsANumber(Words(n + 2), True) Then
+                            Words(n + 1) = "day:" & (WordToNumber(Words(n + 1), False) + WordToNumber(Words(n + 2), True))
                             Words(n + 2) = "" 'only day # number used 
                         Else
                             Words(n + 1) = "day:" & WordToNumber(Words(n + 1), True)
@@ -213,8 +213,7 @@ Partial Module VR_Utilities
             End If
 
             If rs.Contains("day:") Then
-                ' Only two characters after the tag are read. "day:21" gives 21, and "day:2 0"
-                ' gives "2 ", which is 2.
+                ' Only two characters after the tag are read, so "day:21" gives 21.
                 tmpstr = Mid(VCommand, InStr(rs, "day:") + 4, 2)
                 rDay = Val(tmpstr.Trim)
                 If rDay < 1 Or rDay > 31 Then
@@ -262,11 +261,11 @@ Partial Module VR_Utilities
                 ' This needs digits, because IsNumeric runs on the original words. "in 10 minutes"
                 ' sets FutureTime to Now plus 10 minutes. "in the ..." is skipped.
                 If B(n).Trim.ToLower = "in" And B(n + 1).Trim.ToLower <> "the" Then
-                    If UBound(B) >= (n + 2) AndAlso IsNumeric(B(n + 1).Trim) And (B(n + 2).ToLower.Contains("seconds") Or B(n + 2).ToLower.Contains("minute") Or B(n + 2).ToLower.Contains("hour") Or B(n + 2).ToLower.Contains("day")) Then
+                    If UBound(B) >= (n + 2) AndAlso IsNumeric(B(n + 1).Trim) And (B(n + 2).ToLower.Contains("second") Or B(n + 2).ToLower.Contains("minute") Or B(n + 2).ToLower.Contains("hour") Or B(n + 2).ToLower.Contains("day")) Then
                         DelayUnits = CInt(Val(B(n + 1).Trim))
                         If DelayUnits < 1 Then Continue For
                         Select Case B(n + 2).Trim.ToLower
-                            Case "seconds"
+                            Case "seconds", "second"
                                 DelayTotal = New TimeSpan(0, 0, DelayUnits)
                                 FutureTime = Now.Add(DelayTotal)
                             Case "minutes", "minute"
@@ -296,9 +295,9 @@ Partial Module VR_Utilities
                     If n > 0 AndAlso B(n - 1).Trim.ToLower = "next" Then
                         IsTheNext = True
                     End If
-                Case "am"
+                Case "am", "a.m."
                     ReminderTime = "AM"
-                Case "pm"
+                Case "pm", "p.m."
                     ReminderTime = "PM"
             End Select
         Next
