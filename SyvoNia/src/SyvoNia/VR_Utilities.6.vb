@@ -104,27 +104,30 @@ Partial Module VR_Utilities
 					End Try
 
 				Case "january", "february", "march", "april", "may", "june", "july", "august", "september", "october", "november", "december"
-					words(i) = "mnth:" & CInt(CType([Enum].Parse(GetType(eMonth), words(i)), eMonth))
-					If words(i + 1) = "the" Then
-						If IsANumber(words(i + 3), True) Then
-							words(i + 1) = "day:" & WordToNumber(words(i + 2), True) & " " & WordToNumber(words(i + 3), True)
-							words(i + 2) = ""
-							words(i + 3) = ""
+					words(i) = "mnth:" & CInt(CType([Enum].Parse(GetType(eMonth), words(i).ToLower), eMonth))
+					Try
+						If words(i + 1) = "the" Then
+							If i + 3 < words.Count() AndAlso IsANumber(words(i + 3), True) Then
+								words(i + 1) = "day:" & (WordToNumber(words(i + 2), True) + WordToNumber(words(i + 3), True))
+								words(i + 2) = ""
+								words(i + 3) = ""
+							Else
+								words(i + 1) = "day:" & WordToNumber(words(i + 2), True)
+								words(i + 2) = ""
+							End If
 						Else
-							words(i + 1) = "day:" & WordToNumber(words(i + 2), True)
-							words(i + 2) = ""
+							If i + 2 < words.Count() AndAlso IsANumber(words(i + 2), True) Then
+								words(i + 1) = "day:" & (WordToNumber(words(i + 1), False) + WordToNumber(words(i + 2), True))
+								words(i + 2) = ""
+							Else
+								words(i + 1) = "day:" & WordToNumber(words(i + 1), True)
+							End If
 						End If
-					Else
-						If IsANumber(words(i + 2), True) Then
-							words(i + 1) = "day:" & WordToNumber(words(i + 1), False) & " " & WordToNumber(words(i + 2), True)
-							words(i + 2) = ""
-						Else
-							words(i + 1) = "day:" & WordToNumber(words(i + 1), True)
-						End If
-					End If
+					Catch ex As Exception
+					End Try
 
 				Case Else
-					If Not words(i).Contains("EVREF") And words(i).Contains(":") Then
+					If Not (words(i).Contains("EVREF") Or words(i).Contains("day:")) And words(i).Contains(":") Then
 						Try
 							Dim tc As String() = Split(words(i), ":")
 							words(i) = "HR::" & WordToNumber(tc(0), False) & " MN::" & WordToNumber(tc(1), False)
@@ -137,6 +140,7 @@ Partial Module VR_Utilities
 		VCommand = VCommand.Replace("   ", " ")
 		VCommand = VCommand.Replace("  ", " ")
 		VCommand = VCommand.Trim
+		haystack = VCommand.ToLower
 
 		'for future month
 		Try
@@ -149,14 +153,14 @@ Partial Module VR_Utilities
 					' digits. "mnth:3 " gives "3 ", and Val turns that into 3.
 					a = Mid(VCommand, InStr(haystack, "mnth:") + 5, 2)
 					If Left(a, 1) = "+" Then m9 = Month(Now) + 1 'word to month number: next, previous, this, etc,
+					If Left(a, 1) = "0" Then m9 = DateAndTime.Month(Now) 'word to month number: next, previous, this, etc,
+					If m9 = -1 Then m9 = CInt(Val(a.Trim))
 					If m9 = 13 Then
 						m9 = 1
 						yy += 1
 					ElseIf Month(Now) > m9 Then
 						yy += 1
 					End If
-					If Left(a, 1) = "0" Then m9 = DateAndTime.Month(Now) 'word to month number: next, previous, this, etc,
-					If m9 = -1 Then m9 = CInt(Val(a.Trim))
 					If m9 = -1 Then
 						WriteMon("Warning", "Could not get month from """ & a & """ of """ & VCommand, "", 0, "HomeSeer", 0, True, 0, 0)
 						Exit Try
@@ -207,13 +211,13 @@ Partial Module VR_Utilities
 				If tokens(i).Trim.ToLower = "in" And tokens(i + 1).Trim.ToLower <> "the" Then
 					' A number must be followed by a unit token. Otherwise this "in" is skipped.
 					If UBound(tokens) < i + 2 Then Continue For
-					If IsANumber(tokens(i + 1).Trim, False) And (tokens(i + 2).ToLower.Contains("seconds") Or tokens(i + 2).ToLower.Contains("minute") Or tokens(i + 2).ToLower.Contains("hour") Or tokens(i + 2).ToLower.Contains("day")) Then
+					If IsANumber(tokens(i + 1).Trim, False) And (tokens(i + 2).ToLower.Contains("second") Or tokens(i + 2).ToLower.Contains("minute") Or tokens(i + 2).ToLower.Contains("hour") Or tokens(i + 2).ToLower.Contains("day")) Then
 						tokens(i + 1) = WordToNumber(tokens(i + 1), False)
 						m = CInt(Val(tokens(i + 1).Trim))
 						' Zero or non-numeric delays are ignored.
 						If m < 1 Then Continue For
 						Select Case tokens(i + 2).Trim.ToLower
-							Case "seconds"
+							Case "seconds", "second"
 								m1 = New TimeSpan(0, 0, m)
 								t2 = Now.Add(m1)
 							Case "minutes", "minute"
@@ -245,9 +249,9 @@ Partial Module VR_Utilities
 							DomTrig = True
 						End If
 					End If
-				Case "am"
+				Case "am", "a.m."
 					ap = "AM"
-				Case "pm"
+				Case "pm", "p.m."
 					ap = "PM"
 			End Select
 		Next
