@@ -389,6 +389,13 @@ Partial Module VR_Utilities
 
             'base util obj off of ev not dv
             ev.Triggers.Add(evTime, 0)
+            If (tdate.Date <> Now.Date) Then ' time is tomorrow, scheduler requires a date trigger
+                Dim evDate As EvTrig_DATE_DAY = CType(EventManager.CreateTrigger(TRIGGER_TYPE.DATE_DAY), EvTrig_DATE_DAY)
+                evDate.TriggerSubType = 1
+                evDate.Condition = True
+                evDate.AddSingleDate(tdate.Date)
+                ev.Triggers.Add(evDate, 1)
+            End If
 
             EventManager.AddEvent(ev, True)
             DoDBConfigItem(DBDoWhat.CreateNewEvent, ev, 0)
@@ -572,10 +579,10 @@ Partial Module VR_Utilities
         If (MatchPhrase.VRPhrase <> "") Then
             If (MatchPhrase.PhraseCount = 1) Then
                 If (evRef > 0) Then
-                    ' String.Replace is case-sensitive, so parsed_phrase is rewritten only where
-                    ' it holds the lowercased command text. parsed_phrase changes only on a match
+                    ' The replace ignores case, so parsed_phrase is rewritten wherever it holds
+                    ' the command text. parsed_phrase changes only on a match
                     ' with evRef above 0.
-                    parsed_phrase = parsed_phrase.Replace(MatchPhrase.VRPhrase, "EVREF:" & evRef)
+                    parsed_phrase = Replace(parsed_phrase, MatchPhrase.VRPhrase, "EVREF:" & evRef, 1, -1, CompareMethod.Text)
                 End If
                 matched = True
             End If
