@@ -311,8 +311,6 @@ simcommand:
 
         'Simple command
         b2 = b2.Replace(")", "")
-        ' Unlike ConvertVcmd, "]" is removed here as well.
-        b2 = b2.Replace("]", "")
         cVals = Split(b2, " ")
 
         rulevals = ""
@@ -557,16 +555,16 @@ done:
             End If
 
             If s1.EndsWith("*") Then
-                s2 = Mid(s1, 1, Len(s1) - 1)
+                s2 = Mid(s2, 1, Len(s2) - 1)
             End If
 
             If s1.EndsWith("+") Then
-                s2 = Mid(s1, 1, Len(s1) - 1)
+                s2 = Mid(s2, 1, Len(s2) - 1)
             End If
 
             If s1.EndsWith("]") Then
                 b2 = True
-                s2 = Mid(s1, 1, Len(s1) - 1)
+                s2 = Mid(s2, 1, Len(s2) - 1)
             End If
 
             For i = 1 To Len(s2)
