@@ -114,9 +114,12 @@ Friend Class WebUIInterfaces
 
         InitUpdater()
         'Check if we are already working on this information.
-        If UpdaterFetchInProgress Then
-            Exit Sub
-        End If
+        SyncLock GetType(WebUIInterfaces)
+            If UpdaterFetchInProgress Then
+                Exit Sub
+            End If
+            UpdaterFetchInProgress = True
+        End SyncLock
 
         'start a seperate thread to fetch the control file from the net so the main thread can still process web pages.
         Control_Download_Thread = New System.Threading.Thread(AddressOf Check_Updater_Lines_Status_and_Download_Proc)
@@ -160,7 +163,7 @@ Friend Class WebUIInterfaces
                 Call UpdaterPrepForUpdates()
             End If
 
-            Updater_Control_Download_Last_Status = ""
+            If StringIsNullOrEmpty(rStr) Then Updater_Control_Download_Last_Status = ""
             If colUpdaterLines Is Nothing Then colUpdaterLines = New SortedList
 
             BuildUpdaterPage_Load_Updater_Lines_to_Collection()
@@ -171,7 +174,11 @@ Friend Class WebUIInterfaces
             StatusText.Add("Done processing update information.")
 
         Catch ex As Exception
-
+            WriteMon("Error", "Processing update information: " & ex.Message)
+            StatusText.Add("Error processing update information: " & ex.Message)
+            StatusText_New = True
+            ProgressBarValue = 100
+            RefreshUpdater = True
         End Try
         UpdaterFetchInProgress = False
     End Sub
