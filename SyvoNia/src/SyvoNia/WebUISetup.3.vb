@@ -304,13 +304,14 @@ Namespace SyvoNia
                         End Select
                     End If
                     ' Save the port before restarting so the restart runs after the new value is
-                    ' stored. Any exception is swallowed and the handler still returns True.
+                    ' stored. Any exception is logged and False is returned, so the caller saves nothing.
                     SettingsManager.setVar("Settings", varName, value, False, "")
                     gWebServer.Server_Restart()
                     ' Send the browser to the setup page at the base URL built after the restart.
                     pageCommands.Add("newpage", BuildBaseURL() & "/setup")
                 Catch ex As Exception
-
+                    WriteMon("Warning", "Web server restart failed for " & varName & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+                    Return False
                 End Try
             End If
             Return True
