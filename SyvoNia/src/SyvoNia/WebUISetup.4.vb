@@ -162,7 +162,8 @@ Partial Friend Class WebUISetup
                 gPISC_Ref.MyHSStartStop(True, False)
             End If
         Catch ex As Exception
-
+            WriteMon("Error", "Restarting remote access: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            pageCommands.Add("popmessage", "Remote access could not be restarted: " & ex.Message)
         End Try
         Return True
     End Function
@@ -279,11 +280,14 @@ Partial Friend Class WebUISetup
                     If Not srcFolder = "" Then Exit For
                 Next
 
-                ' If no set matched, srcFolder is still empty; any exception from CopyDirectory is
-                ' ignored and the cache message is still shown.
+                ' If no set matched, srcFolder is still empty and CopyDirectory fails; any exception
+                ' from CopyDirectory is logged and reported instead of the cache message.
                 Try
                     My.Computer.FileSystem.CopyDirectory(srcFolder, tDir, True)
-                Catch
+                Catch copyEx As Exception
+                    WriteMon("Error", "Changing icon set to " & value & ": " & copyEx.Message, "", 0, "HomeSeer", 0, True)
+                    pageCommands.Add("popmessage", "The icon set could not be changed: " & copyEx.Message)
+                    Return False
                 End Try
                 pageCommands.Add("popmessage", "You may need to clear your browser cache or refresh your web browser to see the new icon set")
             End If
