@@ -214,6 +214,7 @@ Partial Class WebUISetup
         ' per-row "USERRIGHTS_n" values.
         dlr.id = "USERRIGHTSNEW"
         dlr.name = "USERRIGHTSNEW"
+        dlr.enabled = True
         dlr.selectedItemIndex = 0
         sb.Append(dlr.Build)
         sb.Append("</td>")
