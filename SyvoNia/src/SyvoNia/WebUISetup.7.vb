@@ -216,7 +216,9 @@ Partial Class WebUISetup
                                             End If
                                             If tr.FunctionToCallOnPost <> "" Then
                                                 Dim MI As System.Reflection.MethodInfo = GetType(WebUISetup).GetMethod(tr.FunctionToCallOnPost)
-                                                jqDL.enabled = CBool(MI.Invoke(Me, New Object() {tr.StrVarName, "", inHomeSeer}))
+                                                If Not MI Is Nothing Then
+                                                    jqDL.enabled = CBool(MI.Invoke(Me, New Object() {tr.StrVarName, "", inHomeSeer}))
+                                                End If
                                             End If
                                             ' Items are added before Build, so the selection set
                                             ' above is part of the output.
