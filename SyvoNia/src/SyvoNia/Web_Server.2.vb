@@ -451,10 +451,10 @@ NextUUID:
             For i = 0 To gRegLinks.Count - 1
                 If Not (gRegLinks(i) Is Nothing) Then
                     Try
-                        ' Stored values are lowered but pname and instance are not, so callers
-                        ' must pass them in lower case to match here. Only the first match is
+                        ' Stored values and pname and instance are all lowered, so this pass
+                        ' ignores case. Only the first match is
                         ' removed.
-                        If (gRegLinks(i).wpdObj.plugInName.ToLower = pname) And (gRegLinks(i).wpdObj.plugInInstance.ToLower = instance) Then
+                        If (gRegLinks(i).wpdObj.plugInName.ToLower = pname.ToLower) And (gRegLinks(i).wpdObj.plugInInstance.ToLower = instance.ToLower) Then
                             gRegLinks.RemoveAt(i)
                             Exit For
                         End If
@@ -489,7 +489,7 @@ StartLoop:
             Console.WriteLine("Verifying plugin links...")
             Dim link As RegLinks
             Dim r As Integer
-            For r = 0 To gRegLinks.Count - 1
+            For r = gRegLinks.Count - 1 To 0 Step -1
                 If Not (gRegLinks(r) Is Nothing) Then
                     Try
                         ' Reading the link throws when wpdObj is Nothing. The Catch uses that to
@@ -502,15 +502,13 @@ StartLoop:
             Next
             If gRegConfLinks Is Nothing Then Exit Sub
             r = 0
-            For Each de As DictionaryEntry In gRegConfLinks
-                link = de.Value
+            For r = gRegConfLinks.Count - 1 To 0 Step -1
+                link = gRegConfLinks.GetByIndex(r)
                 Try
                     Dim s As String = link.wpdObj.link
                 Catch ex As Exception
                     gRegConfLinks.RemoveAt(r)
-                    r -= 1
                 End Try
-                r += 1
             Next
         End Sub
         Sub RemovePluginLinks()
