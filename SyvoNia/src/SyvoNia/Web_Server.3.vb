@@ -173,12 +173,8 @@ Partial Friend Class Web_Server
         If reqParts(0) = "GET" And reqPath = "/" And gStartWithCustom And gCustomPageFile1.Trim <> "" And Not gCustomPassword Then
             If (gDebug And DebugSwitch.TRACE_SERVER) = DebugSwitch.TRACE_SERVER Then fDEBUG_SERVER("Authorized by Custom Start Page No Password")
             Authorized = True
-        ElseIf mediaPath.EndsWith(".WML") Then
-            If (gDebug And DebugSwitch.TRACE_SERVER) = DebugSwitch.TRACE_SERVER Then fDEBUG_SERVER("Authorized by WML")
-            Authorized = True
         ElseIf mediaPath <> "" Then
-            If mediaPath.EndsWith(".ZIP") Or
-               mediaPath.EndsWith(".JPG") Or
+            If mediaPath.EndsWith(".JPG") Or
                mediaPath.EndsWith(".WAV") Or
                mediaPath.EndsWith(".JPEG") Or
                mediaPath.EndsWith(".MOV") Or
@@ -262,7 +258,7 @@ Partial Friend Class Web_Server
                 End If
             End If
 
-            If Hdr.Contains("POST") Then  ' Got data from a post
+            If Hdr.ToUpper.StartsWith("POST") Then  ' Got data from a post
 
                 If bodydata <> "" Then
 
@@ -359,7 +355,7 @@ Partial Friend Class Web_Server
                     End If
 
                     Hdr = state.hdrs(1).ToString
-                    If Hdr.Contains("HEAD") Then
+                    If Hdr.ToUpper.StartsWith("HEAD") Then
                         If (gDebug And DebugSwitch.TRACE_SERVER) = DebugSwitch.TRACE_SERVER Then fDEBUG_SERVER("tcpserver_Read->HEAD " & Hdr)
                         tmp_pos = InStr(1, Hdr, " ")
                         CommaPos = InStr(tmp_pos + 1, Hdr, " ")
@@ -525,9 +521,9 @@ Continue1:
                     Else
                         If gWebSvrLogErrorsEnabled Then
                             WriteMon("Web Server", " Got data but was not PUT or GET, from: " & IPAddress.ToString & " Data: " & Hdr, "", 0, "HomeSeer", 0, True, 0, 0)
-                            state.workSocket.Shutdown(SocketShutdown.Both)
-                            state.workSocket.Close()
                         End If
+                        state.workSocket.Shutdown(SocketShutdown.Both)
+                        state.workSocket.Close()
                         If (gDebug And DebugSwitch.TRACE_SERVER) = DebugSwitch.TRACE_SERVER Then fDEBUG_SERVER("Not PUT or GET exit")
                     End If
                 End If
