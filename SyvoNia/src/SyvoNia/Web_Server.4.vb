@@ -85,7 +85,7 @@ Partial Class Web_Server
 
             Catch ex As Exception
                 webform = "Error generating page: " & ex.Message
-                Console.WriteLine("Error", "In web server generating requested page: " & ex.Message)
+                Console.WriteLine("Error In web server generating requested page: " & ex.Message)
             End Try
 
 
@@ -359,10 +359,10 @@ Partial Class Web_Server
             Next
         End SyncLock
 
-        ' The upper bound is Count+1. Slot 0 is the empty choice with value "0", and slots 1 to
+        ' The upper bound is Count. Slot 0 is the empty choice with value "0", and slots 1 to
         ' Count hold the sorted devices.
-        ReDim dv1Pairs(sort1.Count + 1)
-        ReDim dv2Pairs(sort1.Count + 1)
+        ReDim dv1Pairs(sort1.Count)
+        ReDim dv2Pairs(sort1.Count)
         dv1Pairs(0).Name = ""
         dv1Pairs(0).Value = "0"
         dv2Pairs(0).Name = ""
