@@ -278,8 +278,8 @@ Partial Friend Class Web_Server
         Dim start As Integer
         Dim post_data As String = ""
 
-        ' The flag is set before the host is built. CreateASPNETHost clears it only when it
-        ' throws, and in that case this request is dropped.
+        ' The flag is set before the host is built. CreateASPNETHost clears it when the host
+        ' fails to start, and in that case this request is dropped.
         If Not ASPNetStarted Then
             ASPNetStarted = True
             WriteMon("Startup", "Creating ASP.NET application host...")
@@ -312,55 +312,57 @@ Partial Friend Class Web_Server
             If host1 Is Nothing Then Console.WriteLine("host1 is nothing")
             ' All requests share the one cached host, so wait, polling every 1 ms, until it is not
             ' busy before setting the per-request fields.
-            Do
-                System.Threading.Thread.Sleep(1)
-            Loop While host1.busy = True
-            host1.skt = state.workSocket
-            host1.action = action
-            host1.username = state.UserName
-            'add any headers
-            host1.headers = New ArrayList
-            host1.remote_ip = state.remoteip
+            SyncLock host1
+                Do
+                    System.Threading.Thread.Sleep(1)
+                Loop While host1.busy = True
+                host1.skt = state.workSocket
+                host1.action = action
+                host1.username = state.UserName
+                'add any headers
+                host1.headers = New ArrayList
+                host1.remote_ip = state.remoteip
 
-            Dim temp As String = ""
-            Dim tp As Integer
-            Dim str1, str2 As String
-            Dim tpos As Integer
-            tp = state.hdrs.Count
-            For tpos = 1 To tp
-                temp = state.hdrs(tpos)
-                ' The For statement evaluates its upper bound once, so reusing tp for the colon
-                ' position here does not change how many headers are read.
-                tp = temp.IndexOf(":")
-                If tp > 0 Then
-                    str1 = temp.Substring(0, tp).Trim
-                    str2 = temp.Substring(tp + 1).Trim
-                    host1.headers.Add(str1)
-                    host1.headers.Add(str2)
-                End If
-            Next
-
-
-            lnk_mod = Replace(lnk_mod, "/", "\")
-
-            Dim tpo As Integer
-            ' The caller sees this change because query_data is ByRef. "x=1 HTTP/1.1" becomes
-            ' "x=1".
-            tpo = query_data.IndexOf(" HTTP")
-            If tpo >= 0 Then query_data = query_data.Substring(0, tpo)
-            If action = "POST" Then
-                If query_data IsNot Nothing Then
-                    ' The trailing CRLF is removed before the body is encoded with the system ANSI
-                    ' code page.
-                    If query_data.EndsWith(vbCrLf, StringComparison.Ordinal) Then
-                        query_data = Mid(query_data, 1, Len(query_data) - 2)
+                Dim temp As String = ""
+                Dim tp As Integer
+                Dim str1, str2 As String
+                Dim tpos As Integer
+                tp = state.hdrs.Count
+                For tpos = 1 To tp
+                    temp = state.hdrs(tpos)
+                    ' The For statement evaluates its upper bound once, so reusing tp for the colon
+                    ' position here does not change how many headers are read.
+                    tp = temp.IndexOf(":")
+                    If tp > 0 Then
+                        str1 = temp.Substring(0, tp).Trim
+                        str2 = temp.Substring(tp + 1).Trim
+                        host1.headers.Add(str1)
+                        host1.headers.Add(str2)
                     End If
-                    host1.AddPostBuffer(System.Text.Encoding.Default.GetBytes(query_data))
+                Next
+
+
+                lnk_mod = Replace(lnk_mod, "/", "\")
+
+                Dim tpo As Integer
+                ' The caller sees this change because query_data is ByRef. "x=1 HTTP/1.1" becomes
+                ' "x=1".
+                tpo = query_data.IndexOf(" HTTP")
+                If tpo >= 0 Then query_data = query_data.Substring(0, tpo)
+                If action = "POST" Then
+                    If query_data IsNot Nothing Then
+                        ' The trailing CRLF is removed before the body is encoded with the system ANSI
+                        ' code page.
+                        If query_data.EndsWith(vbCrLf, StringComparison.Ordinal) Then
+                            query_data = Mid(query_data, 1, Len(query_data) - 2)
+                        End If
+                        host1.AddPostBuffer(System.Text.Encoding.Default.GetBytes(query_data))
+                    End If
+                    host1.ProcessRequestToString(lnk_mod, post_data)
+                Else
+                    host1.ProcessRequestToString(lnk_mod, query_data)
                 End If
-                host1.ProcessRequestToString(lnk_mod, post_data)
-            Else
-                host1.ProcessRequestToString(lnk_mod, query_data)
-            End If
+            End SyncLock
         Catch ex As Exception
             msg = "Processing ASP.NET page: " & ex.Message
             WriteMon("Error", msg)
@@ -425,6 +427,7 @@ Partial Friend Class Web_Server
             ' stopped above if there was one.
             If (host1.bError = True) Then
                 WriteMon("Error", "Creating ASP Host (1): " & host1.cErrorMsg)
+                ASPNetStarted = False
                 CreateASPNETHost = False
                 Exit Function
             End If
