@@ -88,6 +88,7 @@ Partial Class Web_Server
                     sc.AddObject("Server", svr, False)
                 Catch ex As Exception
                     WriteMon("Error", "Processing ASP page: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
+                    state.end_processing = True
                 End Try
                 ' reformat any <%= string1 & string2 %>
                 Do
@@ -147,7 +148,7 @@ Partial Class Web_Server
                             script_str = Replace(script_str, "request.Cookie(", "Request.Cookie.Item(")
 
                             script_str = script_str.TrimStart
-                            If script_str.Substring(0, 1) = "=" Then
+                            If script_str.StartsWith("=") Then
                                 script_str = " " & script_str.Substring(1)
                                 script_str = "response.write Cstr(" & script_str & ")"
                             End If
@@ -173,7 +174,11 @@ Partial Class Web_Server
                 If CBool(gDebug And 1) Then
                     WriteDebugLog("Redirecting page to: " & state.redirect & " Timer: " & VBTimer.ToString, 1, False, False, False, False, False)
                 End If
-                TCPSendRedirect(state, state.redirect)
+                If send_header AndAlso state.content_type = "" Then ' the page already sent its headers
+                    tcp_start_send(state, "<html><head><META HTTP-EQUIV=REFRESH CONTENT=""0;URL=" & state.redirect & """></head><body></body></html>", True)
+                Else
+                    TCPSendRedirect(state, state.redirect)
+                End If
             Else
                 If send_header Then ' for cases where headers were sent by the script
                     tcp_start_send(state, " ", True)
@@ -266,7 +271,7 @@ Partial Class Web_Server
                     End If
                     If InStr(1, sCmd, "=") = 0 Then sCmd = ""
                 End If
-                If CBool(sCmd <> "") Then
+                If CBool(sCmd <> "") AndAlso Not data.StartsWith(sCmd & "&") Then
                     data = sCmd & "&" & data
                 End If
             End If
