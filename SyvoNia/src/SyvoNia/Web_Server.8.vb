@@ -235,7 +235,7 @@ Partial Class Web_Server
         ElseIf sRequest.EndsWith("MPG") Then
             hdr.Append("Content-Type: video/mpeg" & vbCrLf)
             hdr.Append(
-                "contentFeatures.dlna.org: :DLNA.ORG_PN=MPEG1;DLNA.ORG_OP=01;DLNA.ORG_CI=1;DLNA.ORG_FLAGS=01500000000000000000000000000000" &
+                "contentFeatures.dlna.org: DLNA.ORG_PN=MPEG1;DLNA.ORG_OP=01;DLNA.ORG_CI=1;DLNA.ORG_FLAGS=01500000000000000000000000000000" &
                 vbCrLf)
             hdr.Append("transferMode.dlna.org: Streaming" & vbCrLf)
         ElseIf sRequest.EndsWith("AVI") Then
@@ -273,7 +273,7 @@ Partial Class Web_Server
         ElseIf sRequest.EndsWith("ZIP") Then
             hdr.Append("Content-Type: application/zip" & vbCrLf)
         Else
-            hdr.Append("Content-Type: application/" & vbCrLf)
+            hdr.Append("Content-Type: application/octet-stream" & vbCrLf)
         End If
 
         Return hdr.ToString
@@ -287,7 +287,13 @@ Partial Class Web_Server
         sResp &= "<META HTTP-EQUIV=REFRESH CONTENT=""0;URL=" & redirect & """>"
         sResp &= "</head><body></body></html>"
 
-        tcp_start_send(state, sResp.ToString, True)
+        hdr.Append("HTTP/1.0 200 OK" & vbCrLf)
+        hdr.Append("Server: HomeHub" & vbCrLf)
+        hdr.Append("Cache-Control: no-cache" & vbCrLf)
+        hdr.Append("Content-Type: text/html; charset=" & WebEncoding.WebName & vbCrLf)
+        hdr.Append("Content-Length: " & WebEncoding.GetBytes(sResp).Length.ToString & vbCrLf & vbCrLf)
+        hdr.Append(sResp)
+        tcp_start_send(state, hdr.ToString, True)
     End Sub
 
     Private Sub TCPSendRedirectAndClearRemoteLicenseCookie(ByRef state As StateObject, ByRef redirect As String)
