@@ -247,7 +247,7 @@ Partial Class Web_Server
                 Exit Sub
             End If
 
-            If FileLen > 1000000 Then 'must send big file via stream to avoid memory overflow!
+            If FileLen > 1000000 AndAlso Not sFound Then 'must send big file via stream to avoid memory overflow!
                 Dim remaining As Integer = FileLen
                 Dim readsize As Integer = 1000000 '1MB reading window size
                 Dim tmpbuf(readsize - 1) As Byte 'read buffer
@@ -313,10 +313,11 @@ SendErrorPage:
                 sHdr.Append("Server: HomeSeer" & vbCrLf & vbCrLf)
                 sHdr.Append("<HTML><h2>404 Bad Request: Internal server error</h2></HTML>" & vbCrLf)
                 Me.tcp_start_send(state, sHdr.ToString, True)
+                Exit Sub
             End If
             sHdr.Append("HTTP/1.0 404 OK" & vbCrLf)
             sHdr.Append("Server: HomeSeer" & vbCrLf & vbCrLf)
-            sHdr.Append("<HTML><h2>404 Bad Request: " & fname & "</h2></HTML>" & vbCrLf)
+            sHdr.Append("<HTML><h2>404 Bad Request: " & HttpUtility.HtmlEncode(fname) & "</h2></HTML>" & vbCrLf)
             sHdr.Append(TextFileToString(sOEM & "tail.htm", False, iTailResult, False))
             Me.tcp_start_send(state, sHdr.ToString, True)
             fDEBUG_TRACE("Exit TCPSendFile->BAD REQUEST " & fname)
@@ -514,7 +515,7 @@ SendErrorPage:
                 If InStr(sTmp, "multipart/form-data") <> 0 Then
                     index2 = InStr(sTmp, "=")
                     If index2 <> 0 Then
-                        boundary = Mid(sTmp, index2 + 1)
+                        boundary = Mid(sIn1, index2 + 1)
                         Exit For
                     End If
                 End If
@@ -532,7 +533,7 @@ SendErrorPage:
             If index2 = 0 Then
                 ' for some reason, the boundary was stripped out
                 ' try to determine it from the formdata itself
-                vMP = sFormData.Split(CChar(boundary))
+                vMP = sFormData.Split(New String() {boundary}, StringSplitOptions.None)
             Else
                 sTmp = Mid(sTmp, index2)
                 vMP = sTmp.Split(New String() {boundary}, StringSplitOptions.None)
@@ -594,7 +595,7 @@ SendErrorPage:
                 End If
 
                 If (gDebug And 512) = 512 Then
-                    fDEBUG_SERVER("GetFormData(1): Item # " & i.ToString & " Name=[" & noob.Name & "] Value(<50)=[" & IIf(noob.Value.Length < 50, noob.Value, noob.Value.Substring(0, 50)) & "]")
+                    fDEBUG_SERVER("GetFormData(1): Item # " & i.ToString & " Name=[" & noob.Name & "] Value(<50)=[" & If(noob.Value.Length < 50, noob.Value, noob.Value.Substring(0, 50)) & "]")
                 End If
 
             Next
