@@ -52,7 +52,9 @@ Namespace SyvoNia
 
             If Not (blockrecord Is Nothing) Then
                 ' found a block record, start the timer for it
-                IPBlock_Timer.Add(blockrecord)
+                SyncLock IPBlock_Timer
+                    IPBlock_Timer.Add(blockrecord)
+                End SyncLock
 
                 ' Start the thread if we need to
                 If IPBlock_Thread Is Nothing Then
@@ -127,7 +129,9 @@ Namespace SyvoNia
                         i += 1
 
                         ' setup the stopwatch if needed
-                        blockrecord = IPBlock_Timer.Item(i)
+                        SyncLock IPBlock_Timer
+                            blockrecord = IPBlock_Timer.Item(i)
+                        End SyncLock
                         If Not blockrecord Is Nothing Then
                             If blockrecord.Block_Time Is Nothing Then
                                 blockrecord.Block_Time = New Stopwatch
@@ -149,11 +153,15 @@ Namespace SyvoNia
                                         ' IPBlock_Temp means the next request from that address
                                         ' gets a fresh record from Add_Check_IP.
                                         Try
-                                            IPBlock_Temp.Remove(blockrecord.IPAddress)
+                                            SyncLock IPBlock_Temp.SyncRoot
+                                                IPBlock_Temp.Remove(blockrecord.IPAddress)
+                                            End SyncLock
                                         Catch ex As Exception
                                         End Try
                                         Try
-                                            IPBlock_Timer.RemoveAt(i)
+                                            SyncLock IPBlock_Timer
+                                                IPBlock_Timer.RemoveAt(i)
+                                            End SyncLock
                                         Catch ex As Exception
                                         End Try
 
@@ -239,9 +247,15 @@ Namespace SyvoNia
             AddHandler blockrecord.Blocked, AddressOf IPAddress_Blocked
             AddHandler blockrecord.UnBlocked, AddressOf IPAddress_Allowed
             Try
-                ' If the key already exists, Add throws and the exception is ignored. The caller
-                ' then gets the new record, which is not the one stored in the table.
-                IPBlock_Temp.Add(ipaddress, blockrecord)
+                ' Lookup and insert happen under one lock. If the key already exists, the caller
+                ' gets the record stored in the table.
+                SyncLock IPBlock_Temp.SyncRoot
+                    If IPBlock_Temp.ContainsKey(ipaddress) Then
+                        blockrecord = IPBlock_Temp.Item(ipaddress)
+                    Else
+                        IPBlock_Temp.Add(ipaddress, blockrecord)
+                    End If
+                End SyncLock
             Catch ex As Exception
             End Try
         End If
@@ -325,8 +339,8 @@ Namespace SyvoNia
                 ' ListenerTCP frees DESC_PORT, and udc is replaced because a closed UdpClient
                 ' cannot be bound again.
                 If UPNPThread IsNot Nothing Then
-                    ListenerTCP.Stop()
-                    server.Close()
+                    If ListenerTCP IsNot Nothing Then ListenerTCP.Stop()
+                    If server IsNot Nothing Then server.Close()
                     udc.Close()
                     UPNPThread.Abort()
                     udc = Nothing
@@ -416,6 +430,9 @@ Namespace SyvoNia
             Catch ex As Exception
                 WriteMon("Warning", "UPNP Discovery is not running, most likely your PC does not have a valid IP address, will try to enable later: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
                 WriteMon("Warning", "If this system is not on a network, disable UPNP in Setup. If HS2 is also running, disable UPNP on that system.", "", 0, "HomeSeer", 0, True, 0, 0)
+                If server IsNot Nothing Then server.Close()
+                udc.Close()
+                udc = New UdpClient()
                 Thread.Sleep(30000)
                 Continue Do
             End Try
@@ -447,8 +464,10 @@ Namespace SyvoNia
         Try
             ' Pending keeps the accept from blocking the polling loop when no client is waiting.
             If ListenerTCP.Pending() Then
+                Dim client As TcpClient = Nothing
                 Try
-                    Dim client As TcpClient = ListenerTCP.AcceptTcpClient()
+                    client = ListenerTCP.AcceptTcpClient()
+                    client.ReceiveTimeout = 5000
                     Dim stream As NetworkStream = client.GetStream()
                     ' A VB array bound is the upper index, so this buffer holds UPNP_BUF_SIZE + 1
                     ' = 1025 bytes.
@@ -510,9 +529,10 @@ Namespace SyvoNia
                         stream.Write(sendBytes, 0, sendBytes.Length)
                         stream.Flush()
                     End If
-                    client.Close()
                 Catch ex As Exception
                     WriteMon("Warning", "Error handling UPNP request: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
+                Finally
+                    If client IsNot Nothing Then client.Close()
                 End Try
             End If
         Catch ex As Exception
