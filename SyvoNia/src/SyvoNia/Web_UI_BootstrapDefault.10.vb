@@ -23,8 +23,8 @@ Partial Public Class Web_UI_BootstrapDefault
                     Dim myKey As String
                     Dim myValue As String
                     For x As Integer = 0 To parts.Count - 1
-                        myKey = HttpUtility.UrlDecode(parts.GetKey(x))
-                        myValue = HttpUtility.UrlDecode(parts(myKey).Trim)
+                        myKey = parts.GetKey(x)
+                        myValue = parts(myKey).Trim
 
                         If SettingsManager.checkIsVar(myKey) Then
                             If myValue = "on" Then myValue = "True"
@@ -203,7 +203,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     End If
             End Select
         Catch ex As Exception
-
+            pageCommands.Add("popwarningmessage", "Error: " & ex.Message)
         End Try
     End Sub
 
