@@ -87,23 +87,24 @@ Partial Public Class Web_UI_BootstrapDefault
                             Exit Sub
                         End If
 
-                        ' Remove all events and groups before adding any events
-                        EventManager.RemoveAllEventsIHopeYouKnowWhatYouAreDoing()
-
-                        ' First add the groups
+                        ' First load the groups
                         Dim event_groups As List(Of EventGroup) = HSDB.ImportEventGroupsFromHS3(groupsJSONstr)
                         If event_groups Is Nothing Then
                             pageCommands.Add("popwarningmessage", "Failed to load groups!")
                             Exit Sub
                         End If
 
-                        EventManager.DBSetGroups(event_groups.ToArray())
-                        ' Now add the events
+                        ' Now load the events
                         Dim events As List(Of EventClass) = HSDB.ImportEventsFromHS3File(eventsJSONstr)
                         If events Is Nothing Then
                             pageCommands.Add("popwarningmessage", "Failed to load events!")
                             Exit Sub
                         End If
+
+                        ' Remove all events and groups before adding any events
+                        EventManager.RemoveAllEventsIHopeYouKnowWhatYouAreDoing()
+
+                        EventManager.DBSetGroups(event_groups.ToArray())
 
                         For Each item As EventClass In events
                             EventManager.AddEvent(item, True)
@@ -111,7 +112,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                         pageCommands.Add("popwarningmessage", "Events have been imported.")
                     Catch ex As Exception
-
+                        pageCommands.Add("popwarningmessage", "Error importing events: " & ex.Message)
                     End Try
                 Case "fix_parent_child"
                     Labs.FixParentChild()
@@ -120,8 +121,8 @@ Partial Public Class Web_UI_BootstrapDefault
                     Dim sname, sValue As String
 
                     For s As Integer = 0 To parts.Count - 1
-                        sname = HttpUtility.UrlDecode(parts.GetKey(s))
-                        sValue = HttpUtility.UrlDecode(parts(sname).Trim)
+                        sname = parts.GetKey(s)
+                        sValue = parts(sname).Trim
 
                         If sname = "select_tts_voice" Then
                             ' handle user setting TTS Voice
