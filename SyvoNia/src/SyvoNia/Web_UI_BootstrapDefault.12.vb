@@ -82,8 +82,8 @@ Partial Public Class Web_UI_BootstrapDefault
                     Dim svalue As String
 
                     For i = 0 To parts.Count - 1
-                        skey = System.Web.HttpUtility.UrlDecode(parts.GetKey(i))
-                        svalue = System.Web.HttpUtility.UrlDecode(parts(skey).Trim)
+                        skey = parts.GetKey(i)
+                        svalue = parts(skey).Trim
                         If skey.StartsWith("user") Or skey.StartsWith("pass") Then
                             Scheduler.Global_Utils.SaveSettingWithFile("Cameras", skey, svalue, "hspi_HSTouch.ini")
                         ElseIf skey.StartsWith("myhscam") Then
