@@ -104,7 +104,8 @@ Namespace SyvoNia
                         ' Any action ending in "up" raises the setpoint, and every other matched
                         ' action lowers it.
                         If parts("action_thermostat").EndsWith("up") Then
-                            If Not hsFeature Is Nothing AndAlso hsFeature.HasControlForUse(EControlUse.ThermostatCoolSetpointUp) Then feature_control = hsFeature.GetFirstControlForUse(EControlUse.ThermostatCoolSetpointUp)
+                            Dim upUse As EControlUse = If(parts("action_thermostat").StartsWith("heat"), EControlUse.ThermostatHeatSetpointUp, EControlUse.ThermostatCoolSetpointUp)
+                            If Not hsFeature Is Nothing AndAlso hsFeature.HasControlForUse(upUse) Then feature_control = hsFeature.GetFirstControlForUse(upUse)
                             If Not feature_control Is Nothing Then
                                 tempcapi.ControlValue = feature_control.TargetValue
                             Else
@@ -113,7 +114,8 @@ Namespace SyvoNia
                                 tempcapi.ControlValue = thermchilddevice.HSdevValue + 1
                             End If
                         Else
-                            If Not hsFeature Is Nothing AndAlso hsFeature.HasControlForUse(EControlUse.ThermostatCoolSetpointDown) Then feature_control = hsFeature.GetFirstControlForUse(EControlUse.ThermostatCoolSetpointDown)
+                            Dim downUse As EControlUse = If(parts("action_thermostat").StartsWith("heat"), EControlUse.ThermostatHeatSetpointDown, EControlUse.ThermostatCoolSetpointDown)
+                            If Not hsFeature Is Nothing AndAlso hsFeature.HasControlForUse(downUse) Then feature_control = hsFeature.GetFirstControlForUse(downUse)
                             If Not feature_control Is Nothing Then
                                 tempcapi.ControlValue = feature_control.TargetValue
                             Else

@@ -35,6 +35,8 @@ namespace HomeSeer.PluginSdk.Devices.Controls
         Position = 16,
         ColorTemperature = 17,
         ThermostatCoolSetpointUp = 18,
-        ThermostatCoolSetpointDown = 19
+        ThermostatCoolSetpointDown = 19,
+        ThermostatHeatSetpointUp = 27,
+        ThermostatHeatSetpointDown = 28
     }
 }
