@@ -726,7 +726,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             pageCommands.Add("popwarningmessage", "Unable to add range, could not find a free range to add. Adjust current ranges first to create space.")
                         End If
 
-                        edit_vgpair_ref = pair_ref = 0
+                        edit_vgpair_ref = pair_ref
                         SaveDevice(device)
                         SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.Devices, 0, pair_ref, HomeSeer.PluginSdk.Systems.EConfigChangeAction.Changed, "Device Range Graphic Added")
                     End If
@@ -852,7 +852,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                 If Not device.VGPairs.ClearValue(value) Then
                                     Dim pairs = device.VGPairs.GetAllPairs()
                                     For Each pair In pairs
-                                        If pair.Range.RangeStart = value Then
+                                        If pair.Range IsNot Nothing AndAlso pair.Range.RangeStart = value Then
                                             device.VGPairs.ClearValue(pair.RangeStart)
                                             Exit For
                                         End If
@@ -944,7 +944,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                                     device.VGPairs.ClearValue(oldValue)
                                                 End If
                                             Else
-                                                If pair.Range.RangeStart = oldMin And statusGraphic.IsRange Then
+                                                If pair.Range IsNot Nothing AndAlso pair.Range.RangeStart = oldMin AndAlso statusGraphic.IsRange Then
                                                     device.VGPairs.ClearValue(oldMin)
                                                     Exit For
                                                 End If
@@ -1188,16 +1188,16 @@ Partial Public Class Web_UI_BootstrapDefault
                         End If
 
                         If device.HSRelationship = Enums.eRelationship.Parent_Root Then
-                            If Not device.HSAssociatedDevices Is Nothing And device.HSAssociatedDevices.Count > 0 Then
+                            If Not device.HSAssociatedDevices Is Nothing AndAlso device.HSAssociatedDevices.Count > 0 Then
                                 For Each associated_dRef In device.HSAssociatedDevices
                                     Dim associated As Scheduler.Classes.DeviceClass = GetDeviceByRef(associated_dRef)
                                     If Not associated Is Nothing Then
-                                        If associated.HSLocation = orig_location Then
+                                        If location IsNot Nothing AndAlso associated.HSLocation = orig_location Then
                                             If associated.HSLocation <> location Then
                                                 associated.HSLocation = location
                                             End If
                                         End If
-                                        If associated.HSLocation2 = orig_location2 Then
+                                        If location2 IsNot Nothing AndAlso associated.HSLocation2 = orig_location2 Then
                                             If associated.HSLocation2 <> location2 Then
                                                 associated.HSLocation2 = location2
                                             End If
