@@ -308,7 +308,7 @@ Namespace SyvoNia
                             If currentControlUse = controluse And controluse <> ePairControlUse.Not_Specified.ToString() Then
                                 Dim currentvalue As Double = device.HSdevValue()
 
-                                Select Case controluse
+                                Select Case CInt(capi_control.ControlUse)
                                     Case 3, 33, 23 ' ePairControlUse.Dim
                                         If capi_control.Range.RangeStart >= 0 Then
                                             Try
@@ -319,7 +319,7 @@ Namespace SyvoNia
 
                                         End If
 
-                                    Case 13, 12
+                                    Case 5, 6 ' ePairControlUse._HeatSetPoint, _CoolSetPoint
                                         If gGlobalTempScaleF Then
                                             capi_control.ControlValue = System.Math.Round(Convert_C_to_F(devValue, ""))
 
@@ -536,7 +536,7 @@ Namespace SyvoNia
                             dashboard.SaveWidget(widget)
 
                             'copy to other cards
-                            If parts("copy_display") = "On" Then
+                            If parts("copy_display") = "on" Then
                                 CopyDisplaySettingsToAllCards(widget)
                                 updateAllCards = True
                             End If
@@ -632,6 +632,7 @@ Namespace SyvoNia
                                 If Not ((upload_card.name <> "") And (upload_card.file <> "") And (upload_card.version <> "") And (upload_card.author <> "")) Then
                                     'Report an error to the user here.
 
+                                    File.Delete(targetCustomCardFile)
                                     divToUpdate.Add("card_upload_message", "<b>Unable To upload card, card Is Not formatted correctly</b>")
                                     Exit Sub
 
@@ -836,7 +837,7 @@ Namespace SyvoNia
                     Catch ex As Exception
                     End Try
                     Dim dashboard_name = parts("dashboard_name")
-                    pageCommands.Add("newpage", "/dashboard.html&dashboard=" & HttpUtility.UrlEncode(dashboard_name, System.Text.Encoding.UTF8))
+                    pageCommands.Add("newpage", "/dashboard.html?dashboard=" & HttpUtility.UrlEncode(dashboard_name, System.Text.Encoding.UTF8))
 
                 Case "polldb"
                     Dim dashboard_name = parts("dashboard_name")
@@ -1107,12 +1108,14 @@ Namespace SyvoNia
                             Try
                                 gDashboardManager.GetUserDashboards(GetUserID(Global_UtilsVALBEDEX.functions.user)).SaveDashboards()
                             Catch ex As Exception
-
+                                pageCommands.Add("popwarningmessage", "Unable to save dashboard settings: " & ex.Message)
+                                Exit Sub
                             End Try
                         End If
 
                     Catch ex As Exception
-
+                        pageCommands.Add("popwarningmessage", "Unable to save dashboard settings: " & ex.Message)
+                        Exit Sub
                     End Try
 
                     pageCommands.Add("newpage", "dashboard.html?dashboard=" & HttpUtility.UrlEncode(dbname, System.Text.Encoding.UTF8))
@@ -1297,7 +1300,8 @@ Namespace SyvoNia
 
                         gDashboardManager.GetUserDashboards(GetUserID(Global_UtilsVALBEDEX.functions.user)).DeleteWidget(widgetid)
                     Catch ex As Exception
-
+                        pageCommands.Add("popwarningmessage", "There was an error deleting the card: " & ex.Message)
+                        Exit Sub
                     End Try
 
                     'Delete the div on the client and refresh the client to get rid of gaps
@@ -1365,8 +1369,6 @@ Namespace SyvoNia
                         Dim dashboards = gDashboardManager.GetUserDashboards(GetUserID(Global_UtilsVALBEDEX.functions.user))
                         Dim widget As Model.Dashboards.Widgets.DeviceWidget = dashboards.WidgetById(deviceCardWidgetID)
                         If widget IsNot Nothing Then
-                            'Make a copy of the original device ref, in case the user changes it
-                            widget.DeviceRefTemp() = widget.DeviceRef()
                             'handle common settings
                             Dim updateAllCards As Boolean = False
 
@@ -1415,6 +1417,8 @@ Namespace SyvoNia
                                 'The config has been changed, force an update to all cards.
                                 updateAllCards = True
                             End If
+                            'Make a copy of the current device ref, in case the user changes it
+                            widget.DeviceRefTemp() = widget.DeviceRef()
 
                             For Each feature As Model.Dashboards.Widgets.DeviceWidget.FeatureProperties In widget.AllFeatures.Values()
 
