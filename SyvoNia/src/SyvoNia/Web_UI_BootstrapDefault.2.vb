@@ -82,6 +82,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Else
                     Me.pageCommands.Add("popwarningmessage", "Username or Password formatted incorrectly")
                     Me.pageCommands.Add("data", "step3")
+                    Exit Sub
                 End If
 
                 Me.pageCommands.Add("data", "step4")
