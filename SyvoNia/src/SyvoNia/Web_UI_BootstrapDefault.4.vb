@@ -1189,7 +1189,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     End If
                     'New trigger
                     e_trig = Scheduler.Global_Vars2.EventManager.CreateTrigger(trig_val)
-                    If e_trig.TriggerType = TRIGGER_TYPE.RECURRING_TRIG Then ev.Misc_Set(evMISC.NoLog)
+                    If e_trig.TriggerType = TRIGGER_TYPE.RECURRING_TRIG AndAlso ev IsNot Nothing Then ev.Misc_Set(evMISC.NoLog)
                     e_trig.Misc_Set(evTrigMISC.Configuring)
                     e_trig.Misc_Clear(evTrigMISC.CloneMainGroup)
                     e_trig.TriggerGroupID = CShort(group_index)
@@ -1901,6 +1901,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         update_events = True
                     End If
                 Catch ex As Exception
+                    pageCommands.Add("REFRESH", "TRUE")
                 End Try
             Case "edit_then"
                 Try
