@@ -320,7 +320,8 @@ Partial Public Class Web_UI_BootstrapDefault
                                         new_dv.HSInterface = "" ' maybe indicate it is copied
 
                                         'if parent in associate list, then copy as association
-                                        Dim dv2root As DeviceClass = GetDeviceByRef(new_dv.HSAssociatedDevices(0))
+                                        Dim dv2root As DeviceClass = Nothing
+                                        If new_dv.HSAssociatedDevices IsNot Nothing AndAlso new_dv.HSAssociatedDevices.Count > 0 Then dv2root = GetDeviceByRef(new_dv.HSAssociatedDevices(0))
                                         ' The copy still holds the source child's associations, so
                                         ' index 0 is the source's root. The copy joins that root
                                         ' and is numbered one past its current feature count. For
