@@ -113,7 +113,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     pageCommands.Add("refresh", "true")
                 Catch ex As Exception
-
+                    pageCommands.Add("popwarningmessage", ex.Message)
                 End Try
             Case "plug_add_instance"
                 Try
@@ -183,14 +183,14 @@ Partial Public Class Web_UI_BootstrapDefault
                 Dim error_val As String = ""
                 error_val = UpdaterV2.SetPluginState(parts("plugid"), True)
                 If error_val <> "" Then
-                    pageCommands.Add("popsuccessmessage", error_val)
+                    pageCommands.Add("popwarningmessage", error_val)
                 End If
                 pageCommands.Add("refresh", "true")
             Case "disable_plugin"
                 Dim error_val As String = ""
                 error_val = UpdaterV2.SetPluginState(parts("plugid"), False)
                 If error_val <> "" Then
-                    pageCommands.Add("popsuccessmessage", error_val)
+                    pageCommands.Add("popwarningmessage", error_val)
                 End If
                 pageCommands.Add("refresh", "true")
             Case "change_plugin_state"
@@ -207,8 +207,9 @@ Partial Public Class Web_UI_BootstrapDefault
                     End If
                 Else
                     For cnt = 0 To gHSPI.TifList.Count - 1
-                        pi = gHSPI.TifList.GetByIndex(cnt)
-                        If pi.ID = plugin_id Then
+                        Dim candidate As clsPlugInfo = gHSPI.TifList.GetByIndex(cnt)
+                        If candidate.ID = plugin_id Then
+                            pi = candidate
                             Exit For
                         End If
                     Next
@@ -217,8 +218,8 @@ Partial Public Class Web_UI_BootstrapDefault
                 If pi Is Nothing And Not StringIsNullOrEmpty(parts("hs3index")) Then
                     pi = gHSPI.TifList.GetByIndex(Convert.ToInt32(parts("hs3index")))
                 End If
-                If pi IsNot Nothing Then
-                    If PluginSetting.PluginIsLoadedRemotely(pi) Then
+                If pi IsNot Nothing OrElse Not StringIsNullOrEmpty(plugin_id) Then
+                    If pi IsNot Nothing AndAlso PluginSetting.PluginIsLoadedRemotely(pi) Then
                         Dim PluginHolder = GetPluginHolderByID(pi.ID)
                         Try
                             PluginHolder.ShutdownIO()
@@ -324,7 +325,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Dim filename = parts("file")
                 Dim d = parts("date")
                 Global_UtilsVALBEDEX.functions._video_to_play = filename
-                divToUpdate.Add("video_to_play", "<iframe class='embed-responsive' src='/captures/" & filename & "'></iframe>")
+                divToUpdate.Add("video_to_play", "<iframe class='embed-responsive' src='/captures/" & System.Web.HttpUtility.HtmlAttributeEncode(filename) & "'></iframe>")
         End Select
 
     End Sub
