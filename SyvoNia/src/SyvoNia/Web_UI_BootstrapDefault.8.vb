@@ -53,7 +53,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         pageCommands.Add("newpage", "log.html?show_download=true")
 
                     Catch ex As Exception
-
+                        pageCommands.Add("popwarningmessage", "Log export failed: " & ex.Message)
                     End Try
                 Case "set_autolog"
                     If Global_Utils.StringIsNullOrEmpty(parts("autolog")) Then
@@ -175,7 +175,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
             End Select
         Catch ex As Exception
-
+            pageCommands.Add("popwarningmessage", "Log action failed: " & ex.Message)
         End Try
     End Sub
 
@@ -227,18 +227,21 @@ Partial Public Class Web_UI_BootstrapDefault
                 Case "change_tab"
                     timers_counters_selected_tab = parts("id")
                 Case "increment_counter"
+                    If Not PostIsValid Then Exit Sub
                     counter.Increment()
 
                     SyvoNia.AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveCounter)
 
                     TriggerEvalEnqueue(New clsEventTriggerEval_COUNTER() With {.CounterName = strCID, .TimeVal = Now()}) '' Trigger event by COUNTER triggers 'true'
                 Case "decrement_counter"
+                    If Not PostIsValid Then Exit Sub
                     counter.Decrement()
 
                     SyvoNia.AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveCounter)
 
                     TriggerEvalEnqueue(New clsEventTriggerEval_COUNTER() With {.CounterName = strCID, .TimeVal = Now()}) '' Trigger event by COUNTER triggers 'true'
                 Case "reset_counter"
+                    If Not PostIsValid Then Exit Sub
                     counter.Reset()
                     SyvoNia.AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveCounter)
                     TriggerEvalEnqueue(New clsEventTriggerEval_COUNTER() With {.CounterName = strCID, .TimeVal = Now()}) '' Trigger event by COUNTER triggers 'true'
@@ -318,6 +321,7 @@ Partial Public Class Web_UI_BootstrapDefault
             End Select
             pageCommands.Add("REFRESH", "TRUE")
         Catch ex As Exception
+            pageCommands.Add("popwarningmessage", "Timer/counter action failed: " & ex.Message)
         End Try
 
     End Sub
