@@ -140,8 +140,7 @@ Namespace SyvoNia
 
             Dim ActionVar As String = parts("action")
 
-            ' Any exception in an action is swallowed with no message, so the page receives no
-            ' command.
+            ' Any exception in an action is shown on the page as a warning message.
             Try
                 Select Case ActionVar
                     Case "delete_energy_db"
@@ -188,7 +187,7 @@ Namespace SyvoNia
                         Try
                             ' An empty message means the update began, and the browser goes to a
                             ' countdown page (timeout=220) that then opens devices.html.
-                            ' Exceptions are swallowed, leaving the page without any command.
+                            ' Exceptions are shown to the user as a message.
                             Dim updmsg As String = UpdateNow(False)
                             If updmsg <> "" Then
                                 pageCommands.Add("popmessage", updmsg)
@@ -196,7 +195,7 @@ Namespace SyvoNia
                                 pageCommands.Add("newpage", "countdown.html?timeout=220&hidesearch=true&targeturl=devices.html")
                             End If
                         Catch ex As Exception
-
+                            pageCommands.Add("popmessage", "Error installing update: " & ex.Message)
                         End Try
 
                     Case "install_beta"
@@ -209,6 +208,7 @@ Namespace SyvoNia
                                 pageCommands.Add("newpage", "countdown.html?timeout=220&hidesearch=true&targeturl=devices.html")
                             End If
                         Catch ex As Exception
+                            pageCommands.Add("popmessage", "Error installing update: " & ex.Message)
                         End Try
 
                     Case "save_settings"
@@ -220,8 +220,8 @@ Namespace SyvoNia
                         For screenCounter As Integer = 0 To qsCount
                             ' Only keys accepted by checkIsVar are saved. A ticked checkbox posts
                             ' "on", which is stored as "True".
-                            Section = HttpUtility.UrlDecode(parts.GetKey(screenCounter))
-                            val = HttpUtility.UrlDecode(parts(Section).Trim)
+                            Section = parts.GetKey(screenCounter)
+                            val = parts(Section).Trim
                             If SettingsManager.checkIsVar(Section) = True Then
                                 If val = "on" Then
                                     val = "True"
@@ -331,12 +331,12 @@ Namespace SyvoNia
                         If NewVal Is Nothing Then Exit Select
                         NewVal = NewVal.Replace("(Import)", "").Trim
 
-                        If Not NewVal.EndsWith(".json") Then
-                            NewVal &= ".json"
-                        End If
-
                         If NewVal.ToLower.EndsWith(".hsd") Then
                             NewVal = Path.GetFileNameWithoutExtension(NewVal) & ".json"
+                        End If
+
+                        If Not NewVal.EndsWith(".json") Then
+                            NewVal &= ".json"
                         End If
                         ' The check runs after the extension is settled, so the name that is
                         ' actually used has no folder part.
@@ -395,6 +395,7 @@ Namespace SyvoNia
                         pageCommands.Add("REFRESH", "TRUE")
                 End Select
             Catch ex As Exception
+                pageCommands.Add("popwarningmessage", "Error: " & ex.Message)
             End Try
         End Sub
 
