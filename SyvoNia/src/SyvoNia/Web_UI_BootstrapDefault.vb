@@ -38,11 +38,11 @@ Partial Public Class Web_UI_BootstrapDefault
                 Dim sr As search_result_type = 0
                 If dv.HSRef.ToString = phrase Then
                     sr = search_result_type.device_ref
-                ElseIf dv.HSName.ToLower.Contains(phrase) Then
+                ElseIf If(dv.HSName, "").ToLower.Contains(phrase) Then
                     sr = search_result_type.device_name
-                ElseIf dv.HSLocation.ToLower.Contains(phrase) Then
+                ElseIf If(dv.HSLocation, "").ToLower.Contains(phrase) Then
                     sr = search_result_type.device_location
-                ElseIf dv.HSLocation2.ToLower.Contains(phrase) Then
+                ElseIf If(dv.HSLocation2, "").ToLower.Contains(phrase) Then
                     sr = search_result_type.device_location2
                 ElseIf gCategories.CategoryMatch(dv.HSRef, phrase, True) Then
                     sr = search_result_type.device_category
@@ -196,7 +196,7 @@ Partial Public Class Web_UI_BootstrapDefault
             'full group name
             If Not eg Is Nothing Then
                 For Each e As EventGroup In eg
-                    If e.Group.ToLower.Contains(phrase) Then
+                    If If(e.Group, "").ToLower.Contains(phrase) Then
                         Dim sri As New search_result_item
                         sri.result_type = search_result_type.event_group
                         sri.display_name = e.Group
@@ -212,7 +212,7 @@ Partial Public Class Web_UI_BootstrapDefault
             'full name
             If Not ev Is Nothing Then
                 For Each e As EventClass In ev
-                    If e.Name.ToLower.Contains(phrase) Then
+                    If If(e.Name, "").ToLower.Contains(phrase) Then
                         Dim sri As New search_result_item
                         sri.result_type = search_result_type.events
                         sri.display_name = e.Name
@@ -230,7 +230,7 @@ Partial Public Class Web_UI_BootstrapDefault
             If Not counters Is Nothing Then
                 If Not counters Is Nothing Then
                     For Each c As Classes.clsCOUNTER In counters
-                        If c.CounterName.ToLower.Contains(phrase) Then
+                        If If(c.CounterName, "").ToLower.Contains(phrase) Then
                             Dim sri As New search_result_item
                             sri.result_type = search_result_type.counter
                             sri.display_name = c.CounterName
@@ -249,7 +249,7 @@ Partial Public Class Web_UI_BootstrapDefault
             If Not timers Is Nothing Then
                 If Not timers Is Nothing Then
                     For Each t As Classes.clsTIMER In timers
-                        If t.TimerName.ToLower.Contains(phrase) Then
+                        If If(t.TimerName, "").ToLower.Contains(phrase) Then
                             Dim sri As New search_result_item
                             sri.result_type = search_result_type.timer
                             sri.display_name = t.TimerName
