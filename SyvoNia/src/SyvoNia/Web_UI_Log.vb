@@ -123,12 +123,11 @@ Public Class Web_UI_Log
             pageCommands.Add("newpage", "Setup")
         End If
 
-        ' This runs after the earlier page_previous block in the same post. It moves the start
-        ' index that was just loaded back by another 1000, with a floor of 0. For example, a
-        ' stored start of 2500 becomes 1500, and a stored start of 300 becomes 0.
+        ' This runs after the earlier page_previous block in the same post. It keeps the start
+        ' index that was just loaded, with a floor of 0. For example, a stored start of 2500
+        ' stays 2500, and a stored start of -1 becomes 0.
         If parts("page_previous") = "Submit" Then
             'PAINT ENTRIES STARTING FROM CURRENT FILTERED START INDEX, GOING BACKWARDS
-            Log_Page_Filtered_Start_Index -= 1000
             If Log_Page_Filtered_Start_Index < 0 Then Log_Page_Filtered_Start_Index = 0
             pageCommands.Add("REFRESH", True)
         End If
@@ -359,7 +358,7 @@ Public Class Web_UI_Log
                     Dim firstentrydate As DateTime = HSDBLog.GetLog_Date(True)
                     Dim lastentrydate As DateTime = HSDBLog.GetLog_Date(False)
                     Dim datelist As New List(Of String)
-                    Dim addedentrydate As DateTime
+                    Dim addedentrydate As DateTime = firstentrydate
                     datelist.Add(firstentrydate.ToShortDateString)
                     Try
                         Dim nextentrydate As DateTime = firstentrydate
@@ -444,9 +443,9 @@ Public Class Web_UI_Log
                             If Log_Time_Start_MN >= 0 AndAlso Log_Date_Start.Minute = i Then
                                 ssthr = True
                             End If
-                            If Log_Time_End_MN >= 0 AndAlso Log_Date_End.Minute = i Then
-                                sethr = True
-                            End If
+                        End If
+                        If Log_Date_End > Nothing AndAlso Log_Time_End_MN >= 0 AndAlso Log_Date_End.Minute = i Then
+                            sethr = True
                         End If
                         smdrp.AddItem(Format(i, "00"), i.ToString, ssthr)
                         emdrp.AddItem(Format(i, "00"), i.ToString, sethr)
@@ -509,7 +508,7 @@ Public Class Web_UI_Log
                     but_apply.toolTip = "Apply custom filter."
                     tslstb.Append(but_apply.Build)
                     'RESET BUTTON
-                    stb.Append("&nbsp&nbsp")
+                    tslstb.Append("&nbsp&nbsp")
                     Dim but_reset As New clsJQuery.jqButton("but_clear_filter", "Reset", PAGE_NAME, True)
                     but_reset.toolTip = "Clear custom filter and show all entries from current session."
                     tslstb.Append(but_reset.Build)
@@ -518,7 +517,7 @@ Public Class Web_UI_Log
                     but_clearview.toolTip = "Clear custom filter and show entries starting now."
                     tslstb.Append(but_clearview.Build)
                     'SPACE
-                    stb.Append("&nbsp&nbsp")
+                    tslstb.Append("&nbsp&nbsp")
                     'FROM
                     Dim fromcb As New clsJQuery.jqCheckBox("cb_show_from", "Show Source Thread", PAGE_NAME, True, False)
                     fromcb.checked = Log_Show_From
