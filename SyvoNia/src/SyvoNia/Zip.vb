@@ -191,9 +191,10 @@ Module Zip
                             If size <= 0 Then Exit While 'Logic here changed from Do Until
                             outPut.Write(bfr, 0, size)
                         End While
-                        outPut.Close()
                     Catch ex As Exception
                         WriteMon("Error", "Error processing file " & zEntry.Name & ", size is " & size.ToString & ", and error is " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
+                    Finally
+                        outPut.Close()
                     End Try
 
                     ' Dates are set only after outPut is closed, so no later write on it changes
