@@ -76,8 +76,10 @@ Public Class clsComPorts
 			If sc.mode = 1 Then
 				' Encoding.Default is the system ANSI code page, so each byte becomes one
 				' character.
-				sc.buffer.Append(System.Text.Encoding.Default.GetString(databuffer, 0, databuffer.Length))
-				buffer = sc.buffer.ToString
+				SyncLock (sc)
+					sc.buffer.Append(System.Text.Encoding.Default.GetString(databuffer, 0, databuffer.Length))
+					buffer = sc.buffer.ToString
+				End SyncLock
 				' With term vbCrLf and buffer "A" & vbCrLf & "B" & vbCrLf & "C", the loop counts k
 				' = 2 and leaves "C" in sc.buffer to be joined with the next chunk.
 				If sc.term <> "" And InStr(1, buffer, sc.term) <> 0 Then
@@ -115,7 +117,9 @@ Public Class clsComPorts
 				If sc.cb_script <> "" Then
 					' With a callback, the data is both kept in the buffer and passed on, so
 					' GetComPortData still returns it.
-					sc.buffer.Append(System.Text.Encoding.Default.GetString(databuffer, 0, databuffer.Length))
+					SyncLock (sc)
+						sc.buffer.Append(System.Text.Encoding.Default.GetString(databuffer, 0, databuffer.Length))
+					End SyncLock
 					Scheduler.Trigger.TriggerRunScript(sc.cb_script + "(""" + sc.cb_func + """,""" + QuoteScriptArg(System.Text.Encoding.Default.GetString(databuffer, 0, databuffer.Length)) + """)", True, 1, "", True, "", "", -1, "", Nothing, 0, True)
 				Else
 					SyncLock (sc)
@@ -136,7 +140,7 @@ Public Class clsComPorts
 		While (True)
 			Try
 				cr = 0
-				For i = 0 To 99
+				For i = 0 To MAX_COM_PORTS
 					If (ScrComObjects(i).com_open = True) Then
 						Try
 							If Not ScrComObjects(i).sc Is Nothing Then
@@ -267,13 +271,16 @@ Public Class clsComPorts
 	Public Function GetComPortData(port As Integer) As Object
 		Dim data As String = ""
 		If port > MAX_COM_PORTS Then Return ""
-		If ScrComObjects(port).sc Is Nothing Then Return ""
-		If ScrComObjects(port).sc.buffer.Length > 0 Then ' there is data in the buffer
-			data = ScrComObjects(port).sc.buffer.ToString
-			ScrComObjects(port).sc.buffer.Length = 0
-		Else
-			Return Nothing
-		End If
+		Dim sc As ScrCom = ScrComObjects(port).sc
+		If sc Is Nothing Then Return ""
+		SyncLock (sc)
+			If sc.buffer.Length > 0 Then ' there is data in the buffer
+				data = sc.buffer.ToString
+				sc.buffer.Length = 0
+			Else
+				Return Nothing
+			End If
+		End SyncLock
 		Return data
 	End Function
 
