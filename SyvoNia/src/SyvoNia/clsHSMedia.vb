@@ -435,10 +435,11 @@ Public Class clsHSMedia
 
     Function Playlist_Add_Matched_Tracks(ByVal Playlist As Playlist_Entry, ByVal MatchInfo As Play_Match_Info) As Boolean Implements IMediaAPI_HS.Playlist_Add_Matched_Tracks
         Try
-            MediaPlugins(CurrentClient.ClientId).Playlist_Add_Matched_Tracks(Playlist, MatchInfo)
+            Return MediaPlugins(CurrentClient.ClientId).Playlist_Add_Matched_Tracks(Playlist, MatchInfo)
         Catch ex As Exception
 
         End Try
+        Return False
     End Function
 
     Public Sub Pause() Implements IMediaAPI_HS.Pause
