@@ -18,6 +18,7 @@ Class clsLogging
 	Dim LogTimeFormat As String = "HH:mm:ss.fff"
 	Public KeyPairs As SortedList		'sorted list that contains all filters and their colors
 	Private CheckLenThread As Threading.Thread		'thread that handles removing old entries from the log if it gets too large
+	Private CheckLenLock As New Object				'Ensures only one thread runs CheckLen_Work at a time
 	Friend ShuttingDown As Boolean = False			'Becomes true when HomeSeer is shutting down, tells the logging delete thread to shut down
 
 	Private colLogHist As List(Of AlvoTra.LogDatabase.clsAddLog) 'Collection of log entries to write to db
@@ -126,7 +127,9 @@ Class clsLogging
 			' flushes pending entries to the database on the calling thread without waiting for
 			' the next poll.
 			ShuttingDown = True
-			CheckLen_Work()
+			SyncLock CheckLenLock
+				CheckLen_Work()
+			End SyncLock
 		Catch ex As Exception
 
 		End Try
@@ -543,7 +546,7 @@ Class clsLogging
 		If Log_ErrorCode > 0 Then intLogErrorCodeMin = Log_ErrorCode
 
 
-		If (dtStart = #1/1/1900#) And (dtEnd = #12/31/2999#) And (intLogPriorityMin = -1) And (intLogPriorityMax = -1) And (StringIsNullOrEmpty(Log_Type)) And (intLogErrorCodeMin < 0) And (StringIsNullOrEmpty(Log_Entry_Text)) Then
+		If (dtStart = #1/1/1900#) And (dtEnd = #12/31/2999#) And (intLogPriorityMin = -1) And (intLogPriorityMax = -1) And (StringIsNullOrEmpty(Log_Type)) And (StringIsNullOrEmpty(Log_From)) And (intLogErrorCodeMin < 0) And (StringIsNullOrEmpty(Log_Entry_Text)) Then
 			bFetchAll = True
 		Else
 			'applying filtering
@@ -903,7 +906,9 @@ Class clsLogging
 					' left for a later pass. Once ShuttingDown is set, every pass does the work.
 					' Nothing runs while gPauseSystem is set.
 					If colLog IsNot Nothing AndAlso colLog.Count > 4 OrElse colLogAdd.Count > 4 OrElse ShuttingDown Then
-						If Not (gPauseSystem) Then CheckLen_Work()
+						SyncLock CheckLenLock
+							If Not (gPauseSystem) Then CheckLen_Work()
+						End SyncLock
 					End If
 				Catch ex As Exception
 					Console.WriteLine("Error in CheckLen_Proc: " & ex.Message)
@@ -945,7 +950,7 @@ Class clsLogging
 
 			If Not (HSDBLog.AddLogRecords(colLogHist)) Then
 
-				Exit Sub
+				If colLogAdd.Count < 1 Then Exit Sub
 			Else
 				colLogHist = New List(Of AlvoTra.LogDatabase.clsAddLog)
 			End If
