@@ -148,7 +148,12 @@ namespace Limilabs.Client.POP3
             if (index < 0) throw new ArgumentException("No message with UID " + uid);
             return ToBytes(Client.GetMessage(index));
         }
-        public void DeleteMessageByNumber(int number) { Client.DeleteMessage(number - 1); }
+        public void DeleteMessageByUID(string uid)
+        {
+            int index = Client.GetMessageUids().IndexOf(uid);
+            if (index < 0) throw new ArgumentException("No message with UID " + uid);
+            Client.DeleteMessage(index);
+        }
     }
 }
 
@@ -166,6 +171,6 @@ namespace Limilabs.Client.IMAP
         public void ExamineInbox() { Client.Inbox.Open(FolderAccess.ReadOnly); }
         public List<long> SearchFlag(Flag flag) { return Client.Inbox.Search(SearchQuery.All).Select(u => (long)u.Id).ToList(); }
         public byte[] GetMessageByUID(long uid) { return ToBytes(Client.Inbox.GetMessage(new UniqueId((uint)uid))); }
-        public void DeleteMessageByNumber(int number) { Client.Inbox.AddFlags(number - 1, MessageFlags.Deleted, true); Client.Inbox.Expunge(); }
+        public void DeleteMessageByUID(long uid) { Client.Inbox.AddFlags(new UniqueId((uint)uid), MessageFlags.Deleted, true); Client.Inbox.Expunge(); }
     }
 }

@@ -55,28 +55,33 @@ Friend Class clsPOPMail
     Dim pop3 As Pop3
 
     ''' <summary>
-    ''' index is the 0-based position used by the getters. The server numbers messages from 1, so
-    ''' index 0 deletes server message 1.
+    ''' index is the 0-based position used by the getters. The server message is deleted by the
+    ''' UID saved for that entry.
     ''' </summary>
     Sub MessageDelete(ByRef index As Integer)
         Try
             SyncLock POPLock
                 Dim b As Boolean
                 b = OpenConnection()  'connects to the email server
-                If b Then
-                    If gEmailUseGmail Then
-                        imap.SelectInbox()
-                        imap.DeleteMessageByNumber(index + 1)
+                Try
+                    If b Then
+                        If gEmailUseGmail Then
+                            imap.SelectInbox()
+                            imap.DeleteMessageByUID(gmlist(index).UID)
+                        Else
+                            pop3.DeleteMessageByUID(gmlist(index).UID)
+                        End If
                     Else
-                        pop3.DeleteMessageByNumber(index + 1)
+                        WriteMon("Warning", "Unable to delete requested message from server")
                     End If
-                Else
-                    WriteMon("Warning", "Unable to delete requested message from server")
-                End If
-                ' Runs whether or not the open succeeded, so no login is left open between polls.
-                CloseConnection()   'close the pop connection
+                Finally
+                    ' Runs whether or not the open or the delete succeeded, so no login is left open
+                    ' between polls.
+                    CloseConnection()   'close the pop connection
+                End Try
             End SyncLock
         Catch ex As Exception
+            WriteMon("Error", "Deleting email message: " & ex.Message)
 
         End Try
 
@@ -104,25 +109,28 @@ Friend Class clsPOPMail
                 Dim res As Boolean
                 res = OpenConnection() 'connects to the email server
                 If res Then
-                    Dim mailtext As String
-                    Dim due As IMail
-                    If gEmailUseGmail Then
-                        imap.SelectInbox()
-                        ' Fetches by the UID saved at poll time, not by position, so the right
-                        ' message comes back even if server numbering shifted since.
-                        mailtext = System.Text.Encoding.Default.GetString(imap.GetMessageByUID(gmlist(index).UID))
-                        due = New MailBuilder().CreateFromEml(mailtext)
-                    Else
-                        mailtext = System.Text.Encoding.Default.GetString(pop3.GetMessageByUID(gmlist(index).UID))
-                        due = New MailBuilder().CreateFromEml(mailtext)
-                    End If
-                    ' HTML mail comes back as extracted plain text, so callers never see tags.
-                    If due.IsHtml() Then
-                        msg = due.GetTextFromHtml()
-                    Else
-                        msg = due.TextDataString
-                    End If
-                    CloseConnection()   'close the pop connection
+                    Try
+                        Dim mailtext As String
+                        Dim due As IMail
+                        If gEmailUseGmail Then
+                            imap.SelectInbox()
+                            ' Fetches by the UID saved at poll time, not by position, so the right
+                            ' message comes back even if server numbering shifted since.
+                            mailtext = System.Text.Encoding.Default.GetString(imap.GetMessageByUID(gmlist(index).UID))
+                            due = New MailBuilder().CreateFromEml(mailtext)
+                        Else
+                            mailtext = System.Text.Encoding.Default.GetString(pop3.GetMessageByUID(gmlist(index).UID))
+                            due = New MailBuilder().CreateFromEml(mailtext)
+                        End If
+                        ' HTML mail comes back as extracted plain text, so callers never see tags.
+                        If due.IsHtml() Then
+                            msg = due.GetTextFromHtml()
+                        Else
+                            msg = due.TextDataString
+                        End If
+                    Finally
+                        CloseConnection()   'close the pop connection
+                    End Try
                 Else
                     msg = ""
                 End If
@@ -266,6 +274,7 @@ Friend Class clsPOPMail
         Dim eMail As eMailEntry
         Dim er As System.Threading.AutoResetEvent
         Dim firsttime As Boolean = True
+        Dim polled As Boolean = False
         er = New System.Threading.AutoResetEvent(False)
         If gEmailUseGmail Then
             WriteMon("email", "Start checking server for email using Gmail")
@@ -276,196 +285,207 @@ Friend Class clsPOPMail
         Do
 
             Try
-                fDEBUG_EMAIL("Checking eMail...")
-                ' This is the only way out of the outer loop.
-                If gInShutDown Then Exit Sub
-                'If in catch up don't check for any commands
+                Try
+                    fDEBUG_EMAIL("Checking eMail...")
+                    ' This is the only way out of the outer loop.
+                    If gInShutDown Then Exit Sub
+                    'If in catch up don't check for any commands
 
-                If gPOPCheckForMail AndAlso Not gCatchingUp Then
-                    gRcvError = NO_ERROR
+                    If gPOPCheckForMail AndAlso Not gCatchingUp Then
+                        gRcvError = NO_ERROR
 
-                    gsdata = ""
-                    SyncLock POPLock
+                        gsdata = ""
+                        SyncLock POPLock
 
-                        Dim b As Boolean = OpenConnection()  'connects to the email server
+                            Dim b As Boolean = OpenConnection()  'connects to the email server
 
-                        If b Then
-                            If gEmailUseGmail Then
-                                ' EXAMINE opens the inbox read-only, so polling changes no server
-                                ' flags.
-                                imap.ExamineInbox()
-                                UIDList = imap.SearchFlag(Flag.All)
-                                gMessCount = UIDList.Count
-                            Else
-                                ServerList = pop3.GetAll()
-                                gMessCount = ServerList.Count
-                            End If
+                            If b Then
+                                Try
+                                    If gEmailUseGmail Then
+                                        ' EXAMINE opens the inbox read-only, so polling changes no server
+                                        ' flags.
+                                        imap.ExamineInbox()
+                                        UIDList = imap.SearchFlag(Flag.All)
+                                        gMessCount = UIDList.Count
+                                    Else
+                                        ServerList = pop3.GetAll()
+                                        gMessCount = ServerList.Count
+                                    End If
 
-                            If firsttime Then
-                                WriteMon("email", "Initializing email, found " & gMessCount.ToString & " messages")
-                            Else
-                                fDEBUG_EMAIL("Found messages, count: " & gMessCount.ToString)
-                            End If
+                                    If firsttime Then
+                                        WriteMon("email", "Initializing email, found " & gMessCount.ToString & " messages")
+                                    Else
+                                        fDEBUG_EMAIL("Found messages, count: " & gMessCount.ToString)
+                                    End If
 
-                            ' An empty server mailbox clears the in-memory list. Otherwise entries
-                            ' stay even after their messages are gone from the server.
-                            If gMessCount = 0 Then gmlist = New System.Collections.Specialized.OrderedDictionary
+                                    ' An empty server mailbox clears the in-memory list. Otherwise entries
+                                    ' stay even after their messages are gone from the server.
+                                    If gMessCount = 0 Then gmlist = New System.Collections.Specialized.OrderedDictionary
 
-                            gLastMessCount = gMessCount
+                                    gLastMessCount = gMessCount
 
-                            If gMessCount > 0 Then
-                                ' Continues from the current count, so each new entry's mIndex
-                                ' equals its position in gmlist.
-                                Dim ei As Integer = gmlist.Count  'eMail entry index
-                                'Add entries to our in-ram message list based on what's in the server queue
-                                'First see if another has arrived
-                                For m = 1 To gMessCount
-                                    'only process new messages, after leaving non-deleted, unhandled,
-                                    'previously collected messages from the last polling in the
-                                    'inbox of the server. e.g. only collect the new messages arrived.
-                                    Try
-                                        UID = Nothing
-                                        If gEmailUseGmail Then
-                                            If UIDList Is Nothing Then Continue For
-                                            If m > UIDList.Count Then Continue For
+                                    If gMessCount > 0 Then
+                                        ' Continues from the current count, so each new entry's mIndex
+                                        ' equals its position in gmlist.
+                                        Dim ei As Integer = gmlist.Count  'eMail entry index
+                                        'Add entries to our in-ram message list based on what's in the server queue
+                                        'First see if another has arrived
+                                        For m = 1 To gMessCount
+                                            'only process new messages, after leaving non-deleted, unhandled,
+                                            'previously collected messages from the last polling in the
+                                            'inbox of the server. e.g. only collect the new messages arrived.
                                             Try
-                                                UID = UIDList(m - 1).ToString
-                                            Catch ex As Exception
                                                 UID = Nothing
-                                            End Try
-                                        Else 'POP
-                                            If ServerList Is Nothing Then Continue For
-                                            If m > ServerList.Count Then Continue For
-                                            Try
-                                                UID = ServerList(m - 1)
-                                            Catch ex As Exception
-                                                UID = Nothing
-                                            End Try
-                                        End If
-
-                                        If UID Is Nothing Then Continue For
-                                        If String.IsNullOrEmpty(UID.Trim()) Then Continue For
-                                        ' Only UIDs not already held are downloaded. Keys carry a
-                                        ' "K" prefix, so any lookup must add it too.
-                                        If Not gmlist.Contains("K" & UID.Trim()) Then
-                                            If gEmailUseGmail Then
-                                                due = New MailBuilder().CreateFromEml(imap.GetMessageByUID(UID))
-                                            Else
-                                                'Limilabs update:
-                                                ' GetHeaderByNumber triggers a full message download.
-                                                ' This was needed with the old Limilabs version, but not now.
-                                                Dim temp = System.Text.Encoding.Default.GetString(pop3.GetHeadersByNumber(m))
-                                                ' POP UIDs come from GetAll, and the message is
-                                                ' fetched by that UID.
-                                                due = New MailBuilder().CreateFromEml(pop3.GetMessageByUID(UID))
-                                            End If
-
-                                            If due Is Nothing Then
-                                                WriteMon("Warning", "Could not parse POP message " & m.ToString)
-                                                Continue For
-                                            End If
-                                            eMail = New eMailEntry
-
-                                            Try
-                                                eMail.mFrom = JoinMailboxes(due.From())
-                                            Catch ex As Exception
-                                                eMail.mFrom = "Error extracting FROM address: " & ex.Message
-                                            End Try
-                                            ' The date is kept as text in the current culture's
-                                            ' format.
-                                            eMail.mDate = due.Date.ToString()
-                                            eMail.mSubject = CStr(due.Subject)
-                                            eMail.id = CStr(due.MessageID)
-                                            eMail.mIndex = ei
-                                            eMail.server_index = m
-                                            eMail.UID = UID
-
-
-                                            ' mBody is always plain text: HTML is converted, and
-                                            ' non-HTML mail falls back to text from HTML when it
-                                            ' has no text part.
-                                            If due.IsHtml() Then
-                                                eMail.mBody = due.GetTextFromHtml()
-                                                eMail.mBodyHTML = due.HtmlData.Text
-                                            Else
-                                                If Not due.TextData Is Nothing AndAlso Not due.TextData.Text Is Nothing Then
-                                                    eMail.mBody = due.TextData.Text
-                                                Else
-                                                    eMail.mBody = due.GetTextFromHtml()
+                                                If gEmailUseGmail Then
+                                                    If UIDList Is Nothing Then Continue For
+                                                    If m > UIDList.Count Then Continue For
+                                                    Try
+                                                        UID = UIDList(m - 1).ToString
+                                                    Catch ex As Exception
+                                                        UID = Nothing
+                                                    End Try
+                                                Else 'POP
+                                                    If ServerList Is Nothing Then Continue For
+                                                    If m > ServerList.Count Then Continue For
+                                                    Try
+                                                        UID = ServerList(m - 1)
+                                                    Catch ex As Exception
+                                                        UID = Nothing
+                                                    End Try
                                                 End If
-                                                If Not due.HtmlData Is Nothing Then
-                                                    eMail.mBodyHTML = due.HtmlData.Text
+
+                                                If UID Is Nothing Then Continue For
+                                                If String.IsNullOrEmpty(UID.Trim()) Then Continue For
+                                                ' Only UIDs not already held are downloaded. Keys carry a
+                                                ' "K" prefix, so any lookup must add it too.
+                                                If Not gmlist.Contains("K" & UID.Trim()) Then
+                                                    If gEmailUseGmail Then
+                                                        due = New MailBuilder().CreateFromEml(imap.GetMessageByUID(UID))
+                                                    Else
+                                                        'Limilabs update:
+                                                        ' GetHeaderByNumber triggers a full message download.
+                                                        ' This was needed with the old Limilabs version, but not now.
+                                                        Dim temp = System.Text.Encoding.Default.GetString(pop3.GetHeadersByNumber(m))
+                                                        ' POP UIDs come from GetAll, and the message is
+                                                        ' fetched by that UID.
+                                                        due = New MailBuilder().CreateFromEml(pop3.GetMessageByUID(UID))
+                                                    End If
+
+                                                    If due Is Nothing Then
+                                                        WriteMon("Warning", "Could not parse POP message " & m.ToString)
+                                                        Continue For
+                                                    End If
+                                                    eMail = New eMailEntry
+
+                                                    Try
+                                                        eMail.mFrom = JoinMailboxes(due.From())
+                                                    Catch ex As Exception
+                                                        eMail.mFrom = "Error extracting FROM address: " & ex.Message
+                                                    End Try
+                                                    ' The date is kept as text in the current culture's
+                                                    ' format.
+                                                    eMail.mDate = due.Date.ToString()
+                                                    eMail.mSubject = CStr(due.Subject)
+                                                    eMail.id = CStr(due.MessageID)
+                                                    eMail.mIndex = ei
+                                                    eMail.server_index = m
+                                                    eMail.UID = UID
+
+
+                                                    ' mBody is always plain text: HTML is converted, and
+                                                    ' non-HTML mail falls back to text from HTML when it
+                                                    ' has no text part.
+                                                    If due.IsHtml() Then
+                                                        eMail.mBody = due.GetTextFromHtml()
+                                                        eMail.mBodyHTML = due.HtmlData.Text
+                                                    Else
+                                                        If Not due.TextData Is Nothing AndAlso Not due.TextData.Text Is Nothing Then
+                                                            eMail.mBody = due.TextData.Text
+                                                        Else
+                                                            eMail.mBody = due.GetTextFromHtml()
+                                                        End If
+                                                        If Not due.HtmlData Is Nothing Then
+                                                            eMail.mBodyHTML = due.HtmlData.Text
+                                                        End If
+                                                    End If
+                                                    fDEBUG_EMAIL("Found new message: " & eMail.mBody)
+                                                    Try
+                                                        ' Only the first To recipient is kept. With no
+                                                        ' recipients, mTo gets the error text.
+                                                        eMail.mTo = due.To(0).Render()
+                                                    Catch ex As Exception
+                                                        eMail.mTo = "Error extracting TO address: " & ex.Message
+                                                    End Try
+                                                    Try
+                                                        ' A duplicate key throws, the entry is dropped and
+                                                        ' ei is not advanced, so mIndex stays aligned with
+                                                        ' positions.
+                                                        gmlist.Add("K" & UID, eMail)
+                                                        ei += 1
+                                                    Catch ex As Exception
+                                                        eMail = Nothing
+                                                    End Try
                                                 End If
-                                            End If
-                                            fDEBUG_EMAIL("Found new message: " & eMail.mBody)
-                                            Try
-                                                ' Only the first To recipient is kept. With no
-                                                ' recipients, mTo gets the error text.
-                                                eMail.mTo = due.To(0).Render()
                                             Catch ex As Exception
-                                                eMail.mTo = "Error extracting TO address: " & ex.Message
+                                                ' A failure on one message is logged and the loop goes on
+                                                ' with the next.
+                                                WriteMon("Error", "Getting POP message header, count: " & gMessCount.ToString & " Index: " & m.ToString & " :" & ex.Message)
                                             End Try
-                                            Try
-                                                ' A duplicate key throws, the entry is dropped and
-                                                ' ei is not advanced, so mIndex stays aligned with
-                                                ' positions.
-                                                gmlist.Add("K" & UID, eMail)
-                                                ei += 1
-                                            Catch ex As Exception
-                                                eMail = Nothing
-                                            End Try
-                                        End If
-                                    Catch ex As Exception
-                                        ' A failure on one message is logged and the loop goes on
-                                        ' with the next.
-                                        WriteMon("Error", "Getting POP message header, count: " & gMessCount.ToString & " Index: " & m.ToString & " :" & ex.Message)
-                                    End Try
-                                Next m
+                                        Next m
+                                    End If
+                                    polled = True
+                                Finally
+                                    CloseConnection()   'close the pop connection
+                                End Try
                             End If
-                            CloseConnection()   'close the pop connection
+                        End SyncLock
+                        'On the first pass only mark all messages as handled,
+                        'so only NEW email is processed internally.
+                        If firsttime Then
+                            For mi = 0 To gmlist.Count - 1
+                                eMail = gmlist(mi)
+                                If eMail IsNot Nothing Then eMail.handled = True
+                            Next
+                        Else
+                            For mi = 0 To gmlist.Count - 1
+                                eMail = gmlist(mi)
+                                ' The flag is set before HandlePOP, so a message triggers at most once
+                                ' even if the trigger throws. Any entries after it wait for the next
+                                ' pass.
+                                If eMail IsNot Nothing AndAlso Not eMail.handled Then
+                                    eMail.handled = True
+                                    fDEBUG_EMAIL("Triggering, message not handled, triggering index " & CStr(mi) & " id=" & gmlist(mi).mindex & " Subject=" & gmlist(mi).mSubject)
+                                    Trigger.HandlePOP(eMail)
+
+                                End If
+
+
+                            Next
                         End If
-                    End SyncLock
-                    'On the first pass only mark all messages as handled,
-                    'so only NEW email is processed internally.
-                    If firsttime Then
-                        For mi = 0 To gmlist.Count - 1
-                            eMail = gmlist(mi)
-                            If eMail IsNot Nothing Then eMail.handled = True
-                        Next
-                    Else
-                        For mi = 0 To gmlist.Count - 1
-                            eMail = gmlist(mi)
-                            ' The flag is set before HandlePOP, so a message triggers at most once
-                            ' even if the trigger throws. Any entries after it wait for the next
-                            ' pass.
-                            If eMail IsNot Nothing AndAlso Not eMail.handled Then
-                                eMail.handled = True
-                                fDEBUG_EMAIL("Triggering, message not handled, triggering index " & CStr(mi) & " id=" & gmlist(mi).mindex & " Subject=" & gmlist(mi).mSubject)
-                                Trigger.HandlePOP(eMail)
-
-                            End If
-
-
-                        Next
                     End If
-                End If
-                ' Cleared after the first pass even if the check was skipped or the server was
-                ' unreachable. Mail first collected on a later pass does fire triggers.
-                firsttime = False
+                    ' Cleared once a pass has listed the server mailbox. Mail first collected on a
+                    ' later pass does fire triggers.
+                    If polled Then firsttime = False
+                Catch ex As Exception
+                    WriteMon("Error", "Checking email: " & ex.Message)
+                End Try
 
                 Dim starttime As DateTime = Now
 
                 ' Waits in one-second steps until gPOPCheckTime minutes have passed. With
-                ' gPOPCheckTime of 0 or less this never exits, so no further polls run.
+                ' gPOPCheckTime of 0 or less it waits one step. Shutdown ends the thread.
                 While (True)
                     ' er is never signalled, so this acts as a one-second sleep.
                     er.WaitOne(1000)
                     Application.DoEvents()
+                    If gInShutDown Then Exit Sub
 
                     If (gPOPCheckTime > 0) Then
                         If (Now.Subtract(starttime).TotalMinutes >= gPOPCheckTime) Then
                             Exit While
                         End If
+                    Else
+                        Exit While
                     End If
                 End While
             Catch ex As Exception
