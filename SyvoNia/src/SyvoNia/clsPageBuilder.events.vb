@@ -272,9 +272,9 @@ Partial Public Class eventsPageBuilder
                                     End Try
                                 End If
                             End If
-                            ' A first key that matches no prefix also gets an empty reply, so the
-                            ' full page is never built when the query string has any named key.
-                            Return ""
+                            ' A first key that matches no prefix, such as viewkey, ends the scan
+                            ' and the full page is built below.
+                            Exit For
                         End If
                     Next
                 End If
