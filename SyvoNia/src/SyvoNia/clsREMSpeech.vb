@@ -24,7 +24,7 @@ Public Class clsREMSpeech
 
     Dim ConnectLock As New Object
 
-    Dim ClientSpeechQ As New Queue
+    Dim ClientSpeechQ As Queue = Queue.Synchronized(New Queue)
 
     Private Class ClientSpeechItem
         Public txt As String
@@ -215,7 +215,7 @@ Public Class clsREMSpeech
 
                     Dim oldsize As Integer = UBound(RemoteHostsList)
                     ReDim Preserve RemoteHostsList(oldsize + 1)
-                    RemoteHostsList(oldsize) = New HomeSeerAPI.RemoteHost
+                    RemoteHostsList(oldsize + 1) = New HomeSeerAPI.RemoteHost
                 Loop
 
                 ClientSpeechTimer.Enabled = False
@@ -291,11 +291,9 @@ Public Class clsREMSpeech
                         Else
                             ' check our list of Web subnets
                             If gWebSubnets Is Nothing Then
-                                authorized_user = True
                                 Exit Try
                             End If
                             If gWebSubnets.Trim = "" Then
-                                authorized_user = True
                                 Exit Try
                             End If
 
@@ -361,7 +359,7 @@ Public Class clsREMSpeech
 
                     Dim oldsize As Integer = UBound(RemoteHostsList)
                     ReDim Preserve RemoteHostsList(oldsize + 1)
-                    RemoteHostsList(oldsize) = New HomeSeerAPI.RemoteHost
+                    RemoteHostsList(oldsize + 1) = New HomeSeerAPI.RemoteHost
                 Loop
 
                 If ClientSpeechTimer Is Nothing Then ClientSpeechTimer = New System.Timers.Timer
@@ -807,9 +805,9 @@ Public Class clsREMSpeech
                         End If
                         Return speak_error_values.speech_error
                     End Try
-                    Return speak_error_values.OK
                 Next
             Next
+            Return speak_error_values.OK
         Catch ex As Exception
             WriteMon("Error", "In REMSpeech Speak, Client Processing: " & ex.Message)
             Return speak_error_values.speech_error
@@ -907,7 +905,7 @@ Public Class clsREMSpeech
                                 ' The client host is alive and told us it i being spoken to. 
 
                                 ' Check again in 10 seconds
-                                rh.LastBusyCheck = Now.AddSeconds(-10)
+                                rh.LastBusyCheck = Now.AddSeconds(8)
                             End If
                         End If
 
@@ -1390,7 +1388,7 @@ Public Class clsREMSpeech
                         ClientQueue.Enqueue(cqi)
                         AREV_ClientCommand.Set()
                         cqi.MREV_CommandCompleted.WaitOne(SPEAKER_CLIENT_CALL_TIMEOUT, False)
-                        Return 1    ' voice supported by sst library
+                        Return cqi.result_integer    ' voice supported by sst library
 
                     Catch ex As Exception
                     End Try
@@ -1485,6 +1483,7 @@ Public Class clsREMSpeech
                         If cqi.i_rh.client Is Nothing Then
                             ' the remote host has been removed
                             RemoveHostByClientID(cqi.i_rh.clientID)
+                            cqi.MREV_CommandCompleted.Set()
                         Else
                             Try
                                 Select Case cqi.i_cmd
@@ -1565,8 +1564,10 @@ Public Class clsREMSpeech
     Private Sub ClientSpeechTimer_Elapsed(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs) Handles ClientSpeechTimer.Elapsed
         ClientSpeechTimer.Enabled = False
         Try
-            Dim sci As ClientSpeechItem = CType(ClientSpeechQ.Dequeue, ClientSpeechItem)
-            hsiface.Speak(sci.txt, False, sci.host)
+            Do While ClientSpeechQ.Count > 0
+                Dim sci As ClientSpeechItem = CType(ClientSpeechQ.Dequeue, ClientSpeechItem)
+                hsiface.Speak(sci.txt, False, sci.host)
+            Loop
         Catch ex As Exception
         End Try
     End Sub
