@@ -105,7 +105,7 @@ Namespace SyvoNia
                                     _result = ""
                                 Catch ex As Exception
                                     WriteMon("Error", "Running script(1) " & filename & ", init error: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
-                                    GoTo FreeSlot
+                                    GoTo Cleanup
                                 End Try
                             End Try
                         Else
@@ -115,25 +115,23 @@ Namespace SyvoNia
 
                                 MyScriptEngine.ExecuteStatement(Mid(filename, 2))
                                 _result = ""
-
-                                _result = MyScriptEngine.Eval(Mid(filename, 2))
                             Catch ex3 As Exception
                                 Try
                                     ' see if it is a function and not a statement
                                     _result = MyScriptEngine.Eval(Mid(filename, 2))
                                 Catch ex As Exception
                                     WriteMon("Error", "Running script(2) " & filename & ", init error: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
-                                    GoTo FreeSlot
+                                    GoTo Cleanup
                                 End Try
                             End Try
 
                         End If
                     Catch ex As Exception
                         WriteMon("Error", "Running script, init error(3) " & filename & ": " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
-                        GoTo FreeSlot
+                        GoTo Cleanup
                     End Try
                     MyScriptEngine.Reset()
-                    Exit Try
+                    GoTo Cleanup
 
                 End If
 
@@ -292,7 +290,7 @@ Cleanup:
 
                     ' if originated with http then finish the connection to user
                     If Not stobj Is Nothing AndAlso Not resp Is Nothing Then
-                        resp.send("<p><i><b>Script Error:</b></i><br>" & res_reason & "</p>")
+                        resp.send(If(res_reason = "", "", "<p><i><b>Script Error:</b></i><br>" & res_reason & "</p>"))
                     End If
 
                     remhost = GetRemoteHost(_host)
