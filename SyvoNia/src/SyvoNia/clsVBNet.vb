@@ -319,13 +319,13 @@ End Class
                 ' instance is reused.
                 If cached_host = False Then
 
+                        ExtractParms()
                         If System.IO.File.Exists(FixPath(_name)) Then
                             folder = ""
                         Else
                             folder = gExePath
                             folder = folder & "\scripts\"
                         End If
-                        ExtractParms()
                         fpath = FixPath(folder & _name)
 
 
@@ -426,13 +426,13 @@ End Class
                     sbCode.Append("Imports HomeSeer.PluginSdk" & vbCrLf)
 
 
-                    ' Every line that contains "imports" anywhere, in any case, is moved above the
+                    ' Every line that starts with the Imports keyword, in any case, is moved above the
                     ' namespace, because Imports must come before declarations. The line is
                     ' blanked rather than removed, so the script keeps its line count. Splitting
                     ' on vbLf leaves any vbCr at the end of each moved line.
                     tmp = scr.Split(CType(vbLf, Char))
                     For i = 0 To tmp.Count - 1
-                        If tmp(i).ToLower.Contains("imports") Then
+                        If tmp(i).TrimStart.ToLower.StartsWith("imports ") OrElse tmp(i).TrimStart.ToLower.StartsWith("imports" & vbTab) Then
 
                             sbCode.Append(tmp(i) & vbCrLf)
                             tmp(i) = ""
@@ -459,9 +459,9 @@ End Class
 
                     Try
                         oCResults = oCodeProvider.CompileAssemblyFromSource(oParams, sbCode.ToString)
-                        ' CompilerResults.Errors also holds warnings, so a warning alone stops
-                        ' here and compiled stays False. ExecuteScript makes the same count check.
-                        If oCResults.Errors.Count <> 0 Then
+                        ' CompilerResults.Errors also holds warnings, so only entries that are errors
+                        ' stop here and leave compiled False. ExecuteScript makes the same check.
+                        If oCResults.Errors.HasErrors Then
 
                             Dim i2 As Integer
                             For i2 = 0 To oCResults.Errors.Count - 1
@@ -568,7 +568,7 @@ End Class
                     Dim rh1 As RemoteHost
 
                         Try
-                            If oCResults.Errors.Count > 0 Then
+                            If oCResults.Errors.HasErrors Then
                                 running = False
                                 Exit Sub
                             End If
