@@ -240,9 +240,8 @@ Partial Public Class clsVR
                                 GoTo RunCommand
                             Case "turn", "shut", "lock", "unlock", "open", "close"
                                 Commandtype = 90000
-                                ' Contains matches "for" anywhere in the phrase, not only as a
-                                ' separate word.
-                                If parsed_phrase.Contains("for") Then
+                                ' Only "for" as a separate word marks a timed command.
+                                If Recognizing_Tokens.Contains("for") Then
                                     Commandtype = 90021 ' Timed On
                                 End If
                                 GoTo RunCommand
@@ -321,7 +320,7 @@ Partial Public Class clsVR
                             Commandtype = 90001
 
                             'Check for global status first.  Without a device name and command supplied
-                        ElseIf Recognizing_Tokens.Contains("the status ") Then
+                        ElseIf parsed_phrase.Contains("the status ") Then
                             Commandtype = 90061 'Is
                             response.StatusOnly = True
                         Else
