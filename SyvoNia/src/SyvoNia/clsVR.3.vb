@@ -96,12 +96,18 @@ Partial Public Class clsVR
                             ' device matched
                             matched = True
 
-                            ' Reset on every hit so that only a duplicate, as judged below, skips
-                            ' the overwrite.
+                            ' Reset on every hit so that only a duplicate or a weaker hit, as
+                            ' judged below, skips the overwrite.
                             name_devices = True
 
+                            ' More words beat fewer, and with equal word counts a longer name wins;
+                            ' a weaker hit leaves the stored match alone.
+                            If n < matches.WordCount OrElse (n = matches.WordCount AndAlso name_2_parse_parts.Length <= matches.Name.Length) Then
+                                name_devices = False
+                            End If
+
                             ' Counts as the same name only when the word count, combination index
-                            ' and no-longer length all agree with the stored match. Any other hit
+                            ' and no-longer length all agree with the stored match. A better hit
                             ' replaces the stored match and resets DeviceCount to 1.
                             If n = matches.WordCount AndAlso name_2_parse_parts.Length <= matches.Name.Length AndAlso name_type = matches.ComboIndex Then
 
@@ -410,7 +416,7 @@ Partial Public Class clsVR
 
 
                 If eventclass.MiscCheck(Scheduler.Classes.evMISC.HasVoiceCommand) And eventclass.VoiceCommand <> "" Then
-                    Name = eventclass.VoiceCommand
+                    Name = eventclass.VoiceCommand.ToLower
                 Else
                     Name = eventclass.Name.ToLower
                 End If
@@ -514,7 +520,7 @@ Partial Public Class clsVR
 
                     ' change this event name into an EvRef specifier for the command processor
                     sro.ResponseType = eResponseType.EVENT_TRIGGER_SUCCESS
-                    parsed_phrase = parsed_phrase.Replace(matches.Name, "EVREF:" & matches.Ref.ToString)
+                    parsed_phrase = Replace(parsed_phrase, matches.Name, "EVREF:" & matches.Ref.ToString, 1, -1, CompareMethod.Text)
 
                     ' if this is a time based event there may be clues in the 'the' field
                     ' do a basic parse of it and change the parts() for it.
