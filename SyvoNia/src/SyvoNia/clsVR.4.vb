@@ -208,7 +208,7 @@ Partial Public Class clsVR
                         ElseIf first_guess.DeviceCount > 1 Then
                             ' the extra text was recognized as extra, but had filler words and only 1 match.
                             'Remove the extra text from the sentence.
-                            qualified = Qualify_The_Match(devices, parsed_phrase, first_guess)
+                            qualified = Qualify_The_Match(devices, lowercase_parsed_phrase, first_guess)
                         Else
                             'the extra text did not contain filler words...wasn't "in", "the", ...etc.
                             'we could then consider this the name we wanted.
@@ -218,13 +218,14 @@ Partial Public Class clsVR
                     ' decides. DeviceCount is read here rather than the return value, because
                     ' equal-length hits raise the count without making the function return True.
                     Case Else
-                        Qualify_The_Match(devices, parsed_phrase, first_guess)
+                        Qualify_The_Match(devices, lowercase_parsed_phrase, first_guess)
                         If first_guess.DeviceCount = 1 Then
                             qualified = True
                         ElseIf (first_guess.DeviceCount > 1) Then
                             qualified = False
                             sro.ResponseType = eResponseType.MULTIPLE_DEVICE_NAMES
                         Else
+                            qualified = False
                             sro.ResponseType = eResponseType.DEVICE_NOT_FOUND
                         End If
                 End Select
@@ -234,9 +235,9 @@ Partial Public Class clsVR
                 'replace the device name with the ref id
                 sro.ResponseType = eResponseType.DEVICE_TRIGGER_SUCCESS
                 match = True
-                ' String.Replace is case-sensitive and replaces every occurrence. The lowercase
-                ' name is substituted only where parsed_phrase holds it in lowercase.
-                parsed_phrase = parsed_phrase.Replace(first_guess.Name, "DVREF:" & first_guess.Ref.ToString)
+                ' Replace with CompareMethod.Text ignores case and replaces every occurrence, so
+                ' the lowercase name is substituted whatever case parsed_phrase holds it in.
+                parsed_phrase = Replace(parsed_phrase, first_guess.Name, "DVREF:" & first_guess.Ref.ToString, 1, -1, CompareMethod.Text)
                 If first_guess.Command <> "" Then
                     ' A qualifier such as "lamp on in the office" swallows the spoken on/off when
                     ' it is replaced, so the word is put back. "turn lamp on in the office"
@@ -307,7 +308,7 @@ Partial Public Class clsVR
                     test_combinations(3) = (location1 & " " & DevName.full_name_lowercase).ToLower
                     test_combinations(4) = (DevName.full_name_lowercase & " in the " & location1).ToLower
                     test_combinations(5) = (DevName.full_name_lowercase & " in " & location1).ToLower
-                    test_combinations(6) = (DevName.location2 & " " & DevName.full_name_lowercase).ToLower
+                    test_combinations(6) = (location2 & " " & DevName.full_name_lowercase).ToLower
                     test_combinations(7) = (DevName.full_name_lowercase & " on the " & location2).ToLower
                     test_combinations(8) = (DevName.full_name_lowercase & " in the " & location1 & " on the " & location2).ToLower
                     test_combinations(9) = (DevName.full_name_lowercase & " in " & location1 & " on the " & location2).ToLower
