@@ -66,8 +66,8 @@ Partial Public Class clsVR
                                     End If
 
 
-                                    ' The match test sits inside the trigger loop, so an event
-                                    ' with two qualifying voice triggers is queued twice. Only the
+                                    ' The match test sits inside the trigger loop, which is left
+                                    ' once the event is queued, so it is queued once. Only the
                                     ' first record of the whole scan goes to RecognitionQueue; the
                                     ' rest wait in DupeQueue.
                                     If SRT_Event.Voice_Rec_Tag = vData.Phrase_ID Then
@@ -94,6 +94,7 @@ Partial Public Class clsVR
                                             DupeQueue.Enqueue(tRecord)
                                         End If
 
+                                        Exit For
                                     End If
                                 End If
                             Next
@@ -175,8 +176,9 @@ Partial Public Class clsVR
                                                     End If
 
                                                     ' Leaving here skips the state update at the end.
-                                                    ' The speaker VR state and mDoIt stay as they were,
-                                                    ' and the caller gets an empty string.
+                                                    ' The speaker VR state stays as it was, mDoIt is
+                                                    ' cleared, and the caller gets an empty string.
+                                                    mDoIt = False
                                                     Exit Function
                                                 End If
                                             End If
@@ -523,6 +525,7 @@ verifyevent:
                         ElseIf vData.Phrase_ID >= 93011 And vData.Phrase_ID <= 93012 Then
                             fDEBUG_VR("Recognize_Microphone: Executing: Cancel Event")
                             gSpeech.speakdev(100, mLastVRPhrase, True, vData.Host, True, True)
+                            VoiceCommandEventCancel(ResultPhrase, vData.Phrase_ID, mLastVRPhrase, "")
                         Else 'Original VR:
                             fDEBUG_VR("Recognize_Microphone: Executing: Device")
                             sCondition = VoiceCommandDevice(ResultPhrase, vData.Phrase_ID, mLastVRPhrase, vData.Host)
@@ -539,7 +542,7 @@ verifyevent:
                         'we do not want to confirm this one, go ahead and do it
                         fDEBUG_VR("Recognize_Microphone: Executing: Event")
                         Try
-                            Trigger.TriggerEvalEnqueue(New clsEventTriggerEval_VOICEREC() With {.TimeVal = Now, .Voice_CMD = mLastCommand, .Host = vData.Host, .Phrase = mLastVRPhrase, .RecID = vData.Phrase_ID, .VRFrom = clsEventTriggerEval_VOICEREC.enumFrom.RecogThread}, False)
+                            Trigger.TriggerEvalEnqueue(New clsEventTriggerEval_VOICEREC() With {.TimeVal = Now, .Voice_CMD = ResultPhrase, .Host = vData.Host, .Phrase = mLastVRPhrase, .RecID = vData.Phrase_ID, .VRFrom = clsEventTriggerEval_VOICEREC.enumFrom.RecogThread}, False)
                         Catch ex As Exception
                         End Try
 
