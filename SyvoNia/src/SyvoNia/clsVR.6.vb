@@ -177,6 +177,8 @@ Partial Public Class clsVR
                                     Try
                                         If Not DevByLocation.ContainsKey(sLoc.Trim.ToLower) Then
                                             DevByLocation.Add(sLoc.Trim.ToLower, sLoc)
+                                        Else
+                                            bSkip = True
                                         End If
                                     Catch ex As Exception
                                         bSkip = True
@@ -363,12 +365,13 @@ Partial Public Class clsVR
         End If
 
         If gGotVRDimDevices Then
+            sDeviceRules.Append(sDevicesDim.ToString)
             sDeviceRules.Append("<RULE ID=""" & (90001).ToString & """ TOPLEVEL=""ACTIVE"">" & vbCrLf)
             sDeviceRules.Append("<P>" & vbCrLf)
 
             sSingle = "<OPT>" & RuleRef("DimBrightList") & " </OPT> " & vbCrLf
             sSingle = sSingle & "<OPT>the </OPT> " & vbCrLf
-            sSingle = sSingle & RuleRef(sDevAllOnOff) & " " & vbCrLf
+            sSingle = sSingle & RuleRef(sDevAllDim) & " " & vbCrLf
             sSingle = sSingle & "<OPT>" & RuleRef("ByToList") & " </OPT> " & vbCrLf
             sSingle = sSingle & "<OPT>" & RuleRef("PlusMinusList") & " </OPT> " & vbCrLf
             sSingle = sSingle & "<OPT MAX=""2""> " & RuleRef("Num190List") & "</OPT> " & vbCrLf
@@ -470,7 +473,7 @@ Partial Public Class clsVR
                 ' word in rule 90001. The day-of-week and date dim rules below reuse this version.
                 sSingle = RuleRef("DimBrightList") & vbCrLf
                 sSingle = sSingle & "<OPT>the </OPT> " & vbCrLf
-                sSingle = sSingle & RuleRef(sDevAllOnOff) & " " & vbCrLf
+                sSingle = sSingle & RuleRef(sDevAllDim) & " " & vbCrLf
                 sSingle = sSingle & "<OPT>" & RuleRef("ByToList") & " </OPT> " & vbCrLf
                 sSingle = sSingle & "<OPT>" & RuleRef("PlusMinusList") & " </OPT> " & vbCrLf
                 sSingle = sSingle & "<OPT MAX=""2""> " & RuleRef("Num190List") & "</OPT> " & vbCrLf
