@@ -226,12 +226,13 @@ Namespace SyvoNia
             sSB.Append("(")
             For i As Integer = 0 To col.Count - 1
                 sVal = CStr(col.GetByIndex(i))
-                ' Blank values are skipped, but the separator test uses the index rather than a
-                ' count of items already written. Values "kitchen" and "den" give "(kitchen|den)".
+                ' Blank values are skipped, and a separator is written only after an item has
+                ' already been written. Values "kitchen" and "den" give "(kitchen|den)".
                 If sVal Is Nothing OrElse sVal.Trim = "" Then Continue For
-                If i <> 0 Then sSB.Append("|")
+                If sSB.Length > 1 Then sSB.Append("|")
                 sSB.Append(sVal)
             Next
+            If sSB.Length = 1 Then Return ""
             sSB.Append(")")
 
             Return sSB.ToString
@@ -274,7 +275,7 @@ Namespace SyvoNia
             sSB.Append(vbTab & "<P><P PROPNAME=""TYPE_STRING"" VALSTR=""DAY:11"">eleventh</P></P>" & vbCrLf)
             sSB.Append("</RULE>" & vbCrLf)
             sSB.Append("<RULE NAME=""RULEMNumb12"">" & vbCrLf)
-            sSB.Append(vbTab & "<P><P PROPNAME=""TYPE_STRING"" VALSTR=""DAY:12"">twelth</P></P>" & vbCrLf)
+            sSB.Append(vbTab & "<P><P PROPNAME=""TYPE_STRING"" VALSTR=""DAY:12"">twelfth</P></P>" & vbCrLf)
             sSB.Append("</RULE>" & vbCrLf)
             sSB.Append("<RULE NAME=""RULEMNumb13"">" & vbCrLf)
             sSB.Append(vbTab & "<P><P PROPNAME=""TYPE_STRING"" VALSTR=""DAY:13"">thirteenth</P></P>" & vbCrLf)
@@ -427,10 +428,10 @@ Namespace SyvoNia
 
             sSB.Append("<RULE NAME=""RULEMinute60"">" & vbCrLf)
 
-            ' The minute loop has ended here, so i holds its exit value and is written into this
-            ' value string. RULEMinute60 is the only rule whose phrase is "oh clock", and the
+            ' The minute loop has ended here, and this rule's value is zero minutes.
+            ' RULEMinute60 is the only rule whose phrase is "oh clock", and the
             ' MinuteNames loop below runs to 60 so that it is listed.
-            sSB.Append("<P><P PROPNAME=""TYPE_STRING"" VALSTR=""MN::00" & i.ToString & """>oh clock</P></P>" & vbCrLf)
+            sSB.Append("<P><P PROPNAME=""TYPE_STRING"" VALSTR=""MN::00"">oh clock</P></P>" & vbCrLf)
 
             sSB.Append("</RULE>" & vbCrLf)
 
