@@ -64,8 +64,8 @@ Namespace SyvoNia
 
             gLegacyVR.gLastVoiceCommand = raw_phrase
             gLegacyVR.gLastVoiceCommandOriginal = raw_phrase
-            gLegacyVR.gLastVoiceCommandHost = host.Trim.ToUpper
-            gLegacyVR.gLastVoiceCommandInstance = instance.Trim.ToUpper
+            gLegacyVR.gLastVoiceCommandHost = If(host, "").Trim.ToUpper
+            gLegacyVR.gLastVoiceCommandInstance = If(instance, "").Trim.ToUpper
 
             If gLegacyVR.gLastVoiceCommandInstance Is Nothing Then gLegacyVR.gLastVoiceCommandInstance = ""
             If gLegacyVR.gLastVoiceCommandOriginal Is Nothing Then gLegacyVR.gLastVoiceCommandOriginal = ""
