@@ -41,59 +41,56 @@ Public Class clsWMI
             'Get OS version using WMI
             ObjectSearcherOS = New ManagementObjectSearcher("SELECT * FROM Win32_OperatingSystem")
             Dim objMGMT As ManagementObject
-            For Each objMGMT In ObjectSearcherOS.Get()
-                m_strOSName = objMGMT("name").ToString
-                m_strOSVersion = objMGMT("version").ToString
-                m_strComputerName = objMGMT("csname").ToString
-                m_strWindowsDir = objMGMT("windowsdirectory").ToString
-                m_NumProcesses = CType(objMGMT("NumberOfProcesses"), UInt32)
-                m_NumUsers = CType(objMGMT("NumberOfUsers"), UInt32)
+            Using ObjectSearcherOS
+                Using osResults As ManagementObjectCollection = ObjectSearcherOS.Get()
+                    For Each objMGMT In osResults
+                        m_strOSName = objMGMT("name").ToString
+                        m_strOSVersion = objMGMT("version").ToString
+                        m_strComputerName = objMGMT("csname").ToString
+                        m_strWindowsDir = objMGMT("windowsdirectory").ToString
+                        m_NumProcesses = CType(objMGMT("NumberOfProcesses"), UInt32)
+                        m_NumUsers = CType(objMGMT("NumberOfUsers"), UInt32)
 
-                Try
-                    Select Case (Convert.ToInt32(objMGMT("OSProductSuite")))
-                        Case 1
-                            m_OSProductSuite = "Small Business"
-                        Case 2
-                            m_OSProductSuite = "Enterprise"
-                        Case 4
-                            m_OSProductSuite = "BackOffice"
-                        Case 8
-                            m_OSProductSuite = "Communication Server"
-                        Case 16
-                            m_OSProductSuite = "Terminal Server"
-                        Case 32
-                            m_OSProductSuite = "Small Business (Restricted)"
-                        Case 64
-                            m_OSProductSuite = "Embedded NT"
-                        Case 128
-                            m_OSProductSuite = "Data Center"
-                    End Select
+                        Try
+                            Dim suiteMask As Integer = Convert.ToInt32(objMGMT("OSProductSuite"))
+                            Dim suiteNames As New System.Collections.Generic.List(Of String)
+                            If (suiteMask And 1) <> 0 Then suiteNames.Add("Small Business")
+                            If (suiteMask And 2) <> 0 Then suiteNames.Add("Enterprise")
+                            If (suiteMask And 4) <> 0 Then suiteNames.Add("BackOffice")
+                            If (suiteMask And 8) <> 0 Then suiteNames.Add("Communication Server")
+                            If (suiteMask And 16) <> 0 Then suiteNames.Add("Terminal Server")
+                            If (suiteMask And 32) <> 0 Then suiteNames.Add("Small Business (Restricted)")
+                            If (suiteMask And 64) <> 0 Then suiteNames.Add("Embedded NT")
+                            If (suiteMask And 128) <> 0 Then suiteNames.Add("Data Center")
+                            m_OSProductSuite = String.Join(", ", suiteNames.ToArray())
 
-                Catch ex As Exception
-                    m_OSProductSuite = ""
-                End Try
+                        Catch ex As Exception
+                            m_OSProductSuite = ""
+                        End Try
 
-                Try
-                    Select Case (Convert.ToInt32(objMGMT("ProductType")))
-                        Case 1
-                            m_ProductType = "Work Station"
-                        Case 2
-                            m_ProductType = "Domain Controller"
-                        Case 3
-                            m_ProductType = "Server"
-                    End Select
+                        Try
+                            Select Case (Convert.ToInt32(objMGMT("ProductType")))
+                                Case 1
+                                    m_ProductType = "Work Station"
+                                Case 2
+                                    m_ProductType = "Domain Controller"
+                                Case 3
+                                    m_ProductType = "Server"
+                            End Select
 
-                Catch ex As Exception
-                    m_ProductType = ""
-                End Try
+                        Catch ex As Exception
+                            m_ProductType = ""
+                        End Try
 
-                m_ServicePack = objMGMT("ServicePackMajorVersion").ToString() + "." + objMGMT("ServicePackMinorVersion").ToString()
+                        m_ServicePack = objMGMT("ServicePackMajorVersion").ToString() + "." + objMGMT("ServicePackMinorVersion").ToString()
 
-                m_FreePhysical = objMGMT("FreePhysicalMemory")
-                    m_FreeVirtual = objMGMT("FreeVirtualMemory")
-                    m_TotalVirtual = objMGMT("TotalVirtualMemorySize")
+                        m_FreePhysical = objMGMT("FreePhysicalMemory")
+                            m_FreeVirtual = objMGMT("FreeVirtualMemory")
+                            m_TotalVirtual = objMGMT("TotalVirtualMemorySize")
 
-            Next
+                    Next
+            End Using
+            End Using
         Catch e As Exception
                 WriteMon("Warning", "System information not available (WMI on OperatingSystem), " & e.Message, "", 0, "CasaLink", 0, True, 0, 0)
         End Try
@@ -102,33 +99,40 @@ Public Class clsWMI
             'get Computer System information  using WMI
             ObjectSearcherCS = New ManagementObjectSearcher("SELECT * FROM Win32_ComputerSystem")
             Dim objMGMT As ManagementObject
-            For Each objMGMT In ObjectSearcherCS.Get()
+            Using ObjectSearcherCS
+                Using csResults As ManagementObjectCollection = ObjectSearcherCS.Get()
+                    For Each objMGMT In csResults
 
-                m_strManufacturer = objMGMT("manufacturer").ToString
-                m_StrModel = objMGMT("model").ToString
-                m_strSystemType = objMGMT("systemtype").ToString
-                m_TotalPhysical = objMGMT("totalphysicalmemory")
+                        m_strManufacturer = objMGMT("manufacturer").ToString
+                        m_StrModel = objMGMT("model").ToString
+                        m_strSystemType = objMGMT("systemtype").ToString
+                        m_TotalPhysical = objMGMT("totalphysicalmemory")
 
-            Next
+                    Next
+            End Using
+            End Using
         Catch e As Exception
             WriteMon("Warning", "System information not available (WMI on ComputerSystem), " & e.Message, "", 0, "CasaLink", 0, True, 0, 0)
         End Try
 
         Try
             'get Processor information  using WMI
-            Dim ObjectSearcherProc As New ManagementObjectSearcher("SELECT * FROM Win32_Processor")
-            Dim objMGMT As ManagementObject
-            For Each objMGMT In ObjectSearcherProc.Get()
-                m_Processor = objMGMT("Description")
-                m_ClockSpeed = objMGMT("CurrentClockSpeed")
-                m_Processor_Type = GetProcTypeString(objMGMT("Family"))
-                If m_Processor_Type.Trim.ToLower = "other" Then
-                    m_Processor_Type = objMGMT("OtherFamilyDescription")
-                End If
+            Using ObjectSearcherProc As New ManagementObjectSearcher("SELECT * FROM Win32_Processor")
+                Dim objMGMT As ManagementObject
+                Using procResults As ManagementObjectCollection = ObjectSearcherProc.Get()
+                    For Each objMGMT In procResults
+                        m_Processor = objMGMT("Description")
+                        m_ClockSpeed = objMGMT("CurrentClockSpeed")
+                        m_Processor_Type = GetProcTypeString(objMGMT("Family"))
+                        If m_Processor_Type.Trim.ToLower = "other" Then
+                            m_Processor_Type = objMGMT("OtherFamilyDescription")
+                        End If
 
-                m_LoadPercent = objMGMT("LoadPercentage")
-                m_Processor_Version = objMGMT("Version")
-            Next
+                        m_LoadPercent = objMGMT("LoadPercentage")
+                        m_Processor_Version = objMGMT("Version")
+                    Next
+            End Using
+            End Using
         Catch ex As Exception
             WriteMon("Warning", "System information not available (WMI on Processor), " & ex.Message, "", 0, "CasaLink", 0, True, 0, 0)
         End Try
@@ -147,33 +151,37 @@ Public Class clsWMI
 
             ObjectSearcher1 = New ManagementObjectSearcher("SELECT * FROM Win32_NetworkAdapterConfiguration WHERE IPEnabled = TRUE")
             If Not IsNothing(ObjectSearcher1) Then
-                For Each objMGMT2 In ObjectSearcher1.Get()
-                    If Not IsNothing(objMGMT2) Then
-                        Try
-                            result = Array.BinarySearch(myAdapterInfo.MACAddress, (objMGMT2("MACAddress")).ToString())
-                        Catch ex As Exception
-                            'the is no mac address and cause an error
-                            result = 0
-                        End Try
+                Using ObjectSearcher1
+                    Using adapterResults As ManagementObjectCollection = ObjectSearcher1.Get()
+                        For Each objMGMT2 In adapterResults
+                            If Not IsNothing(objMGMT2) Then
+                                Try
+                                    result = Array.BinarySearch(myAdapterInfo.MACAddress, (objMGMT2("MACAddress")).ToString())
+                                Catch ex As Exception
+                                    'the is no mac address and cause an error
+                                    result = 0
+                                End Try
 
-                        If result < 0 Then
-                            'our MAC address is not in our list yet
-                            ReDim Preserve myAdapterInfo.IPAddresses(i)
-                            ReDim Preserve myAdapterInfo.Description(i)
-                            ReDim Preserve myAdapterInfo.DNSHostName(i)
-                            ReDim Preserve myAdapterInfo.IPEnabled(i)
-                            ReDim Preserve myAdapterInfo.MACAddress(i)
-                            ReDim Preserve myAdapterInfo.SubnetMasks(i)
-                            ReDim Preserve myAdapterInfo.SubnetPrefix(i)
-                            ReDim Preserve myAdapterInfo.DefaultIPGateways(i)
+                                If result < 0 Then
+                                    'our MAC address is not in our list yet
+                                    ReDim Preserve myAdapterInfo.IPAddresses(i)
+                                    ReDim Preserve myAdapterInfo.Description(i)
+                                    ReDim Preserve myAdapterInfo.DNSHostName(i)
+                                    ReDim Preserve myAdapterInfo.IPEnabled(i)
+                                    ReDim Preserve myAdapterInfo.MACAddress(i)
+                                    ReDim Preserve myAdapterInfo.SubnetMasks(i)
+                                    ReDim Preserve myAdapterInfo.SubnetPrefix(i)
+                                    ReDim Preserve myAdapterInfo.DefaultIPGateways(i)
 
-                            'update the adapter info
-                            UpdateAdapter(i, myAdapterInfo, objMGMT2)
-                            i = i + 1
-                        End If
-                    End If
+                                    'update the adapter info
+                                    UpdateAdapter(i, myAdapterInfo, objMGMT2)
+                                    i = i + 1
+                                End If
+                            End If
 
-                Next
+                        Next
+                End Using
+                End Using
             End If
             myAdapterInfo.Count = i
         Catch e As Exception
@@ -667,7 +675,7 @@ Friend Class filesPageBuilder
             Dim html As New Text.StringBuilder
             Dim ext As String = "*.*"
             Dim dir As String = System.Web.HttpUtility.UrlDecode(qs("dir"))
-            ext = System.Web.HttpUtility.UrlDecode(qs("ext"))
+            If qs("ext") <> "" Then ext = System.Web.HttpUtility.UrlDecode(qs("ext"))
             Dim di As DirectoryInfo = Nothing
             Dim sext As String
             Try
@@ -679,26 +687,28 @@ Friend Class filesPageBuilder
                     If ((dil.Attributes And FileAttributes.Hidden) = FileAttributes.Hidden Or (dil.Attributes And FileAttributes.System) = FileAttributes.System) Then
                         Continue For
                     End If
-                    html.Append(vbTab & "<li class=""directory collapsed"">" & "<a href=""#"" rel=""" & dir & dil.Name & "/"">" & dil.Name & "</a></li>" & vbLf)
+                    html.Append(vbTab & "<li class=""directory collapsed"">" & "<a href=""#"" rel=""" & System.Web.HttpUtility.HtmlEncode(dir & dil.Name & "/") & """>" & System.Web.HttpUtility.HtmlEncode(dil.Name) & "</a></li>" & vbLf)
                 Next
             Catch ex As Exception
-
+                di = Nothing
             End Try
 
-            For Each sext In Split(ext, ",")
-                For Each dil As FileInfo In di.GetFiles(sext)
-                    If ((dil.Attributes And FileAttributes.Hidden) = FileAttributes.Hidden Or (dil.Attributes And FileAttributes.System) = FileAttributes.System) Then
-                        Continue For
-                    End If
-                    Dim shortext As String = ""
-                    If dil.Extension.Length > 1 Then
-                        shortext = dil.Extension.Substring(1).ToLower
-                        If shortext.StartsWith("*") = False Then shortext = "*" & shortext
-                    End If
-                    Dim direc As String = dir
-                    html.Append(vbTab & "<li class=""file ext_" & shortext & """><a href=""#"" rel=""" & direc & dil.Name & """>" & dil.Name & "</a></li>" & vbLf)
+            If di IsNot Nothing Then
+                For Each sext In Split(ext, ",")
+                    For Each dil As FileInfo In di.GetFiles(sext)
+                        If ((dil.Attributes And FileAttributes.Hidden) = FileAttributes.Hidden Or (dil.Attributes And FileAttributes.System) = FileAttributes.System) Then
+                            Continue For
+                        End If
+                        Dim shortext As String = ""
+                        If dil.Extension.Length > 1 Then
+                            shortext = dil.Extension.Substring(1).ToLower
+                            If shortext.StartsWith("*") = False Then shortext = "*" & shortext
+                        End If
+                        Dim direc As String = dir
+                        html.Append(vbTab & "<li class=""file ext_" & System.Web.HttpUtility.HtmlEncode(shortext) & """><a href=""#"" rel=""" & System.Web.HttpUtility.HtmlEncode(direc & dil.Name) & """>" & System.Web.HttpUtility.HtmlEncode(dil.Name) & "</a></li>" & vbLf)
+                    Next
                 Next
-            Next
+            End If
 
             html.Append("</ul>" & vbCrLf)
 
