@@ -58,6 +58,7 @@ Public Class clsWebRetrieval
             ElapsedTime = "Aborted"
             If WRThread.IsAlive Then
                 WRThread.Abort()
+                Finished = True
             Else
                 ' The worker has already ended without setting the flag, so Finished is set here.
                 Finished = True
@@ -123,7 +124,7 @@ Public Class clsWebRetrieval
         Temp = URLPath & WebPage
 
         Try
-            Dim myClient As New WebClient
+            Using myClient As New WebClient
 
             If HasCreds Then
                 Dim myCredential As New NetworkCredential(Username, Password)
@@ -133,6 +134,7 @@ Public Class clsWebRetrieval
             End If
 
             data = myClient.DownloadData(Temp)
+            End Using
 
         Catch ex As Exception
             Return "ERROR: " & ex.Message
@@ -291,10 +293,12 @@ Public Class clsWebRetrieval
             Catch ex As Exception
 
             End Try
+            If Strip_Tags Then Return StripTags(pageString)
             Return pageString
 
         End If
 
+        If Strip_Tags Then Return StripTags(pageString)
         Return pageString
 
     End Function
