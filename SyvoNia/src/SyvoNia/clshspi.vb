@@ -112,7 +112,7 @@ Public Class clsHSPI
                 ok = False
                 If id = "" And cls.PluginName = Name Then
                     ok = True
-                ElseIf cls.ID = id Then
+                ElseIf id <> "" AndAlso cls.ID = id Then
                     ok = True
                 End If
                 If ok Then
@@ -1068,24 +1068,25 @@ Retry1:
             fn2 = Replace(progid, ".HSPI", ".exe")
             fn = FixPath(gExePath & "\" & fn2)
 
-            Dim pProcess = New System.Diagnostics.Process()
-            pProcess.StartInfo.UseShellExecute = False
-            ' With PluginDebug set, the plug-in gets a visible console window.
-            If GetConfigSetting("HomeSeer", "Settings", "PluginDebug", "False") Then
-                pProcess.StartInfo.CreateNoWindow = False
-            Else
-                pProcess.StartInfo.CreateNoWindow = True
-            End If
-            ' Process.Start takes no backslash paths under Mono (MONO_IOMAP covers file access only).
-            pProcess.StartInfo.WorkingDirectory = gExePath.Replace("\", Path.DirectorySeparatorChar)
+            Using pProcess As New System.Diagnostics.Process()
+                pProcess.StartInfo.UseShellExecute = False
+                ' With PluginDebug set, the plug-in gets a visible console window.
+                If GetConfigSetting("HomeSeer", "Settings", "PluginDebug", "False") Then
+                    pProcess.StartInfo.CreateNoWindow = False
+                Else
+                    pProcess.StartInfo.CreateNoWindow = True
+                End If
+                ' Process.Start takes no backslash paths under Mono (MONO_IOMAP covers file access only).
+                pProcess.StartInfo.WorkingDirectory = gExePath.Replace("\", Path.DirectorySeparatorChar)
 
-            If InstanceName <> "" Then
-                ' Quoted so that an instance name with spaces arrives as one argument, for example
-                ' instance="Kitchen 2".
-                pProcess.StartInfo.Arguments = "instance=""" & InstanceName & """"
-            End If
-            pProcess.StartInfo.FileName = fn.Replace("\", Path.DirectorySeparatorChar)
-            pProcess.Start()
+                If InstanceName <> "" Then
+                    ' Quoted so that an instance name with spaces arrives as one argument, for example
+                    ' instance="Kitchen 2".
+                    pProcess.StartInfo.Arguments = "instance=""" & InstanceName & """"
+                End If
+                pProcess.StartInfo.FileName = fn.Replace("\", Path.DirectorySeparatorChar)
+                pProcess.Start()
+            End Using
         Catch ex As Exception
             WriteMon("Error", "Starting plug-in exe process: " & ex.Message)
         End Try
@@ -2022,8 +2023,8 @@ Retry1:
     End Function
 
     Public Function PluginConfigDevicePost(ByVal pluginName As String, ByVal pluginInstance As String, ByRef dv As Classes.DeviceClass, ByVal user As String, ByVal rights As Integer, ByVal data As String) As Enums.ConfigDevicePostReturn
-        If pluginName Is Nothing Then Return ""
-        If String.IsNullOrEmpty(pluginName.Trim) Then Return ""
+        If pluginName Is Nothing Then Return Enums.ConfigDevicePostReturn.Other
+        If String.IsNullOrEmpty(pluginName.Trim) Then Return Enums.ConfigDevicePostReturn.Other
 
         If PluginUtil.IOobjs IsNot Nothing Then
             Dim i As Integer = 0
@@ -2176,10 +2177,10 @@ Retry1:
 
         If PluginUtil.IOobjs Is Nothing Then Exit Sub
 
-        SyncLock PluginUtil.IOobjs.ToArray().SyncRoot
+        Dim snapshot As AbstractPluginHolder() = PluginUtil.IOobjs.Values.ToArray()
             i = 0
-            Do While i < PluginUtil.IOobjs.Count
-                ipi = PluginUtil.IOobjs.Values(i)
+            Do While i < snapshot.Length
+                ipi = snapshot(i)
                 If ipi IsNot Nothing Then
                     If ID <> "" Then
                         If ipi.PluginId = ID Then
@@ -2205,7 +2206,6 @@ Retry1:
                 End If
                 i += 1
             Loop
-        End SyncLock
     End Sub
 
     Public Function ReplaceVariables(ByVal sIn As String) As String
