@@ -36,6 +36,7 @@ Partial Public Class eventsPageBuilder
             Dim doUpdateEvents As Boolean = False
             Dim aEvent As EventClass = Nothing
             Dim SingleEventGroupToUpdate As EventClass = Nothing
+            Dim EventsToSave As New Collections.Generic.List(Of EventClass)
             ' isAddtrigger and isDelete are set in the first pass so that the second pass knows
             ' about an AddTrigger or Delete field before it reaches the other fields, whatever
             ' order the form posts them in.
@@ -167,6 +168,7 @@ Partial Public Class eventsPageBuilder
                                                     aEvent = Nothing
                                                 End Try
                                                 If Not aEvent Is Nothing Then
+                                                    If Not EventsToSave.Contains(aEvent) Then EventsToSave.Add(aEvent)
 
                                                     Select Case ThisOne.Name_or_ID
                                                         Case "TrigIFANDIFORIF"
@@ -406,12 +408,12 @@ Partial Public Class eventsPageBuilder
                                                                     If Ttemp.pi_Instance <> aTrigPIInst Then NewTrigger = True
                                                                 End If
                                                                 If NewTrigger = True Then
-                                                                    ' The old trigger is taken out before the new one is
+                                                                    ' The old trigger is only taken out once the new one is
                                                                     ' created, and the new one goes into the same group
                                                                     ' and position.
-                                                                    aEvent.Triggers.RemoveAt(ThisOne.TriggerORActionID, ThisOne.EventTriggerGroupID)
                                                                     modTrigger = EventManager.CreateTrigger(TrigType)
                                                                     If Not modTrigger Is Nothing Then
+                                                                        aEvent.Triggers.RemoveAt(ThisOne.TriggerORActionID, ThisOne.EventTriggerGroupID)
 
                                                                         ' The new trigger is marked as not posted back until
                                                                         ' its options come in. EditTrig, SaveTrig and a
@@ -613,10 +615,12 @@ Partial Public Class eventsPageBuilder
                 End If
             End If
 
-            ' Only one event is saved: aEvent, which is the last event fetched while the fields
-            ' were processed.
-            If doUpdateTrigs Or (doUpdateEvents = True AndAlso Not aEvent Is Nothing) Then
-                AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.Update, aEvent, aEvent.evRef)
+            ' Every event fetched while the fields were processed is saved, including aEvent.
+            If doUpdateTrigs Or doUpdateEvents Then
+                If Not aEvent Is Nothing AndAlso Not EventsToSave.Contains(aEvent) Then EventsToSave.Add(aEvent)
+                For Each SaveEvent As EventClass In EventsToSave
+                    AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.Update, SaveEvent, SaveEvent.evRef)
+                Next
             End If
             ' SingleEventGroupToUpdate is set by most cases even when nothing changed. The page is
             ' only refreshed when a change flag is set.
