@@ -456,6 +456,8 @@ Partial Public Class eventsPageBuilder
                         End If
                     End If
                     ' Plugin values take the form "Name:Instance_Sub", for example "Lights:2_5".
+                    If MN.PlugInInst Is Nothing Then MN.PlugInInst = ""
+                    If MN.PlugIn Is Nothing Then MN.PlugIn = ""
                     TL.AddItem(MN.Text, MN.PlugIn.Trim & ":" & MN.PlugInInst.Trim & "_" & MN.Action_Sub.ToString, bSelected)
                     Continue For
 
