@@ -318,7 +318,11 @@ Partial Public Class eventsPageBuilder
                         ' Plug-in trigger numbers start at 1 and are stored in Plug_Trigger.
                         ' SubTrigger stays 0 until a sub-trigger is picked.
                         For y = 1 To AhO.TriggerCount
-                            If ConditionsOnly = True AndAlso AhO.HasConditions(y) = False Then Continue For
+                            Try
+                                If ConditionsOnly = True AndAlso AhO.HasConditions(y) = False Then Continue For
+                            Catch
+                                Continue For
+                            End Try
                             TNUIc = New structTNUI
                             Try
                                 TNUIc.Text = AhO.TriggerName(y)
