@@ -785,8 +785,8 @@ Public Class AlexaRoomba
                                     SubDeviceName = UpbSubDevices(CInt(pairs(3)))
                                     LinkName = SubDeviceName & " - Ch 1"
                                     If Not UpbLightNames.ContainsKey(LinkName) Then UpbLightNames.Add(LinkName, CInt(pairs(4)))
-                                    SubDeviceName = UpbSubDevices(CInt(pairs(3)))
-                                    LinkName = SubDeviceName & " - Ch 1"
+                                    SubDeviceName = UpbSubDevices(CInt(pairs(3)) + 10000)
+                                    LinkName = SubDeviceName & " - Ch 2"
                                     If Not UpbLightNames.ContainsKey(LinkName) Then UpbLightNames.Add(LinkName, CInt(pairs(4)))
                                 Else
                                     ' A link whose subdevice address was not read earlier throws
