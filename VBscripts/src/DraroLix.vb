@@ -215,6 +215,7 @@ Class GetCallerId
             If iWebResponse = HttpStatusCode.OK Then
                 strContent = New StreamReader(res.GetResponseStream()).ReadToEnd()
             Else
+                res.Close()
                 Return ""
             End If
             res.Close()
@@ -345,35 +346,43 @@ Public Class PbxRecordReceived
         Dim command As SQLite.SQLiteCommand
         cnn = New SQLite.SQLiteConnection()
         cnn.ConnectionString = "data source=""" & LogDatabaseFile & """"
-        cnn.Open()
-        command = New SQLite.SQLiteCommand("PRAGMA legacy_file_format = OFF", cnn)
-        command.ExecuteNonQuery()
-        ' Create Index If Needed (by Time)
-        sql.Clear()
-        ' The table and index are created on every call if missing, so an empty or new file works
-        ' on first use.
-        sql = sql.Append("CREATE TABLE IF NOT EXISTS PhoneLog (")
-        sql = sql.Append("DateTime Text,Number Text,Name Text,Type Text)")
-        command = New SQLite.SQLiteCommand(sql.ToString, cnn)
-        command.ExecuteNonQuery()
-        sql.Clear()
-        ' DateTime is 14-digit yyyyMMddHHmmss text, so sorting on the string gives time order.
-        sql = sql.Append("CREATE INDEX IF NOT EXISTS NumberIndex ON PhoneLog (DateTime DESC)")
-        command = New SQLite.SQLiteCommand(sql.ToString, cnn)
-        command.ExecuteNonQuery()
-        sql.Clear()
-        sql = sql.Append("INSERT INTO PhoneLog (DateTime,Number,Name,Type) VALUES (")
-        ' Only the timestamp is written into the SQL text. Number, name and type are bound as
-        ' parameters, so quotes in a caller name cannot break the statement.
-        sql = sql.Append("'" & Format(Now(), "yyyyMMddHHmmss") & "'")
-        sql = sql.Append(",@Number")
-        sql = sql.Append(",@Name")
-        sql = sql.Append(",@Type)")
-        command = New SQLite.SQLiteCommand(sql.ToString, cnn)
-        command.Parameters.AddWithValue("@Number", pPhoneNumber)
-        command.Parameters.AddWithValue("@Name", pCallerName)
-        command.Parameters.AddWithValue("@Type", pCallerType)
-        command.ExecuteNonQuery()
+        Try
+            cnn.Open()
+            command = New SQLite.SQLiteCommand("PRAGMA legacy_file_format = OFF", cnn)
+            command.ExecuteNonQuery()
+            command.Dispose()
+            ' Create Index If Needed (by Time)
+            sql.Clear()
+            ' The table and index are created on every call if missing, so an empty or new file works
+            ' on first use.
+            sql = sql.Append("CREATE TABLE IF NOT EXISTS PhoneLog (")
+            sql = sql.Append("DateTime Text,Number Text,Name Text,Type Text)")
+            command = New SQLite.SQLiteCommand(sql.ToString, cnn)
+            command.ExecuteNonQuery()
+            command.Dispose()
+            sql.Clear()
+            ' DateTime is 14-digit yyyyMMddHHmmss text, so sorting on the string gives time order.
+            sql = sql.Append("CREATE INDEX IF NOT EXISTS NumberIndex ON PhoneLog (DateTime DESC)")
+            command = New SQLite.SQLiteCommand(sql.ToString, cnn)
+            command.ExecuteNonQuery()
+            command.Dispose()
+            sql.Clear()
+            sql = sql.Append("INSERT INTO PhoneLog (DateTime,Number,Name,Type) VALUES (")
+            ' Only the timestamp is written into the SQL text. Number, name and type are bound as
+            ' parameters, so quotes in a caller name cannot break the statement.
+            sql = sql.Append("'" & Format(Now(), "yyyyMMddHHmmss") & "'")
+            sql = sql.Append(",@Number")
+            sql = sql.Append(",@Name")
+            sql = sql.Append(",@Type)")
+            command = New SQLite.SQLiteCommand(sql.ToString, cnn)
+            command.Parameters.AddWithValue("@Number", pPhoneNumber)
+            command.Parameters.AddWithValue("@Name", pCallerName)
+            command.Parameters.AddWithValue("@Type", pCallerType)
+            command.ExecuteNonQuery()
+        Finally
+            If command IsNot Nothing Then command.Dispose()
+            cnn.Close()
+        End Try
 
     End Sub
     Public Function GetFromLocalDb(pPhoneNumber As String) As String
@@ -388,30 +397,35 @@ Public Class PbxRecordReceived
         Dim reader As SQLite.SQLiteDataReader
         Dim sql As String
         Dim sCallerId As String
-        ' First Scan the phone numbers table from the database
-        sql = "SELECT * FROM PhoneNumbers WHERE Number=@Number"
-        command = New SQLite.SQLiteCommand(sql, connection)
-        Dim lNumber As Long
-        ' An all-digit number is bound as Long so it matches a numeric Number column. Anything
-        ' else is compared as text.
-        If Long.TryParse(sPhoneNumber, lNumber) Then
-            command.Parameters.AddWithValue("@Number", lNumber)
-        Else
-            command.Parameters.AddWithValue("@Number", sPhoneNumber)
-        End If
-        reader = command.ExecuteReader()
-        ' Next compare the phone number with the number in the database
-        If reader.Read Then
-            sCallerId = reader("Name").ToString
-            PhoneNumberType = reader("Type").ToString
-            sql = sql
-        Else
-            sCallerId = ""
-            ' A miss leaves the name empty, so Main always goes on to the web lookup.
-            PhoneNumberType = "   "
-            sql = sql
-        End If
-        connection.Close()
+        Try
+            ' First Scan the phone numbers table from the database
+            sql = "SELECT * FROM PhoneNumbers WHERE Number=@Number"
+            command = New SQLite.SQLiteCommand(sql, connection)
+            Dim lNumber As Long
+            ' An all-digit number is bound as Long so it matches a numeric Number column. Anything
+            ' else is compared as text.
+            If Long.TryParse(sPhoneNumber, lNumber) Then
+                command.Parameters.AddWithValue("@Number", lNumber)
+            Else
+                command.Parameters.AddWithValue("@Number", sPhoneNumber)
+            End If
+            reader = command.ExecuteReader()
+            ' Next compare the phone number with the number in the database
+            If reader.Read Then
+                sCallerId = reader("Name").ToString
+                PhoneNumberType = reader("Type").ToString
+                sql = sql
+            Else
+                sCallerId = ""
+                ' A miss leaves the name empty, so Main always goes on to the web lookup.
+                PhoneNumberType = "   "
+                sql = sql
+            End If
+        Finally
+            If reader IsNot Nothing Then reader.Close()
+            If command IsNot Nothing Then command.Dispose()
+            connection.Close()
+        End Try
         hs.WriteLog("PbxRecordRcvd", "Result from DB: " & sCallerId)
         Return sCallerId
     End Function
@@ -454,6 +468,7 @@ Public Class PbxRecordReceived
                 strContent = New StreamReader(res.GetResponseStream()).ReadToEnd()
                 hs.WriteLog("SendOpenCNAM", "Web Returned: " & strContent)
             Else
+                res.Close()
                 Return ""
             End If
             res.Close()
@@ -496,11 +511,10 @@ Public Class PbxRecordReceived
             LeadingDigit = ""
         End If
 
-        ' The cut runs from one character before the asterisk, so an asterisk at index 0 makes
-        ' Substring throw.
+        ' The cut ends just before the asterisk.
         Dim iAsterick As Integer = Phone.IndexOf("*")
         If iAsterick >= 0 Then
-            Phone = Phone.Substring(0, iAsterick - 1)
+            Phone = Phone.Substring(0, iAsterick)
         End If
         ' Digits are grouped by length, e.g. 10 "3145551234" gives "314.555.1234" and 7 "5551234"
         ' gives "555.1234". With 8 or 9 digits only the first seven are kept, and with more than
@@ -539,8 +553,8 @@ Class SendToTablet
                                               & "&message="
         Dim sPushText As String = Parms.ToString
         hs.WriteLog("SendToTablet", sPushText)
-        ' The text is appended after message= with no encoding step in this method.
-        Dim sRc As String = SendPush(sVerifyString & sPushText)
+        ' The text is escaped and appended after message=.
+        Dim sRc As String = SendPush(sVerifyString & Uri.EscapeDataString(sPushText))
         ' Any reply other than exactly "OK" is logged along with the message.
         If sRc <> "OK" Then
             hs.WriteLog("SendToTablet", "Bad RC from SendPush: " & sRc)
@@ -570,6 +584,7 @@ Class SendToTablet
                     strContent = "OK"
                 End If
             Else 'We shouldn't get here
+                res.Close()
                 Return "Grab Error"
             End If
             res.Close()
