@@ -22,6 +22,7 @@ Public Class HouseCleaners
             valbedex.WriteLog(ELogType.Info, "DeviceOn RC: " & ReturnCode, "StartCleaning")
         Catch ex As Exception
             valbedex.WriteLog(ELogType.Error, "Exception: " & ex.Message, "StartCleaning")
+            Return "There was an error attempting to turn on lights for house cleaners, check home seer log"
         End Try
         Return "OK, turning on lighs for house cleaners"
     End Function
