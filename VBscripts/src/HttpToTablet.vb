@@ -57,18 +57,17 @@ Public Class HttpToTablet
             wRequest.Method = "GET"
             wRequest.Timeout = 10000
             wRequest.AllowAutoRedirect = True
-            Dim wResponse As System.Net.HttpWebResponse
-            wResponse = wRequest.GetResponse()
-            Dim wResponseStatus As System.Net.HttpStatusCode = wResponse.StatusCode
+            Using wResponse As System.Net.HttpWebResponse = wRequest.GetResponse()
+                Dim wResponseStatus As System.Net.HttpStatusCode = wResponse.StatusCode
 
-            If wResponseStatus = 200 Then ' HTTP 200 OK
-                Dim sr As IO.StreamReader = New IO.StreamReader(wResponse.GetResponseStream())
-                SendPush = sr.ReadToEnd() ' This is the body
-                If SendPush.ToUpper.Contains("OK") Then SendPush = "OK"
-            Else
-                Return "HTTP Error"
-            End If
-            wResponse.Close()
+                If wResponseStatus = 200 Then ' HTTP 200 OK
+                    Dim sr As IO.StreamReader = New IO.StreamReader(wResponse.GetResponseStream())
+                    SendPush = sr.ReadToEnd() ' This is the body
+                    If SendPush.ToUpper.Contains("OK") Then SendPush = "OK"
+                Else
+                    Return "HTTP Error"
+                End If
+            End Using
         Catch ex As Exception
             hs.WriteLog("HttpToTablet", "HTTP Request Failed: " & ex.ToString)
         End Try
