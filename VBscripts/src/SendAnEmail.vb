@@ -52,6 +52,9 @@ Public Class SendAnEmail
             smtpClient.Send(msg)
         Catch ex As Exception
             Return "Send Failed: " & ex.Message & ".  EmailSubject: " & EmailSubject
+        Finally
+            smtpClient.Dispose()
+            msg.Dispose()
         End Try
 
         Return ""
