@@ -478,7 +478,7 @@ Public Class UPBSaveAndRestore
                                     If Not LinkDevices.ContainsKey(Name) Then
                                         LinkDevices.Add(Name, CInt(Words(4)))
                                     End If
-                                    Name = Devices.Item(CInt(Words(3))) & " - Ch 1"
+                                    Name = Devices.Item(CInt(Words(3))) & " - Ch 2"
                                     If Not LinkDevices.ContainsKey(Name) Then
                                         LinkDevices.Add(Name, CInt(Words(4)))
                                     End If
