@@ -98,11 +98,11 @@ Public Class testGlobalMethods
     Public Sub testFullnameFunctions(ByVal Parms As Object)
         Call wl("Ref = " & refOfficeCeiling.ToString)
         Dim rootChild() As String = tenGlobalMethods.ten.GetFullnameByRef(valbedex, refOfficeCeiling)
-        Call wl("Found Root = " & rootChild(0))
-        Call wl("Found Child = " & rootChild(1))
         If IsNothing(rootChild) Then
             Call wl("GetFullnameByRef failed")
         Else
+            Call wl("Found Root = " & rootChild(0))
+            Call wl("Found Child = " & rootChild(1))
             ' Round trip: the root and child names must resolve back to the same ref, 174, for the
             ' test to log Success.
             Dim Ref2 As Integer = tenGlobalMethods.ten.GetFeatureRefByFullname(hs, rootChild(0), rootChild(1))
