@@ -61,6 +61,53 @@ Public Class WebPageTests
         Assert.Contains("setrangestart_", prog.Http("/deviceutility", "ref=" & f & "&id=addvsprange"))
     End Sub
 
+    ' A status range and a control range over the same values (as a dimmer has) are both listed on the status tab.
+    <Fact>
+    Public Sub StatusTabListsStatusAndControlRange()
+        Dim f As Integer = AutomationTests.NewWebDevice(prog, "PageDimmer")
+        Using client = Connect(Of IHSApplication)()
+            Dim hs As IHSApplication = client.ServiceProxy
+            For Each role As ePairStatusControl In {ePairStatusControl.Status, ePairStatusControl.Control}
+                hs.DeviceVSP_AddPair(f, New VSVGPairs.VSPair(role) With {.PairType = VSVGPairs.VSVGPairType.Range, .RangeStart = 1, .RangeEnd = 99, .RangeStatusPrefix = "Dim ", .Render = HomeSeerAPI.Enums.CAPIControlType.ValuesRangeSlider})
+            Next
+            Assert.Equal(hs.DeviceVSP_CountAll(f), Regex.Matches(prog.Http("/devprop.html?ref=" & f & "&tab=status"), "action=edit_pair&").Count)
+        End Using
+    End Sub
+
+    ' A colour picker added to a lamp shows beside its On and Off buttons.
+    <Fact>
+    Public Sub ColourPickerShowsBesideOnAndOff()
+        Dim f As Integer = AutomationTests.NewWebDevice(prog, "PageColourLamp")
+        Dim parent As String = Regex.Match(AutomationTests.Status(prog, f), """associated_devices"":\[(\d+)\]").Groups(1).Value
+        Using client = Connect(Of IHSApplication)()
+            client.ServiceProxy.DeviceVSP_AddPair(f, New VSVGPairs.VSPair(ePairStatusControl.Control) With {.PairType = VSVGPairs.VSVGPairType.Range, .RangeStart = 200, .RangeEnd = 16777215, .Render = HomeSeerAPI.Enums.CAPIControlType.Color_Picker})
+        End Using
+        Dim page As String = prog.Http("/devprop.html?ref=" & parent & "&tab=features")
+        Assert.Contains("ShowColorPicker(" & f & ",", page)
+        Assert.Matches("ref='" & f & "'[^>]*value='100'>On</button>", page)
+        Assert.Matches("ref='" & f & "'[^>]*value='0'>Off</button>", page)
+    End Sub
+
+    ' An event that controls both a device and its feature is listed once on the device's Events tab.
+    <Fact>
+    Public Sub EventsTabListsAnEventOnce()
+        Dim f As Integer = AutomationTests.NewWebDevice(prog, "PageEventLamp")
+        Dim parent As Integer = CInt(Regex.Match(AutomationTests.Status(prog, f), """associated_devices"":\[(\d+)\]").Groups(1).Value)
+        Dim ev As Integer
+        Using client = Connect(Of IHSApplication)()
+            Dim hs As IHSApplication = client.ServiceProxy
+            hs.DeviceVSP_AddPair(parent, New VSVGPairs.VSPair(ePairStatusControl.Both) With {.PairType = VSVGPairs.VSVGPairType.SingleValue, .Value = 1, .Status = "Go", .Render = HomeSeerAPI.Enums.CAPIControlType.Button})
+            ev = hs.NewEventEx("PageEventBoth", "PageEvents", "")
+            For Each r As Integer In {parent, f}
+                hs.AddDeviceActionToEvent(ev, hs.CAPIGetControl(r).First())
+            Next
+        End Using
+        Dim links = Function() Regex.Matches(prog.Http("/devprop.html?ref=" & parent & "&tab=events"), "events\.html\?ref=" & ev & "&").Count
+        RunningProgram.WaitFor(Function() links() > 0, 30)
+        Threading.Thread.Sleep(2000)
+        Assert.Equal(1, links())
+    End Sub
+
     ' Bulk edit on the devices page: turned on, two devices ticked, both moved to another room in one post.
     <Fact>
     Public Sub BulkEditMovesTwoDevices()
