@@ -356,12 +356,18 @@ Public Class ServicesTests
         svc.Files("TestPlug.zip") = zipBytes.ToArray()
         svc.Files("updater.txt") = Text.Encoding.ASCII.GetBytes("Domotix Updates File" & vbCrLf)
         svc.Files("updaterv2.json") = Text.Encoding.UTF8.GetBytes("{""Version"":""4.0.0.0"",""Packages"":[{""PackageName"":""Test Plug"",""ID"":""TestPlug"",""Version"":""1.2.0.0"",""UC"":63," &
-            """ZipFile"":""http://127.0.0.1:" & svc.HttpPort & "/TestPlug.zip"",""EXEFile"":""HSPI_TestPlug.exe"",""ShortDescription"":""D6 package""}]}")
+            """ZipFile"":""http://127.0.0.1:" & svc.HttpPort & "/TestPlug.zip"",""EXEFile"":""HSPI_TestPlug.exe"",""ShortDescription"":""D6 package""}," &
+            "{""PackageName"":""Test Plug Local"",""ID"":""TestPlugLocal"",""Version"":""1.2.0.0"",""UC"":63,""ZipFile"":""" & Path.Combine(svc.Prog.Folder, "Config", "TestPlugLocal.zip") & """,""EXEFile"":""HSPI_TestPlugLocal.exe""}]}")
         svc.Prog.Http("/plugins.html", "action=download_updates")
         Dim shop As String = svc.Prog.Http("/shop.html")
         Assert.Contains("Test Plug", shop)
         Assert.Contains("D6 package", shop)
         svc.Prog.Http("/shop.html", "action=plug_install&plugid=TestPlug&version=1.2.0.0")
+        Assert.Equal("installed D6", File.ReadAllText(Path.Combine(svc.Prog.Folder, "d6.txt")))
+        ' the same zip named by a local path (not a URL) is copied from that path
+        File.WriteAllBytes(Path.Combine(svc.Prog.Folder, "Config", "TestPlugLocal.zip"), zipBytes.ToArray())
+        File.Delete(Path.Combine(svc.Prog.Folder, "d6.txt"))
+        svc.Prog.Http("/shop.html", "action=plug_install&plugid=TestPlugLocal&version=1.2.0.0")
         Assert.Equal("installed D6", File.ReadAllText(Path.Combine(svc.Prog.Folder, "d6.txt")))
     End Sub
 

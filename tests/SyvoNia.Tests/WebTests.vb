@@ -82,6 +82,12 @@ Public Class WebLoginTests
             WebTests.Send(p, "/setup.html", "action=change_tab&id=users", adm)
             WebTests.Send(p, "/setup.html", "action=add_user&index=0&username=bob&password=pw", adm)
             WebTests.Send(p, "/setup.html", "action=set_user_guest&index=0", adm)
+            ' the setup page's Network tab: the new-user row's rights list stays enabled after the only admin's row
+            WebTests.Send(p, "/setup", Nothing, adm)
+            Dim network As String = Newtonsoft.Json.Linq.JArray.Parse(WebTests.Send(p, "/setup", "setuptabs=Network", adm)).ToString()
+            Dim newRights As String = Regex.Match(network, "<select[^>]*USERRIGHTSNEW[^>]*>").Value
+            Assert.NotEqual("", newRights)
+            Assert.DoesNotContain("disabled", newRights)
             Dim ref As Integer = WebTests.NewDevice(p, "WebLampC", adm)
             Dim tab As String = "action=devprop_tab_html&ref=" & ref & "&tab=status"
             Assert.DoesNotContain("No Access", WebTests.Send(p, "/devprop.html", tab, adm))
