@@ -180,6 +180,27 @@ End Function"
         Assert.Contains("That device was not found.", say("turn on scriptville toaster"))
         Assert.Contains("That command was not found on the device.", say("set scriptville lamp to 50 percent"))
         Assert.Contains("""value"":0", value())
+        Assert.Matches("The status of [^""]*Lamp is Off""", say("what is the status of scriptville lamp"))
+        Dim hall As Integer = MakeDevice("Downstairs|Hallway|Ceiling Light")
+        say("turn on all the lights in the hallway")
+        say("yes")
+        Assert.Contains("""value"":255", prog.Http("/JSON?request=getstatus&ref=" & hall))
+        Dim nextMonth As Date = Now.AddMonths(1)
+        Dim monthWord As String = nextMonth.ToString("MMMM", Globalization.CultureInfo.InvariantCulture).ToLower
+        say("on " & monthWord & " twenty fifth turn on scriptville lamp")
+        say("yes")
+        Dim lampAction As Integer = CInt(Text.RegularExpressions.Regex.Match(prog.Http("/JSON?request=getevents"), "Lamp \(Delayed Action\)"",""id"":(\d+)").Groups(1).Value)
+        Using c = Plugin()
+            Assert.Equal(New Date(nextMonth.Year, nextMonth.Month, 25), c.ServiceProxy.GetEventTriggerTime(lampAction).Date)
+            c.ServiceProxy.NewEventGetRef("Garden Sprinkler", "ScriptTests", "")
+            Dim tomorrow As Date = Now.Date.AddDays(1)
+            say(tomorrow.ToString("MMMM", Globalization.CultureInfo.InvariantCulture).ToLower & " " & tomorrow.Day & "th at 7 p.m. run the garden sprinkler event")
+            say("yes")
+            Assert.Equal(tomorrow.AddHours(19), c.ServiceProxy.GetEventTriggerTime(c.ServiceProxy.GetEventRefByName("Run Event (Delayed Action)")))
+            say("at 7 p.m. remind me to water the plants")
+            say("yes")
+            Assert.Equal(19, c.ServiceProxy.GetEventTriggerTime(c.ServiceProxy.GetEventRefByName("Reminder (Delayed Action)")).Hour)
+        End Using
     End Sub
 
     ' The VB scripts in VBscripts run through the example with hs/valbedex from the program: speech and log, SDK controls,
