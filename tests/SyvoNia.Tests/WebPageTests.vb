@@ -108,6 +108,12 @@ Public Class WebPageTests
         Assert.Equal(1, links())
     End Sub
 
+    ' The events page opened with a viewkey (as a device's "view" link does) is the whole page.
+    <Fact>
+    Public Sub EventsPageWithViewKeyIsBuilt()
+        Assert.Contains("EventPageContent", prog.Http("/events?viewkey=1"))
+    End Sub
+
     ' Bulk edit on the devices page: turned on, two devices ticked, both moved to another room in one post.
     <Fact>
     Public Sub BulkEditMovesTwoDevices()

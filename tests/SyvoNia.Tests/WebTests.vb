@@ -65,6 +65,18 @@ Public Class WebTests
         Assert.Equal(HttpStatusCode.NotModified, CType(ex.Response, HttpWebResponse).StatusCode)
     End Sub
 
+    ' A redirect (/evdr) comes with a status line, so the client reads the page that sends it on to events.html.
+    <Fact>
+    Public Sub RedirectIsAnHttpResponse()
+        Assert.Contains("URL=events.html", prog.Http("/evdr"))
+    End Sub
+
+    ' A GET whose query holds the word POST is answered like any other GET.
+    <Fact>
+    Public Sub GetWithPostInItsQueryIsAnswered()
+        Assert.Contains("""Devices""", prog.Http("/JSON?request=getstatus&location=POST"))
+    End Sub
+
 End Class
 
 ''' <summary>Logins and rights, with passwords required on the local network (own program).</summary>
@@ -92,6 +104,13 @@ Public Class WebLoginTests
             Dim tab As String = "action=devprop_tab_html&ref=" & ref & "&tab=status"
             Assert.DoesNotContain("No Access", WebTests.Send(p, "/devprop.html", tab, adm))
             Assert.Contains("No Access", WebTests.Send(p, "/devprop.html", tab, "bob:pw"))
+
+            ' a backup in the web folder is sent only after a login
+            Directory.CreateDirectory(Path.Combine(p.Folder, "html", "backups"))
+            File.WriteAllBytes(Path.Combine(p.Folder, "html", "backups", "b1.zip"), {1, 2, 3})
+            ex = Assert.Throws(Of WebException)(Sub() WebTests.Send(p, "/backups/b1.zip"))
+            Assert.Equal(HttpStatusCode.Unauthorized, CType(ex.Response, HttpWebResponse).StatusCode)
+            Assert.Equal(3, WebTests.Send(p, "/backups/b1.zip", Nothing, adm).Length)
         End Using
     End Sub
 
