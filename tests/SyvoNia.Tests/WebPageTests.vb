@@ -54,6 +54,18 @@ Public Class WebPageTests
         Assert.Contains("""Label"":""On""", prog.Http("/JSON?request=getcontrol&ref=" & f))
     End Sub
 
+    ' A root device's location, set on its Settings tab, goes to its feature; saving the root's History tab (which has
+    ' no location fields) leaves it there.
+    <Fact>
+    Public Sub RootHistoryTabKeepsFeatureLocation()
+        Dim f As Integer = AutomationTests.NewWebDevice(prog, "PageLampH")
+        Dim root As Integer = CInt(Regex.Match(AutomationTests.Status(prog, f), """associated_devices"":\[(\d+)\]").Groups(1).Value)
+        prog.Http("/devprop.html", Regex.Replace(FormPost(prog.Http("/devprop.html?ref=" & root), "name=""usernote"""), "(^|&)location=[^&]*", "$1location=HistRoom"))
+        Assert.Contains("""location"":""HistRoom""", AutomationTests.Status(prog, f))
+        prog.Http("/devprop.html", FormPost(prog.Http("/devprop.html?ref=" & root & "&tab=history"), "history_mode"))
+        Assert.Contains("""location"":""HistRoom""", AutomationTests.Status(prog, f))
+    End Sub
+
     ' "Add New Range Value" on the device utility page adds a range pair beside the Off (0) and On (100) pairs.
     <Fact>
     Public Sub DeviceUtilityAddsARangePair()

@@ -44,10 +44,36 @@ Public Class WebTests
     ' Setup general saves a settings variable to settings.ini and the page shows it.
     <Fact>
     Public Sub SetupGeneralSaveChangesTheSetting()
+        ' a "+" or "%" typed in a field is kept as typed
+        prog.Http("/setup.html", "action=change_tab&id=email")
+        prog.Http("/setup.html", "action=save_settings&gSMTPFrom=" & Uri.EscapeDataString("house+alerts@example.com"))
+        Assert.Contains("gSMTPFrom=house+alerts@example.com", File.ReadAllText(Path.Combine(prog.Folder, "Config", "settings.ini")))
         prog.Http("/setup.html", "action=change_tab&id=general")
+        prog.Http("/setup.html", "action=save_settings&gWebPageTitle=" & Uri.EscapeDataString("Home+Garden 100%"))
+        Assert.Contains("gWebPageTitle=Home+Garden 100%", File.ReadAllText(Path.Combine(prog.Folder, "Config", "settings.ini")))
         prog.Http("/setup.html", "action=save_settings&gWebPageTitle=Title" & 4711)
         Assert.Contains("gWebPageTitle=Title4711", File.ReadAllText(Path.Combine(prog.Folder, "Config", "settings.ini")))
         Assert.Contains("value=""Title4711""", prog.Http("/setup.html?tab=general"))
+    End Sub
+
+    ' Setup's Labs "Import events" with files that do not load says so and keeps the events there are.
+    <Fact>
+    Public Sub FailedEventImportKeepsEvents()
+        prog.Http("/events.html", "action=new_event&groupid=-1&eventname=KeptOnImport")
+        Dim files As String() = {Path.Combine(prog.Folder, "html", "event_groups.json"), Path.Combine(prog.Folder, "html", "events.json")}
+        Try
+            For Each f As String In files
+                File.WriteAllText(f, "{")
+            Next
+            prog.Http("/setup.html", "action=change_tab&id=labs")
+            Assert.Contains("Failed to load groups!", prog.Http("/setup.html", "action=import_events"))
+        Finally
+            For Each f As String In files
+                File.Delete(f)
+            Next
+            prog.Http("/setup.html", "action=change_tab&id=general")
+        End Try
+        Assert.Contains("KeptOnImport", prog.Http("/events.html"))
     End Sub
 
     ' A static file answers Range with 206 and If-Modified-Since with 304.
