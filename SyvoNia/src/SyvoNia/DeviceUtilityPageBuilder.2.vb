@@ -252,7 +252,7 @@ Partial Public Class DeviceUtilityPageBuilder
 						End If
 						Dim rel As String = Directory
 						If Not f.Name.Contains("_64_64") Then
-							sb.Append("" + vbTab + "<li class=""file ext_" + exten + """><a href=""#"" rel=""" + System.Web.HttpUtility.HtmlEncode(rel + f.Name) + """>" + System.Web.HttpUtility.HtmlEncode(f.Name) + "</a></li>" + vbLf)
+							sb.Append("" + vbTab + "<li class=""file ext_" + System.Web.HttpUtility.HtmlEncode(exten) + """><a href=""#"" rel=""" + System.Web.HttpUtility.HtmlEncode(rel + f.Name) + """>" + System.Web.HttpUtility.HtmlEncode(f.Name) + "</a></li>" + vbLf)
 						End If
 					Next
 				Next
