@@ -92,11 +92,14 @@ End Function"
             "public object Echo(object parm)" & vbLf & "{" & vbLf & "  hs.WriteLog(""CsScript"", ""echo "" + parm);" & vbLf & "  return ""cs:"" + parm;" & vbLf & "}")
         File.WriteAllText(Path.Combine(scripts, "Thrice.vb"), "#INCLUDE TimesThree.vb" & vbLf & "Function Thrice(parm As Object) As Object" & vbLf & "  Return TimesThree(CInt(parm))" & vbLf & "End Function")
         File.WriteAllText(Path.Combine(scripts, "TimesThree.vb"), "Function TimesThree(n As Integer) As Integer" & vbLf & "  Return n * 3" & vbLf & "End Function")
+        ' a line that holds the word "imports" stays in its function
+        File.WriteAllText(Path.Combine(scripts, "Exports.vb"), "Function Exports(parm As Object) As Object" & vbLf & "  Return ""imports "" & parm" & vbLf & "End Function")
         Using c = Plugin()
             Dim hs As IHSApplication = c.ServiceProxy
             Assert.Equal("42", Convert.ToString(hs.RunScriptFunc("Twice.vb", "Twice", "21", True, False)))
             Assert.Equal("63", Convert.ToString(hs.RunScriptFunc("Thrice.vb", "Thrice", "21", True, False)))
             Assert.Equal("cs:abc", Convert.ToString(hs.RunScriptFunc("Echo.cs", "Echo", "abc", True, False)))
+            Assert.Equal("imports 7", Convert.ToString(hs.RunScriptFunc("Exports.vb", "Exports", "7", True, False)))
             Dim ev As Integer = hs.NewEventGetRef("ScriptTests run script", "ScriptTests", "")
             hs.AddActionRunScript(ev, "Echo.cs", "Echo", "from event")
             Assert.Equal(1, hs.TriggerEvent("ScriptTests run script"))
@@ -144,13 +147,18 @@ End Function"
         End Function
     End Class
 
-    ' A speaker client connects on 10401 and gets speak, speak-to-file and volume; it is not busy.
+    ' A speaker client connects on 10401 and gets speak, speak-to-file and volume; it is not busy. A second
+    ' one hears the same speech.
     <Fact>
     Public Sub SpeakerClientReceivesSpeech()
         Dim speaker As New SpeakerClient
-        Using sc = ScsServiceClientBuilder.CreateClient(Of ISpeechAPI)(New ScsTcpEndPoint("127.0.0.1", 10401), speaker)
+        Dim second As New SpeakerClient
+        Using sc = ScsServiceClientBuilder.CreateClient(Of ISpeechAPI)(New ScsTcpEndPoint("127.0.0.1", 10401), speaker),
+              sc2 = ScsServiceClientBuilder.CreateClient(Of ISpeechAPI)(New ScsTcpEndPoint("127.0.0.1", 10401), second)
             sc.Connect()
             Assert.Equal("", sc.ServiceProxy.Connect("TESTSPEAKER", "1", "127.0.0.1", "speaker", "none"))
+            sc2.Connect()
+            Assert.Equal("", sc2.ServiceProxy.Connect("TESTSPEAKER", "2", "127.0.0.1", "speaker", "none"))
             Using c = Plugin()
                 c.ServiceProxy.Speak("the garage door is open", True, "")
                 c.ServiceProxy.SpeakToFile("saved words", "", Path.Combine(prog.Folder, "words.wav"))
@@ -161,6 +169,8 @@ End Function"
             RunningProgram.WaitFor(Function() speaker.Heard.Count >= 2, 30)
             Assert.Contains("speak:the garage door is open", speaker.Heard)
             Assert.Contains("file:saved words", speaker.Heard)
+            RunningProgram.WaitFor(Function() second.Heard.Contains("speak:the garage door is open"), 30)
+            sc2.Disconnect()
             sc.Disconnect()
         End Using
     End Sub
