@@ -48,6 +48,7 @@ Public Class RunAlexaRoutine
             If iStatusCode = 200 Then
                 Result = New IO.StreamReader(wrpVideos.GetResponseStream).ReadToEnd
             Else
+                wrpVideos.Close()
                 Return "WebRequest Failed with Response Code: " + iStatusCode.ToString()
             End If
             wrpVideos.Close()
