@@ -42,6 +42,23 @@ Public Class OutsideHostScriptTests
         ScriptTests.WaitForLog("P=5551234  N=")
         ScriptTests.Runs("vb PbxRecordReceived Main x")
         ScriptTests.WaitForLog("Device tenHsPanPbx01 Not Found")
+        ' a number with an asterisk keeps every digit before it
+        Assert.Contains("Result: 314.555.1234" & vbLf, ScriptTests.Runs("vb PbxRecordReceived FormatPhoneNumber ""3145551234*2"""))
+        ' the UPB export (path from UPBSpud.ini): both channels of a two-channel switch on the link are saved
+        Dim export As String = IO.Path.Combine(prog.Folder, "upbexport.csv")
+        IO.File.WriteAllLines(export, {"2,7,UpbRoombaLink", "2,8,UpbRestoreLink", "3,12,0,0,0,0,0,0,2,0,0,Upbroomba,Switch",
+                                       "3,13,0,0,0,0,0,0,2,0,0,Upbrestore,Switch", "4,0,0,12,7", "4,0,0,13,8"})
+        IO.File.WriteAllText(IO.Path.Combine(prog.Folder, "scripts", "MakeDevice.vb"), ScriptTests.MakeDeviceScript)
+        For Each dev As String In {"Upbroomba Switch - Ch 1", "Upbroomba Switch - Ch 2", "Upbrestore Switch - Ch 1", "Upbrestore Switch - Ch 2"}
+            ScriptTests.MakeDevice("Upb|Upb|" & dev)
+        Next
+        Using c = ScriptTests.Plugin()
+            c.ServiceProxy.SaveINISetting("UPSTART", "export_file", export, "UPBSpud.ini")
+        End Using
+        ScriptTests.Runs("vb AlexaRoomba UpbRetrieveStatus UpbRoombaLink")
+        ScriptTests.WaitForLog("Saving Current State for: Upbroomba Switch - Ch 2:")
+        ScriptTests.Runs("vb UPBSaveAndRestore UpbRetrieveStatus UpbRestoreLink")
+        ScriptTests.WaitForLog("Saving Current State for: Upbrestore Switch - Ch 2:")
     End Sub
 
 End Class
