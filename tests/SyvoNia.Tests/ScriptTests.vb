@@ -92,11 +92,14 @@ End Function"
             "public object Echo(object parm)" & vbLf & "{" & vbLf & "  hs.WriteLog(""CsScript"", ""echo "" + parm);" & vbLf & "  return ""cs:"" + parm;" & vbLf & "}")
         File.WriteAllText(Path.Combine(scripts, "Thrice.vb"), "#INCLUDE TimesThree.vb" & vbLf & "Function Thrice(parm As Object) As Object" & vbLf & "  Return TimesThree(CInt(parm))" & vbLf & "End Function")
         File.WriteAllText(Path.Combine(scripts, "TimesThree.vb"), "Function TimesThree(n As Integer) As Integer" & vbLf & "  Return n * 3" & vbLf & "End Function")
+        ' a line that holds the word "imports" stays in its function
+        File.WriteAllText(Path.Combine(scripts, "Exports.vb"), "Function Exports(parm As Object) As Object" & vbLf & "  Return ""imports "" & parm" & vbLf & "End Function")
         Using c = Plugin()
             Dim hs As IHSApplication = c.ServiceProxy
             Assert.Equal("42", Convert.ToString(hs.RunScriptFunc("Twice.vb", "Twice", "21", True, False)))
             Assert.Equal("63", Convert.ToString(hs.RunScriptFunc("Thrice.vb", "Thrice", "21", True, False)))
             Assert.Equal("cs:abc", Convert.ToString(hs.RunScriptFunc("Echo.cs", "Echo", "abc", True, False)))
+            Assert.Equal("imports 7", Convert.ToString(hs.RunScriptFunc("Exports.vb", "Exports", "7", True, False)))
             Dim ev As Integer = hs.NewEventGetRef("ScriptTests run script", "ScriptTests", "")
             hs.AddActionRunScript(ev, "Echo.cs", "Echo", "from event")
             Assert.Equal(1, hs.TriggerEvent("ScriptTests run script"))
@@ -144,13 +147,18 @@ End Function"
         End Function
     End Class
 
-    ' A speaker client connects on 10401 and gets speak, speak-to-file and volume; it is not busy.
+    ' A speaker client connects on 10401 and gets speak, speak-to-file and volume; it is not busy. A second
+    ' one hears the same speech.
     <Fact>
     Public Sub SpeakerClientReceivesSpeech()
         Dim speaker As New SpeakerClient
-        Using sc = ScsServiceClientBuilder.CreateClient(Of ISpeechAPI)(New ScsTcpEndPoint("127.0.0.1", 10401), speaker)
+        Dim second As New SpeakerClient
+        Using sc = ScsServiceClientBuilder.CreateClient(Of ISpeechAPI)(New ScsTcpEndPoint("127.0.0.1", 10401), speaker),
+              sc2 = ScsServiceClientBuilder.CreateClient(Of ISpeechAPI)(New ScsTcpEndPoint("127.0.0.1", 10401), second)
             sc.Connect()
             Assert.Equal("", sc.ServiceProxy.Connect("TESTSPEAKER", "1", "127.0.0.1", "speaker", "none"))
+            sc2.Connect()
+            Assert.Equal("", sc2.ServiceProxy.Connect("TESTSPEAKER", "2", "127.0.0.1", "speaker", "none"))
             Using c = Plugin()
                 c.ServiceProxy.Speak("the garage door is open", True, "")
                 c.ServiceProxy.SpeakToFile("saved words", "", Path.Combine(prog.Folder, "words.wav"))
@@ -161,6 +169,8 @@ End Function"
             RunningProgram.WaitFor(Function() speaker.Heard.Count >= 2, 30)
             Assert.Contains("speak:the garage door is open", speaker.Heard)
             Assert.Contains("file:saved words", speaker.Heard)
+            RunningProgram.WaitFor(Function() second.Heard.Contains("speak:the garage door is open"), 30)
+            sc2.Disconnect()
             sc.Disconnect()
         End Using
     End Sub
@@ -180,6 +190,27 @@ End Function"
         Assert.Contains("That device was not found.", say("turn on scriptville toaster"))
         Assert.Contains("That command was not found on the device.", say("set scriptville lamp to 50 percent"))
         Assert.Contains("""value"":0", value())
+        Assert.Matches("The status of [^""]*Lamp is Off""", say("what is the status of scriptville lamp"))
+        Dim hall As Integer = MakeDevice("Downstairs|Hallway|Ceiling Light")
+        say("turn on all the lights in the hallway")
+        say("yes")
+        Assert.Contains("""value"":255", prog.Http("/JSON?request=getstatus&ref=" & hall))
+        Dim nextMonth As Date = Now.AddMonths(1)
+        Dim monthWord As String = nextMonth.ToString("MMMM", Globalization.CultureInfo.InvariantCulture).ToLower
+        say("on " & monthWord & " twenty fifth turn on scriptville lamp")
+        say("yes")
+        Dim lampAction As Integer = CInt(Text.RegularExpressions.Regex.Match(prog.Http("/JSON?request=getevents"), "Lamp \(Delayed Action\)"",""id"":(\d+)").Groups(1).Value)
+        Using c = Plugin()
+            Assert.Equal(New Date(nextMonth.Year, nextMonth.Month, 25), c.ServiceProxy.GetEventTriggerTime(lampAction).Date)
+            c.ServiceProxy.NewEventGetRef("Garden Sprinkler", "ScriptTests", "")
+            Dim tomorrow As Date = Now.Date.AddDays(1)
+            say(tomorrow.ToString("MMMM", Globalization.CultureInfo.InvariantCulture).ToLower & " " & tomorrow.Day & "th at 7 p.m. run the garden sprinkler event")
+            say("yes")
+            Assert.Equal(tomorrow.AddHours(19), c.ServiceProxy.GetEventTriggerTime(c.ServiceProxy.GetEventRefByName("Run Event (Delayed Action)")))
+            say("at 7 p.m. remind me to water the plants")
+            say("yes")
+            Assert.Equal(19, c.ServiceProxy.GetEventTriggerTime(c.ServiceProxy.GetEventRefByName("Reminder (Delayed Action)")).Hour)
+        End Using
     End Sub
 
     ' The VB scripts in VBscripts run through the example with hs/valbedex from the program: speech and log, SDK controls,

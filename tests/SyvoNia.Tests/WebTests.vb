@@ -44,10 +44,36 @@ Public Class WebTests
     ' Setup general saves a settings variable to settings.ini and the page shows it.
     <Fact>
     Public Sub SetupGeneralSaveChangesTheSetting()
+        ' a "+" or "%" typed in a field is kept as typed
+        prog.Http("/setup.html", "action=change_tab&id=email")
+        prog.Http("/setup.html", "action=save_settings&gSMTPFrom=" & Uri.EscapeDataString("house+alerts@example.com"))
+        Assert.Contains("gSMTPFrom=house+alerts@example.com", File.ReadAllText(Path.Combine(prog.Folder, "Config", "settings.ini")))
         prog.Http("/setup.html", "action=change_tab&id=general")
+        prog.Http("/setup.html", "action=save_settings&gWebPageTitle=" & Uri.EscapeDataString("Home+Garden 100%"))
+        Assert.Contains("gWebPageTitle=Home+Garden 100%", File.ReadAllText(Path.Combine(prog.Folder, "Config", "settings.ini")))
         prog.Http("/setup.html", "action=save_settings&gWebPageTitle=Title" & 4711)
         Assert.Contains("gWebPageTitle=Title4711", File.ReadAllText(Path.Combine(prog.Folder, "Config", "settings.ini")))
         Assert.Contains("value=""Title4711""", prog.Http("/setup.html?tab=general"))
+    End Sub
+
+    ' Setup's Labs "Import events" with files that do not load says so and keeps the events there are.
+    <Fact>
+    Public Sub FailedEventImportKeepsEvents()
+        prog.Http("/events.html", "action=new_event&groupid=-1&eventname=KeptOnImport")
+        Dim files As String() = {Path.Combine(prog.Folder, "html", "event_groups.json"), Path.Combine(prog.Folder, "html", "events.json")}
+        Try
+            For Each f As String In files
+                File.WriteAllText(f, "{")
+            Next
+            prog.Http("/setup.html", "action=change_tab&id=labs")
+            Assert.Contains("Failed to load groups!", prog.Http("/setup.html", "action=import_events"))
+        Finally
+            For Each f As String In files
+                File.Delete(f)
+            Next
+            prog.Http("/setup.html", "action=change_tab&id=general")
+        End Try
+        Assert.Contains("KeptOnImport", prog.Http("/events.html"))
     End Sub
 
     ' A static file answers Range with 206 and If-Modified-Since with 304.
@@ -63,6 +89,18 @@ Public Class WebTests
         req.IfModifiedSince = Date.Now.AddMinutes(1)
         Dim ex As WebException = Assert.Throws(Of WebException)(Sub() req.GetResponse().Close())
         Assert.Equal(HttpStatusCode.NotModified, CType(ex.Response, HttpWebResponse).StatusCode)
+    End Sub
+
+    ' A redirect (/evdr) comes with a status line, so the client reads the page that sends it on to events.html.
+    <Fact>
+    Public Sub RedirectIsAnHttpResponse()
+        Assert.Contains("URL=events.html", prog.Http("/evdr"))
+    End Sub
+
+    ' A GET whose query holds the word POST is answered like any other GET.
+    <Fact>
+    Public Sub GetWithPostInItsQueryIsAnswered()
+        Assert.Contains("""Devices""", prog.Http("/JSON?request=getstatus&location=POST"))
     End Sub
 
 End Class
@@ -82,10 +120,23 @@ Public Class WebLoginTests
             WebTests.Send(p, "/setup.html", "action=change_tab&id=users", adm)
             WebTests.Send(p, "/setup.html", "action=add_user&index=0&username=bob&password=pw", adm)
             WebTests.Send(p, "/setup.html", "action=set_user_guest&index=0", adm)
+            ' the setup page's Network tab: the new-user row's rights list stays enabled after the only admin's row
+            WebTests.Send(p, "/setup", Nothing, adm)
+            Dim network As String = Newtonsoft.Json.Linq.JArray.Parse(WebTests.Send(p, "/setup", "setuptabs=Network", adm)).ToString()
+            Dim newRights As String = Regex.Match(network, "<select[^>]*USERRIGHTSNEW[^>]*>").Value
+            Assert.NotEqual("", newRights)
+            Assert.DoesNotContain("disabled", newRights)
             Dim ref As Integer = WebTests.NewDevice(p, "WebLampC", adm)
             Dim tab As String = "action=devprop_tab_html&ref=" & ref & "&tab=status"
             Assert.DoesNotContain("No Access", WebTests.Send(p, "/devprop.html", tab, adm))
             Assert.Contains("No Access", WebTests.Send(p, "/devprop.html", tab, "bob:pw"))
+
+            ' a backup in the web folder is sent only after a login
+            Directory.CreateDirectory(Path.Combine(p.Folder, "html", "backups"))
+            File.WriteAllBytes(Path.Combine(p.Folder, "html", "backups", "b1.zip"), {1, 2, 3})
+            ex = Assert.Throws(Of WebException)(Sub() WebTests.Send(p, "/backups/b1.zip"))
+            Assert.Equal(HttpStatusCode.Unauthorized, CType(ex.Response, HttpWebResponse).StatusCode)
+            Assert.Equal(3, WebTests.Send(p, "/backups/b1.zip", Nothing, adm).Length)
         End Using
     End Sub
 
