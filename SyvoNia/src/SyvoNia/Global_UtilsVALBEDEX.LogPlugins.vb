@@ -252,7 +252,7 @@ Partial Module Global_UtilsVALBEDEX
 
         End Function
 
-#If False Then ' second copy of selected_plugin_search: the callers use the one in Global_UtilsVALBEDEX.14.vb
+#If False Then ' second copy of selected_plugin_search: the callers use the one in Global_UtilsVALBEDEX.PackagesEvents.vb
         Public Shared Property selected_plugin_search As String
 #End If
 

@@ -44,7 +44,7 @@ Partial Friend Module Global_UtilsVALBEDEX
             Public SubTrigger As Integer
         End Structure
 
-#If False Then ' second copy of thread_parms: the callers use the one in Global_UtilsVALBEDEX.4.vb
+#If False Then ' second copy of thread_parms: the callers use the one in Global_UtilsVALBEDEX.EventsCache.vb
         Private Structure thread_parms
             Public evref As Integer
 

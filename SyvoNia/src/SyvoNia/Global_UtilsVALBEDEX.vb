@@ -177,14 +177,14 @@ Partial Module Global_UtilsVALBEDEX
 
         Public Shared _video_to_play As String = ""
         Private Shared recordings As List(Of HSPI_HSTOUCH.FoscamFinder.FileDesc)
-#If False Then ' the auto-property timers_counters_selected_tab in Global_UtilsVALBEDEX.12.vb declares this field
+#If False Then ' the auto-property timers_counters_selected_tab in Global_UtilsVALBEDEX.SetupLog.vb declares this field
         Private Shared _timers_counters_selected_tab As String = "timers"
 #End If
 
 #Region "Logs"
         Private Shared _StartIndex As Integer
         Private Shared EndIndex As Integer
-#If False Then ' the auto-property total_log_entries_last_div_update in Global_UtilsVALBEDEX.12.vb declares this field
+#If False Then ' the auto-property total_log_entries_last_div_update in Global_UtilsVALBEDEX.SetupLog.vb declares this field
         Private Shared _total_log_entries_last_div_update As Integer = -1
 #End If
 
@@ -195,7 +195,7 @@ Partial Module Global_UtilsVALBEDEX
 
 #End Region
 
-#If False Then ' the auto-properties camera_id, camera_name (Global_UtilsVALBEDEX.13.vb) and selected_plugin_search (.14) declare these fields
+#If False Then ' the auto-properties camera_id, camera_name (Global_UtilsVALBEDEX.LogPlugins.vb) and selected_plugin_search (.PackagesEvents.vb) declare these fields
         Private Shared _camera_id As String = ""
         Private Shared _camera_name As String = ""
         Private Shared _selected_plugin_search As String = ""
