@@ -49,14 +49,14 @@ Partial Module Global_Utils
             temp.Append(AddNBSP(4))
 
             For c = 1 To 999
-                '## Display letters on new lines -- Fix for Issue #8603
+                '## Display letters on new lines
                 If c = 1 Then
                     first = True
                 End If
 
                 If c = 999 Then
                     first = True
-                    '## Allow code 999 (#MODERef) to start on a new line so the comma separator from code 888 (#USERRef) doesn't appear broken to the end-user - Fix for Issue #8603
+                    '## Allow code 999 (#MODERef) to start on a new line so the comma separator from code 888 (#USERRef) doesn't appear broken to the end-user
                     If Codes(x, c) = True AndAlso CodeLength > 0 Then
                         If RangeStart And lastCode <> ranges Then temp.Append("-" & ranges.ToString)
                         RangeStart = False
@@ -134,7 +134,7 @@ Partial Module Global_Utils
             Next
             If RangeStart And lastCode <> ranges Then temp.Append("-" & ranges.ToString)
             temp.Append("<br>" & vbCrLf)
-            '## Display letters on new lines -- Fix for Issue #8603
+            '## Display letters on new lines
         Next x
 
         Return temp.ToString
