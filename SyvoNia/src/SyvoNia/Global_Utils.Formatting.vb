@@ -285,8 +285,7 @@ Partial Module Global_Utils
 
 	Function NumModulesReal() As Integer
 		Try
-			Dim num As Integer = (Process.GetCurrentProcess().Modules.Count)
-			Return num
+			Return Process.GetCurrentProcess().Modules.Count
 		Catch ex As Exception
 			' On failure this logs the error and returns the default 0.
 			WriteMon("Error", "NumModules error " & ex.Message)
@@ -294,8 +293,7 @@ Partial Module Global_Utils
 	End Function
 	Function NumThreadsReal() As Integer
 		Try
-			Dim num As Integer = Process.GetCurrentProcess().Threads.Count
-			Return num
+			Return Process.GetCurrentProcess().Threads.Count
 		Catch ex As Exception
 			WriteMon("Error", "NumThreads error " & ex.Message)
 		End Try
