@@ -371,7 +371,7 @@ Partial Module Global_Utils
     Public Function Convert_C_to_F(ByVal C As Double, ByRef ScaleText As String) As Double
         Try
             ' Worked number: 100 C gives 1.8 * 100 + 32 = 212 F.
-            Convert_C_to_F = CDbl(1.8 * C)
+            Convert_C_to_F = 1.8 * C
             Convert_C_to_F += 32
             ScaleText = "F"
         Catch ex As Exception
