@@ -423,7 +423,7 @@ Partial Module Global_Utils
         ' then the user parameters. Five incoming items make ll 5 and six outgoing ones.
         ReDim Parmsnew(ll)
         Try
-            Parmsnew(0) = Convert.ToInt32(32768)
+            Parmsnew(0) = 32768
             For n = 1 To ll
                 Parmsnew(n) = Parms(n - 1)
             Next
@@ -443,7 +443,7 @@ Partial Module Global_Utils
     Public Sub BackupChangeEvent(ByVal mode As Enums.eBackupChangeEvent)
         Dim Parms(1) As Object
         Try
-            Parms(0) = Convert.ToInt32(512)
+            Parms(0) = 512
             Parms(1) = Convert.ToInt32(mode)
 
 
@@ -460,7 +460,7 @@ Partial Module Global_Utils
     Public Sub SetSetupChangeEvent(section As String, key As String, value As String)
         Dim Parms(3) As Object
         Try
-            Parms(0) = Convert.ToInt32(8192)
+            Parms(0) = 8192
             Parms(1) = section
             Parms(2) = key
             Parms(3) = value
@@ -478,7 +478,7 @@ Partial Module Global_Utils
     Public Sub SetConfigChangeEvent(ByVal cond_type As Systems.EConfigChangeTarget, ByVal id As Integer, ByVal dev_or_ev_ref As Integer, ByVal DAC As Systems.EConfigChangeAction, ByVal WhatChanged As String)
         Dim Parms(5) As Object
         Try
-            Parms(0) = Convert.ToInt32(32)
+            Parms(0) = 32
             Parms(1) = Convert.ToInt32(cond_type)
             Parms(2) = id
             Parms(3) = dev_or_ev_ref
@@ -489,7 +489,7 @@ Partial Module Global_Utils
                 Exit Sub
             End If
 
-            hsiface.SendEventCallBack(CInt(Enums.HsEvent.CONFIG_CHANGE), Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.CONFIG_CHANGE, Parms)
 
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In SetConfigChangeEvent: " & ex.Message, "", 0, "", 0, False, 0, 0)
@@ -499,7 +499,7 @@ Partial Module Global_Utils
     Public Sub SetStringChangeEvent(ByRef dv As Scheduler.Classes.DeviceClass, ByVal strval As String)
         Dim Parms(3) As Object
         Try
-            Parms(0) = Convert.ToInt32(64)
+            Parms(0) = 64
             Try
                 ' A failure reading the address sends "" instead of dropping the event.
                 Parms(1) = dv.HSAddress
@@ -521,7 +521,7 @@ Partial Module Global_Utils
     Public Sub SetSpeakerConnectEvent(ByVal host As String, ByVal instance As String, ByVal cStatus As Short, ByVal IPAddr As String)
         Dim Parms(4) As Object
         Try
-            Parms(0) = Convert.ToInt32(128)
+            Parms(0) = 128
             Parms(1) = host
             Parms(2) = instance
             Parms(3) = cStatus
@@ -543,7 +543,7 @@ Partial Module Global_Utils
 
         Dim Parms(2) As Object
         Try
-            Parms(0) = Convert.ToInt32(4096)
+            Parms(0) = 4096
             Parms(1) = VR
             Parms(2) = Host
 
@@ -616,7 +616,7 @@ Partial Module Global_Utils
         If dv Is Nothing Then Return
         Dim Parms(4) As Object
         Try
-            Parms(0) = Convert.ToInt32(1024)
+            Parms(0) = 1024
             Parms(1) = dv.HSAddress
 
             ' Receivers see the rounded values, not the raw doubles.
@@ -637,7 +637,7 @@ Partial Module Global_Utils
         If dv Is Nothing Then Return
         Dim Parms(4) As Object
         Try
-            Parms(0) = Convert.ToInt32(2048)
+            Parms(0) = 2048
             Parms(1) = dv.HSAddress
 
             Parms(2) = SetDecPlacesForDouble(dv.HSRef, new_value)
@@ -668,7 +668,7 @@ Partial Module Global_Utils
             If sFrom Is Nothing Then
                 sFrom = ""
             End If
-            Parms(0) = Convert.ToInt32(2)
+            Parms(0) = 2
             ' Element 1 is the date as text in the current culture, and element 8 carries the same
             ' moment as a Date.
             Parms(1) = log_date_time.ToString
@@ -693,7 +693,7 @@ Partial Module Global_Utils
     Public Sub SetAudioEvent(ByVal started As Boolean, ByVal device As Integer, ByVal host As String, ByVal instance As String)
         Dim Parms(4) As Object
         Try
-            Parms(0) = Convert.ToInt32(8)
+            Parms(0) = 8
             Parms(1) = started
             Parms(2) = device
             Parms(3) = host
