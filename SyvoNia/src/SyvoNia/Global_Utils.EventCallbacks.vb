@@ -431,7 +431,7 @@ Partial Module Global_Utils
             ' With no interface yet, the event is dropped silently.
             If hsiface Is Nothing Then Exit Sub
 
-            hsiface.SendEventCallBack(32768, Parmsnew)
+            hsiface.SendEventCallBack(Enums.HsEvent.GENERIC, Parmsnew)
         Catch ex As Exception
             ' Errors are not logged once shutdown has begun.
             If Not gInShutDown Then WriteMon("Error", "In SetGenericTypeEvent: " & ex.Message, "", 0, "", 0, False, 0, 0)
@@ -451,7 +451,7 @@ Partial Module Global_Utils
                 Exit Sub
             End If
 
-            hsiface.SendEventCallBack(512, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.BACKUP, Parms)
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In BackupChangeEvent: " & ex.Message, "", 0, "", 0, False, 0, 0)
         End Try
@@ -467,7 +467,7 @@ Partial Module Global_Utils
 
             If hsiface Is Nothing Then Exit Sub
 
-            hsiface.SendEventCallBack(8192, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.SETUP_CHANGE, Parms)
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In SetSetupChangeEvent: " & ex.Message, "", 0, "", 0, False, 0, 0)
         End Try
@@ -511,7 +511,7 @@ Partial Module Global_Utils
 
             If hsiface Is Nothing Then Exit Sub
 
-            hsiface.SendEventCallBack(64, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.STRING_CHANGE, Parms)
 
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In SetStringChangeEvent: " & ex.Message, "", 0, "", 0, False, 0, 0)
@@ -529,7 +529,7 @@ Partial Module Global_Utils
 
             If hsiface Is Nothing Then Exit Sub
 
-            hsiface.SendEventCallBack(128, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.SPEAKER_CONNECT, Parms)
 
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In SetSpeakerConnectEvent: " & ex.Message, "", 0, "", 0, False, 0, 0)
@@ -549,7 +549,7 @@ Partial Module Global_Utils
 
             If hsiface Is Nothing Then Exit Sub
 
-            hsiface.SendEventCallBack(4096, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.VOICE_REC, Parms)
 
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In SetVoiceRecChange: " & ex.Message, "", 0, "", 0, False, 0, 0)
@@ -607,7 +607,7 @@ Partial Module Global_Utils
 
         If hsiface Is Nothing Then Exit Sub
 
-        hsiface.SendEventCallBack(16384, Parms)
+        hsiface.SendEventCallBack(Enums.HsEvent.RUN_SCRIPT_SPECIAL, Parms)
 
     End Sub
 
@@ -626,7 +626,7 @@ Partial Module Global_Utils
 
             If hsiface Is Nothing Then Exit Sub
 
-            hsiface.SendEventCallBack(1024, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.VALUE_CHANGE, Parms)
 
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In SetValueChange: " & ex.Message, "", 0, "", 0, False, 0, 0)
@@ -646,7 +646,7 @@ Partial Module Global_Utils
 
             If hsiface Is Nothing Then Exit Sub
 
-            hsiface.SendEventCallBack(2048, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.VALUE_SET, Parms)
 
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In SetValueChange: " & ex.Message, "", 0, "", 0, False, 0, 0)
@@ -682,7 +682,7 @@ Partial Module Global_Utils
 
             If hsiface Is Nothing Then Exit Sub
 
-            hsiface.SendEventCallBack(2, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.LOG, Parms)
 
         Catch ex As Exception
             ' This path writes to the console, not through WriteMon.
@@ -703,7 +703,7 @@ Partial Module Global_Utils
                 Exit Sub
             End If
 
-            hsiface.SendEventCallBack(8, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.AUDIO, Parms)
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In SetAudioEvent: " & ex.Message, "", 0, "", 0, False, 0, 0)
         End Try
