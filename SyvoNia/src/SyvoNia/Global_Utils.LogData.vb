@@ -203,7 +203,7 @@ Partial Module Global_Utils
 
 		' default
 		gGuestUser = New Users
-		gGuestUser.Rights = 1
+		gGuestUser.Rights = USER_GUEST
 		gGuestUser.username = "Guest"
 		gCurrentUserObj = gGuestUser
 	End Sub

@@ -302,8 +302,8 @@ Partial Module Global_Utils
             Dim t_u1 As New Users
             t_u1.username = "recovered"
             t_u1.password = "recovered"
-            t_u1.Rights = 8
-            t_u1.page_access = 64
+            t_u1.Rights = USER_NORMAL
+            t_u1.page_access = Users.ePAGE_ACCESS.Dashboard_Access
             t_u1.id = 0
             UserList.Add(t_u1.username, t_u1)
             SaveUsers()
@@ -394,7 +394,7 @@ Partial Module Global_Utils
                 If u.username.ToUpper = user.ToUpper Then
                     If (u.page_access And page_access) Then
                         Return True
-                    ElseIf (u.Rights And 2) > 0 Then
+                    ElseIf (u.Rights And USER_ADMIN) > 0 Then
                         'backward compatibility
                         Return True
                     Else
@@ -446,7 +446,7 @@ Partial Module Global_Utils
 
         For Each kvp In UserList
             u = kvp.Value
-            If (u.Rights And 4) = 4 Then
+            If (u.Rights And USER_LOCAL) = USER_LOCAL Then
                 Return u.username
             End If
         Next
