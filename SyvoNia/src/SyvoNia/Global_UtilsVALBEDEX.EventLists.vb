@@ -547,10 +547,10 @@ Partial Module Global_UtilsVALBEDEX
                         Case 1 ' mon 1
                             If (dow And 1) <> 0 Then Return True
                         Case 9 ' weekdays
-                            If (dow And Convert.ToInt32(127)) <> (Convert.ToInt32(127)) Then Exit Select
+                            If (dow And 127) <> 127 Then Exit Select
                             Return True
                         Case 8 ' weekends
-                            If (dow And Convert.ToInt32(31)) <> (Convert.ToInt32(31)) Then Exit Select
+                            If (dow And 31) <> 31 Then Exit Select
                             Return True
                         Case 10 ' every day
 
