@@ -388,7 +388,7 @@ Partial Module Global_Utils
                 If Not (ocb Is Nothing) Then
                     ' The evtype test comes first with AndAlso, so entries that are not generic
                     ' registrations never have their GenericType read.
-                    If ocb.evtype = 32768 AndAlso (ocb.GenericType = GenericType.Trim.ToLower Or ocb.GenericType.Trim = "*") Then
+                    If ocb.evtype = Enums.HsEvent.GENERIC AndAlso (ocb.GenericType = GenericType.Trim.ToLower Or ocb.GenericType.Trim = "*") Then
                         Try
                             ' all generic events come in under this one event type
                             ' filtering is done in the set handler using the parameters passed in
