@@ -147,14 +147,14 @@ Partial Module Global_Utils
                 While whqueue.Count > 0
                     If whqueue.TryDequeue(ref) Then
                         If WebHookList.Count > 0 Then
-                            Dim WHjson As String = ""
+                            Dim WHurl As String = ""
                             ' ToArray takes a snapshot so the list can change while posts are in
                             ' flight. Each hook is tried on its own, and one failing URL does not
                             ' stop the rest.
                             For Each wh1 In WebHookList.ToArray
                                 Try
-                                    ' WHjson holds the URL so the catch block can name it.
-                                    WHjson = wh1.url
+                                    ' WHurl holds the URL so the catch block can name it.
+                                    WHurl = wh1.url
 
                                     Dim wh As New webhookpostdata()
                                     wh.type = "devicechange"
@@ -167,7 +167,7 @@ Partial Module Global_Utils
                                     End If
                                     ' Bit 32768 of gDebug turns on a log line for every post.
                                     If (gDebug And 32768) = 32768 Then
-                                        WriteMon(ELogType.Info, "HomeSeer", "Posting device change to webhook: " & WHjson)
+                                        WriteMon(ELogType.Info, "HomeSeer", "Posting device change to webhook: " & WHurl)
                                     End If
 
                                     wh.data.ref = ref
@@ -212,7 +212,7 @@ Partial Module Global_Utils
                                     ' that keeps failing does not flood the log.
                                     If Not WebHookErrorMessageDisplayed.ContainsKey(wh1.url) OrElse Not WebHookErrorMessageDisplayed(wh1.url) Then
                                         WebHookErrorMessageDisplayed(wh1.url) = True
-                                        WriteMon(ELogType.Warning, "HomeSeer", "Posting to webhook failed: " & ex.Message & " URL: " & WHjson)
+                                        WriteMon(ELogType.Warning, "HomeSeer", "Posting to webhook failed: " & ex.Message & " URL: " & WHurl)
                                     End If
                                 End Try
                             Next
