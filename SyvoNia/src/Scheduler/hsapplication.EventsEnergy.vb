@@ -426,10 +426,10 @@ Partial Public Class hsapplication
             If SyvoNia.Global_Lists.EnergyList.ContainsKey("K" & dvRef.ToString) Then
                 uDevice = SyvoNia.Global_Lists.EnergyList.Item("K" & dvRef.ToString)
             Else
-                ' An unregistered device is registered on the fly with type value 1. Its result is
+                ' An unregistered device is registered on the fly as Energy_Device. Its result is
                 ' ignored, so if registration failed, the lookup after it yields no entry and the
                 ' call returns False.
-                Dim e As EnergyAPIModule.enumEnergyDevice = CType(1, EnergyAPIModule.enumEnergyDevice)
+                Dim e As EnergyAPIModule.enumEnergyDevice = EnergyAPIModule.enumEnergyDevice.Energy_Device
                 Energy_SetEnergyDevice(dvRef, e)
                 uDevice = SyvoNia.Global_Lists.EnergyList.Item("K" & dvRef.ToString)
             End If

@@ -226,8 +226,8 @@ Namespace Scheduler
 					'do not let the queue's size get too high ( if we have started dropping events to not fill things up further
 					If Not CbQueueFullMessageDisplayed Then
 						' The device reference is read from Parms(4) for these two types and from
-						' Parms(3) for type 64. If the read fails, the message shows 0.
-						If EventType = CType(2048, Enums.HSEvent) Or EventType = CType(1024, Enums.HSEvent) Then
+						' Parms(3) for STRING_CHANGE. If the read fails, the message shows 0.
+						If EventType = Enums.HSEvent.VALUE_SET Or EventType = Enums.HSEvent.VALUE_CHANGE Then
 							Dim dv As Integer = 0
 							Try
 								dv = CInt(Parms(4))
@@ -235,7 +235,7 @@ Namespace Scheduler
 							End Try
 							WriteMon("Warning", "Dropping event callbacks due to full queue (Type: " & EventType.ToString &
 																				" Device Ref: " & dv.ToString & ") (2000 entries), system may be too busy, plugins and HSTouch may not receive all device updates", "", 0, "", 0, False, 0, 0)
-						ElseIf EventType = CType(64, Enums.HSEvent) Then
+						ElseIf EventType = Enums.HSEvent.STRING_CHANGE Then
 							Dim dv As Integer = 0
 							Try
 								dv = CInt(Parms(3))
@@ -286,10 +286,10 @@ Namespace Scheduler
 						' In a Do...Loop Until, Continue Do jumps to the Count test. A failed
 						' dequeue therefore ends the inner loop only when the queue is empty.
 						If cbqueue.TryDequeue(cbo) = False OrElse cbo Is Nothing Then Continue Do
-						' Type 16384 goes only to the status change scripts and never reaches
+						' RUN_SCRIPT_SPECIAL goes only to the status change scripts and never reaches
 						' SendEventCallBackReal, so HSTouch and registered callbacks do not see it
 						' here.
-						If cbo.Event_Type = CType(16384, Enums.HSEvent) Then
+						If cbo.Event_Type = Enums.HSEvent.RUN_SCRIPT_SPECIAL Then
 							If gStatusChangeCBScript Is Nothing Then Continue Do
 							If gStatusChangeCBScript.Count <= 0 Then Continue Do
 							For Each ce In gStatusChangeCBScript
