@@ -353,7 +353,7 @@ ReEnumerate:
             ' page registered without an instance is removed only when pluginInstance is empty,
             ' and a page with an instance only for that same instance.
             If pluginInstance = "" And instance = "" Or instance = pluginInstance Then
-                RemotePages.Remove(CType(key, String))
+                RemotePages.Remove(key)
                 If instance <> "" Then
                     ' Builds the same "page:instance" name that RegisterPage gives the proxyPage,
                     ' so the matching page builder entry is unregistered.
