@@ -21,8 +21,7 @@ Partial Public Class hsapplication
     Public Function URLAction(ByVal url As String, ByVal action As String, ByVal data As String, ByVal headers As String) As String Implements _hsapplication.URLAction, IHSApplication.URLAction
         Dim HomeSeerURLAction As New hswebrequest()
         ' Passes False as the last argument on every call; the caller cannot change it.
-        Dim returnString As String = HomeSeerURLAction.URLAction(url, action, data, headers, False)
-        Return returnString
+        Return HomeSeerURLAction.URLAction(url, action, data, headers, False)
     End Function
 
     ' References to hs. not needed due to Namespace Scheduler.

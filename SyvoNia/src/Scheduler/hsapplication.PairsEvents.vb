@@ -73,8 +73,7 @@ Partial Public Class hsapplication
 
 	End Function
 	Public Function DeviceVSP_PairsProtected(ByVal dvRef As Integer) As Boolean Implements IHSApplication.DeviceVSP_PairsProtected, _hsapplication.DeviceVSP_PairsProtected
-		Dim ret As Boolean = False
-		Return ret
+		Return False
 	End Function
 	Public Function DeviceVGP_AddPair(ByVal dvRef As Integer, ByVal Pair As VSVGPairs.VGPair) As Boolean Implements IHSApplication.DeviceVGP_AddPair, _hsapplication.DeviceVGP_AddPair
 		If dvRef < 1 Then Return False
@@ -232,8 +231,7 @@ Partial Public Class hsapplication
 	End Sub
 
 	Public Function DumpPIDString() As String()
-		Dim a As String() = DumpProcesses(True)
-		Return a
+		Return DumpProcesses(True)
 	End Function
 
 	Public Sub EnableEvent(ByVal evname As String) Implements IHSApplication.EnableEvent, _hsapplication.EnableEvent
@@ -279,8 +277,7 @@ Partial Public Class hsapplication
 		End If
 	End Sub
 	Public Function EncryptString(ByVal sToEncrypt As String, ByVal sPassword As String) As String Implements IHSApplication.EncryptString, _hsapplication.EncryptString
-		Dim ret As String = CryptoAPI.EncryptData(sToEncrypt, sPassword, "", "")
-		Return ret
+		Return CryptoAPI.EncryptData(sToEncrypt, sPassword, "", "")
 	End Function
 	Public Function EncryptStringEx(ByVal sToEncrypt As String, ByVal sPassword As String, ByVal KeyModifier As String) As String Implements IHSApplication.EncryptStringEx, _hsapplication.EncryptStringEx
 		' With Nothing or "" as the modifier, this makes the same call as EncryptString.

@@ -200,9 +200,7 @@ Partial Public Class hsapplication
     End Function
 
     Public Function SetVoice(ByVal VoiceName As String, Optional Host As String = "") As Integer Implements HomeSeerAPI.IHSApplication.SetVoice
-        Dim ret As Integer
-        ret = gSpeech.SetVoice(VoiceName, Host)
-        Return ret
+        Return gSpeech.SetVoice(VoiceName, Host)
     End Function
 
     Public Sub SetVolume(ByVal level As Integer, Optional Host As String = "") Implements HomeSeerAPI.IHSApplication.SetVolume
@@ -275,8 +273,7 @@ Partial Public Class hsapplication
     End Sub
 
     Public Function SystemUpTime() As String Implements HomeSeerAPI.IHSApplication.SystemUpTime
-        Dim ups As String = GetSystemUpTime()
-        Return ups
+        Return GetSystemUpTime()
     End Function
 
     Public Function SystemUpTimeTS() As System.TimeSpan Implements HomeSeerAPI.IHSApplication.SystemUpTimeTS

@@ -25,9 +25,7 @@ Public Class MusicAPI
 	Dim WithEvents clientMediaCallback As IScsServiceClient(Of IMediaAPI_HS)
 
 	Public Function GetMatch(ByVal QData As Query_Object) As Response_Object
-		Dim result As Response_Object
-		result = MusicClient.GetMatch(QData)
-		Return result
+		Return MusicClient.GetMatch(QData)
 	End Function
 
 	Public Sub SetPlugin(ByVal PluginName As String, Optional PluginInstance As String = "")
