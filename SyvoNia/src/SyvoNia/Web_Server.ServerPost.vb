@@ -99,7 +99,7 @@ Partial Class Web_Server
                     suffix = "%>"
                     If i = 0 Then
                         ' done check content type
-                        If send_header AndAlso CBool(state.content_type <> "") Then
+                        If send_header AndAlso state.content_type <> "" Then
                             tcpsend_header(state, state.content_type)
                             state.content_type = ""
                         End If
@@ -107,8 +107,8 @@ Partial Class Web_Server
                         Exit Do
                     Else
                         prefix = Left(file_str, i - 1)
-                        If CBool(prefix <> "") Then
-                            If send_header AndAlso CBool(state.content_type <> "") Then
+                        If prefix <> "" Then
+                            If send_header AndAlso state.content_type <> "" Then
                                 tcpsend_header(state, state.content_type)
                                 state.content_type = ""
                             End If
@@ -117,7 +117,7 @@ Partial Class Web_Server
                         file_str = Right(file_str, Len(file_str) - i - j)
                         i = InStr(file_str, suffix)
                         If i = 0 Then
-                            If send_header AndAlso CBool(state.content_type <> "") Then
+                            If send_header AndAlso state.content_type <> "" Then
                                 tcpsend_header(state, "text/html")
                                 state.content_type = ""
                             End If
@@ -158,7 +158,7 @@ Partial Class Web_Server
                                 If CBool(gDebug And 1) Then
                                     WriteDebugLog("ASP error: " & ex.Message & " " & script_str, 1, False, False, False, False, False)
                                 End If
-                                If send_header AndAlso CBool(state.content_type <> "") Then
+                                If send_header AndAlso state.content_type <> "" Then
                                     tcpsend_header(state, "text/html")
                                     state.content_type = ""
                                 End If
@@ -168,9 +168,9 @@ Partial Class Web_Server
                             End Try
                         End If
                     End If
-                Loop Until Not (CBool(state.redirect = "") AndAlso CBool(file_str <> ""))
+                Loop Until Not (state.redirect = "" AndAlso file_str <> "")
             End If
-            If CBool(state.redirect <> "") Then
+            If state.redirect <> "" Then
                 If CBool(gDebug And 1) Then
                     WriteDebugLog("Redirecting page to: " & state.redirect & " Timer: " & VBTimer.ToString, 1, False, False, False, False, False)
                 End If
@@ -246,7 +246,7 @@ Partial Class Web_Server
                 End If
                 If InStr(1, sCmd, "=") = 0 Then sCmd = ""
             End If
-            If CBool(sCmd <> "") Then
+            If sCmd <> "" Then
                 data = sCmd & "&" & data
             End If
         End If
@@ -271,7 +271,7 @@ Partial Class Web_Server
                     End If
                     If InStr(1, sCmd, "=") = 0 Then sCmd = ""
                 End If
-                If CBool(sCmd <> "") AndAlso Not data.StartsWith(sCmd & "&") Then
+                If sCmd <> "" AndAlso Not data.StartsWith(sCmd & "&") Then
                     data = sCmd & "&" & data
                 End If
             End If
@@ -451,7 +451,7 @@ Partial Class Web_Server
                 sTEmp = ""
             End If
 
-            If CBool(sTEmp.Trim <> "") Then
+            If sTEmp.Trim <> "" Then
 
                 If sTEmp.StartsWith("/") Or sTEmp.StartsWith("\") Then sTEmp = Mid(sTEmp, 2)
 
@@ -542,7 +542,7 @@ Partial Class Web_Server
                 ipagename = wpd.wpdObj.link
                 If Err.Number = 0 Then
                     'its a valid page
-                    If CBool(page = ipagename) Then
+                    If page = ipagename Then
                         page_handled = True
                         tPage = ""
                         If Not CheckUserAccess(1) Then tPage = gHSPI.PagePut(wpd.wpdObj.plugInName, data)

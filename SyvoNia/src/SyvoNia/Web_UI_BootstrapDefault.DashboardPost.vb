@@ -1049,7 +1049,7 @@ Namespace SyvoNia
 
                             End If
 
-                            dashboard.Layout = CInt(p_dashboard_layout)
+                            dashboard.Layout = p_dashboard_layout
 
                             dashboard.Default = False
                             If parts("default_dashboard") = "on" Then
