@@ -399,9 +399,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     If gWebServer.CheckPluginPageRegistered(plug.Id, page) Then
                         'Call the subpage or tab handler 
                         Dim p = QueryString.Length
-                        Dim str As String = plug.PostBackProc(page, QueryString, state.UserName, state.UserRights)
-
-                        Return str
+                        Return plug.PostBackProc(page, QueryString, state.UserName, state.UserRights)
                     Else
                         state.returnErrorCode = "404"
                     End If
