@@ -337,7 +337,7 @@ Partial Friend Class WebUISetup
             stb.Append(AddTitleBar("Setup", state.UserName, False))
 
             ' Check for permission into setup page - Admin only
-            If CheckUserAccess(1) Or CheckUserAccess(8) Then
+            If CheckUserAccess(USER_GUEST) Or CheckUserAccess(USER_NORMAL) Then
                 ' Users who fail the access check get only the title bar and this message. The
                 ' page returns before any setting is built.
                 stb.Append("<b>Only Admin users can access this page</b>")

@@ -48,7 +48,7 @@ Partial Friend Class Web_Server
                         link_handled = True
                         ' When this returns True, an access-violation page is sent in place of the
                         ' plugin page.
-                        If CheckUserAccess(1) Then
+                        If CheckUserAccess(USER_GUEST) Then
                             'show access violation page
                             temp_st &= "<p><b>Guests are not authorized to access this feature</b></p>"
                             Dim pb As New Scheduler.PageBuilderAndMenu.clsPageBuilder("temp")
@@ -123,7 +123,7 @@ Partial Friend Class Web_Server
                         End If
                         If cl = Mid(lnk, 2, tlen) Then
                             link_handled = True
-                            If CheckUserAccess(1) = True Then
+                            If CheckUserAccess(USER_GUEST) = True Then
                                 'show access violation page
                                 temp_st = Web_UI_Util.PageTitle("", rl.wpdObj.page_title, state.UserName)
                                 temp_st &= "<p><b>Guests are not authorized to access this feature</b></p>"

@@ -34,7 +34,7 @@ Partial Class Web_Server
                     If (gDebug And 512) = 512 Then _
                         fDEBUG_SERVER("tcp_post->Calling plug-in PagePut with data: " & sPage)
                     sRet = ""
-                    If Not Scheduler.Global_Utils.CheckUserAccess(1) Then sRet = gHSPI.PagePut(rPagedev.wpdObj.plugInName, data)
+                    If Not Scheduler.Global_Utils.CheckUserAccess(USER_GUEST) Then sRet = gHSPI.PagePut(rPagedev.wpdObj.plugInName, data)
                     If sRet Is Nothing Then sRet = ""
                     If sRet.ToUpper.Contains("HTTP/1.0") Or sRet.ToUpper.Contains("HTTP/1.1") Then 'check if raw return
                         If (gDebug And 512) = 512 Then _

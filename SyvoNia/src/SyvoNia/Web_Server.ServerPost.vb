@@ -545,7 +545,7 @@ Partial Class Web_Server
                     If page = ipagename Then
                         page_handled = True
                         tPage = ""
-                        If Not CheckUserAccess(1) Then tPage = gHSPI.PagePut(wpd.wpdObj.plugInName, data)
+                        If Not CheckUserAccess(USER_GUEST) Then tPage = gHSPI.PagePut(wpd.wpdObj.plugInName, data)
                         If tPage Is Nothing Then tPage = ""
                         If tPage.ToUpper.Contains("HTTP/1.0") Or tPage.ToUpper.Contains("HTTP/1.1") Then
                             If (gDebug And 512) = 512 Then

@@ -78,7 +78,7 @@ Namespace SyvoNia
                 Dim newvalue As Double
                 ' The request is refused only when both checks fail, so either level 2 user access
                 ' or control page access is enough.
-                If Not CheckUserAccess(2, state.UserName) AndAlso Not CheckUserPageAccess(state.UserName, ePAGE_ACCESS.CONTROL) Then
+                If Not CheckUserAccess(USER_ADMIN, state.UserName) AndAlso Not CheckUserPageAccess(state.UserName, ePAGE_ACCESS.CONTROL) Then
                     pageCommands.Add("popwarningmessage", "User does Not have control access, enable it In setup, users tab.")
                     Exit Sub
                 End If
