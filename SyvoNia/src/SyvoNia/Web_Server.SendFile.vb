@@ -325,7 +325,7 @@ SendErrorPage:
         End Try
     End Sub
 
-#If False Then ' second copy of IsUnderFolder: the callers use the one in Web_Server.7.vb
+#If False Then ' second copy of IsUnderFolder: the callers use the one in Web_Server.ServerPost.vb
     Private Function IsUnderFolder(ByVal filePath As String, ByVal folder As String) As Boolean
         Dim fullFolder As String = IO.Path.GetFullPath(folder).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
         Dim fullPath As String = IO.Path.GetFullPath(filePath)
