@@ -491,7 +491,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     If Not dv2 Is Nothing Then
                         If Not (dv2.Misc And 512UI) > 0 Then
                             WriteMon("MultiDevice Enable Local Voice Control", "Device: " & DeviceName(dv2, False, False, False) & " is enabled.", "", 0, "HomeSeer", 0, True, 0, 0)
-                            dv2.MISC_Set(Nothing, CType(512, HomeSeerAPI.Enums.dvMISC))
+                            dv2.MISC_Set(Nothing, HomeSeerAPI.Enums.dvMISC.AUTO_VOICE_COMMAND)
                             DoDBConfigItem(DBDoWhat.eUpdate, dv2, 0)
                             SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.Device, 0, dv2.HSRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.Changed, "Device Local Voice Enabled")
                         End If
@@ -506,8 +506,8 @@ Partial Public Class Web_UI_BootstrapDefault
                     Dim dv2 As DeviceClass = Scheduler.Global_Lists.DeviceListSync("K" & sCheckboxDevice)
                     If Not dv2 Is Nothing Then
                         WriteMon("MultiDevice Enable Amazon Alexa Discovery", "Device: " & DeviceName(dv2, False, False, False) & " is enabled.", "", 0, "HomeSeer", 0, True, 0, 0)
-                        dv2.MISC_Set(Nothing, CType(8388608, HomeSeerAPI.Enums.dvMISC))
-                        dv2.MISC_Set(Nothing, CType(512, HomeSeerAPI.Enums.dvMISC))
+                        dv2.MISC_Set(Nothing, HomeSeerAPI.Enums.dvMISC.ECHOSH)
+                        dv2.MISC_Set(Nothing, HomeSeerAPI.Enums.dvMISC.AUTO_VOICE_COMMAND)
                         DoDBConfigItem(DBDoWhat.eUpdate, dv2, 0)
                         SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.Device, 0, dv2.HSRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.Changed, "Device Amazon Alexa Discovery Enabled")
                     End If
@@ -519,7 +519,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     Dim dv2 As DeviceClass = Scheduler.Global_Lists.DeviceListSync("K" & sCheckboxDevice)
                     If Not dv2 Is Nothing Then
                         WriteMon("MultiDevice Disable Amazon Alexa Discovery", "Device: " & DeviceName(dv2, False, False, False) & " is disabled.", "", 0, "HomeSeer", 0, True, 0, 0)
-                        dv2.MISC_Clear(Nothing, CType(8388608, HomeSeerAPI.Enums.dvMISC))
+                        dv2.MISC_Clear(Nothing, HomeSeerAPI.Enums.dvMISC.ECHOSH)
                         DoDBConfigItem(DBDoWhat.eUpdate, dv2, 0)
                         SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.Device, 0, dv2.HSRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.Changed, "Device Amazon Alexa Discovery Disabled")
                     End If
@@ -532,8 +532,8 @@ Partial Public Class Web_UI_BootstrapDefault
                     Dim dv2 As DeviceClass = Scheduler.Global_Lists.DeviceListSync("K" & sCheckboxDevice)
                     If Not dv2 Is Nothing Then
                         WriteMon("MultiDevice Enable Google Home Discovery", "Device: " & DeviceName(dv2, False, False, False) & " is enabled.", "", 0, "HomeSeer", 0, True, 0, 0)
-                        dv2.MISC_Set(Nothing, CType(4194304, HomeSeerAPI.Enums.dvMISC))
-                        dv2.MISC_Set(Nothing, CType(512, HomeSeerAPI.Enums.dvMISC))
+                        dv2.MISC_Set(Nothing, HomeSeerAPI.Enums.dvMISC.GOOGLE)
+                        dv2.MISC_Set(Nothing, HomeSeerAPI.Enums.dvMISC.AUTO_VOICE_COMMAND)
                         DoDBConfigItem(DBDoWhat.eUpdate, dv2, 0)
                         SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.Device, 0, dv2.HSRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.Changed, "Device Google Home Discovery Enabled")
                     End If
@@ -559,9 +559,9 @@ Partial Public Class Web_UI_BootstrapDefault
                     If Not dv2 Is Nothing Then
                         If (dv2.Misc And 512UI) > 0 Then
                             WriteMon("MultiDevice Disable Local Voice Control (disables Google/Amazon discovery also)", "Device: " & DeviceName(dv2, False, False, False) & " is disable.", "", 0, "HomeSeer", 0, True, 0, 0)
-                            dv2.MISC_Clear(Nothing, CType(512, HomeSeerAPI.Enums.dvMISC))
-                            dv2.MISC_Clear(Nothing, CType(4194304, HomeSeerAPI.Enums.dvMISC))
-                            dv2.MISC_Clear(Nothing, CType(8388608, HomeSeerAPI.Enums.dvMISC))
+                            dv2.MISC_Clear(Nothing, HomeSeerAPI.Enums.dvMISC.AUTO_VOICE_COMMAND)
+                            dv2.MISC_Clear(Nothing, HomeSeerAPI.Enums.dvMISC.GOOGLE)
+                            dv2.MISC_Clear(Nothing, HomeSeerAPI.Enums.dvMISC.ECHOSH)
                             DoDBConfigItem(DBDoWhat.eUpdate, dv2, 0)
                             SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.Device, 0, dv2.HSRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.Changed, "Device Local Voice Disabled (disables Google/Amazon discovery also)")
                         End If
