@@ -1842,23 +1842,23 @@ Cheers:
 
             If upperBound < 2 Then Exit Sub
 
-            sType = CStr(sAryDetail(0))
+            sType = sAryDetail(0)
 
-            If IsDate(CStr(sAryDetail(1))) Then
-                dteDate = CStr(sAryDetail(1))
+            If IsDate(sAryDetail(1)) Then
+                dteDate = sAryDetail(1)
             Else
                 dteDate = #1/1/1980#
             End If
 
             If upperBound > 2 Then
                 For i = 2 To upperBound
-                    sName = sName & CStr(sAryDetail(i))
+                    sName = sName & sAryDetail(i)
                     If i < upperBound Then
                         sName = sName & "_"
                     End If
                 Next i
             Else
-                sName = CStr(sAryDetail(2))
+                sName = sAryDetail(2)
             End If
 
         Catch ex As Exception

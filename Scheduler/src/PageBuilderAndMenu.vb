@@ -338,7 +338,7 @@ Public Module PageBuilderAndMenu
             Dim SB As New StringBuilder
 
             'Check for spaces in name and id
-            If (CBool(id.Contains(" "))) Or (CBool(name.Contains(" "))) Then
+            If id.Contains(" ") Or name.Contains(" ") Then
                 ' A space in id or name raises error 1 before any markup is built.
                 Err.Raise("1", , "Form tag created with a space in the name or id, name: " & name & " ID: " & id)
             End If

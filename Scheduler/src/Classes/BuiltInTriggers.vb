@@ -483,7 +483,7 @@ Namespace Classes
                                                         bldrError.Append("The new timer name provided (" & sValue.Trim & ") already exists as a timer.  Please choose another.")
                                                     Else
                                                         'add one
-                                                        dTimer = New clsTIMER(CStr(sValue.Trim))
+                                                        dTimer = New clsTIMER(sValue.Trim)
                                                         If EventManager.AddTimer(dTimer) = True Then
                                                             ' Only the name is kept; mvarTIMER resolves it again
                                                             ' on each use.

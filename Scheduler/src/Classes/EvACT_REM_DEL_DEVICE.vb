@@ -271,7 +271,7 @@ Public Class EvACT_REM_DEL_DEVICE
                     For i = 0 To parts.Count - 1
                         s = parts.GetKey(i)
                         '_____ NOTE: Use of the format "[name]_" at the beginning of the key  ________________
-                        value = CType(parts(s), String).Trim
+                        value = parts(s).Trim
                         If Not StringIsNullOrEmpty(s) Then
                             If s.Trim <> "id" Then
                                 ctlInfo = eventsPageBuilder.Util_Get_Control_Info(s.Trim)

@@ -353,7 +353,7 @@ Public Class EvACT_REM_DEL_EVENT
                         s = parts.GetKey(i)
 
                         '_____ NOTE: Use of the format "[name]_" at the beginning of the key  ________________
-                        value = CType(parts(s), String).Trim
+                        value = parts(s).Trim
                         ' Keys without a name are skipped.
                         If Not StringIsNullOrEmpty(s) Then
                             ' The "id" field is never treated as a control.

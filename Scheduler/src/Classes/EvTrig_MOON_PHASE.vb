@@ -255,21 +255,21 @@ Public Class EvTrig_MOON_PHASE
             Case enumMOON_PHASE.a_WANING_CRESCENT
                 ' The phase text is trimmed and compared case-insensitively, so " waning crescent"
                 ' matches.
-                If CType(phase.Trim.ToUpper, String) = "Waning Crescent".ToUpper Then
+                If phase.Trim.ToUpper = "Waning Crescent".ToUpper Then
                     Return True
                 Else
                     Return False
                 End If
 
             Case enumMOON_PHASE.b_LAST_QUARTER
-                If CType(phase.Trim.ToUpper, String) = "Last Quarter".ToUpper Then
+                If phase.Trim.ToUpper = "Last Quarter".ToUpper Then
                     Return True
                 Else
                     Return False
                 End If
 
             Case enumMOON_PHASE.c_WANING_GIBBOUS
-                If CType(phase.Trim.ToUpper, String) = "Waning Gibbous".ToUpper Then
+                If phase.Trim.ToUpper = "Waning Gibbous".ToUpper Then
                     Return True
                 Else
                     Return False
@@ -278,28 +278,28 @@ Public Class EvTrig_MOON_PHASE
             Case enumMOON_PHASE.d_FULL_MOON
                 ' The text matched is "Full Moon", while SubTriggerName and FormatUI show only
                 ' "Full".
-                If CType(phase.Trim.ToUpper, String) = "Full Moon".ToUpper Then
+                If phase.Trim.ToUpper = "Full Moon".ToUpper Then
                     Return True
                 Else
                     Return False
                 End If
 
             Case enumMOON_PHASE.e_WAXING_GIBBOUS
-                If CType(phase.Trim.ToUpper, String) = "Waxing Gibbous".ToUpper Then
+                If phase.Trim.ToUpper = "Waxing Gibbous".ToUpper Then
                     Return True
                 Else
                     Return False
                 End If
 
             Case enumMOON_PHASE.f_FIRST_QUARTER
-                If CType(phase.Trim.ToUpper, String) = "First Quarter".ToUpper Then
+                If phase.Trim.ToUpper = "First Quarter".ToUpper Then
                     Return True
                 Else
                     Return False
                 End If
 
             Case enumMOON_PHASE.g_WAXING_CRESCENT
-                If CType(phase.Trim.ToUpper, String) = "Waxing Crescent".ToUpper Then
+                If phase.Trim.ToUpper = "Waxing Crescent".ToUpper Then
                     Return True
                 Else
                     Return False
@@ -307,7 +307,7 @@ Public Class EvTrig_MOON_PHASE
 
             Case enumMOON_PHASE.h_NEW_MOON
                 ' The text matched is "New Moon", while the display names show only "New".
-                If CType(phase.Trim.ToUpper, String) = "New Moon".ToUpper Then
+                If phase.Trim.ToUpper = "New Moon".ToUpper Then
                     Return True
                 Else
                     Return False
