@@ -24,8 +24,7 @@ Public Module Extensions
         Try
             Dim fi = EnumConstant.GetType.GetField(EnumConstant.ToString)
             ' Any failure returns 0.
-            Dim attr = fi.GetValue(EnumConstant)
-            Return attr
+            Return fi.GetValue(EnumConstant)
         Catch
         End Try
     End Function

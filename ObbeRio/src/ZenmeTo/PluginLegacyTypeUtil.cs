@@ -168,8 +168,7 @@ namespace ZenmeTo
 
         public static editions ToModernType(this HomeSeerAPI.Enums.editions inEditions)
         {
-            var retVal = (editions)inEditions;
-            return retVal;
+            return (editions)inEditions;
         }
 
         #endregion
@@ -212,8 +211,7 @@ namespace ZenmeTo
 
         public static EnergyApiModule.enumEnergyDevice ToLegacyType(this enumEnergyDevice ine)
         {
-            var retVal = (EnergyApiModule.enumEnergyDevice)ine;
-            return retVal;
+            return (EnergyApiModule.enumEnergyDevice)ine;
         }
 
         public static EnergyApiModule.EnergyCalcData ToLegacyType(this EnergyCalcData inecd)
@@ -464,8 +462,7 @@ namespace ZenmeTo
 
         public static PluginStatus ToModernType(this IPlugInAPI.strInterfaceStatus inis)
         {
-            var retVal = new PluginStatus((PluginStatus.StatusType)inis.intStatus, inis.sStatus);
-            return retVal;
+            return new PluginStatus((PluginStatus.StatusType)inis.intStatus, inis.sStatus);
         }
         #endregion
 

@@ -1476,8 +1476,7 @@ Public Class DeviceClass
 
     Public Property SortCode() As String
         Get
-            Dim RetVal As String = mvarSortCode
-            Return RetVal
+            Return mvarSortCode
         End Get
         Set(ByVal value As String)
             mvarSortCode = value
@@ -1486,8 +1485,7 @@ Public Class DeviceClass
 
     Public Property SortString() As String
         Get
-            Dim RetVal As String = mvarSortString
-            Return RetVal
+            Return mvarSortString
         End Get
         Set(ByVal value As String)
             mvarSortString = value
@@ -1496,8 +1494,7 @@ Public Class DeviceClass
 
     Public Property SortTime() As String
         Get
-            Dim RetVal As String = mvarSortTime
-            Return RetVal
+            Return mvarSortTime
         End Get
         Set(ByVal value As String)
             mvarSortTime = value
@@ -1573,8 +1570,7 @@ Public Class DeviceClass
 
     Public Property HSUserNote() As String
         Get
-            Dim RetVal As String = mvarUserNote
-            Return RetVal
+            Return mvarUserNote
         End Get
         Set(ByVal value As String)
             If (value Is Nothing) Then value = ""
@@ -1612,8 +1608,7 @@ Public Class DeviceClass
 
     Public Property HSUserAccess() As String
         Get
-            Dim RetVal As String = mvarUserAccess
-            Return RetVal
+            Return mvarUserAccess
         End Get
         Set(ByVal value As String)
             If (value Is Nothing) Then value = ""

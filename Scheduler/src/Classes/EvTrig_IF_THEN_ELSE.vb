@@ -959,8 +959,7 @@ Namespace Classes
 
             If mvarTriggerSubType = 1 Then
                 'all true
-                Dim res As Boolean = CheckGlobalConditions(e, TimeVal)
-                Return res
+                Return CheckGlobalConditions(e, TimeVal)
             ElseIf mvarTriggerSubType = 2 Then
                 'all false
                 Return Not CheckGlobalConditions(e, TimeVal)

@@ -191,8 +191,7 @@ namespace ZenmeTo.DashboardManager
             {
                 if (_user_dashboards.ContainsKey(_UserId))
                 {
-                    var user_dashboards = _user_dashboards[_UserId];
-                    return user_dashboards;
+                    return _user_dashboards[_UserId];
                 }
 
                 // An empty setting only logs an error; the user set is still created with whatever

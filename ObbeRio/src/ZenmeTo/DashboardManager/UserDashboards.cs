@@ -211,8 +211,7 @@ namespace ZenmeTo.DashboardManager
             }
             widgets = widgets.OrderBy(x => x.Order).ToList();
 
-            var ret_list = widgets;
-            return ret_list;
+            return widgets;
         }
 
         /// <summary>

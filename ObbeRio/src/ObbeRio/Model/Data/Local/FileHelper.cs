@@ -331,8 +331,7 @@ namespace ObbeRio.Model.Data.Local
                 throw new FileNotFoundException();
             }
 
-            string systemFileString = File.ReadAllText(filePath);
-            return systemFileString;
+            return File.ReadAllText(filePath);
 
         }
     }
