@@ -561,7 +561,7 @@ Cheers:
     ''' <summary>
     ''' A user of "any" passes at once. userlist is one name or several joined by "|". Names compare
     ''' without case, but an "Any" entry must match that exact spelling. Without a match, the user
-    ''' can still pass through rights bit 2. user must not be Nothing.
+    ''' can still pass through the USER_ADMIN rights bit. user must not be Nothing.
     ''' </summary>
     Public Function CheckUserHasAccess(ByVal user As String, ByVal userlist As String) As Boolean
         If userlist Is Nothing Then userlist = ""
@@ -582,7 +582,7 @@ Cheers:
         End If
 
         'check the user rights here
-        If CheckUserAccess(2, user) Then Return True
+        If CheckUserAccess(USER_ADMIN, user) Then Return True
         Return False
     End Function
 

@@ -5,23 +5,23 @@ Public Module Identification
 
 	<Runtime.CompilerServices.Extension>
 	Public Function IsDevice(dv As Classes.DeviceClass) As Boolean
-		' Relationship value 2 is treated as a device and 4 as a feature. Any other value is
+		' Parent_Root (2) is treated as a device and Child (4) as a feature. Any other value is
 		' neither.
-		Return CInt(dv.HSRelationship) = 2
+		Return dv.HSRelationship = HomeSeerAPI.Enums.eRelationship.Parent_Root
 	End Function
 	<Runtime.CompilerServices.Extension>
 	Friend Function IsDevice(dv As AbstractHsDevice) As Boolean
-		Return CInt(dv.Relationship) = 2
+		Return dv.Relationship = HomeSeer.PluginSdk.Devices.Identification.ERelationship.Device
 	End Function
 
 
 	<Runtime.CompilerServices.Extension>
 	Public Function IsFeature(dv As Classes.DeviceClass) As Boolean
-		Return CInt(dv.HSRelationship) = 4
+		Return dv.HSRelationship = HomeSeerAPI.Enums.eRelationship.Child
 	End Function
 	<Runtime.CompilerServices.Extension>
 	Friend Function IsFeature(dv As AbstractHsDevice) As Boolean
-		Return CInt(dv.Relationship) = 4
+		Return dv.Relationship = HomeSeer.PluginSdk.Devices.Identification.ERelationship.Feature
 	End Function
 
 End Module
