@@ -484,9 +484,9 @@ Public Class EvACT_TIMER
                                                         ' the name the new timer is created with.
                                                         sb.Append("The new timer name provided (" & System.Web.HttpUtility.HtmlEncode(sTemp.Trim) & ") already exists as a timer.  Please choose another.")
                                                     Else
-                                                        Dim newtork As New Classes.clsTIMER(sTemp.Trim)
-                                                        If Global_Vars2.EventManager.AddTimer(newtork) = True Then
-                                                            Me.TimerName = newtork.TimerName
+                                                        Dim newTimer As New Classes.clsTIMER(sTemp.Trim)
+                                                        If Global_Vars2.EventManager.AddTimer(newTimer) = True Then
+                                                            Me.TimerName = newTimer.TimerName
                                                             TimerNameUsed = True
                                                         Else
                                                             sb.Append("Failed to add the new timer to the system.  Please try again.")

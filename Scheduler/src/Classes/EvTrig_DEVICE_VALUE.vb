@@ -877,11 +877,11 @@ Namespace Classes
 										arrPairs.Add(p)
 									Else
 										Dim p As DVSPair = New DVSPair
-										Dim bel As String = ""
+										Dim pairLabel As String = ""
 										p.Selected = False
-										If Not sg.TryGetLabelForValue(bel, sg.Value, fMod?.AdditionalStatusData?.ToArray) Then
-											If Not fMod.StatusControls.ContainsValue(sg.Value) OrElse Not fMod.StatusControls.Item(sg.Value).TryGetLabelForValue(bel, sg.Value, fMod?.AdditionalStatusData?.ToArray) Then
-												bel = $"Value={sg.Value}"
+										If Not sg.TryGetLabelForValue(pairLabel, sg.Value, fMod?.AdditionalStatusData?.ToArray) Then
+											If Not fMod.StatusControls.ContainsValue(sg.Value) OrElse Not fMod.StatusControls.Item(sg.Value).TryGetLabelForValue(pairLabel, sg.Value, fMod?.AdditionalStatusData?.ToArray) Then
+												pairLabel = $"Value={sg.Value}"
 											End If
 										End If
 
@@ -890,7 +890,7 @@ Namespace Classes
 												p.Selected = True
 											End If
 										End If
-										p.Name = bel
+										p.Name = pairLabel
 										p.Value = sg.Value.ToString
 										arrPairs.Add(p)
 									End If
@@ -903,12 +903,12 @@ Namespace Classes
 						For Each pair As HomeSeerAPI.VSVGPairs.VSPair In dv.VSPairs.GetStatusPairs
 							If pair Is Nothing Then Continue For
 
-							Dim bel As String
+							Dim pairLabel As String
 							If pair.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.Range Then 'need support here for pair ranges
 								bPairRange = False
-								bel = pair.GetRangePairString(pair.RangeStart, dv.HSScaleText, dv.HSAdditionalDisplayData)
+								pairLabel = pair.GetRangePairString(pair.RangeStart, dv.HSScaleText, dv.HSAdditionalDisplayData)
 								Dim tValue As String = pair.RangeStart.ToString 'use the value of the lower end of the range to name the item
-								If StringIsNullOrEmpty(bel) Then Continue For
+								If StringIsNullOrEmpty(pairLabel) Then Continue For
 
 								If ValueStartSet = True And CustomValueEntry = False Then
 									If ValStart >= pair.RangeStart And ValStart <= pair.RangeEnd Then 'OK, this range should be the selected range
@@ -918,22 +918,22 @@ Namespace Classes
 								End If
 
 								Dim p As New DVSPair 'this creates a deep copy of the data entry provided from pairs
-								p.Name = bel
+								p.Name = pairLabel
 								p.Value = "R" & tValue
 								p.Selected = bPairRange
 								arrPairs.Add(p)
 							Else
 								bNamedPair = False
-								bel = pair.GetPairString(pair.Value, dv.HSScaleText, dv.HSAdditionalDisplayData)
+								pairLabel = pair.GetPairString(pair.Value, dv.HSScaleText, dv.HSAdditionalDisplayData)
 								Dim tValue As String = pair.Value.ToString
-								If StringIsNullOrEmpty(bel) Then Continue For
+								If StringIsNullOrEmpty(pairLabel) Then Continue For
 
 								If ValueStartSet = True And CustomValueEntry = False Then
 									If pair.Value = ValStart Then bNamedPair = True
 								End If
 
 								Dim p As New DVSPair 'this creates a deep copy of the data entry provided from pairs
-								p.Name = bel
+								p.Name = pairLabel
 								p.Value = tValue
 								p.Selected = bNamedPair
 
@@ -1177,8 +1177,8 @@ Namespace Classes
 
 				Dim sb As New StringBuilder
 
-				' Despite its name, this string closes the current cell, the row and the table.
-				Dim sopen_table As String = "</td>" & vbCrLf &
+				' Closes the current cell, the row and the table.
+				Dim sclose_table As String = "</td>" & vbCrLf &
 					"</tr>" & vbCrLf & vbCrLf &
 					"</table>" & vbCrLf & vbCrLf
 
@@ -1258,12 +1258,12 @@ Namespace Classes
 						For Each pair As HomeSeerAPI.VSVGPairs.VSPair In dv.VSPairs.GetStatusPairs
 							If pair Is Nothing Then Continue For
 
-							Dim bel As String
+							Dim pairLabel As String
 							If pair.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.Range Then 'need support here for pair ranges
 								bPairRange = False
-								bel = pair.GetRangePairString(pair.RangeStart, dv.HSScaleText, dv.HSAdditionalDisplayData)
+								pairLabel = pair.GetRangePairString(pair.RangeStart, dv.HSScaleText, dv.HSAdditionalDisplayData)
 								Dim tValue As String = pair.RangeStart.ToString 'use the value of the lower end of the range to name the item
-								If StringIsNullOrEmpty(bel) Then Continue For
+								If StringIsNullOrEmpty(pairLabel) Then Continue For
 
 								If ValueStartSet = True And CustomValueEntry = False Then
 									If ValStart >= pair.RangeStart And ValStart <= pair.RangeEnd Then 'OK, this range should be the selected range
@@ -1273,7 +1273,7 @@ Namespace Classes
 								End If
 
 								Dim p As New DVSPair 'this creates a deep copy of the data entry provided from pairs
-								p.Name = bel
+								p.Name = pairLabel
 								' This must keep the "R" prefix format that ProcessPostUI and
 								' ProcessPostDeviceValue parse with Substring(1). For example,
 								' "R25" becomes a start of 25.
@@ -1282,16 +1282,16 @@ Namespace Classes
 								arrPairs.Add(p)
 							Else
 								bNamedPair = False
-								bel = pair.GetPairString(pair.Value, dv.HSScaleText, dv.HSAdditionalDisplayData)
+								pairLabel = pair.GetPairString(pair.Value, dv.HSScaleText, dv.HSAdditionalDisplayData)
 								Dim tValue As String = pair.Value.ToString
-								If StringIsNullOrEmpty(bel) Then Continue For
+								If StringIsNullOrEmpty(pairLabel) Then Continue For
 
 								If ValueStartSet = True And CustomValueEntry = False Then
 									If pair.Value = ValStart Then bNamedPair = True
 								End If
 
 								Dim p As New DVSPair 'this creates a deep copy of the data entry provided from pairs
-								p.Name = bel
+								p.Name = pairLabel
 								p.Value = tValue
 								p.Selected = bNamedPair
 
@@ -1316,7 +1316,7 @@ Namespace Classes
 				If DeviceInvalidValue Then Return dl.Build 'if the device value is set to invalid/error then return the base value only
 
 				' This table is only sent when sb is appended to the result. Each of those returns
-				' closes it with sopen_table, which ends the cell, the row and the table.
+				' closes it with sclose_table, which ends the cell, the row and the table.
 				sb.Append(Web_UI_Util.HTML_StartTable(0, -1, -1, "", "", Nothing, -1, -1) & vbCrLf)
 				sb.Append(HTML_StartRow("", "", HTML_Align.LEFT, "", Nothing) & vbCrLf)
 				sb.Append(HTML_StartCell("", 1, HTML_Align.LEFT, True, 0, "", Nothing, 0, "") & vbCrLf)
@@ -1355,7 +1355,7 @@ Namespace Classes
 						Dim txtEnd As New jqTextBox("DeviceValueEnd" & sUnique, "text", dEnd.ToString, "Events", 8, True)
 						sb.Append(stop_row_start_cell)
 						sb.Append(txtStart.Build & " to " & txtEnd.Build)
-						sb.Append(sopen_table)
+						sb.Append(sclose_table)
 						Return dl.Build & sb.ToString
 					Else
 
@@ -1424,7 +1424,7 @@ Namespace Classes
 									sb.Append(stop_row_start_cell)
 									sb.Append(sRange & txtEnd.Build)
 									sb.Append(AddNBSP(4) & sSpecificValueExists)
-									sb.Append(sopen_table)
+									sb.Append(sclose_table)
 									Return " a value in the range..." & dl.Build & sb.ToString
 								Else
 									'build the list of values
@@ -1450,7 +1450,7 @@ Namespace Classes
 									sb.Append(stop_row_start_cell)
 									sb.Append(" and is " & dl2.Build)
 									sb.Append(AddNBSP(4) & sSpecificValueExists)
-									sb.Append(sopen_table)
+									sb.Append(sclose_table)
 									Return "in the range..." & dl.Build & sb.ToString
 								End If
 							End If
@@ -1465,7 +1465,7 @@ Namespace Classes
 				Else
 					sb.Append(stop_row_start_cell)
 					sb.Append(sSpecificValueExists)
-					sb.Append(sopen_table)
+					sb.Append(sclose_table)
 					Return dl.Build & sb.ToString
 				End If
 

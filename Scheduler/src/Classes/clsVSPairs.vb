@@ -286,7 +286,7 @@ Public Class clsVSPairs
                 Return AddAPair(Pair)
             End If
 
-            Dim ehh As Boolean = False
+            Dim isSamePair As Boolean = False
             ' Replacement happens only when the stored pair matches Pair on value, status, range,
             ' Render and ControlUse. Any difference ends in False with the list unchanged.
             If fPair.Value = Pair.Value Then
@@ -295,7 +295,7 @@ Public Class clsVSPairs
                         If fPair.RangeEnd = Pair.RangeEnd Then
                             If fPair.Render = Pair.Render Then
                                 If fPair.ControlUse = Pair.ControlUse Then
-                                    ehh = True
+                                    isSamePair = True
                                 End If
                             End If
                         End If
@@ -303,7 +303,7 @@ Public Class clsVSPairs
                 End If
             End If
 
-            If ehh = True Then
+            If isSamePair = True Then
 
 
                 Dim clearAt As Double = If(Pair.PairType = VSVGPairs.VSVGPairType.SingleRange, Pair.RangeStart, Pair.Value)
@@ -899,7 +899,7 @@ Public Class clsVSPairs
     ''' </summary>
     Private Function AddAPair(ByRef Pair As VSVGPairs.VSPair) As Boolean
         Dim vsp As VSVGPairs.VSPair
-        Dim freds() As VSVGPairs.VSPair
+        Dim existingPairs() As VSVGPairs.VSPair
 
         If Pair Is Nothing Then Return False 'no sense adding what doesn't exist
         If Pair.PairType <> VSVGPairs.VSVGPairType.Single And Pair.PairType <> VSVGPairs.VSVGPairType.SingleRange Then Return False 'don't mess with anything else here...
@@ -909,20 +909,20 @@ Public Class clsVSPairs
             Try
                 ' A single is checked only against the entries keyed at its own value, not against
                 ' every range in the list.
-                freds = GetAnyPair(Pair.Value)
-                If freds Is Nothing Then
+                existingPairs = GetAnyPair(Pair.Value)
+                If existingPairs Is Nothing Then
                     'Okay, good to add.
                     If AddAPair_Util(Pair) Then Return True
                     Return False
                 Else
                     'Check for overlaps
-                    For Each vsp In freds
+                    For Each vsp In existingPairs
                         If Not vsp Is Nothing Then
                             If CheckRangePair(vsp, Pair) = False Then Return False
                         End If
                     Next
                     'Check for and replace the old one...
-                    For Each vsp In freds
+                    For Each vsp In existingPairs
                         If Not vsp Is Nothing Then
                             CheckRemovePair_Util(vsp, Pair)
                         End If
@@ -936,8 +936,8 @@ Public Class clsVSPairs
             End Try
         Else
             Try
-                freds = GetAnyPair(Pair.RangeStart)
-                If freds Is Nothing Then
+                existingPairs = GetAnyPair(Pair.RangeStart)
+                If existingPairs Is Nothing Then
                     'To add a range, we need to check for overlaps
                     For Each vsp In mvarList.Values
                         If Not vsp Is Nothing Then
@@ -955,7 +955,7 @@ Public Class clsVSPairs
                         End If
                     Next
                     'Check for and replace the old one...
-                    For Each vsp In freds
+                    For Each vsp In existingPairs
                         If Not vsp Is Nothing Then
                             CheckRemovePair_Util(vsp, Pair)
                         End If

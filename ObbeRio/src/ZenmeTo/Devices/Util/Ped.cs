@@ -55,16 +55,16 @@ public static class Ped
 
         foreach (var key in namedKeys)
         {
-            var plugin = plugData.GetNamed(key);
+            var namedValue = plugData.GetNamed(key);
             // Named values follow the same rule: text for simple values, JSON for the rest.
-            if (plugin.GetType().IsPrimitive || plugin is string || (plugin as Enum) != null)
+            if (namedValue.GetType().IsPrimitive || namedValue is string || (namedValue as Enum) != null)
             {
-                modernPed.AddNamed(key, plugin.ToString());
+                modernPed.AddNamed(key, namedValue.ToString());
             }
             else
             {
                 // serialize as json object, the consumer will be responsible for deserializing
-                modernPed.AddNamed(key, JsonConvert.SerializeObject(plugin));
+                modernPed.AddNamed(key, JsonConvert.SerializeObject(namedValue));
             }
         }
 
