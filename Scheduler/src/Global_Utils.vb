@@ -779,7 +779,7 @@ Cheers:
         End If
 
         Try
-            Return CType(GlobalSysVariables.Item(Name.Trim.ToLower), Object)
+            Return GlobalSysVariables.Item(Name.Trim.ToLower)
         Catch ex As Exception
             WriteMon("Error", "A call was made to retrieve a global variable (" & Name & ") that generated an exception: " & ex.Message)
             Return Nothing

@@ -1705,18 +1705,18 @@ Public Class DeviceClass
                             pp = MidString(pairs(ctr), 2, Chr(2))
                             If ss.Trim.StartsWith("~") Then
                                 VSPairs.GetPairByValue(Val(pp.Trim), ePairStatusControl.Status)
-                                pair = New HomeSeerAPI.VSVGPairs.VSPair(CType(ePairStatusControl.Status, ePairStatusControl))
+                                pair = New HomeSeerAPI.VSVGPairs.VSPair(ePairStatusControl.Status)
                                 ss = ss.TrimStart(New Char() {" "c})
                                 ss = ss.Substring(1)
                             Else
                                 If ss.Trim.StartsWith("*") Then
                                     VSPairs.GetPairByValue(Val(pp.Trim), ePairStatusControl.Control)
-                                    pair = New HomeSeerAPI.VSVGPairs.VSPair(CType(ePairStatusControl.Control, ePairStatusControl))
+                                    pair = New HomeSeerAPI.VSVGPairs.VSPair(ePairStatusControl.Control)
                                     ss = ss.TrimStart(New Char() {" "c})
                                     ss = ss.Substring(1)
                                 Else
                                     VSPairs.GetPairByValue(Val(pp.Trim), ePairStatusControl.Both)
-                                    pair = New HomeSeerAPI.VSVGPairs.VSPair(CType(ePairStatusControl.Both, ePairStatusControl))
+                                    pair = New HomeSeerAPI.VSVGPairs.VSPair(ePairStatusControl.Both)
                                 End If
                             End If
                             ' A value containing "..." becomes a range; for example, "0...100"

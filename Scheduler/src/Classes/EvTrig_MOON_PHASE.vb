@@ -156,7 +156,7 @@ Public Class EvTrig_MOON_PHASE
     End Property
     ReadOnly Property TriggerType As TRIGGER_TYPE Implements EvTrig_BASE.TriggerType
         Get
-            Return CType(TRIGGER_TYPE.TYPE_MOON_PHASE, TRIGGER_TYPE)
+            Return TRIGGER_TYPE.TYPE_MOON_PHASE
         End Get
     End Property
 
@@ -176,13 +176,13 @@ Public Class EvTrig_MOON_PHASE
     Public Function Misc(CheckMisc As evTrigMISC) As Boolean Implements EvTrig_BASE.Misc
         ' This is true if any bit of CheckMisc is set. For example, with flags 0101 and a check of
         ' 0110, the shared bit 0100 gives True.
-        If (mvarTrigMISC And CType(CheckMisc, evTrigMISC)) Then
+        If (mvarTrigMISC And CheckMisc) Then
             Return True
         End If
         Return False
     End Function
     Public Sub Misc_Set(Misc As evTrigMISC) Implements EvTrig_BASE.Misc_Set
-        mvarTrigMISC = (mvarTrigMISC Or CType(Misc, evTrigMISC))
+        mvarTrigMISC = (mvarTrigMISC Or Misc)
     End Sub
     Public Sub Misc_Clear(Misc As evTrigMISC) Implements EvTrig_BASE.Misc_Clear
         ' Only the bits in Misc are cleared. For example, 0101 cleared with 0100 gives 0001.

@@ -680,7 +680,7 @@ Public Class EvTrig_TIME
     ''' A False value is left out of the JSON and restored as False. True selects minute resolution
     ''' and enables the condition-only subtypes.
     ''' </summary>
-    <System.ComponentModel.DefaultValue(CType(False, Boolean)),
+    <System.ComponentModel.DefaultValue(False),
      Newtonsoft.Json.JsonProperty(DefaultValueHandling:=Newtonsoft.Json.DefaultValueHandling.IgnoreAndPopulate)>
     Public Property Condition() As Boolean Implements EvTrig_BASE.Condition
         Get

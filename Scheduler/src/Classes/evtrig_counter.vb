@@ -653,7 +653,7 @@ Namespace Classes
         Return sb.ToString
     End Function
 
-    <System.ComponentModel.DefaultValue(CType(False, Boolean)), Newtonsoft.Json.JsonProperty(DefaultValueHandling:=Newtonsoft.Json.DefaultValueHandling.IgnoreAndPopulate)>
+    <System.ComponentModel.DefaultValue(False), Newtonsoft.Json.JsonProperty(DefaultValueHandling:=Newtonsoft.Json.DefaultValueHandling.IgnoreAndPopulate)>
     Public Property Condition() As Boolean Implements EvTrig_BASE.Condition
         Get
             Return mvarCondition
