@@ -98,7 +98,7 @@ Module CAPICode
 
         CAPIGetStatus.Value = dv.HSdevValue
         Try
-            ' An unknown value returns at once. The image lookup and the flag 262144 check are
+            ' An unknown value returns at once. The image lookup and the NO_GRAPHICS_DISPLAY check are
             ' skipped, and so is the ".gif" cleanup after the Try.
             If dv.InvalidValue Then
                 CAPIGetStatus.ClassName = "tablecellunknown"
@@ -125,9 +125,9 @@ Module CAPICode
             If NewStatus Is Nothing Then NewStatus = ""
             Dim GrabGraphic As Boolean = False
 
-            ' With flag 524288 set, none of the status text is worked out here. StatusHTML stays
+            ' With NO_STATUS_DISPLAY set, none of the status text is worked out here. StatusHTML stays
             ' empty, so only the value-graphic image is looked up below.
-            If Not dv.dvMISC_Check(524288) Then
+            If Not dv.dvMISC_Check(Enums.dvMISC.NO_STATUS_DISPLAY) Then
 
                 ' A device string always takes precedence over the pairs and gets the custom
                 ' class. The pair lookups below run only when it is blank or whitespace.
@@ -316,8 +316,8 @@ Gt2:
             If dv.HSInterface Is Nothing Then dv.HSInterface = ""
 
             ' lets make sure any other wierd properties that effect graphics are handled here
-            If dv.dvMISC_Check(262144) Then
-                ' Flag 262144 clears any image found above.
+            If dv.dvMISC_Check(Enums.dvMISC.NO_GRAPHICS_DISPLAY) Then
+                ' NO_GRAPHICS_DISPLAY clears any image found above.
                 CAPIGetStatus.ImageFile = ""
             End If
 
@@ -373,9 +373,9 @@ Gt2:
         Dim c As CAPI.CAPIControl
         Dim j As Integer = 0
 
-        ' Flag 256 must be set and flag 16 must be clear, or no controls are listed.
-        If dv.dvMISC_Check(256) = False Then Return ccList
-        If dv.dvMISC_Check(16) = True Then Return ccList
+        ' SHOW_VALUES must be set and STATUS_ONLY must be clear, or no controls are listed.
+        If dv.dvMISC_Check(Enums.dvMISC.SHOW_VALUES) = False Then Return ccList
+        If dv.dvMISC_Check(Enums.dvMISC.STATUS_ONLY) = True Then Return ccList
         If dv.VSPairs.CountControl < 1 AndAlso dv.ButtonScriptsCount < 1 Then Return ccList
 
         Try

@@ -296,7 +296,7 @@ Public Class ModernPluginHolder
             PollResult.Value = TempDevice.HSdevValue
         Catch ex As Exception
             ' The log type is passed to the monitor as the enum member's name text.
-            Global_Utils.WriteMon(CType(1, HomeSeer.PluginSdk.Logging.ELogType).ToString, ex.Message, "", 0, "HomeSeer", 0, True)
+            Global_Utils.WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Error.ToString, ex.Message, "", 0, "HomeSeer", 0, True)
         End Try
 
         Return PollResult

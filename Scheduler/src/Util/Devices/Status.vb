@@ -375,7 +375,7 @@ Public Module Status
     ''' <remarks></remarks>
     Friend Function LegacyGetStatus(ByVal dv As DeviceClass) As CAPIStatus
 
-        Dim VSPair As ePairControlUse = 0
+        Dim VSPair As ePairControlUse = ePairControlUse.Not_Specified
         Dim reqStatusString As String
 
         Dim returnStatus As New CAPIStatus
