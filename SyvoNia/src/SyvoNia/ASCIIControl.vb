@@ -230,7 +230,7 @@ Friend Class ASCIIControl
                             Dim sUser As String = sInput(1)
                             Dim sPass As String = sInput(2)
                             If Global_Utils.CheckUser(sUser, sPass) Then
-                                If (Scheduler.Global_Utils.CheckUserAccess(2, sUser) Or (Scheduler.Global_Utils.CheckUserAccess(8, sUser))) Then
+                                If (Scheduler.Global_Utils.CheckUserAccess(Scheduler.Global_Vars2.USER_ADMIN, sUser) Or (Scheduler.Global_Utils.CheckUserAccess(Scheduler.Global_Vars2.USER_NORMAL, sUser))) Then
                                     Try
                                         AuthorizedIPS(sConn) = client
                                     Catch ex As Exception

@@ -141,7 +141,7 @@ Namespace SyvoNia
             ' form.
             Try
                 ' Deleting recorded history is administrator only.
-                If (CheckUserAccess(2, state.UserName) = False) Then
+                If (CheckUserAccess(USER_ADMIN, state.UserName) = False) Then
                     Return "{""error"":""Only an administrator can delete recorded history.""}"
                 End If
                 If (HSDBHistory Is Nothing) Then Return "{""error"":""The history database is not available.""}"

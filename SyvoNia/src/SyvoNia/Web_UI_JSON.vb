@@ -675,7 +675,7 @@ Namespace SyvoNia
 
                 Select Case action.ToLower
                     Case "configurecamera" 'creates a new custom ptz camera on the touch server
-                        If Not Scheduler.Global_Utils.CheckUserAccess(CInt(2), state.UserName) Then
+                        If Not Scheduler.Global_Utils.CheckUserAccess(Scheduler.Global_Vars2.USER_ADMIN, state.UserName) Then
                             Return "{ ""Response"":""Error, user does not have access"" }"
                         Else
                             Return clsJSON.JSONPostconfigurecamera(obj, user, pass)

@@ -253,14 +253,14 @@ Public Class Web_UI_Log
             stb.Append(AddTitleBar("Log", state.UserName, False))
 
             'Check if current user is a web guest
-            If CheckUserAccess(1) Then
+            If CheckUserAccess(USER_GUEST) Then
                 stb.Append("<b>Web guests cannot access this page</b>")
                 AddBody(stb.ToString)
                 Return BuildPage()
             End If
 
             'Check if current user has access to this page
-            If CheckUserAccess(8) Then
+            If CheckUserAccess(USER_NORMAL) Then
                 If Not CheckUserPageAccess(state.UserName, Users.ePAGE_ACCESS.PAGE_ACCESS_EVENTLOG) Then
                     stb.Append("<b>User " & state.UserName & " does not have access to this page</b>")
                     AddBody(stb.ToString)

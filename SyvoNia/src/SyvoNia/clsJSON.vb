@@ -93,7 +93,7 @@ Public Class clsJSON
         Return as2.Serialize(dvc)
     End Function
     Public Shared Function JSONPostconfigurecamera(ByVal dict As Dictionary(Of String, Object), ByVal user As String, ByVal pass As String) As String
-        If CheckUserAccess(2, user) Or CheckUserAccess(8, user) Then
+        If CheckUserAccess(USER_ADMIN, user) Or CheckUserAccess(USER_NORMAL, user) Then
             Dim CameraID As String = ""
             If dict.ContainsKey("camera_id") Then
                 CameraID = CType(dict("camera_id"), String)
@@ -281,7 +281,7 @@ Public Class clsJSON
             'cameraAdd
             up.cameraAdd = False
             If pcuser IsNot Nothing Then
-                If pcuser.Rights And 2 Then
+                If pcuser.Rights And USER_ADMIN Then
                     up.cameraAdd = True
                 End If
             End If
@@ -460,9 +460,9 @@ Public Class clsJSON
                     de = ienum.Current
                     Dim pcDev As Users = CType(de.Value, Users)
                     If pcDev.username.ToLower = user.ToLower Then
-                        If pcDev.Rights And 2 Then
+                        If pcDev.Rights And USER_ADMIN Then
                             bUserCanAccess = True
-                        ElseIf pcDev.page_access And 1 Then
+                        ElseIf pcDev.page_access And Users.ePAGE_ACCESS.Event_Access Then
                             bUserCanAccess = True
                         End If
                         Exit While

@@ -1513,7 +1513,7 @@ Retry1:
 
 
                         'Check access
-                        If CheckUserAccess(1, state.UserName) Or CheckUserAccess(8, state.UserName) Then
+                        If CheckUserAccess(USER_GUEST, state.UserName) Or CheckUserAccess(USER_NORMAL, state.UserName) Then
                             state.htmlpage = "error.html"
                             Global_UtilsVALBEDEX.functions.error_page_message = "Access Denied"
                         Else
