@@ -482,7 +482,7 @@ ProcessBytes:
                                         If Not dev Is Nothing Then
 
                                             dev.dvMISC_Set(2048)
-                                            If (gDebug And 2048) = 2048 Then
+                                            If (gDebug And DEBUG_JSON) = DEBUG_JSON Then
                                                 WriteMon("JSON", "A URL callback has been registered through MyHS, dvref: " + devref.ToString)
                                             End If
                                         End If
@@ -722,7 +722,7 @@ ProcessBytes:
                 Else
                     item.status = stobj.Status
                 End If
-                If (gDebug And 16384) = 16384 Then
+                If (gDebug And DEBUG_MYHS) = DEBUG_MYHS Then
                     WriteMon(ELogType.Debug, "HomeSeer", "Adding device " + dv.HSRef.ToString + " to device change queue for sending to MyHS...")
                 End If
 
@@ -813,7 +813,7 @@ ProcessBytes:
             Dim x As Integer = DC.Devices.Count
             Dim str As String = ""
 
-            If (gDebug And 16384) = 16384 Then
+            If (gDebug And DEBUG_MYHS) = DEBUG_MYHS Then
                 x = DC.Devices.Count
             End If
 
@@ -834,7 +834,7 @@ ProcessBytes:
 
             If sendstr <> "" Then
 
-                If (gDebug And 16384) = 16384 Then
+                If (gDebug And DEBUG_MYHS) = DEBUG_MYHS Then
                     WriteMon(ELogType.Debug, "HomeSeer", "Sending device changes to MyHS, total devices: " & x)
                     WriteMon(ELogType.Debug, "HomeSeer", "Devices: " + str)
                 End If
@@ -864,7 +864,7 @@ ProcessBytes:
             Dim message As New NewTunnelMessage
             message.Command = ETunnelCommand.DeviceChange
             message.Data = System.Text.Encoding.UTF8.GetBytes(dv.HSRef.ToString + "," + newval.ToString + "," + oldval.ToString)
-            If (gDebug And 16384) = 16384 Then
+            If (gDebug And DEBUG_MYHS) = DEBUG_MYHS Then
                 WriteMon("DEBUG MYHS", "Sending device change notification to MyHS for device: " + dv.HSRef.ToString + "," + newval.ToString + "," + oldval.ToString)
             End If
             Try
@@ -1029,7 +1029,7 @@ ProcessBytes:
 
                                     Dim fn As String = FixPath(gExePath & "\html\uploads\" & x.Filename)
                                     If File.Exists(fn) Then
-                                        If (gDebug And 16384) = 16384 Then
+                                        If (gDebug And DEBUG_MYHS) = DEBUG_MYHS Then
                                             WriteMon(ELogType.Info, "HomeSeer", "Uploading file to MyHS: " + fn)
                                         End If
                                         If FileUpload(fn, x.md5sum) Then

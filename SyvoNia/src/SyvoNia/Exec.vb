@@ -205,7 +205,7 @@ Module Exec
                     ' controlValues .ref .label .do_update
                     If col2.Count > 0 Then
                         Try
-                            If (gDebug And 2) = 2 Then
+                            If (gDebug And DEBUG_EVENTS) = DEBUG_EVENTS Then
                                 Dim sw As New Stopwatch()
                                 sw.Start()
                                 WriteMon("EVENT DEBUG", Format(Now, "hh:mm:ss:ffff") & ": Sending control to plugin " + plugIn_Last)
@@ -447,7 +447,7 @@ Module Exec
                                 theFunc = ButtonScript.ScriptFunc
                             End If
 
-                            If (gDebug And 2) = 2 Then
+                            If (gDebug And DEBUG_EVENTS) = DEBUG_EVENTS Then
                                 Dim sw As New Stopwatch()
                                 sw.Start()
                                 WriteMon("EVENT DEBUG", Format(Now, "hh:mm:ss:ffff") & ": Running button script " & ButtonScript.ScriptFile)
@@ -488,7 +488,7 @@ Module Exec
                 End If
                 p1(2) = vs.dv.HSdevValue
                 p1(3) = vs.dv.HSdevString
-                If (gDebug And 2) = 2 Then
+                If (gDebug And DEBUG_EVENTS) = DEBUG_EVENTS Then
                     Dim sw As New Stopwatch()
                     sw.Start()
                     WriteMon("EVENT DEBUG", Format(Now, "hh:mm:ss:ffff") & ": Running button script " & vs.dv.HSScriptName)
@@ -571,7 +571,7 @@ Module Exec
                             msgExtra = " by/from: " & From
                         End If
 
-                        If (gDebug And 8) = 8 Then
+                        If (gDebug And DEBUG_STATUS_CHANGE) = DEBUG_STATUS_CHANGE Then
                             fDEBUG_STATUS_CHANGE("Device: " & DeviceName(d, True) & " to " & cc.Label & " (" & cc.ControlValue.ToString & ")" & IIf(StringIsNullOrEmpty(From), "", msgExtra))
                         End If
 
@@ -590,7 +590,7 @@ Module Exec
                 End If
             Next
 
-            If (gDebug And 2) = 2 Then
+            If (gDebug And DEBUG_EVENTS) = DEBUG_EVENTS Then
                 fDEBUG_EVENTS(System.DateTime.Now.ToString("hh:mm:ss:ffff") & " Queuing Exec Action(s) - count is " & colCC.Count.ToString & " Queue size is: " & ExecQ.Count.ToString)
             End If
 

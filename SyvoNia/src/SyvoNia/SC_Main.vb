@@ -2661,7 +2661,7 @@ Public Class SC_Main
                 If myhs.MyHSConnection.Client.Connected = True Then
                     myhs.MyHSConnection.DeviceChange(dv, newval, oldval)
                 End If
-            ElseIf (gDebug And 16384) = 16384 Then
+            ElseIf (gDebug And DEBUG_MYHS) = DEBUG_MYHS Then
                 WriteMon(ELogType.Debug, "Unable to queue device change for MyHS since the system is not connected to MyHS")
             End If
         Catch ex As Exception

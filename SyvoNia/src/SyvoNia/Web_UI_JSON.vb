@@ -36,7 +36,7 @@ Namespace SyvoNia
                 Return clsJSONV2.HandleV2Query(state, queryString)
             End If
 
-            If (Global_Vars2.gDebug And 2048) = 2048 Then WriteMon("DEBUG JSON", "Query: " & Regex.Replace(If(queryString, ""), "((?:^|&)(?:pass|password|passold|token)=)[^&]*", "$1***", RegexOptions.IgnoreCase))
+            If (Global_Vars2.gDebug And DEBUG_JSON) = DEBUG_JSON Then WriteMon("DEBUG JSON", "Query: " & Regex.Replace(If(queryString, ""), "((?:^|&)(?:pass|password|passold|token)=)[^&]*", "$1***", RegexOptions.IgnoreCase))
             'request=
             'request values:
             'speak - pass phrase to speak in parameter named phrase
@@ -620,7 +620,7 @@ Namespace SyvoNia
                     Return "{ ""Response"":""Error, json disabled in HomeSeer"" }"
                 End If
 
-                If (Global_Vars2.gDebug And 2048) = 2048 Then WriteMon("DEBUG JSON", "Post Data: " & Regex.Replace(If(Data, ""), "(""pass""\s*:\s*"")[^""]*", "$1***", RegexOptions.IgnoreCase))
+                If (Global_Vars2.gDebug And DEBUG_JSON) = DEBUG_JSON Then WriteMon("DEBUG JSON", "Post Data: " & Regex.Replace(If(Data, ""), "(""pass""\s*:\s*"")[^""]*", "$1***", RegexOptions.IgnoreCase))
 
                 If state.Link.ToLower.StartsWith("/json/plugins") Then
                     Return clsJSONV2.HandleV2Post(state, Data)

@@ -421,7 +421,7 @@ Public Class clsJSON
     Public Shared Function JSONSpeak(ByVal phrase As String, ByVal host As String, ByVal source As String) As String
         If host Is Nothing Then host = ""
         If source = "" Then source = "Not Specified"
-        If (gDebug And 2048) = 2048 Then Global_Utils.WriteMon("Info", "Speaking from JSON, source=" & source)
+        If (gDebug And DEBUG_JSON) = DEBUG_JSON Then Global_Utils.WriteMon("Info", "Speaking from JSON, source=" & source)
         gSpeech.speakdev(0, phrase, False, host, True, True)
         Return "{ ""Response"":""ok"" }"
     End Function
@@ -610,7 +610,7 @@ Public Class clsJSON
                             Dim tv As New clsEventTriggerEval_MANUAL
                             tv.evRef = ev.evRef
                             tv.TimeVal = Now()
-                            If (gDebug And 2048) = 2048 Then WriteMon("Info", "Running event " & ev.Name & " from JSON, source= " & source)
+                            If (gDebug And DEBUG_JSON) = DEBUG_JSON Then WriteMon("Info", "Running event " & ev.Name & " from JSON, source= " & source)
                             TriggerEvalEnqueue(tv, False)
                             Return "{ ""Response"":""ok"" }"
                         End If
@@ -621,7 +621,7 @@ Public Class clsJSON
                             tv.evRef = ev.evRef
                             tv.TimeVal = Now()
                             If source = "" Then source = "Not Specified"
-                            If (gDebug And 2048) = 2048 Then WriteMon("Info", "Running event " & ev.Name & " from JSON, source= " & source)
+                            If (gDebug And DEBUG_JSON) = DEBUG_JSON Then WriteMon("Info", "Running event " & ev.Name & " from JSON, source= " & source)
                             TriggerEvalEnqueue(tv, False)
                             Return "{ ""Response"":""ok"" }"
                         End If
@@ -762,7 +762,7 @@ Public Class clsJSON
                     If control IsNot Nothing Then
                         control.ControlValue = nvalue
                         If source = "" Then source = "Not Specified"
-                        If (gDebug And 2048) = 2048 Then WriteMon("Info", "Controling device " & dv.HSName & " from JSON, source=" & source)
+                        If (gDebug And DEBUG_JSON) = DEBUG_JSON Then WriteMon("Info", "Controling device " & dv.HSName & " from JSON, source=" & source)
                         Dim response As HomeSeerAPI.CAPI.CAPIControlResponse = CAPIControlHandler(control)
                         If response <> 1 Then
                             returnstring = "{ ""Response"":""Error, controlling device"" }"
@@ -808,7 +808,7 @@ Public Class clsJSON
                     Dim control As CAPI.CAPIControl = GetDeviceCAPIControlMatch(dv, sLabel, "", "", "")
                     If control IsNot Nothing Then
                         If source = "" Then source = "Not Specified"
-                        If (gDebug And 2048) = 2048 Then WriteMon("Info", "Controling device " & dv.HSName & " from JSON, source=" & source)
+                        If (gDebug And DEBUG_JSON) = DEBUG_JSON Then WriteMon("Info", "Controling device " & dv.HSName & " from JSON, source=" & source)
                         Dim response As HomeSeerAPI.CAPI.CAPIControlResponse = CAPIControlHandler(control)
                         If response <> 1 Then
                             returnstring = "{ ""Response"":""Error, controlling device"" }"
@@ -854,7 +854,7 @@ Public Class clsJSON
                             Console.WriteLine("CONTROL STRING FROM JSON: " & sString)
 
                             If source = "" Then source = "Not Specified"
-                            If (gDebug And 2048) = 2048 Then WriteMon("Info", "Controling device " & dv.HSName & " from JSON, source=" & source)
+                            If (gDebug And DEBUG_JSON) = DEBUG_JSON Then WriteMon("Info", "Controling device " & dv.HSName & " from JSON, source=" & source)
                             Dim response As HomeSeerAPI.CAPI.CAPIControlResponse = CAPIControlHandler(control)
                             If response <> 1 Then
                                 Return "{ ""Response"":""Error, controlling device: CAPIControl Failed"" }"
@@ -1664,7 +1664,7 @@ Public Class clsJSON
                             ret_type = "TurnOffConfirmation"
                         End If
                     End If
-                    If (gDebug And 2048) = 2048 Then WriteMon("Info", "Controling device " & dv.HSName & " from JSON ECHO")
+                    If (gDebug And DEBUG_JSON) = DEBUG_JSON Then WriteMon("Info", "Controling device " & dv.HSName & " from JSON ECHO")
                     Dim response As CAPI.CAPIControlResponse
                     Select Case cuse_used
                         Case EControlUse.[On], EControlUse.[Off], EControlUse.[Dim]

@@ -617,7 +617,7 @@ End Class
                             SyncLock Me
                                 Try ' execute script entry point
                                     Dim stopWatch As Stopwatch
-                                    If (gDebug And 2) <> 0 Then
+                                    If (gDebug And DEBUG_EVENTS) <> 0 Then
                                         fDEBUG_EVENTS("Calling Main in vb.net script " & _name)
                                         stopWatch = New Stopwatch
                                         stopWatch.Start()
@@ -628,7 +628,7 @@ End Class
                                     Catch ex3 As Exception
                                         WriteMon("Error 0", "Running script: " & ex3.Message)
                                     End Try ' execute script entry point
-                                    If (gDebug And 2) <> 0 Then
+                                    If (gDebug And DEBUG_EVENTS) <> 0 Then
                                         stopWatch.Stop()
                                         fDEBUG_EVENTS("Done Calling Main in vb.net script " & _name & " Runtime: " & stopWatch.ElapsedMilliseconds.ToString & " milliseconds")
                                     End If
@@ -642,7 +642,7 @@ End Class
                         SyncLock Me
                             Try ' execute script entry point
                                 Dim stopWatch As Stopwatch
-                                If (gDebug And 2) <> 0 Then
+                                If (gDebug And DEBUG_EVENTS) <> 0 Then
                                     fDEBUG_EVENTS("Calling " & _func & " in vb.net script " & _name)
                                     stopWatch = New Stopwatch
                                     stopWatch.Start()
@@ -653,7 +653,7 @@ End Class
                                 Catch ex03 As Exception
                                     WriteMon("Error 00", "Running script: " & ex03.Message)
                                 End Try ' execute script entry point
-                                If (gDebug And 2) <> 0 Then
+                                If (gDebug And DEBUG_EVENTS) <> 0 Then
                                     stopWatch.Stop()
                                     fDEBUG_EVENTS("Done Calling " & _func & " in vb.net script " & _name & " Runtime: " & stopWatch.ElapsedMilliseconds.ToString & " milliseconds")
                                 End If
