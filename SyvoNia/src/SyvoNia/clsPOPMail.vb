@@ -385,8 +385,8 @@ Friend Class clsPOPMail
                                                     ' The date is kept as text in the current culture's
                                                     ' format.
                                                     eMail.mDate = due.Date.ToString()
-                                                    eMail.mSubject = CStr(due.Subject)
-                                                    eMail.id = CStr(due.MessageID)
+                                                    eMail.mSubject = due.Subject
+                                                    eMail.id = due.MessageID
                                                     eMail.mIndex = ei
                                                     eMail.server_index = m
                                                     eMail.UID = UID
@@ -500,7 +500,7 @@ Friend Class clsPOPMail
         Dim delimiter = ","
         ' Each mailbox becomes "Name <Address>", joined by ",". Two senders give "A <a@x>,B
         ' <b@y>". GetMessageFrom depends on this format.
-        Return String.Join(delimiter, New List(Of Limilabs.Mail.Headers.MailBox)(mailboxes).ConvertAll(Of String)(Function(x) String.Format(CStr("{0} <{1}>"), x.Name, x.Address)).ToArray())
+        Return String.Join(delimiter, New List(Of Limilabs.Mail.Headers.MailBox)(mailboxes).ConvertAll(Of String)(Function(x) String.Format("{0} <{1}>", x.Name, x.Address)).ToArray())
     End Function
 
     ''' <summary>

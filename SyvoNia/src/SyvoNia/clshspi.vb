@@ -2155,7 +2155,7 @@ Retry1:
             act = New Classes.EvACT_PLUGIN
             act.mvarAI = ActionInfo
             act.mvarPlugName = PlugName
-            act.UIMessage = "This plug-in action was added by a plug-in on " & CStr(Now.ToLongDateString) & " at " & CStr(Now.ToLongTimeString)
+            act.UIMessage = "This plug-in action was added by a plug-in on " & Now.ToLongDateString & " at " & Now.ToLongTimeString
             With ev.ConditionalActions.Item(0)
                 .Add(act)
                 AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.DBUpdateORadd, ev, ev.evRef)
