@@ -435,8 +435,7 @@ Public Class PbxRecordReceived
             Return ""
         End If
         ' This version sends credentials on the first and only request.
-        Dim szName As String = SendOpenCNAM(PhoneNumber)
-        Return szName
+        Return SendOpenCNAM(PhoneNumber)
     End Function
     Public Function SendOpenCNAM(sPhoneNumber As String) As String
         Dim strContent As String = ""

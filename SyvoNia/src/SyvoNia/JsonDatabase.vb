@@ -1221,8 +1221,7 @@ Namespace SyvoNia
 
                 Dim settings = New JsonSerializerSettings()
                 settings.TypeNameHandling = TypeNameHandling.Auto
-                Dim obj As TObjectType = JsonConvert.DeserializeObject(Of TObjectType)(jsonString, settings)
-                Return obj
+                Return JsonConvert.DeserializeObject(Of TObjectType)(jsonString, settings)
             Catch ex As Exception
                 WriteMon("Error", $"Error while deserializing object from database : {ex.Message}", "", 0, "HomeSeer", 0, True, 0, 0)
                 Return Nothing

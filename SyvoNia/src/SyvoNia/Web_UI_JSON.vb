@@ -167,8 +167,7 @@ Namespace SyvoNia
                                     returnValue.bytes_left = 0
                                     returnValue.data = Convert.ToBase64String(fileData)
                                     Dim backupSerializer As New JavaScriptSerializer With {.MaxJsonLength = 50000000}
-                                    Dim returnSerialized = backupSerializer.Serialize(returnValue)
-                                    Return returnSerialized
+                                    Return backupSerializer.Serialize(returnValue)
                                 Catch ex As Exception
                                     Return "{ ""Response"":""Error, backup failed: " & ex.Message & """ }"
                                 End Try
@@ -284,8 +283,7 @@ Namespace SyvoNia
                                 Next
                             End If
                             Dim oJSONSerializer As New JavaScriptSerializer
-                            Dim strPage As String = oJSONSerializer.Serialize(camsResponse)
-                            Return strPage
+                            Return oJSONSerializer.Serialize(camsResponse)
                         Catch ex As Exception
                             WriteMon("Error", "Error generating camera list from JSON request: " & ex.Message)
                         End Try
@@ -369,8 +367,7 @@ Namespace SyvoNia
                                 plugList.Plugins.Add(plugToAdd)
                             Next
                             Dim oJSONSerializer As New JavaScriptSerializer
-                            Dim strPage As String = oJSONSerializer.Serialize(plugList)
-                            Return strPage
+                            Return oJSONSerializer.Serialize(plugList)
                         Catch ex As Exception
                             Return "{ ""Response"":""Error, getting plugin list:" & ex.Message & """ }"
                         End Try
@@ -396,15 +393,12 @@ Namespace SyvoNia
                         Dim command_value As String = collection.Item("value")        ' holds the value to change to ie. On 
                         Dim command_type As String = collection.Item("type")
                         Dim command_unit As String = collection.Item("unit")              ' holds the unit number, used for indexing into the array of data from homeseer, if supplied.
-                        Dim return_string As String = clsJSON.JSONEchoControl(cmd, command_value, command_type, command_unit, command_ref) & vbCrLf
-                        Return return_string
+                        Return clsJSON.JSONEchoControl(cmd, command_value, command_type, command_unit, command_ref) & vbCrLf
                     Case "echodevicediscovery"
-                        Dim return_string As String = clsJSON.JSONEchoDiscovery(collection.Item("version"), usr, pass) & vbCrLf
-                        Return return_string
+                        Return clsJSON.JSONEchoDiscovery(collection.Item("version"), usr, pass) & vbCrLf
                     Case "echohealthcheck"
                         'passes back the host name, os version, and services running (old ones)
-                        Dim return_string As String = clsJSON.JSONEchoHealthCheck()
-                        Return return_string
+                        Return clsJSON.JSONEchoHealthCheck()
                     Case "voicecommand"
                         SpeakPhrase = "" 'reset the speakphrase
                         Dim phrase As String = collection.Item("phrase")

@@ -216,8 +216,7 @@ Friend Class clsPOPMail
 
     'gets the number of emails in the inbox
     Function GetMessageCount() As Integer
-        Dim s As Integer = gmlist.Count 'used to hold the count
-        Return s
+        Return gmlist.Count
 
     End Function
 
