@@ -78,8 +78,7 @@ Public Class clsREMSpeech
     End Function
 
     Public Function version() As Integer Implements HomeSeerAPI.ISpeechAPI.version
-        Dim v As Integer = 10
-        Return v
+        Return SPEAKER_INTERFACE_VERSION
     End Function
 
     Public Function RemoteHostsListCount() As Integer Implements HomeSeerAPI.ISpeechAPI.RemoteHostsListCount
