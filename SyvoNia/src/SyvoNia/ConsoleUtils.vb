@@ -7,7 +7,7 @@ Friend Class ConsoleUtils
         Dim processId As UInteger = CUInt(p.Id())
         Using sendCtrlCProcess As Process = Process.Start(New ProcessStartInfo(Path.Combine(ffmpegToolPath, "NReco.VideoConverter.SendCtrlC.exe"), processId.ToString()) _
         With {.WindowStyle = ProcessWindowStyle.Hidden, .CreateNoWindow = True, .UseShellExecute = False, .WorkingDirectory = ffmpegToolPath})
-        ' Blocks until the helper exits; only an exit code of 0 counts as the Ctrl+C having been
+        ' Blocks until SendCtrlC.exe exits; only an exit code of 0 counts as the Ctrl+C having been
         ' sent.
         sendCtrlCProcess.WaitForExit()
         Return sendCtrlCProcess.ExitCode = 0
