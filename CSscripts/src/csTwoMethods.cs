@@ -27,7 +27,7 @@ public class csTwoMethods
     /// </summary>
     private void ToggleDevice(string Parms)
     {
-        string devname = Parms.ToString();
+        string devname = Parms;
         // An empty name is rejected before any lookup so the log says what to supply.
         if (devname.Length < 1)
         {
