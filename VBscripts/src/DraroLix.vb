@@ -172,7 +172,7 @@ Class GetCallerId
         ' Only exactly 10 characters are sent to the web. Other lengths return an empty name
         ' without a request.
         If PhoneNumber.Length <> 10 Then
-            hs.WriteLog("GetFromOpenCNAM", "Supplied parameter not 10 digits exactly: " & PhoneNumber.ToString)
+            hs.WriteLog("GetFromOpenCNAM", "Supplied parameter not 10 digits exactly: " & PhoneNumber)
             Return ""
         End If
         ' The lookup is tried first without credentials and only repeated with them when that
@@ -431,7 +431,7 @@ Public Class PbxRecordReceived
     End Function
     Public Function GetFromOpenCNAM(PhoneNumber As String) As String
         If PhoneNumber.Length <> 10 Then
-            hs.WriteLog("GetFromOpenCNAM", "Supplied parameter not 10 digits exactly: " & PhoneNumber.ToString)
+            hs.WriteLog("GetFromOpenCNAM", "Supplied parameter not 10 digits exactly: " & PhoneNumber)
             Return ""
         End If
         ' This version sends credentials on the first and only request.
