@@ -139,9 +139,7 @@ Public Class BackupManager
     End Function
 
     Shared Function BackupFolderDefault(Optional force_default As Boolean = False) As String
-        Dim path As String
-        path = Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\html\backups\")
-        Return path
+        Return Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\html\backups\")
     End Function
 
     Shared Function auto_backup_time() As String

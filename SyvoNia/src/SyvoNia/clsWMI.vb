@@ -288,53 +288,39 @@ Public Class clsWMI
     End Property
     Public ReadOnly Property ComputerName As String
         Get
-            Dim strReturn As String
-            strReturn = m_strComputerName
-            Return strReturn
+            Return m_strComputerName
         End Get
     End Property
     Public ReadOnly Property Manufacturer As String
         Get
-            Dim strReturn As String
-            strReturn = m_strManufacturer
-            Return strReturn
+            Return m_strManufacturer
         End Get
     End Property
     Public ReadOnly Property Model As String
         Get
-            Dim strReturn As String
-            strReturn = m_StrModel
-            Return strReturn
+            Return m_StrModel
         End Get
     End Property
     Public ReadOnly Property OsName As String
         Get
-            Dim strReturn As String
-            strReturn = m_strOSName
-            Return strReturn
+            Return m_strOSName
         End Get
     End Property
     Public ReadOnly Property OSVersion As String
         Get
-            Dim strReturn As String
-            strReturn = m_strOSVersion
-            Return strReturn
+            Return m_strOSVersion
         End Get
     End Property
     Public ReadOnly Property SystemType As String
         Get
-            Dim strReturn As String
-            strReturn = m_strSystemType
-            Return strReturn
+            Return m_strSystemType
 
         End Get
     End Property
 
     Public ReadOnly Property WindowsDirectory As String
         Get
-            Dim strReturn As String
-            strReturn = m_strWindowsDir
-            Return strReturn
+            Return m_strWindowsDir
         End Get
     End Property
 
