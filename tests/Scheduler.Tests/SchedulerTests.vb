@@ -39,7 +39,7 @@ Public Class EventTests
         Return t
     End Function
 
-    ' The job: an event with a time trigger is found by the engine's look-up and fires at its time only.
+    ' An event with a time trigger is found by the engine's look-up and fires at its time only.
     <Fact>
     Public Sub TimeEvent_FoundAndFiresAtItsTime()
         NewEvent(TimeTrig(1, "07:30:00"))

@@ -57,7 +57,7 @@ class Host : RealProxy
 
 public class DashboardTests
 {
-    // The job: the web UI's dashboard manager loads users, a dashboard and a device card are added, and a new start reads them back.
+    // The web UI's dashboard manager loads users, a dashboard and a device card are added, and a new start reads them back.
     [Fact]
     public void DashboardManager_SavesAndReloadsUserDashboards()
     {
