@@ -1,7 +1,7 @@
 Namespace SyvoNia
 Partial Module VR_Utilities
 
-#If False Then ' second copy of eMonth: the callers use the one in VR_Utilities.7.vb
+#If False Then ' second copy of eMonth: the callers use the one in VR_Utilities.DelayedActions.vb
     ''' <summary>
     ''' Values 1 to 12 equal calendar month numbers. Names are lowercase because Enum.Parse(Type,
     ''' String) is case-sensitive.
