@@ -639,8 +639,8 @@ Partial Friend Class EnergyDatabase
         ' Set only when the connection is opened here. A passed-in connection is left open for the
         ' caller to close.
         Dim DBDispose As Boolean = False
-        Dim DewCom As System.Data.SQLite.SQLiteCommand = Nothing
-        Dim DewRead As System.Data.SQLite.SQLiteDataReader = Nothing
+        Dim SQLCmd As System.Data.SQLite.SQLiteCommand = Nothing
+        Dim SQLReader As System.Data.SQLite.SQLiteDataReader = Nothing
 
         SyncLock DBLock
 
@@ -656,15 +656,15 @@ Partial Friend Class EnergyDatabase
                     End If
                 End If
 
-                DewCom = aConn.CreateCommand()
+                SQLCmd = aConn.CreateCommand()
                 ' The prefix makes SQLite describe the plan without running the statement, so sql
                 ' should be a single statement.
-                DewCom.CommandText = "EXPLAIN QUERY PLAN " & sql
+                SQLCmd.CommandText = "EXPLAIN QUERY PLAN " & sql
 
-                Global_Utils.WriteMon("Energy DB", DewCom.CommandText, "", 0, "BravoBex", 0, True, 0, 0)
-                DewRead = DewCom.ExecuteReader()
+                Global_Utils.WriteMon("Energy DB", SQLCmd.CommandText, "", 0, "BravoBex", 0, True, 0, 0)
+                SQLReader = SQLCmd.ExecuteReader()
 
-                If DewRead Is Nothing Then
+                If SQLReader Is Nothing Then
                     Global_Utils.WriteMon("Energy DB", "EXPLAIN returned no rows", "", 0, "BravoBex", 0, True, 0, 0)
                     ' Exit Sub inside Try still runs Finally, so the reader, command and any
                     ' connection opened here are released.
@@ -673,16 +673,16 @@ Partial Friend Class EnergyDatabase
 
                 Dim line As System.Text.StringBuilder = New System.Text.StringBuilder()
 
-                While DewRead.Read()
+                While SQLReader.Read()
 
                     line.Clear()
 
-                    For i As Integer = 0 To DewRead.FieldCount - 1
+                    For i As Integer = 0 To SQLReader.FieldCount - 1
 
                         Dim colName As String = String.Empty
 
                         Try
-                            colName = DewRead.GetName(i)
+                            colName = SQLReader.GetName(i)
                         Catch
                             ' If a column name cannot be read, a positional name such as "col2"
                             ' keeps the line readable.
@@ -690,11 +690,11 @@ Partial Friend Class EnergyDatabase
                         End Try
 
                         ' DBNull is printed as "NULL" so missing values are visible in the log.
-                        Dim val As String = If(DewRead.IsDBNull(i), "NULL", Convert.ToString(DewRead.GetValue(i)))
+                        Dim val As String = If(SQLReader.IsDBNull(i), "NULL", Convert.ToString(SQLReader.GetValue(i)))
 
                         line.Append(colName & "=" & val)
 
-                        If i < DewRead.FieldCount - 1 Then
+                        If i < SQLReader.FieldCount - 1 Then
                             line.Append(", ")
                         End If
 
@@ -710,16 +710,16 @@ Partial Friend Class EnergyDatabase
 
             Finally
 
-                If DewRead IsNot Nothing Then
+                If SQLReader IsNot Nothing Then
                     Try
-                        DewRead.Close()
+                        SQLReader.Close()
                     Catch
                     End Try
-                    DewRead.Dispose()
+                    SQLReader.Dispose()
                 End If
 
-                If DewCom IsNot Nothing Then
-                    DewCom.Dispose()
+                If SQLCmd IsNot Nothing Then
+                    SQLCmd.Dispose()
                 End If
 
                 If DBDispose AndAlso (aConn IsNot Nothing) Then
