@@ -248,13 +248,13 @@ Partial Class EnergyDatabase
     ''' </summary>
     Private Function GetEnergyDataUtil(ByVal sq1 As String) As List(Of HomeSeerAPI.EnergyAPIModule.EnergyData)
         fDEBUG_DATABASE("GetEnergyDataUtil")
-        Dim EarningsDataList As New List(Of HomeSeerAPI.EnergyAPIModule.EnergyData)
+        Dim EnergyDataList As New List(Of HomeSeerAPI.EnergyAPIModule.EnergyData)
 
-        If StringIsNullOrEmpty(sq1) Then Return EarningsDataList
+        If StringIsNullOrEmpty(sq1) Then Return EnergyDataList
         Dim dbConnection As SQLiteConnection = Nothing
         SyncLock DBLock
             dbConnection = GetConnectionADODB(EnergyDatabase.DBOpenMode.Read)
-            If dbConnection Is Nothing Then Return EarningsDataList
+            If dbConnection Is Nothing Then Return EnergyDataList
             Try
                 Using command As SQLiteCommand = dbConnection.CreateCommand()
                     command.CommandText = sq1
@@ -353,7 +353,7 @@ Partial Class EnergyDatabase
                                         If Not dbReader.IsDBNull(iIndex_Direction) Then E.Direction = CType(Convert.ToInt32(dbReader.GetValue(iIndex_Direction)), HomeSeerAPI.EnergyAPIModule.enumEnergyDirection)
                                     End If
 
-                                    EarningsDataList.Add(E)
+                                    EnergyDataList.Add(E)
                                 Loop
                             End If
                         End If
@@ -361,10 +361,10 @@ Partial Class EnergyDatabase
                 End Using
             Catch ex As Exception
                 WriteMon("Error", "(1) Failed to retrieve Energy data records (util) : " & ex.Message & ": " & sq1, "", 0, "HomeSeer", 0, True, 0, 0)
-                If Not EarningsDataList Is Nothing Then
-                    EarningsDataList.Clear()
+                If Not EnergyDataList Is Nothing Then
+                    EnergyDataList.Clear()
                 End If
-                Return EarningsDataList
+                Return EnergyDataList
             Finally
                 ' This also runs when the Try returns early, so the connection is closed before
                 ' DBLock is released.
@@ -372,7 +372,7 @@ Partial Class EnergyDatabase
                 dbConnection.Dispose()
             End Try
         End SyncLock
-        Return EarningsDataList
+        Return EnergyDataList
     End Function
 
 #End Region
