@@ -116,17 +116,17 @@ Partial Public Class DeviceUtilityPageBuilder
             'Save new uid for device!!!!! and put in ref table
             Call SaveDevice(dv)
 
-            Dim duirnd As New StringBuilder
+            Dim sbScript As New StringBuilder
 
             'This should show the new device screen and help...
-            duirnd.Append("<script type='text/javascript' language='javascript'>" & vbCrLf)
+            sbScript.Append("<script type='text/javascript' language='javascript'>" & vbCrLf)
             ' Clicks this element once the window has loaded, so it must exist in the
             ' Configuration tab content.
-            duirnd.Append("$(window).load(function(){ " & vbCrLf)
-            duirnd.Append(" $('#devname_ID598385').click();" & vbCrLf)
-            duirnd.Append("});" & vbCrLf)
-            duirnd.Append("</script>" & vbCrLf)
-            MyBase.AddScript(duirnd.ToString)
+            sbScript.Append("$(window).load(function(){ " & vbCrLf)
+            sbScript.Append(" $('#devname_ID598385').click();" & vbCrLf)
+            sbScript.Append("});" & vbCrLf)
+            sbScript.Append("</script>" & vbCrLf)
+            MyBase.AddScript(sbScript.ToString)
         Else
             ' First see if I can retrieve the device information
             Try
