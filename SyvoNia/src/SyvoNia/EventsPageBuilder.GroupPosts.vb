@@ -113,18 +113,18 @@ Partial Public Class eventsPageBuilder
                                 Case Else
                                     ' Only names that Util_Get_Control_Info reports as Decoded are
                                     ' acted on; anything else is ignored.
-                                    Dim xxx As EventWebControlInfo = Util_Get_Control_Info(name.Trim)
-                                    If xxx.Decoded = True Then
-                                        Select Case xxx.Name_or_ID
+                                    Dim info As EventWebControlInfo = Util_Get_Control_Info(name.Trim)
+                                    If info.Decoded = True Then
+                                        Select Case info.Name_or_ID
                                             Case "ConditionsFor"
                                                 ' Only "tab_close" updates the stored tab status;
                                                 ' any other value for these keys does nothing.
                                                 If value = "tab_close" Then
-                                                    UpdateGroupActionsConditionsUnselectedTabStatus(xxx.EvRef)
+                                                    UpdateGroupActionsConditionsUnselectedTabStatus(info.EvRef)
                                                 End If
                                             Case "ActionsFor"
                                                 If value = "tab_close" Then
-                                                    UpdateGroupActionsConditionsUnselectedTabStatus(xxx.EvRef)
+                                                    UpdateGroupActionsConditionsUnselectedTabStatus(info.EvRef)
                                                 End If
 
                                             ' These flags only tell the second pass what else is
@@ -137,9 +137,9 @@ Partial Public Class eventsPageBuilder
                                                 ' here, so a GlobalCond key in the second pass can
                                                 ' use them whichever key came first.
                                                 NewGlobalCondition = True
-                                                NewCondGroupID = xxx.GroupID
-                                                NewCondTriggerActionID = xxx.TriggerORActionID
-                                                NewCondConditionGroupID = xxx.EventTriggerGroupID
+                                                NewCondGroupID = info.GroupID
+                                                NewCondTriggerActionID = info.TriggerORActionID
+                                                NewCondConditionGroupID = info.EventTriggerGroupID
                                             Case "AddGlobalAction"
                                                 DoNewBlankGlobalAction = True
                                             Case "DeleteGlobalAct"
@@ -148,7 +148,7 @@ Partial Public Class eventsPageBuilder
                                                 DeleteGlobalCondition = True
                                             Case "DivGCondDrag"  'ENCODED DIV!! NOTE
                                                 If value.Trim = "dragged" Then
-                                                    EventWCI = xxx
+                                                    EventWCI = info
                                                     ' The flag is set only once both the dragged and the
                                                     ' dropped control have a positive GroupID, so it
                                                     ' works whichever of the two keys comes first in the
@@ -159,7 +159,7 @@ Partial Public Class eventsPageBuilder
                                                     End If
                                                 ElseIf value.Trim = "dropped" Then
 
-                                                    EventWCI2 = xxx
+                                                    EventWCI2 = info
                                                     If EventWCI.GroupID > 0 And EventWCI2.GroupID > 0 Then
                                                         GroupDraggedToDifferentGroup = True
 
@@ -167,14 +167,14 @@ Partial Public Class eventsPageBuilder
                                                 End If
                                             Case "DivGActDrag"  'Encoded DIV!! NOTE
                                                 If value.Trim = "dragged" Then
-                                                    EventWCI = xxx
+                                                    EventWCI = info
                                                     If EventWCI.GroupID > 0 And EventWCI2.GroupID > 0 Then
                                                         GroupActionDraggedtoDifferentGroup = True
 
                                                     End If
                                                 ElseIf value.Trim = "dropped" Then
 
-                                                    EventWCI2 = xxx
+                                                    EventWCI2 = info
                                                     If EventWCI.GroupID > 0 And EventWCI2.GroupID > 0 Then
                                                         GroupActionDraggedtoDifferentGroup = True
 
@@ -184,17 +184,17 @@ Partial Public Class eventsPageBuilder
                                             Case "EventTabGroup"
                                                 'Group Specific
                                                 If value = "tab_open" Then
-                                                    Dim tabGroup As EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(xxx.EvRef)
+                                                    Dim tabGroup As EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(info.EvRef)
                                                     If tabGroup IsNot Nothing Then
                                                         ' A group whose name still starts with "New Group"
                                                         ' gets its name control clicked when its tab opens,
                                                         ' so the user is prompted to rename it.
                                                         If tabGroup.Group.StartsWith("New Group") Then
-                                                            pageCommands.Add("executefunction", "$('#" & "GroupName_" & xxx.EvRef.ToString & "_ID598385" & "').click();")
+                                                            pageCommands.Add("executefunction", "$('#" & "GroupName_" & info.EvRef.ToString & "_ID598385" & "').click();")
                                                         End If
                                                     End If
 
-                                                    divToUpdate.Add("EventTabGroup_" & xxx.EvRef.ToString & "_ID598385_content", "hello")
+                                                    divToUpdate.Add("EventTabGroup_" & info.EvRef.ToString & "_ID598385_content", "hello")
                                                 End If
                                         End Select
                                     End If
@@ -597,20 +597,20 @@ Partial Public Class eventsPageBuilder
 
                                         value = Parts(name).Trim
                                         If name.Trim = "id" Then Continue For
-                                        Dim yyy As EventWebControlInfo = Util_Get_Control_Info(name.Trim)
+                                        Dim info As EventWebControlInfo = Util_Get_Control_Info(name.Trim)
 
-                                        If yyy.Decoded = True Then
+                                        If info.Decoded = True Then
                                             ' Only controls with a positive GroupID that names an
                                             ' existing group are handled.
-                                            If yyy.GroupID > 0 Then
+                                            If info.GroupID > 0 Then
                                                 Try
-                                                    tempEvGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(yyy.GroupID)
+                                                    tempEvGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(info.GroupID)
                                                 Catch ex As Exception
                                                     tempEvGroup = Nothing
                                                 End Try
 
                                                 If tempEvGroup IsNot Nothing Then
-                                                    Select Case yyy.Name_or_ID
+                                                    Select Case info.Name_or_ID
 
                                                         ' The posted name carries the mode currently shown,
                                                         ' and each post flips it. "_true" sets
@@ -649,25 +649,25 @@ Partial Public Class eventsPageBuilder
                                                         ' Only the position is recorded here; the blank
                                                         ' condition is added after the loop.
                                                         Case "AddGlobalCondition"
-                                                            ChosenGroupID = yyy.GroupID
-                                                            ChosenTriggerActionID = yyy.TriggerORActionID
-                                                            ChosenConditionGroupID = yyy.EventTriggerGroupID
+                                                            ChosenGroupID = info.GroupID
+                                                            ChosenTriggerActionID = info.TriggerORActionID
+                                                            ChosenConditionGroupID = info.EventTriggerGroupID
                                                         Case "AddGlobalAction"
-                                                            ChosenevGroupID = yyy.GroupID
-                                                            ChosenevActionID = yyy.TriggerORActionID
+                                                            ChosenevGroupID = info.GroupID
+                                                            ChosenevActionID = info.TriggerORActionID
                                                         ' This guard mirrors the first-pass flag set by the
                                                         ' same key.
                                                         Case "DeleteGlobalAct"
                                                             If DeleteGlobalAction = False Then Continue For
                                                             Dim tmpact As EvAct_BASE = Nothing
                                                             Try
-                                                                tmpact = tempEvGroup.GlobalActions.GetOne(yyy.TriggerORActionID)
+                                                                tmpact = tempEvGroup.GlobalActions.GetOne(info.TriggerORActionID)
                                                             Catch ex As Exception
                                                                 tmpact = Nothing
                                                             End Try
                                                             If tmpact IsNot Nothing Then
 
-                                                                tempEvGroup.GlobalActions.Remove(yyy.TriggerORActionID)
+                                                                tempEvGroup.GlobalActions.Remove(info.TriggerORActionID)
                                                                 RebuildEventsSlider = True
                                                                 RebuildGlobalAction = True
                                                             End If
@@ -679,7 +679,7 @@ Partial Public Class eventsPageBuilder
                                                             If DeleteGlobalAction = True Then Continue For
                                                             Dim tmpact As EvAct_BASE = Nothing
                                                             Try
-                                                                tmpact = tempEvGroup.GlobalActions.GetOne(yyy.TriggerORActionID)
+                                                                tmpact = tempEvGroup.GlobalActions.GetOne(info.TriggerORActionID)
                                                             Catch ex As Exception
                                                                 tmpact = Nothing
                                                             End Try
@@ -701,7 +701,7 @@ Partial Public Class eventsPageBuilder
                                                             ' nothing.
                                                             Dim tmpact As EvAct_BASE = Nothing
                                                             Try
-                                                                tmpact = tempEvGroup.GlobalActions.GetOne(yyy.TriggerORActionID)
+                                                                tmpact = tempEvGroup.GlobalActions.GetOne(info.TriggerORActionID)
                                                             Catch ex As Exception
                                                                 tmpact = Nothing
                                                             End Try
@@ -717,7 +717,7 @@ Partial Public Class eventsPageBuilder
                                                         Case "SaveGlobalAct"
                                                             Dim tmpact As EvAct_BASE = Nothing
                                                             Try
-                                                                tmpact = tempEvGroup.GlobalActions.GetOne(yyy.TriggerORActionID)
+                                                                tmpact = tempEvGroup.GlobalActions.GetOne(info.TriggerORActionID)
                                                             Catch ex As Exception
                                                                 tmpact = Nothing
                                                             End Try
@@ -736,7 +736,7 @@ Partial Public Class eventsPageBuilder
 
                                                             Dim tmpact As EvAct_BASE = Nothing
                                                             Try
-                                                                tmpact = tempEvGroup.GlobalActions.GetOne(yyy.TriggerORActionID)
+                                                                tmpact = tempEvGroup.GlobalActions.GetOne(info.TriggerORActionID)
                                                             Catch ex As Exception
                                                                 tmpact = Nothing
                                                             End Try
@@ -783,7 +783,7 @@ Partial Public Class eventsPageBuilder
                                                             ' A new action is created only for a negative
                                                             ' TriggerORActionID; a missing action at a real
                                                             ' position is left alone.
-                                                            If tmpact Is Nothing And yyy.TriggerORActionID < 0 Then
+                                                            If tmpact Is Nothing And info.TriggerORActionID < 0 Then
                                                                 'Adding a new global action
                                                                 tmpact = Scheduler.Global_Vars2.EventManager.CreateAction(NewATYPE)
                                                                 If tmpact Is Nothing Then Continue For
@@ -832,7 +832,7 @@ Partial Public Class eventsPageBuilder
 
                                                                 'If we are gonna completely remove it and changing it to a diff action type.
                                                                 Dim tempOrder As Integer = tmpact.Action_Order
-                                                                tempEvGroup.GlobalActions.Remove(yyy.TriggerORActionID)
+                                                                tempEvGroup.GlobalActions.Remove(info.TriggerORActionID)
                                                                 tmpact = Scheduler.Global_Vars2.EventManager.CreateAction(NewATYPE)
                                                                 If tmpact IsNot Nothing Then
                                                                     tmpact.Action_Order = tempOrder
@@ -863,7 +863,7 @@ Partial Public Class eventsPageBuilder
                                                                 ' "DivGlobalActionMessage_L5_A-1" for group 5. It is
                                                                 ' shown only if it is still set at the end of the
                                                                 ' call.
-                                                                ErrMsg = tmpact.ProcessPostUI(Data, yyy.TriggerORActionID)
+                                                                ErrMsg = tmpact.ProcessPostUI(Data, info.TriggerORActionID)
                                                                 If StringIsNullOrEmpty(ErrMsg) = True Then
                                                                     ErrMsg = ""
                                                                 End If
@@ -891,14 +891,14 @@ Partial Public Class eventsPageBuilder
                                                                     Dim movingCondition As EvTrig_BASE = Nothing
                                                                     ' The condition at position 0 of subgroup 0 is the
                                                                     ' first one, and "if" leaves it where it is.
-                                                                    If yyy.EventTriggerGroupID = 0 And yyy.TriggerORActionID = 0 Then
+                                                                    If info.EventTriggerGroupID = 0 And info.TriggerORActionID = 0 Then
                                                                         Continue For
                                                                     End If
 
-                                                                    movingCondition = tempEvGroup.GlobalConditions.GetOne(yyy.TriggerORActionID, yyy.EventTriggerGroupID)
+                                                                    movingCondition = tempEvGroup.GlobalConditions.GetOne(info.TriggerORActionID, info.EventTriggerGroupID)
                                                                     If movingCondition IsNot Nothing Then
                                                                         'remove it
-                                                                        tempEvGroup.GlobalConditions.RemoveAt(yyy.TriggerORActionID, yyy.EventTriggerGroupID)
+                                                                        tempEvGroup.GlobalConditions.RemoveAt(info.TriggerORActionID, info.EventTriggerGroupID)
                                                                         'move it (subgroupID was changed
                                                                         movingCondition.TriggerGroupID = 0
 
@@ -915,7 +915,7 @@ Partial Public Class eventsPageBuilder
                                                                     ' moves to a new subgroup only when the subgroup
                                                                     ' holds at least two. GetNextEmptyGroup supplies the
                                                                     ' new subgroup number.
-                                                                    If yyy.EventTriggerGroupID = 0 And yyy.TriggerORActionID = 0 Then
+                                                                    If info.EventTriggerGroupID = 0 And info.TriggerORActionID = 0 Then
                                                                         If tempEvGroup.GlobalConditions.CountInGroup(0) <= 1 Then
                                                                             Continue For
                                                                         Else
@@ -934,15 +934,15 @@ Partial Public Class eventsPageBuilder
                                                                             End If
                                                                         End If
 
-                                                                    ElseIf yyy.EventTriggerGroupID = 0 And yyy.TriggerORActionID <> 0 Then
+                                                                    ElseIf info.EventTriggerGroupID = 0 And info.TriggerORActionID <> 0 Then
 
                                                                         ' Any condition past position 0 moves into a new
                                                                         ' subgroup. Position 0 of a non-zero subgroup is
                                                                         ' left as it is.
-                                                                        movingCondition = tempEvGroup.GlobalConditions.GetOne(yyy.TriggerORActionID, 0)
+                                                                        movingCondition = tempEvGroup.GlobalConditions.GetOne(info.TriggerORActionID, 0)
                                                                         If movingCondition IsNot Nothing Then
                                                                             'remove it
-                                                                            tempEvGroup.GlobalConditions.RemoveAt(yyy.TriggerORActionID, 0)
+                                                                            tempEvGroup.GlobalConditions.RemoveAt(info.TriggerORActionID, 0)
                                                                             'move it (subgroupID was changed
                                                                             movingCondition.TriggerGroupID = tempEvGroup.GlobalConditions.GetNextEmptyGroup
 
@@ -953,13 +953,13 @@ Partial Public Class eventsPageBuilder
                                                                         End If
 
 
-                                                                    ElseIf yyy.EventTriggerGroupID <> 0 And yyy.TriggerORActionID = 0 Then
+                                                                    ElseIf info.EventTriggerGroupID <> 0 And info.TriggerORActionID = 0 Then
 
-                                                                    ElseIf yyy.EventTriggerGroupID <> 0 And yyy.TriggerORActionID <> 0 Then
-                                                                        movingCondition = tempEvGroup.GlobalConditions.GetOne(yyy.TriggerORActionID, yyy.EventTriggerGroupID)
+                                                                    ElseIf info.EventTriggerGroupID <> 0 And info.TriggerORActionID <> 0 Then
+                                                                        movingCondition = tempEvGroup.GlobalConditions.GetOne(info.TriggerORActionID, info.EventTriggerGroupID)
                                                                         If movingCondition IsNot Nothing Then
                                                                             'remove it
-                                                                            tempEvGroup.GlobalConditions.RemoveAt(yyy.TriggerORActionID, yyy.EventTriggerGroupID)
+                                                                            tempEvGroup.GlobalConditions.RemoveAt(info.TriggerORActionID, info.EventTriggerGroupID)
                                                                             'move it (subgroupID was changed
                                                                             movingCondition.TriggerGroupID = tempEvGroup.GlobalConditions.GetNextEmptyGroup
 
@@ -978,7 +978,7 @@ Partial Public Class eventsPageBuilder
                                                                     ' re-adds it with index 1 when the subgroup holds
                                                                     ' two or more, keeping its TriggerGroupID. With only
                                                                     ' one condition it stays.
-                                                                    If yyy.EventTriggerGroupID = 0 And yyy.TriggerORActionID = 0 Then
+                                                                    If info.EventTriggerGroupID = 0 And info.TriggerORActionID = 0 Then
 
                                                                         If tempEvGroup.GlobalConditions.CountInGroup(0) <= 1 Then
                                                                             'no need
@@ -999,20 +999,20 @@ Partial Public Class eventsPageBuilder
                                                                             End If
                                                                         End If
 
-                                                                    ElseIf yyy.EventTriggerGroupID = 0 And yyy.TriggerORActionID <> 0 Then
+                                                                    ElseIf info.EventTriggerGroupID = 0 And info.TriggerORActionID <> 0 Then
 
-                                                                    ElseIf yyy.EventTriggerGroupID <> 0 And yyy.TriggerORActionID = 0 Then
+                                                                    ElseIf info.EventTriggerGroupID <> 0 And info.TriggerORActionID = 0 Then
 
                                                                         ' A subgroup with a single condition is dissolved.
                                                                         ' Its condition moves to the nearest lower subgroup
                                                                         ' that still has conditions, or else to 0. Example:
                                                                         ' from subgroup 3, with 2 empty and 1 in use, it
                                                                         ' moves to 1.
-                                                                        If tempEvGroup.GlobalConditions.CountInGroup(yyy.EventTriggerGroupID) <= 1 Then
-                                                                            movingCondition = tempEvGroup.GlobalConditions.GetOne(0, yyy.EventTriggerGroupID)
+                                                                        If tempEvGroup.GlobalConditions.CountInGroup(info.EventTriggerGroupID) <= 1 Then
+                                                                            movingCondition = tempEvGroup.GlobalConditions.GetOne(0, info.EventTriggerGroupID)
                                                                             If movingCondition IsNot Nothing Then
-                                                                                tempEvGroup.GlobalConditions.RemoveAt(0, yyy.EventTriggerGroupID)
-                                                                                Dim newgaction As Integer = yyy.EventTriggerGroupID - 1
+                                                                                tempEvGroup.GlobalConditions.RemoveAt(0, info.EventTriggerGroupID)
+                                                                                Dim newgaction As Integer = info.EventTriggerGroupID - 1
                                                                                 Do Until tempEvGroup.GlobalConditions.CountInGroup(newgaction) > 0 Or newgaction = 0
                                                                                     newgaction = newgaction - 1
                                                                                 Loop
@@ -1028,10 +1028,10 @@ Partial Public Class eventsPageBuilder
                                                                             ' When the subgroup holds more conditions, its first
                                                                             ' one is re-added with index 1 and its subgroup
                                                                             ' unchanged, as for subgroup 0.
-                                                                            movingCondition = tempEvGroup.GlobalConditions.GetOne(0, yyy.EventTriggerGroupID)
+                                                                            movingCondition = tempEvGroup.GlobalConditions.GetOne(0, info.EventTriggerGroupID)
                                                                             If movingCondition IsNot Nothing Then
                                                                                 'remove it
-                                                                                tempEvGroup.GlobalConditions.RemoveAt(0, yyy.EventTriggerGroupID)
+                                                                                tempEvGroup.GlobalConditions.RemoveAt(0, info.EventTriggerGroupID)
                                                                                 'DO NOT move it (Will become subgroupID + 1 because when they add another group
                                                                                 ' THe other g subIDs all get incremented
 
@@ -1045,7 +1045,7 @@ Partial Public Class eventsPageBuilder
                                                                         End If
 
 
-                                                                    ElseIf yyy.EventTriggerGroupID <> 0 And yyy.TriggerORActionID <> 0 Then
+                                                                    ElseIf info.EventTriggerGroupID <> 0 And info.TriggerORActionID <> 0 Then
 
                                                                     End If
 
@@ -1064,7 +1064,7 @@ Partial Public Class eventsPageBuilder
 
                                                             Dim tmpcond As EvTrig_BASE = Nothing
                                                             Try
-                                                                tmpcond = tempEvGroup.GlobalConditions.GetOne(yyy.TriggerORActionID, yyy.EventTriggerGroupID)
+                                                                tmpcond = tempEvGroup.GlobalConditions.GetOne(info.TriggerORActionID, info.EventTriggerGroupID)
                                                             Catch ex As Exception
                                                                 tmpcond = Nothing
                                                             End Try
@@ -1083,7 +1083,7 @@ Partial Public Class eventsPageBuilder
 
                                                             Dim tmpcond As EvTrig_BASE = Nothing
                                                             Try
-                                                                tmpcond = tempEvGroup.GlobalConditions.GetOne(yyy.TriggerORActionID, yyy.EventTriggerGroupID)
+                                                                tmpcond = tempEvGroup.GlobalConditions.GetOne(info.TriggerORActionID, info.EventTriggerGroupID)
                                                             Catch ex As Exception
                                                                 tmpcond = Nothing
                                                             End Try
@@ -1098,7 +1098,7 @@ Partial Public Class eventsPageBuilder
 
                                                             Dim tmpcond As EvTrig_BASE = Nothing
                                                             Try
-                                                                tmpcond = tempEvGroup.GlobalConditions.GetOne(yyy.TriggerORActionID, yyy.EventTriggerGroupID)
+                                                                tmpcond = tempEvGroup.GlobalConditions.GetOne(info.TriggerORActionID, info.EventTriggerGroupID)
                                                             Catch ex As Exception
                                                                 tmpcond = Nothing
                                                             End Try
@@ -1152,7 +1152,7 @@ Partial Public Class eventsPageBuilder
                                                                         plugtrig.mvarPIName = tempPlugName
                                                                         plugtrig.mvarPIInstance = tempInterface
                                                                         plugtrig.mvarTI.TANumber = tempInstance
-                                                                        plugtrig.mvarTI.evRef = yyy.EventTriggerGroupID
+                                                                        plugtrig.mvarTI.evRef = info.EventTriggerGroupID
                                                                         Scheduler.Global_Vars2.EventManager.GenEvRef()
                                                                     End If
                                                                     tempEvGroup.GlobalConditions.Add(tmpcond, NewCondTriggerActionID)
@@ -1177,24 +1177,24 @@ Partial Public Class eventsPageBuilder
                                                                 End If
 
                                                                 If changedtype = True Then
-                                                                    tempEvGroup.GlobalConditions.RemoveAt(yyy.TriggerORActionID, yyy.EventTriggerGroupID)
+                                                                    tempEvGroup.GlobalConditions.RemoveAt(info.TriggerORActionID, info.EventTriggerGroupID)
 
                                                                     tmpcond = Scheduler.Global_Vars2.EventManager.CreateTrigger(NewTRIGGERTYPE)
                                                                     If tmpcond IsNot Nothing Then
 
                                                                         tmpcond.Misc_Set(evTrigMISC.WhenTrue)
                                                                         tmpcond.Misc_Clear(evTrigMISC.Ignore)
-                                                                        tmpcond.TriggerGroupID = yyy.EventTriggerGroupID
+                                                                        tmpcond.TriggerGroupID = info.EventTriggerGroupID
                                                                         tmpcond.TriggerSubType = -1
                                                                         If tmpcond.TriggerType = TRIGGER_TYPE.Plug_In Then
                                                                             Dim condtrig As EvTrig_PLUGIN = CType(tmpcond, EvTrig_PLUGIN)
                                                                             condtrig.mvarPIName = tempPlugName
                                                                             condtrig.mvarPIInstance = tempInterface
                                                                             condtrig.mvarTI.TANumber = tempInstance
-                                                                            condtrig.mvarTI.evRef = yyy.EventTriggerGroupID
+                                                                            condtrig.mvarTI.evRef = info.EventTriggerGroupID
 
                                                                         End If
-                                                                        tempEvGroup.GlobalConditions.Add(tmpcond, yyy.TriggerORActionID)
+                                                                        tempEvGroup.GlobalConditions.Add(tmpcond, info.TriggerORActionID)
                                                                         RebuildEventsSlider = True
                                                                     End If
 
@@ -1218,7 +1218,7 @@ Partial Public Class eventsPageBuilder
 
                                                             Dim tmpcond As EvTrig_BASE = Nothing
                                                             Try
-                                                                tmpcond = tempEvGroup.GlobalConditions.GetOne(yyy.TriggerORActionID, yyy.EventTriggerGroupID)
+                                                                tmpcond = tempEvGroup.GlobalConditions.GetOne(info.TriggerORActionID, info.EventTriggerGroupID)
                                                             Catch ex As Exception
                                                                 tmpcond = Nothing
                                                             End Try
@@ -1246,7 +1246,7 @@ Partial Public Class eventsPageBuilder
                                                                 tmpcond.TriggerSubType = newtype
 
                                                                 'call triggers post condition ui subroutine if there is ones
-                                                                ErrMsg = tmpcond.ProcessPostUI(Data, yyy.TriggerORActionID)
+                                                                ErrMsg = tmpcond.ProcessPostUI(Data, info.TriggerORActionID)
                                                                 If StringIsNullOrEmpty(ErrMsg) = True Then
                                                                     ErrMsg = ""
                                                                 End If
@@ -1266,24 +1266,24 @@ Partial Public Class eventsPageBuilder
                                                                 ' is written only at the end, and only if ErrMsg is
                                                                 ' still set then.
                                                                 DivName = "DivGlobalConditionMessage_L" & tempEvGroup.Ref.ToString _
-                                                                            & "_G" & yyy.EventTriggerGroupID.ToString _
-                                                                            & "_T" & yyy.TriggerORActionID.ToString
+                                                                            & "_G" & info.EventTriggerGroupID.ToString _
+                                                                            & "_T" & info.TriggerORActionID.ToString
 
                                                                 Continue For
 
                                                             End If
                                                         Case "DeleteGlobalCond"
                                                             'did we have a trigger/subtrig/sub condition ?
-                                                            If yyy.EventTriggerGroupID < 0 And yyy.TriggerORActionID < 0 Then Continue For
+                                                            If info.EventTriggerGroupID < 0 And info.TriggerORActionID < 0 Then Continue For
                                                             If DeleteGlobalCondition = True Then
                                                                 Dim tmpcond As EvTrig_BASE = Nothing
                                                                 Try
-                                                                    tmpcond = tempEvGroup.GlobalConditions.GetOne(yyy.TriggerORActionID, yyy.EventTriggerGroupID)
+                                                                    tmpcond = tempEvGroup.GlobalConditions.GetOne(info.TriggerORActionID, info.EventTriggerGroupID)
                                                                 Catch ex As Exception
                                                                     tmpcond = Nothing
                                                                 End Try
                                                                 If tmpcond IsNot Nothing Then
-                                                                    tempEvGroup.GlobalConditions.RemoveAt(yyy.TriggerORActionID, yyy.EventTriggerGroupID)
+                                                                    tempEvGroup.GlobalConditions.RemoveAt(info.TriggerORActionID, info.EventTriggerGroupID)
                                                                     RebuildEventsSlider = True
                                                                     RebuildGlobalCondition = True
                                                                 End If
