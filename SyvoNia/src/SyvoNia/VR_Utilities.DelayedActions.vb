@@ -47,7 +47,7 @@ Partial Module VR_Utilities
                         Try
                             ' Devices are keyed "K" followed by the reference, as in "K12". A
                             ' failed lookup or cast leaves dv as Nothing, which is reported below.
-                            dv = CType(DeviceListSL(CStr("K" & devRef.ToString())), DeviceClass)
+                            dv = CType(DeviceListSL("K" & devRef.ToString()), DeviceClass)
                         Catch ex As Exception
                             dv = Nothing
                         End Try

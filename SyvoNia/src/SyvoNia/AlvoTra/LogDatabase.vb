@@ -8,7 +8,7 @@ Namespace SyvoNia.AlvoTra
     Friend Class LogDatabase
 
         Dim bWroteDBName As Boolean = False
-        Dim gDBFileNamePrev As String = CStr("")
+        Dim gDBFileNamePrev As String = ""
 
         Private mDBFileName As String = ""
         Private NameSet As Boolean = False
