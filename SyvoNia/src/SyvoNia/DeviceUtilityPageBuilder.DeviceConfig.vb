@@ -358,7 +358,7 @@ Partial Public Class DeviceUtilityPageBuilder
             End If
 
             ' Users with rights bit 2 set are never offered in the list.
-            If ((hsu.Rights And 2) <> 2) Then
+            If ((hsu.Rights And USER_ADMIN) <> USER_ADMIN) Then
                 userlist.AddItem(hsu.username, hsu.username, bSelected)
             End If
         Next

@@ -169,7 +169,7 @@ Partial Public Class DeviceUtilityPageBuilder
         stb.Append(AddMenuBar())
         ' Title and menu bar are already in the output when access is refused, so a refused user
         ' still sees them.
-        If CheckUserAccess(1) Or CheckUserAccess(8) Then
+        If CheckUserAccess(USER_GUEST) Or CheckUserAccess(USER_NORMAL) Then
             stb.Append("<b>You do not have access to this page</b>")
             Return stb.ToString
         End If
