@@ -428,18 +428,18 @@ Partial Public Class DeviceUtilityPageBuilder
                 thisdv = dvEnum.GetNext
                 If (thisdv IsNot Nothing) Then
                     ' Only devices with at least one control pair can be linked.
-                    If Not (CType(thisdv, Classes.DeviceClass).VSPairs.CountControl <= 0) Then
+                    If Not (thisdv.VSPairs.CountControl <= 0) Then
                         p = New Pair
                         If bUseLocation2 Then
-                            p.Name = CType(thisdv, Classes.DeviceClass).HSLocation2 & ":" &
-                                CType(thisdv, Classes.DeviceClass).HSLocation & ":" &
-                                CType(thisdv, Classes.DeviceClass).HSName
+                            p.Name = thisdv.HSLocation2 & ":" &
+                                thisdv.HSLocation & ":" &
+                                thisdv.HSName
                         Else
-                            p.Name = CType(thisdv, Classes.DeviceClass).HSLocation & ":" &
-                               CType(thisdv, Classes.DeviceClass).HSName
+                            p.Name = thisdv.HSLocation & ":" &
+                               thisdv.HSName
                         End If
 
-                        p.Value = CType(thisdv, Classes.DeviceClass).HSRef.ToString
+                        p.Value = thisdv.HSRef.ToString
                         dv_pair(dv_index) = p
                         dv_index += 1
                     End If
