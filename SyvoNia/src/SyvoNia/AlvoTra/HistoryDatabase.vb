@@ -960,7 +960,7 @@ Namespace SyvoNia.AlvoTra
                         ReadDB(ts, rdr, 0)
                         ' flags bit 1 (HistoryFlags.ValueInvalid) marks a missing sample;
                         ' treat it as a gap regardless of the value column.
-                        Dim isInvalid As Boolean = Not rdr.IsDBNull(2) AndAlso (rdr.GetInt64(2) And 1) <> 0
+                        Dim isInvalid As Boolean = Not rdr.IsDBNull(2) AndAlso (rdr.GetInt64(2) And HistoryFlags.ValueInvalid) <> 0
                         Dim v As Double? = Nothing
                         If Not isInvalid AndAlso Not rdr.IsDBNull(1) Then
                             v = rdr.GetDouble(1)
