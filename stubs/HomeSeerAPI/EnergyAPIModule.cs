@@ -16,7 +16,7 @@ namespace HomeSeerAPI
         [Serializable]
         public enum enumEnergyDevice { Not_Set = 0, Energy_Device = 1, Parent_Device = 98 } // 1: a device registered by Energy_AddData; 98: a parent (EnergyDatabase GetEnergyRefs)
 
-        // The codes the energy database stores in GraphData (EnergyDatabase.7's default graphs) and WebUIEnergyPageBuilder reads.
+        // The codes the energy database stores in GraphData (EnergyDatabase.GraphData's default graphs) and WebUIEnergyPageBuilder reads.
         [Serializable]
         public enum eGraphInterval { Minutes = 0, Hours = 1, Days = 2, Weeks = 3, Months = 4, Years = 6 }
 

@@ -41,8 +41,8 @@ namespace HomeSeerAPI.Enums
 
     // Bit flags kept in a device's MISC word. The bits are those the callers test, set and post by number: Scheduler
     // CAPICode (256 lists controls, 16 blocks them, 262144 drops the image, 524288 the status text), Device_Code (16),
-    // DeviceUtilityPageBuilder.4's check boxes, Web_UI_BootstrapDefault.5's bulk edits and .16's device page (8, 32, 128,
-    // 512, 1024, 4096, 8192, 1048576, 2097152, 4194304 Google, 8388608 Alexa), clsVR.5/.6 (512, 1024). 2048 (ConnectionInfo)
+    // DeviceUtilityPageBuilder.DeviceConfig's check boxes, Web_UI_BootstrapDefault.BulkEdit's bulk edits and .DevpropPost's device page (8, 32, 128,
+    // 512, 1024, 4096, 8192, 1048576, 2097152, 4194304 Google, 8388608 Alexa), clsVR.Microphone/.DeviceRules (512, 1024). 2048 (ConnectionInfo)
     // and 16384 (DeviceExtensions, Attention) have no name; the names no caller gives a number take bits none uses.
     [Flags, Serializable]
     public enum dvMISC
@@ -87,7 +87,7 @@ namespace HomeSeerAPI.Enums
         AdditionalDisplayData, Address, AssociatedDevices_Add, AssociatedDevices_ClearAll, AssociatedDevices_Remove, Attention,
         Attention_Location, Buttons, CanDim, Can_Dim = CanDim, Code, DeviceType, Device_Type = DeviceType, Device_Type_String,
         Image, ImageLarge, Image_Large = ImageLarge,
-        Interface, InterfaceName, // each its own: hsapplication.8 DeviceProperty_String sets the code under InterfaceName, the interface under Interface
+        Interface, InterfaceName, // each its own: hsapplication.DeviceProperties' DeviceProperty_String sets the code under InterfaceName, the interface under Interface
         InterfaceInstance,
         Interface_Instance = InterfaceInstance, Last_Change, LinkedDevice, Linked_Device = LinkedDevice, Location, Location2,
         MISC_Clear, Misc_Clear = MISC_Clear, MISC_Set, Misc_Set = MISC_Set, Name, OLD_Values, Old_Values = OLD_Values,
@@ -96,7 +96,7 @@ namespace HomeSeerAPI.Enums
         StringSelected, UserAccess, User_Access = UserAccess, UserData1, UserNote, User_Note = UserNote, VoiceCommand
     }
 
-    /// <summary>What started a script run; passed as TriggerRunScript's line/context number (Web_UI_BootstrapDefault.8 "run_script_command").</summary>
+    /// <summary>What started a script run; passed as TriggerRunScript's line/context number (Web_UI_BootstrapDefault.ToolPosts "run_script_command").</summary>
     public enum eTriggerType
     {
         OtherTrigger = 0

@@ -106,7 +106,7 @@ Namespace Classes
     In_Use = &H200
     MiscCheckAll = &H400
     MiscSelected = &H1000000
-    NoVRConfirm = VOICE_CONFIRM ' clsVR.5 prompts for confirmation when it is set, as the trigger's confirm box sets VOICE_CONFIRM
+    NoVRConfirm = VOICE_CONFIRM ' clsVR.Microphone prompts for confirmation when it is set, as the trigger's confirm box sets VOICE_CONFIRM
     ShowUIError = &H4000000
     TriggerActionOpen = &H8000000
     TriggerIfReference = &H10000000

@@ -212,7 +212,7 @@ Partial Public NotInheritable Class functions
         Public plugin_html As String = ""
     End Class
 
-#If False Then ' second copy of cam: the callers use the one in Global_UtilsVALBEDEX.11.vb
+#If False Then ' second copy of cam: the callers use the one in Global_UtilsVALBEDEX.Cameras.vb
     Public Class cam
         Public ismanual As Boolean
         Public name As String = ""

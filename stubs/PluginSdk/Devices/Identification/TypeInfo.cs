@@ -41,7 +41,7 @@ namespace HomeSeer.PluginSdk.Devices.Identification
         Generic = 0
     }
 
-    /// <summary>A feature's Type. The thermostat numbers are those HSTServer's readers (HSTServer.11) test: 17 control, 16 status.</summary>
+    /// <summary>A feature's Type. The thermostat numbers are those HSTServer's readers (HSTServer.ThermostatInfo) test: 17 control, 16 status.</summary>
     [Serializable]
     public enum EFeatureType
     {
@@ -50,12 +50,12 @@ namespace HomeSeer.PluginSdk.Devices.Identification
         Media = 2,
         ThermostatControl = 17,
         ThermostatStatus = 16,
-        Thermostat = ThermostatControl, // HSTServer.12's thermostatcommand looks up control subtypes under it
+        Thermostat = ThermostatControl, // HSTServer.ThermostatCommands' thermostatcommand looks up control subtypes under it
         ThermModeControl = ThermostatControl,
         ThermModeStatus = ThermostatStatus
     }
 
-    /// <summary>SubType of a thermostat control feature, as HSTServer.11 reads them (GetHeatSet 1 ... GetHoldMode 15).</summary>
+    /// <summary>SubType of a thermostat control feature, as HSTServer.ThermostatInfo reads them (GetHeatSet 1 ... GetHoldMode 15).</summary>
     [Serializable]
     public enum EThermostatControlFeatureSubType
     {
@@ -67,10 +67,10 @@ namespace HomeSeer.PluginSdk.Devices.Identification
         HoldMode = 15,
         SetpointHeat = HeatingSetpoint,
         SetpointCool = CoolingSetpoint,
-        Set = Mode // Global_UtilsVALBEDEX.7 looks up the mode control under it
+        Set = Mode // Global_UtilsVALBEDEX.DeviceStatus looks up the mode control under it
     }
 
-    /// <summary>SubType of a thermostat status feature, as HSTServer.11 reads them: 0 temperature (GetTemp), 6 operating mode, 7 fan.</summary>
+    /// <summary>SubType of a thermostat status feature, as HSTServer.ThermostatInfo reads them: 0 temperature (GetTemp), 6 operating mode, 7 fan.</summary>
     [Serializable]
     public enum EThermostatStatusFeatureSubType
     {
