@@ -561,7 +561,7 @@ Cheers:
     ''' <summary>
     ''' A user of "any" passes at once. userlist is one name or several joined by "|". Names compare
     ''' without case, but an "Any" entry must match that exact spelling. Without a match, the user
-    ''' can still pass through rights bit 2. user must not be Nothing.
+    ''' can still pass through the USER_ADMIN rights bit. user must not be Nothing.
     ''' </summary>
     Public Function CheckUserHasAccess(ByVal user As String, ByVal userlist As String) As Boolean
         If userlist Is Nothing Then userlist = ""
@@ -582,7 +582,7 @@ Cheers:
         End If
 
         'check the user rights here
-        If CheckUserAccess(2, user) Then Return True
+        If CheckUserAccess(USER_ADMIN, user) Then Return True
         Return False
     End Function
 
@@ -779,7 +779,7 @@ Cheers:
         End If
 
         Try
-            Return CType(GlobalSysVariables.Item(Name.Trim.ToLower), Object)
+            Return GlobalSysVariables.Item(Name.Trim.ToLower)
         Catch ex As Exception
             WriteMon("Error", "A call was made to retrieve a global variable (" & Name & ") that generated an exception: " & ex.Message)
             Return Nothing
@@ -1842,23 +1842,23 @@ Cheers:
 
             If upperBound < 2 Then Exit Sub
 
-            sType = CStr(sAryDetail(0))
+            sType = sAryDetail(0)
 
-            If IsDate(CStr(sAryDetail(1))) Then
-                dteDate = CStr(sAryDetail(1))
+            If IsDate(sAryDetail(1)) Then
+                dteDate = sAryDetail(1)
             Else
                 dteDate = #1/1/1980#
             End If
 
             If upperBound > 2 Then
                 For i = 2 To upperBound
-                    sName = sName & CStr(sAryDetail(i))
+                    sName = sName & sAryDetail(i)
                     If i < upperBound Then
                         sName = sName & "_"
                     End If
                 Next i
             Else
-                sName = CStr(sAryDetail(2))
+                sName = sAryDetail(2)
             End If
 
         Catch ex As Exception

@@ -1476,8 +1476,7 @@ Public Class DeviceClass
 
     Public Property SortCode() As String
         Get
-            Dim RetVal As String = mvarSortCode
-            Return RetVal
+            Return mvarSortCode
         End Get
         Set(ByVal value As String)
             mvarSortCode = value
@@ -1486,8 +1485,7 @@ Public Class DeviceClass
 
     Public Property SortString() As String
         Get
-            Dim RetVal As String = mvarSortString
-            Return RetVal
+            Return mvarSortString
         End Get
         Set(ByVal value As String)
             mvarSortString = value
@@ -1496,8 +1494,7 @@ Public Class DeviceClass
 
     Public Property SortTime() As String
         Get
-            Dim RetVal As String = mvarSortTime
-            Return RetVal
+            Return mvarSortTime
         End Get
         Set(ByVal value As String)
             mvarSortTime = value
@@ -1573,8 +1570,7 @@ Public Class DeviceClass
 
     Public Property HSUserNote() As String
         Get
-            Dim RetVal As String = mvarUserNote
-            Return RetVal
+            Return mvarUserNote
         End Get
         Set(ByVal value As String)
             If (value Is Nothing) Then value = ""
@@ -1612,8 +1608,7 @@ Public Class DeviceClass
 
     Public Property HSUserAccess() As String
         Get
-            Dim RetVal As String = mvarUserAccess
-            Return RetVal
+            Return mvarUserAccess
         End Get
         Set(ByVal value As String)
             If (value Is Nothing) Then value = ""
@@ -1710,18 +1705,18 @@ Public Class DeviceClass
                             pp = MidString(pairs(ctr), 2, Chr(2))
                             If ss.Trim.StartsWith("~") Then
                                 VSPairs.GetPairByValue(Val(pp.Trim), ePairStatusControl.Status)
-                                pair = New HomeSeerAPI.VSVGPairs.VSPair(CType(ePairStatusControl.Status, ePairStatusControl))
+                                pair = New HomeSeerAPI.VSVGPairs.VSPair(ePairStatusControl.Status)
                                 ss = ss.TrimStart(New Char() {" "c})
                                 ss = ss.Substring(1)
                             Else
                                 If ss.Trim.StartsWith("*") Then
                                     VSPairs.GetPairByValue(Val(pp.Trim), ePairStatusControl.Control)
-                                    pair = New HomeSeerAPI.VSVGPairs.VSPair(CType(ePairStatusControl.Control, ePairStatusControl))
+                                    pair = New HomeSeerAPI.VSVGPairs.VSPair(ePairStatusControl.Control)
                                     ss = ss.TrimStart(New Char() {" "c})
                                     ss = ss.Substring(1)
                                 Else
                                     VSPairs.GetPairByValue(Val(pp.Trim), ePairStatusControl.Both)
-                                    pair = New HomeSeerAPI.VSVGPairs.VSPair(CType(ePairStatusControl.Both, ePairStatusControl))
+                                    pair = New HomeSeerAPI.VSVGPairs.VSPair(ePairStatusControl.Both)
                                 End If
                             End If
                             ' A value containing "..." becomes a range; for example, "0...100"

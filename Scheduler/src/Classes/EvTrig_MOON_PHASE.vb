@@ -156,7 +156,7 @@ Public Class EvTrig_MOON_PHASE
     End Property
     ReadOnly Property TriggerType As TRIGGER_TYPE Implements EvTrig_BASE.TriggerType
         Get
-            Return CType(TRIGGER_TYPE.TYPE_MOON_PHASE, TRIGGER_TYPE)
+            Return TRIGGER_TYPE.TYPE_MOON_PHASE
         End Get
     End Property
 
@@ -176,13 +176,13 @@ Public Class EvTrig_MOON_PHASE
     Public Function Misc(CheckMisc As evTrigMISC) As Boolean Implements EvTrig_BASE.Misc
         ' This is true if any bit of CheckMisc is set. For example, with flags 0101 and a check of
         ' 0110, the shared bit 0100 gives True.
-        If (mvarTrigMISC And CType(CheckMisc, evTrigMISC)) Then
+        If (mvarTrigMISC And CheckMisc) Then
             Return True
         End If
         Return False
     End Function
     Public Sub Misc_Set(Misc As evTrigMISC) Implements EvTrig_BASE.Misc_Set
-        mvarTrigMISC = (mvarTrigMISC Or CType(Misc, evTrigMISC))
+        mvarTrigMISC = (mvarTrigMISC Or Misc)
     End Sub
     Public Sub Misc_Clear(Misc As evTrigMISC) Implements EvTrig_BASE.Misc_Clear
         ' Only the bits in Misc are cleared. For example, 0101 cleared with 0100 gives 0001.
@@ -255,21 +255,21 @@ Public Class EvTrig_MOON_PHASE
             Case enumMOON_PHASE.a_WANING_CRESCENT
                 ' The phase text is trimmed and compared case-insensitively, so " waning crescent"
                 ' matches.
-                If CType(phase.Trim.ToUpper, String) = "Waning Crescent".ToUpper Then
+                If phase.Trim.ToUpper = "Waning Crescent".ToUpper Then
                     Return True
                 Else
                     Return False
                 End If
 
             Case enumMOON_PHASE.b_LAST_QUARTER
-                If CType(phase.Trim.ToUpper, String) = "Last Quarter".ToUpper Then
+                If phase.Trim.ToUpper = "Last Quarter".ToUpper Then
                     Return True
                 Else
                     Return False
                 End If
 
             Case enumMOON_PHASE.c_WANING_GIBBOUS
-                If CType(phase.Trim.ToUpper, String) = "Waning Gibbous".ToUpper Then
+                If phase.Trim.ToUpper = "Waning Gibbous".ToUpper Then
                     Return True
                 Else
                     Return False
@@ -278,28 +278,28 @@ Public Class EvTrig_MOON_PHASE
             Case enumMOON_PHASE.d_FULL_MOON
                 ' The text matched is "Full Moon", while SubTriggerName and FormatUI show only
                 ' "Full".
-                If CType(phase.Trim.ToUpper, String) = "Full Moon".ToUpper Then
+                If phase.Trim.ToUpper = "Full Moon".ToUpper Then
                     Return True
                 Else
                     Return False
                 End If
 
             Case enumMOON_PHASE.e_WAXING_GIBBOUS
-                If CType(phase.Trim.ToUpper, String) = "Waxing Gibbous".ToUpper Then
+                If phase.Trim.ToUpper = "Waxing Gibbous".ToUpper Then
                     Return True
                 Else
                     Return False
                 End If
 
             Case enumMOON_PHASE.f_FIRST_QUARTER
-                If CType(phase.Trim.ToUpper, String) = "First Quarter".ToUpper Then
+                If phase.Trim.ToUpper = "First Quarter".ToUpper Then
                     Return True
                 Else
                     Return False
                 End If
 
             Case enumMOON_PHASE.g_WAXING_CRESCENT
-                If CType(phase.Trim.ToUpper, String) = "Waxing Crescent".ToUpper Then
+                If phase.Trim.ToUpper = "Waxing Crescent".ToUpper Then
                     Return True
                 Else
                     Return False
@@ -307,7 +307,7 @@ Public Class EvTrig_MOON_PHASE
 
             Case enumMOON_PHASE.h_NEW_MOON
                 ' The text matched is "New Moon", while the display names show only "New".
-                If CType(phase.Trim.ToUpper, String) = "New Moon".ToUpper Then
+                If phase.Trim.ToUpper = "New Moon".ToUpper Then
                     Return True
                 Else
                     Return False

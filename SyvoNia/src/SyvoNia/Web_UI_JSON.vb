@@ -36,7 +36,7 @@ Namespace SyvoNia
                 Return clsJSONV2.HandleV2Query(state, queryString)
             End If
 
-            If (Global_Vars2.gDebug And 2048) = 2048 Then WriteMon("DEBUG JSON", "Query: " & Regex.Replace(If(queryString, ""), "((?:^|&)(?:pass|password|passold|token)=)[^&]*", "$1***", RegexOptions.IgnoreCase))
+            If (Global_Vars2.gDebug And DEBUG_JSON) = DEBUG_JSON Then WriteMon("DEBUG JSON", "Query: " & Regex.Replace(If(queryString, ""), "((?:^|&)(?:pass|password|passold|token)=)[^&]*", "$1***", RegexOptions.IgnoreCase))
             'request=
             'request values:
             'speak - pass phrase to speak in parameter named phrase
@@ -167,8 +167,7 @@ Namespace SyvoNia
                                     returnValue.bytes_left = 0
                                     returnValue.data = Convert.ToBase64String(fileData)
                                     Dim backupSerializer As New JavaScriptSerializer With {.MaxJsonLength = 50000000}
-                                    Dim returnSerialized = backupSerializer.Serialize(returnValue)
-                                    Return returnSerialized
+                                    Return backupSerializer.Serialize(returnValue)
                                 Catch ex As Exception
                                     Return "{ ""Response"":""Error, backup failed: " & ex.Message & """ }"
                                 End Try
@@ -284,8 +283,7 @@ Namespace SyvoNia
                                 Next
                             End If
                             Dim oJSONSerializer As New JavaScriptSerializer
-                            Dim strPage As String = oJSONSerializer.Serialize(camsResponse)
-                            Return strPage
+                            Return oJSONSerializer.Serialize(camsResponse)
                         Catch ex As Exception
                             WriteMon("Error", "Error generating camera list from JSON request: " & ex.Message)
                         End Try
@@ -369,8 +367,7 @@ Namespace SyvoNia
                                 plugList.Plugins.Add(plugToAdd)
                             Next
                             Dim oJSONSerializer As New JavaScriptSerializer
-                            Dim strPage As String = oJSONSerializer.Serialize(plugList)
-                            Return strPage
+                            Return oJSONSerializer.Serialize(plugList)
                         Catch ex As Exception
                             Return "{ ""Response"":""Error, getting plugin list:" & ex.Message & """ }"
                         End Try
@@ -396,15 +393,12 @@ Namespace SyvoNia
                         Dim command_value As String = collection.Item("value")        ' holds the value to change to ie. On 
                         Dim command_type As String = collection.Item("type")
                         Dim command_unit As String = collection.Item("unit")              ' holds the unit number, used for indexing into the array of data from homeseer, if supplied.
-                        Dim return_string As String = clsJSON.JSONEchoControl(cmd, command_value, command_type, command_unit, command_ref) & vbCrLf
-                        Return return_string
+                        Return clsJSON.JSONEchoControl(cmd, command_value, command_type, command_unit, command_ref) & vbCrLf
                     Case "echodevicediscovery"
-                        Dim return_string As String = clsJSON.JSONEchoDiscovery(collection.Item("version"), usr, pass) & vbCrLf
-                        Return return_string
+                        Return clsJSON.JSONEchoDiscovery(collection.Item("version"), usr, pass) & vbCrLf
                     Case "echohealthcheck"
                         'passes back the host name, os version, and services running (old ones)
-                        Dim return_string As String = clsJSON.JSONEchoHealthCheck()
-                        Return return_string
+                        Return clsJSON.JSONEchoHealthCheck()
                     Case "voicecommand"
                         SpeakPhrase = "" 'reset the speakphrase
                         Dim phrase As String = collection.Item("phrase")
@@ -620,7 +614,7 @@ Namespace SyvoNia
                     Return "{ ""Response"":""Error, json disabled in HomeSeer"" }"
                 End If
 
-                If (Global_Vars2.gDebug And 2048) = 2048 Then WriteMon("DEBUG JSON", "Post Data: " & Regex.Replace(If(Data, ""), "(""pass""\s*:\s*"")[^""]*", "$1***", RegexOptions.IgnoreCase))
+                If (Global_Vars2.gDebug And DEBUG_JSON) = DEBUG_JSON Then WriteMon("DEBUG JSON", "Post Data: " & Regex.Replace(If(Data, ""), "(""pass""\s*:\s*"")[^""]*", "$1***", RegexOptions.IgnoreCase))
 
                 If state.Link.ToLower.StartsWith("/json/plugins") Then
                     Return clsJSONV2.HandleV2Post(state, Data)
@@ -675,7 +669,7 @@ Namespace SyvoNia
 
                 Select Case action.ToLower
                     Case "configurecamera" 'creates a new custom ptz camera on the touch server
-                        If Not Scheduler.Global_Utils.CheckUserAccess(CInt(2), state.UserName) Then
+                        If Not Scheduler.Global_Utils.CheckUserAccess(Scheduler.Global_Vars2.USER_ADMIN, state.UserName) Then
                             Return "{ ""Response"":""Error, user does not have access"" }"
                         Else
                             Return clsJSON.JSONPostconfigurecamera(obj, user, pass)

@@ -1513,7 +1513,7 @@ Retry1:
 
 
                         'Check access
-                        If CheckUserAccess(1, state.UserName) Or CheckUserAccess(8, state.UserName) Then
+                        If CheckUserAccess(USER_GUEST, state.UserName) Or CheckUserAccess(USER_NORMAL, state.UserName) Then
                             state.htmlpage = "error.html"
                             Global_UtilsVALBEDEX.functions.error_page_message = "Access Denied"
                         Else
@@ -2155,7 +2155,7 @@ Retry1:
             act = New Classes.EvACT_PLUGIN
             act.mvarAI = ActionInfo
             act.mvarPlugName = PlugName
-            act.UIMessage = "This plug-in action was added by a plug-in on " & CStr(Now.ToLongDateString) & " at " & CStr(Now.ToLongTimeString)
+            act.UIMessage = "This plug-in action was added by a plug-in on " & Now.ToLongDateString & " at " & Now.ToLongTimeString
             With ev.ConditionalActions.Item(0)
                 .Add(act)
                 AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.DBUpdateORadd, ev, ev.evRef)

@@ -147,14 +147,14 @@ Partial Module Global_Utils
                 While whqueue.Count > 0
                     If whqueue.TryDequeue(ref) Then
                         If WebHookList.Count > 0 Then
-                            Dim WHjson As String = ""
+                            Dim WHurl As String = ""
                             ' ToArray takes a snapshot so the list can change while posts are in
                             ' flight. Each hook is tried on its own, and one failing URL does not
                             ' stop the rest.
                             For Each wh1 In WebHookList.ToArray
                                 Try
-                                    ' WHjson holds the URL so the catch block can name it.
-                                    WHjson = wh1.url
+                                    ' WHurl holds the URL so the catch block can name it.
+                                    WHurl = wh1.url
 
                                     Dim wh As New webhookpostdata()
                                     wh.type = "devicechange"
@@ -167,7 +167,7 @@ Partial Module Global_Utils
                                     End If
                                     ' Bit 32768 of gDebug turns on a log line for every post.
                                     If (gDebug And 32768) = 32768 Then
-                                        WriteMon(ELogType.Info, "HomeSeer", "Posting device change to webhook: " & WHjson)
+                                        WriteMon(ELogType.Info, "HomeSeer", "Posting device change to webhook: " & WHurl)
                                     End If
 
                                     wh.data.ref = ref
@@ -212,7 +212,7 @@ Partial Module Global_Utils
                                     ' that keeps failing does not flood the log.
                                     If Not WebHookErrorMessageDisplayed.ContainsKey(wh1.url) OrElse Not WebHookErrorMessageDisplayed(wh1.url) Then
                                         WebHookErrorMessageDisplayed(wh1.url) = True
-                                        WriteMon(ELogType.Warning, "HomeSeer", "Posting to webhook failed: " & ex.Message & " URL: " & WHjson)
+                                        WriteMon(ELogType.Warning, "HomeSeer", "Posting to webhook failed: " & ex.Message & " URL: " & WHurl)
                                     End If
                                 End Try
                             Next
@@ -388,7 +388,7 @@ Partial Module Global_Utils
                 If Not (ocb Is Nothing) Then
                     ' The evtype test comes first with AndAlso, so entries that are not generic
                     ' registrations never have their GenericType read.
-                    If ocb.evtype = Convert.ToInt32(32768) AndAlso (ocb.GenericType = GenericType.Trim.ToLower Or ocb.GenericType.Trim = "*") Then
+                    If ocb.evtype = Enums.HsEvent.GENERIC AndAlso (ocb.GenericType = GenericType.Trim.ToLower Or ocb.GenericType.Trim = "*") Then
                         Try
                             ' all generic events come in under this one event type
                             ' filtering is done in the set handler using the parameters passed in
@@ -423,7 +423,7 @@ Partial Module Global_Utils
         ' then the user parameters. Five incoming items make ll 5 and six outgoing ones.
         ReDim Parmsnew(ll)
         Try
-            Parmsnew(0) = Convert.ToInt32(32768)
+            Parmsnew(0) = 32768
             For n = 1 To ll
                 Parmsnew(n) = Parms(n - 1)
             Next
@@ -431,7 +431,7 @@ Partial Module Global_Utils
             ' With no interface yet, the event is dropped silently.
             If hsiface Is Nothing Then Exit Sub
 
-            hsiface.SendEventCallBack(32768, Parmsnew)
+            hsiface.SendEventCallBack(Enums.HsEvent.GENERIC, Parmsnew)
         Catch ex As Exception
             ' Errors are not logged once shutdown has begun.
             If Not gInShutDown Then WriteMon("Error", "In SetGenericTypeEvent: " & ex.Message, "", 0, "", 0, False, 0, 0)
@@ -443,7 +443,7 @@ Partial Module Global_Utils
     Public Sub BackupChangeEvent(ByVal mode As Enums.eBackupChangeEvent)
         Dim Parms(1) As Object
         Try
-            Parms(0) = Convert.ToInt32(512)
+            Parms(0) = 512
             Parms(1) = Convert.ToInt32(mode)
 
 
@@ -451,7 +451,7 @@ Partial Module Global_Utils
                 Exit Sub
             End If
 
-            hsiface.SendEventCallBack(512, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.BACKUP, Parms)
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In BackupChangeEvent: " & ex.Message, "", 0, "", 0, False, 0, 0)
         End Try
@@ -460,14 +460,14 @@ Partial Module Global_Utils
     Public Sub SetSetupChangeEvent(section As String, key As String, value As String)
         Dim Parms(3) As Object
         Try
-            Parms(0) = Convert.ToInt32(8192)
+            Parms(0) = 8192
             Parms(1) = section
             Parms(2) = key
             Parms(3) = value
 
             If hsiface Is Nothing Then Exit Sub
 
-            hsiface.SendEventCallBack(8192, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.SETUP_CHANGE, Parms)
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In SetSetupChangeEvent: " & ex.Message, "", 0, "", 0, False, 0, 0)
         End Try
@@ -478,7 +478,7 @@ Partial Module Global_Utils
     Public Sub SetConfigChangeEvent(ByVal cond_type As Systems.EConfigChangeTarget, ByVal id As Integer, ByVal dev_or_ev_ref As Integer, ByVal DAC As Systems.EConfigChangeAction, ByVal WhatChanged As String)
         Dim Parms(5) As Object
         Try
-            Parms(0) = Convert.ToInt32(32)
+            Parms(0) = 32
             Parms(1) = Convert.ToInt32(cond_type)
             Parms(2) = id
             Parms(3) = dev_or_ev_ref
@@ -489,7 +489,7 @@ Partial Module Global_Utils
                 Exit Sub
             End If
 
-            hsiface.SendEventCallBack(CInt(Enums.HsEvent.CONFIG_CHANGE), Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.CONFIG_CHANGE, Parms)
 
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In SetConfigChangeEvent: " & ex.Message, "", 0, "", 0, False, 0, 0)
@@ -499,7 +499,7 @@ Partial Module Global_Utils
     Public Sub SetStringChangeEvent(ByRef dv As Scheduler.Classes.DeviceClass, ByVal strval As String)
         Dim Parms(3) As Object
         Try
-            Parms(0) = Convert.ToInt32(64)
+            Parms(0) = 64
             Try
                 ' A failure reading the address sends "" instead of dropping the event.
                 Parms(1) = dv.HSAddress
@@ -511,7 +511,7 @@ Partial Module Global_Utils
 
             If hsiface Is Nothing Then Exit Sub
 
-            hsiface.SendEventCallBack(64, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.STRING_CHANGE, Parms)
 
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In SetStringChangeEvent: " & ex.Message, "", 0, "", 0, False, 0, 0)
@@ -521,7 +521,7 @@ Partial Module Global_Utils
     Public Sub SetSpeakerConnectEvent(ByVal host As String, ByVal instance As String, ByVal cStatus As Short, ByVal IPAddr As String)
         Dim Parms(4) As Object
         Try
-            Parms(0) = Convert.ToInt32(128)
+            Parms(0) = 128
             Parms(1) = host
             Parms(2) = instance
             Parms(3) = cStatus
@@ -529,7 +529,7 @@ Partial Module Global_Utils
 
             If hsiface Is Nothing Then Exit Sub
 
-            hsiface.SendEventCallBack(128, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.SPEAKER_CONNECT, Parms)
 
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In SetSpeakerConnectEvent: " & ex.Message, "", 0, "", 0, False, 0, 0)
@@ -543,13 +543,13 @@ Partial Module Global_Utils
 
         Dim Parms(2) As Object
         Try
-            Parms(0) = Convert.ToInt32(4096)
+            Parms(0) = 4096
             Parms(1) = VR
             Parms(2) = Host
 
             If hsiface Is Nothing Then Exit Sub
 
-            hsiface.SendEventCallBack(4096, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.VOICE_REC, Parms)
 
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In SetVoiceRecChange: " & ex.Message, "", 0, "", 0, False, 0, 0)
@@ -607,7 +607,7 @@ Partial Module Global_Utils
 
         If hsiface Is Nothing Then Exit Sub
 
-        hsiface.SendEventCallBack(16384, Parms)
+        hsiface.SendEventCallBack(Enums.HsEvent.RUN_SCRIPT_SPECIAL, Parms)
 
     End Sub
 
@@ -616,7 +616,7 @@ Partial Module Global_Utils
         If dv Is Nothing Then Return
         Dim Parms(4) As Object
         Try
-            Parms(0) = Convert.ToInt32(1024)
+            Parms(0) = 1024
             Parms(1) = dv.HSAddress
 
             ' Receivers see the rounded values, not the raw doubles.
@@ -626,7 +626,7 @@ Partial Module Global_Utils
 
             If hsiface Is Nothing Then Exit Sub
 
-            hsiface.SendEventCallBack(1024, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.VALUE_CHANGE, Parms)
 
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In SetValueChange: " & ex.Message, "", 0, "", 0, False, 0, 0)
@@ -637,7 +637,7 @@ Partial Module Global_Utils
         If dv Is Nothing Then Return
         Dim Parms(4) As Object
         Try
-            Parms(0) = Convert.ToInt32(2048)
+            Parms(0) = 2048
             Parms(1) = dv.HSAddress
 
             Parms(2) = SetDecPlacesForDouble(dv.HSRef, new_value)
@@ -646,7 +646,7 @@ Partial Module Global_Utils
 
             If hsiface Is Nothing Then Exit Sub
 
-            hsiface.SendEventCallBack(2048, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.VALUE_SET, Parms)
 
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In SetValueChange: " & ex.Message, "", 0, "", 0, False, 0, 0)
@@ -668,7 +668,7 @@ Partial Module Global_Utils
             If sFrom Is Nothing Then
                 sFrom = ""
             End If
-            Parms(0) = Convert.ToInt32(2)
+            Parms(0) = 2
             ' Element 1 is the date as text in the current culture, and element 8 carries the same
             ' moment as a Date.
             Parms(1) = log_date_time.ToString
@@ -682,7 +682,7 @@ Partial Module Global_Utils
 
             If hsiface Is Nothing Then Exit Sub
 
-            hsiface.SendEventCallBack(2, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.LOG, Parms)
 
         Catch ex As Exception
             ' This path writes to the console, not through WriteMon.
@@ -693,7 +693,7 @@ Partial Module Global_Utils
     Public Sub SetAudioEvent(ByVal started As Boolean, ByVal device As Integer, ByVal host As String, ByVal instance As String)
         Dim Parms(4) As Object
         Try
-            Parms(0) = Convert.ToInt32(8)
+            Parms(0) = 8
             Parms(1) = started
             Parms(2) = device
             Parms(3) = host
@@ -703,7 +703,7 @@ Partial Module Global_Utils
                 Exit Sub
             End If
 
-            hsiface.SendEventCallBack(8, Parms)
+            hsiface.SendEventCallBack(Enums.HsEvent.AUDIO, Parms)
         Catch ex As Exception
             If Not gInShutDown Then WriteMon("Error", "In SetAudioEvent: " & ex.Message, "", 0, "", 0, False, 0, 0)
         End Try
