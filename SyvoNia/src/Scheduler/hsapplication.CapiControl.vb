@@ -231,91 +231,91 @@ Partial Public Class hsapplication
             ' reports an empty list.
             Dim sResult As String = ""
             Console.WriteLine("Setting debug mode to " & Value.ToString)
-            If (Value And 1) = 1 Then
+            If (Value And DEBUG_SCRIPTS) = DEBUG_SCRIPTS Then
                 sResult = sResult & "Scripts "
-                WriteDebugLog("===============================", 1, True, False, False, False, False)
-                WriteDebugLog("=========== STARTED ===========", 1, True, False, False, False, False)
-                WriteDebugLog("===============================", 1, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_SCRIPTS, True, False, False, False, False)
+                WriteDebugLog("=========== STARTED ===========", DEBUG_SCRIPTS, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_SCRIPTS, True, False, False, False, False)
             End If
-            If (Value And 2) = 2 Then
+            If (Value And DEBUG_EVENTS) = DEBUG_EVENTS Then
                 sResult = sResult & "Events "
-                WriteDebugLog("===============================", 2, True, False, False, False, False)
-                WriteDebugLog("=========== STARTED ===========", 2, True, False, False, False, False)
-                WriteDebugLog("===============================", 2, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_EVENTS, True, False, False, False, False)
+                WriteDebugLog("=========== STARTED ===========", DEBUG_EVENTS, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_EVENTS, True, False, False, False, False)
             End If
-            If (Value And 4) = 4 Then
+            If (Value And DEBUG_CONDITIONS) = DEBUG_CONDITIONS Then
                 sResult = sResult & "Conditions "
-                WriteDebugLog("===============================", 4, True, False, False, False, False)
-                WriteDebugLog("=========== STARTED ===========", 4, True, False, False, False, False)
-                WriteDebugLog("===============================", 4, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_CONDITIONS, True, False, False, False, False)
+                WriteDebugLog("=========== STARTED ===========", DEBUG_CONDITIONS, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_CONDITIONS, True, False, False, False, False)
             End If
-            If (Value And 8) = 8 Then
+            If (Value And DEBUG_STATUS_CHANGE) = DEBUG_STATUS_CHANGE Then
                 sResult = sResult & "Status_Change "
-                WriteDebugLog("===============================", 8, True, False, False, False, False)
-                WriteDebugLog("=========== STARTED ===========", 8, True, False, False, False, False)
-                WriteDebugLog("===============================", 8, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_STATUS_CHANGE, True, False, False, False, False)
+                WriteDebugLog("=========== STARTED ===========", DEBUG_STATUS_CHANGE, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_STATUS_CHANGE, True, False, False, False, False)
             End If
-            If (Value And 16) = 16 Then
+            If (Value And DEBUG_TRACE) = DEBUG_TRACE Then
                 sResult = sResult & "Procedure_Trace "
-                WriteDebugLog("===============================", 16, True, False, False, False, False)
-                WriteDebugLog("=========== STARTED ===========", 16, True, False, False, False, False)
-                WriteDebugLog("===============================", 16, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_TRACE, True, False, False, False, False)
+                WriteDebugLog("=========== STARTED ===========", DEBUG_TRACE, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_TRACE, True, False, False, False, False)
             End If
-            If (Value And 128) = 128 Then
+            If (Value And DEBUG_PI_CALLS) = DEBUG_PI_CALLS Then
                 sResult = sResult & "Plug-In_Calls "
-                WriteDebugLog("===============================", 128, True, False, False, False, False)
-                WriteDebugLog("=========== STARTED ===========", 128, True, False, False, False, False)
-                WriteDebugLog("===============================", 128, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_PI_CALLS, True, False, False, False, False)
+                WriteDebugLog("=========== STARTED ===========", DEBUG_PI_CALLS, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_PI_CALLS, True, False, False, False, False)
             End If
-            If (Value And 256) = 256 Then
+            If (Value And DEBUG_DATABASE) = DEBUG_DATABASE Then
                 sResult = sResult & "Database_Activity "
-                WriteDebugLog("===============================", 256, True, False, False, False, False)
-                WriteDebugLog("=========== STARTED ===========", 256, True, False, False, False, False)
-                WriteDebugLog("===============================", 256, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_DATABASE, True, False, False, False, False)
+                WriteDebugLog("=========== STARTED ===========", DEBUG_DATABASE, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_DATABASE, True, False, False, False, False)
             End If
-            If (Value And 512) = 512 Then
+            If (Value And DEBUG_SERVER) = DEBUG_SERVER Then
                 sResult = sResult & "Server_Activity "
-                WriteDebugLog("===============================", 512, True, False, False, False, False)
-                WriteDebugLog("=========== STARTED ===========", 512, True, False, False, False, False)
-                WriteDebugLog("===============================", 512, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_SERVER, True, False, False, False, False)
+                WriteDebugLog("=========== STARTED ===========", DEBUG_SERVER, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_SERVER, True, False, False, False, False)
             End If
-            If (Value And 1024) = 1024 Then
+            If (Value And DEBUG_VR) = DEBUG_VR Then
                 sResult = sResult & "Voice Recognition "
-                WriteDebugLog("===============================", 1024, True, False, False, False, False)
-                WriteDebugLog("=========== STARTED ===========", 1024, True, False, False, False, False)
-                WriteDebugLog("===============================", 1024, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_VR, True, False, False, False, False)
+                WriteDebugLog("=========== STARTED ===========", DEBUG_VR, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_VR, True, False, False, False, False)
             End If
-            If (Value And 2048) = 2048 Then
+            If (Value And DEBUG_JSON) = DEBUG_JSON Then
                 sResult = sResult & "JSON "
-                WriteDebugLog("===============================", 2048, True, False, False, False, False)
-                WriteDebugLog("=========== STARTED ===========", 2048, True, False, False, False, False)
-                WriteDebugLog("===============================", 2048, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_JSON, True, False, False, False, False)
+                WriteDebugLog("=========== STARTED ===========", DEBUG_JSON, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_JSON, True, False, False, False, False)
             End If
-            ' Bit 64 is tested after 2048, so THREADPOOL appears later in the summary than its
+            ' DEBUG_THREADPOOL is tested after DEBUG_JSON, so THREADPOOL appears later in the summary than its
             ' value would suggest.
-            If (Value And 64) = 64 Then
+            If (Value And DEBUG_THREADPOOL) = DEBUG_THREADPOOL Then
                 sResult = sResult & "THREADPOOL "
-                WriteDebugLog("===============================", 64, True, False, False, False, False)
-                WriteDebugLog("=========== STARTED ===========", 64, True, False, False, False, False)
-                WriteDebugLog("===============================", 64, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_THREADPOOL, True, False, False, False, False)
+                WriteDebugLog("=========== STARTED ===========", DEBUG_THREADPOOL, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_THREADPOOL, True, False, False, False, False)
             End If
-            If (Value And 4096) = 4096 Then
+            If (Value And DEBUG_EMAIL) = DEBUG_EMAIL Then
                 sResult = sResult & "EMAIL "
-                WriteDebugLog("===============================", 4096, True, False, False, False, False)
-                WriteDebugLog("=========== STARTED ===========", 4096, True, False, False, False, False)
-                WriteDebugLog("===============================", 4096, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_EMAIL, True, False, False, False, False)
+                WriteDebugLog("=========== STARTED ===========", DEBUG_EMAIL, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_EMAIL, True, False, False, False, False)
             End If
-            If (Value And 8192) = 8192 Then
+            If (Value And DEBUG_CAMERA) = DEBUG_CAMERA Then
                 sResult = sResult & "CAMERA "
-                WriteDebugLog("===============================", 8192, True, False, False, False, False)
-                WriteDebugLog("=========== STARTED ===========", 8192, True, False, False, False, False)
-                WriteDebugLog("===============================", 8192, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_CAMERA, True, False, False, False, False)
+                WriteDebugLog("=========== STARTED ===========", DEBUG_CAMERA, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_CAMERA, True, False, False, False, False)
             End If
-            If (Value And 16384) = 16384 Then
+            If (Value And DEBUG_MYHS) = DEBUG_MYHS Then
                 sResult = sResult & "MYHS "
-                WriteDebugLog("===============================", 16384, True, False, False, False, False)
-                WriteDebugLog("=========== STARTED ===========", 16384, True, False, False, False, False)
-                WriteDebugLog("===============================", 16384, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_MYHS, True, False, False, False, False)
+                WriteDebugLog("=========== STARTED ===========", DEBUG_MYHS, True, False, False, False, False)
+                WriteDebugLog("===============================", DEBUG_MYHS, True, False, False, False, False)
             End If
             ' The new flags are stored only after the banners are written.
             gDebug = Value

@@ -360,9 +360,9 @@ Namespace Scheduler
 									' in a thread and can not do anything about the unresponsiveness of the callback to this event
 									' on any other callbacks.
 									Try
-										' Bit 2 of gDebug turns on per-call timing in the event
+										' DEBUG_EVENTS in gDebug turns on per-call timing in the event
 										' debug log.
-										If (gDebug And 2) = 2 Then
+										If (gDebug And DEBUG_EVENTS) = DEBUG_EVENTS Then
 											Dim sw As New Stopwatch
 											sw.Start()
 											fDEBUG_EVENTS("Calling event " & evName(EventType) & " callback for plug-in " & cb.PIName)

@@ -338,7 +338,7 @@ Partial Module Global_Utils
                             If StringIsNullOrEmpty(OldDevString) Then OldDevString = ""
                             If StringIsNullOrEmpty(NewDevString) Then NewDevString = ""
 
-                            If (gDebug And 8) = 8 Then
+                            If (gDebug And DEBUG_STATUS_CHANGE) = DEBUG_STATUS_CHANGE Then
                                 fDEBUG_STATUS_CHANGE("Status/Value change: " & DeviceName(dv) & " Invalid=" & dv.NEW_InvalidValue.ToString & ", Old value: " & OldDevValue.ToString & " New value: " & NewDevValue.ToString & " Old String: " & OldDevString & " New String: " & NewDevString)
                             End If
 

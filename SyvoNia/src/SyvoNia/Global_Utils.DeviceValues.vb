@@ -26,9 +26,9 @@ Partial Module Global_Utils
         Dim NullData As Boolean = False
         Dim sHexDumpLine As String = ""
         SyncLock ServerDataWriteLock
-            ' The bit 512 check runs inside the lock, so every caller is serialized even when
+            ' The DEBUG_SERVER check runs inside the lock, so every caller is serialized even when
             ' server logging is off.
-            If (gDebug And 512) = 0 Then Exit Sub
+            If (gDebug And DEBUG_SERVER) = 0 Then Exit Sub
             If Data Is Nothing Then
                 sAllData = "(No Data, Empty)"
                 NullData = True
@@ -126,23 +126,23 @@ Partial Module Global_Utils
         FullPath = gExePath & "\Debug Logs"
         ' The lowest listed bit picks the file, so DebugType 6 goes to Events only. Bits 32 and
         ' 64, and 0, go to Other.
-        If (DebugType And 1) = 1 Then
+        If (DebugType And DEBUG_SCRIPTS) = DEBUG_SCRIPTS Then
             sFName = "\Debug_Scripts.log"
-        ElseIf (DebugType And 2) = 2 Then
+        ElseIf (DebugType And DEBUG_EVENTS) = DEBUG_EVENTS Then
             sFName = "\Debug_Events.log"
-        ElseIf (DebugType And 4) = 4 Then
+        ElseIf (DebugType And DEBUG_CONDITIONS) = DEBUG_CONDITIONS Then
             sFName = "\Debug_Conditions.log"
-        ElseIf (DebugType And 8) = 8 Then
+        ElseIf (DebugType And DEBUG_STATUS_CHANGE) = DEBUG_STATUS_CHANGE Then
             sFName = "\Debug_StatusChange.log"
-        ElseIf (DebugType And 16) = 16 Then
+        ElseIf (DebugType And DEBUG_TRACE) = DEBUG_TRACE Then
             sFName = "\Debug_Trace.log"
-        ElseIf (DebugType And 128) = 128 Then
+        ElseIf (DebugType And DEBUG_PI_CALLS) = DEBUG_PI_CALLS Then
             sFName = "\Debug_Plug-Ins.log"
-        ElseIf (DebugType And 256) = 256 Then
+        ElseIf (DebugType And DEBUG_DATABASE) = DEBUG_DATABASE Then
             sFName = "\Debug_Database.log"
-        ElseIf (DebugType And 512) = 512 Then
+        ElseIf (DebugType And DEBUG_SERVER) = DEBUG_SERVER Then
             sFName = "\Debug_Server.log"
-        ElseIf (DebugType And 1024) = 1024 Then
+        ElseIf (DebugType And DEBUG_VR) = DEBUG_VR Then
             sFName = "\Debug_VR.log"
         Else
             sFName = "\Debug_Other.log"

@@ -165,8 +165,8 @@ Partial Module Global_Utils
                                     If dv Is Nothing Then
                                         Continue For
                                     End If
-                                    ' Bit 32768 of gDebug turns on a log line for every post.
-                                    If (gDebug And 32768) = 32768 Then
+                                    ' DEBUG_WEBHOOK in gDebug turns on a log line for every post.
+                                    If (gDebug And DEBUG_WEBHOOK) = DEBUG_WEBHOOK Then
                                         WriteMon(ELogType.Info, "HomeSeer", "Posting device change to webhook: " & WHurl)
                                     End If
 

@@ -24,7 +24,7 @@ Partial Module Global_Utils
 
             If Not ipHostInfo.AddressList(x) Is Nothing Then
                 If ipHostInfo.AddressList(x).AddressFamily = AddrFamily Then
-                    If (gDebug And 512) Then fDEBUG_SERVER("Found IP Address: " & ipHostInfo.AddressList(x).ToString)
+                    If (gDebug And DEBUG_SERVER) Then fDEBUG_SERVER("Found IP Address: " & ipHostInfo.AddressList(x).ToString)
                     If (AddrFamily = System.Net.Sockets.AddressFamily.InterNetwork) Then
                         ' ipv4
                         If IPV4AppearsValid(ipHostInfo.AddressList(x).ToString) Then
@@ -41,7 +41,7 @@ Partial Module Global_Utils
                     End If
 
                 Else
-                    If (gDebug And 512) Then fDEBUG_SERVER("Found IP Address (Out of Family): " & ipHostInfo.AddressList(x).ToString)
+                    If (gDebug And DEBUG_SERVER) Then fDEBUG_SERVER("Found IP Address (Out of Family): " & ipHostInfo.AddressList(x).ToString)
                 End If
             End If
         Next x

@@ -20,7 +20,7 @@ Partial Friend Class Web_Server
         Dim cl As String = ""
         Dim rl As RegLinks
         Dim temp_st As String = ""
-        If (Scheduler.Global_Vars2.gDebug And 512) = 512 Then
+        If (Scheduler.Global_Vars2.gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
             fDEBUG_SERVER("tcpserver_Read->Checking Registered Links for " & lnk)
         End If
         ' Unescaped first, so an escaped link such as "my%20page" matches the registered name "my
@@ -70,19 +70,19 @@ Partial Friend Class Web_Server
                             If temp_st Is Nothing Then temp_st = ""
                             '  if they are sending a raw formed page (header, content, etc), dont add any more to it (our header getting sent for example)
                             If (temp_st.ToUpper.Contains("HTTP/1.0") Or temp_st.ToUpper.Contains("HTTP/1.1")) Then
-                                If (Scheduler.Global_Vars2.gDebug And 512) = 512 Then
+                                If (Scheduler.Global_Vars2.gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                                     fDEBUG_SERVER("tcpserver_Read->Sending RAW page " & lnk)
                                 End If
                                 tcp_start_send(state, temp_st, True)
                             ElseIf temp_st.Trim.StartsWith("\") Then
                                 ' its a file, not a page, send the file
-                                If (Scheduler.Global_Vars2.gDebug And 512) = 512 Then
+                                If (Scheduler.Global_Vars2.gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                                     fDEBUG_SERVER("tcpserver_Read->Sending file " & lnk)
                                 End If
                                 TCPSendFile(state, temp_st)
                             Else
                                 ' add a header and footer and send the data to client
-                                If (Scheduler.Global_Vars2.gDebug And 512) = 512 Then
+                                If (Scheduler.Global_Vars2.gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                                     fDEBUG_SERVER("tcpserver_Read->Adding header/footer and sending to client " & lnk)
                                 End If
                                 Dim tpb As New Scheduler.PageBuilderAndMenu.clsPageBuilder("temp")
@@ -130,7 +130,7 @@ Partial Friend Class Web_Server
                                 temp_st &= Web_UI_Util.PageFooter(False)
                                 tcpsend_data(state, temp_st, "text/html")
                             Else
-                                If (Scheduler.Global_Vars2.gDebug And 512) = 512 Then
+                                If (Scheduler.Global_Vars2.gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                                     fDEBUG_SERVER("tcpserver_Read->get page from plugin " & lnk)
                                 End If
                                 ' call the DLL and get the page and send it to the user
@@ -142,19 +142,19 @@ Partial Friend Class Web_Server
                                 If temp_st Is Nothing Then temp_st = ""
                                 '  if they are sending a raw formed page (header, content, etc), dont add any more to it (our header getting sent for example)
                                 If (temp_st.ToUpper.Contains("HTTP/1.0") Or temp_st.ToUpper.Contains("HTTP/1.1")) Then
-                                    If (Scheduler.Global_Vars2.gDebug And 512) = 512 Then
+                                    If (Scheduler.Global_Vars2.gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                                         fDEBUG_SERVER("tcpserver_Read->Sending RAW page " & lnk)
                                     End If
                                     tcp_start_send(state, temp_st, True)
                                 ElseIf temp_st.Trim.StartsWith("\") Then
                                     ' its a file, not a page, send the file
-                                    If (Scheduler.Global_Vars2.gDebug And 512) = 512 Then
+                                    If (Scheduler.Global_Vars2.gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                                         fDEBUG_SERVER("tcpserver_Read->Sending file " & lnk)
                                     End If
                                     TCPSendFile(state, temp_st)
                                 Else
                                     ' add a header and footer and send the data to client
-                                    If (Scheduler.Global_Vars2.gDebug And 512) = 512 Then
+                                    If (Scheduler.Global_Vars2.gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                                         fDEBUG_SERVER("tcpserver_Read->Adding header/footer and sending to client " & lnk)
                                     End If
                                     temp_st = Web_UI_Util.PageTitle("", rl.wpdObj.page_title, state.UserName) + temp_st

@@ -204,11 +204,11 @@ Partial Friend Class Web_Server
 
 			For Each s In state.hdrs
 				If InStr(1, UCase(s), "AUTHORIZATION") Then
-					If (gDebug And 512) = 512 Then fDEBUG_SERVER("Read_Authorization: Found Authorization Header")
+					If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then fDEBUG_SERVER("Read_Authorization: Found Authorization Header")
 					i = InStr(1, UCase(s), "BASIC")
 
 					If i Then
-						If (gDebug And 512) = 512 Then fDEBUG_SERVER("Read_Authorization: Found BASIC Authorization, Checking User and Pass")
+						If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then fDEBUG_SERVER("Read_Authorization: Found BASIC Authorization, Checking User and Pass")
 
 						' Make a conversion
 						bytes = Convert.FromBase64String(Mid(s, i + 6).Trim)
@@ -217,13 +217,13 @@ Partial Friend Class Web_Server
 						text = Split(Encoding.Default.GetString(bytes, 0, bytes.Length), ":", 2)
 
 						If CheckUser(text(0), text(1)) Then
-							If (gDebug And 512) = 512 Then fDEBUG_SERVER("Read_Authorization: User/Pass ACCEPTED, Checking Timeout")
+							If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then fDEBUG_SERVER("Read_Authorization: User/Pass ACCEPTED, Checking Timeout")
 
 							If CheckUserTimedOut(text(0).ToLower) Then
-								If (gDebug And 512) = 512 Then fDEBUG_SERVER("Read_Authorization: User/Pass ACCEPTED, Timeout invoked, displaying LOGIN prompt.")
+								If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then fDEBUG_SERVER("Read_Authorization: User/Pass ACCEPTED, Timeout invoked, displaying LOGIN prompt.")
 								gLcnt += 1
 							Else
-								If (gDebug And 512) = 512 Then fDEBUG_SERVER("Read_Authorization: User/Pass ACCEPTED, Not Timed Out")
+								If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then fDEBUG_SERVER("Read_Authorization: User/Pass ACCEPTED, Not Timed Out")
 								authorized = True
 								gLastLoggedInUser = text(0).ToLower
 								SetCurrentUserObj(gLastLoggedInUser)
@@ -241,9 +241,9 @@ Partial Friend Class Web_Server
 							state.UserName = text(0).ToLower
 							state.UserRights = gCurrentUserObj.Rights
 							Exit Sub
-						Else : If (gDebug And 512) = 512 Then fDEBUG_SERVER("Read_Authorization: User/Pass INVALID")
+						Else : If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then fDEBUG_SERVER("Read_Authorization: User/Pass INVALID")
 							If local_add Then
-								If (gDebug And 512) = 512 Then fDEBUG_SERVER("Read_Authorization: User/Pass INVALID, authorized by Local Subnet")
+								If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then fDEBUG_SERVER("Read_Authorization: User/Pass INVALID, authorized by Local Subnet")
 							Else
 								authorized = False
 								gLastLoggedInUser = ""

@@ -613,7 +613,7 @@ Partial Class Web_Server
         If state.hdrs.Count > 0 Then
             For Each u In state.hdrs
                 If String.IsNullOrEmpty(u) Then u = ""
-                If (gDebug And 512) = 512 Then
+                If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                     If Not multipart Then
                         fDEBUG_SERVER("Read_Headers: Header=" & u)
                     End If
@@ -625,7 +625,7 @@ Partial Class Web_Server
                 ' headers, so the data is handed over without parsing.
                 If u = "" Then
                     GotLine = True
-                    If (gDebug And 512) = 512 Then fDEBUG_SERVER("Read_Headers: Got All Headers")
+                    If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then fDEBUG_SERVER("Read_Headers: Got All Headers")
                 End If
             Next
         End If
@@ -643,7 +643,7 @@ Partial Class Web_Server
             Exit Sub
         End If
         ' Pick up the headers
-        If (gDebug And 512) = 512 Then fDEBUG_SERVER("Read_Headers: Getting Headers")
+        If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then fDEBUG_SERVER("Read_Headers: Getting Headers")
         p1 = 1
         Do
             p2 = InStr(p1, strData, vbCrLf)
@@ -673,7 +673,7 @@ Partial Class Web_Server
                                 ' The boundary is the whole rest of the line, trimmed. Example:
                                 ' "Content-Type: multipart/form-data; boundary=xyz" gives "xyz".
                                 state.boundary = Mid(hbuf, tl + 9).Trim()
-                                If (gDebug And 512) = 512 Then
+                                If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                                     fDEBUG_SERVER("Read_Headers: MultiPart Form Data Boundary: " & state.boundary)
                                 End If
                             End If
@@ -682,7 +682,7 @@ Partial Class Web_Server
                 End If
 
 
-                If (gDebug And 512) = 512 Then
+                If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                     fDEBUG_SERVER("Read_Headers: Processing...|||" & hbuf & "|||")
                 End If
                 If hbuf = "" Then
@@ -696,7 +696,7 @@ Partial Class Web_Server
                     ReDim dataByteBuffer(state.bytesRead - (p2 + 2))
                     Array.Copy(state.buffer, p2 + 1, dataByteBuffer, 0, dataByteBuffer.Length)
 
-                    If (gDebug And 512) = 512 Then
+                    If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                         If (String.IsNullOrEmpty(datap)) Then
                             fDEBUG_SERVER("Read_Headers: No Data")
                         End If

@@ -31,18 +31,18 @@ Partial Class Web_Server
             If Err.Number = 0 Then
                 If page = sPage Then
                     page_handled = True
-                    If (gDebug And 512) = 512 Then _
+                    If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then _
                         fDEBUG_SERVER("tcp_post->Calling plug-in PagePut with data: " & sPage)
                     sRet = ""
                     If Not Scheduler.Global_Utils.CheckUserAccess(USER_GUEST) Then sRet = gHSPI.PagePut(rPagedev.wpdObj.plugInName, data)
                     If sRet Is Nothing Then sRet = ""
                     If sRet.ToUpper.Contains("HTTP/1.0") Or sRet.ToUpper.Contains("HTTP/1.1") Then 'check if raw return
-                        If (gDebug And 512) = 512 Then _
+                        If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then _
                             fDEBUG_SERVER("tcp_post->Returning RAW plug-in PagePut: " & sPage)
                         tcp_start_send(state, sRet, True)
                         Exit For
                     ElseIf Len(sRet) > 0 Then
-                        If (gDebug And 512) = 512 Then _
+                        If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then _
                             fDEBUG_SERVER("tcp_post->Returning plug-in PagePut data: " & sPage)
                         Dim stpage As New clsPageBuilder("temp")
                         stpage.reset()
@@ -53,12 +53,12 @@ Partial Class Web_Server
                         red_page = gHSPI.GenPage(rPagedev.wpdObj.plugInName, gLastPage)
                         If red_page Is Nothing Then red_page = ""
                         If red_page.ToUpper.Contains("HTTP/1.0") Or red_page.ToUpper.Contains("HTTP/1.1") Then  'check if raw return
-                            If (gDebug And 512) = 512 Then _
+                            If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then _
                                 fDEBUG_SERVER(
                                     "tcp_post->Empty PagePut Return, Returning plug-in GenPage data RAW: " & sPage)
                             tcpsend_data(state, red_page, "text/html")
                         Else
-                            If (gDebug And 512) = 512 Then _
+                            If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then _
                                 fDEBUG_SERVER(
                                     "tcp_post->Empty PagePut Return, Returning plug-in GenPage data COOKED: " & sPage)
                             Dim stpage As New clsPageBuilder("temp")

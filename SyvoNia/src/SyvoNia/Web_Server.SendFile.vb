@@ -594,7 +594,7 @@ SendErrorPage:
                     End If
                 End If
 
-                If (gDebug And 512) = 512 Then
+                If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                     fDEBUG_SERVER("GetFormData(1): Item # " & i.ToString & " Name=[" & noob.Name & "] Value(<50)=[" & If(noob.Value.Length < 50, noob.Value, noob.Value.Substring(0, 50)) & "]")
                 End If
 

@@ -24,7 +24,7 @@ Partial Class Web_Server
         Dim RunScript As New clsRunScript
         Dim tmpstr As String = ""
 
-        If (gDebug And 512) = 512 Then
+        If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
             fDEBUG_TRACE("Enter handle_script->Script: " & lnk)
         End If
         tmpstr = lnk
@@ -63,8 +63,8 @@ Partial Class Web_Server
 
             Else
 
-                If CBool(gDebug And 1) Then
-                    WriteDebugLog("Running ASP: " & path & " Timer: " & VBTimer.ToString, 1, False, False, False, False, False)
+                If CBool(gDebug And DEBUG_SCRIPTS) Then
+                    WriteDebugLog("Running ASP: " & path & " Timer: " & VBTimer.ToString, DEBUG_SCRIPTS, False, False, False, False, False)
                 End If
                 Try
 
@@ -155,8 +155,8 @@ Partial Class Web_Server
                             Try
                                 sc.ExecuteStatement(script_str)
                             Catch ex As Exception
-                                If CBool(gDebug And 1) Then
-                                    WriteDebugLog("ASP error: " & ex.Message & " " & script_str, 1, False, False, False, False, False)
+                                If CBool(gDebug And DEBUG_SCRIPTS) Then
+                                    WriteDebugLog("ASP error: " & ex.Message & " " & script_str, DEBUG_SCRIPTS, False, False, False, False, False)
                                 End If
                                 If send_header AndAlso state.content_type <> "" Then
                                     tcpsend_header(state, "text/html")
@@ -171,8 +171,8 @@ Partial Class Web_Server
                 Loop Until Not (state.redirect = "" AndAlso file_str <> "")
             End If
             If state.redirect <> "" Then
-                If CBool(gDebug And 1) Then
-                    WriteDebugLog("Redirecting page to: " & state.redirect & " Timer: " & VBTimer.ToString, 1, False, False, False, False, False)
+                If CBool(gDebug And DEBUG_SCRIPTS) Then
+                    WriteDebugLog("Redirecting page to: " & state.redirect & " Timer: " & VBTimer.ToString, DEBUG_SCRIPTS, False, False, False, False, False)
                 End If
                 If send_header AndAlso state.content_type = "" Then ' the page already sent its headers
                     tcp_start_send(state, "<html><head><META HTTP-EQUIV=REFRESH CONTENT=""0;URL=" & state.redirect & """></head><body></body></html>", True)
@@ -184,8 +184,8 @@ Partial Class Web_Server
                     tcp_start_send(state, " ", True)
                 End If
             End If
-            If CBool(gDebug And 1) Then
-                WriteDebugLog("Finished running ASP: " & path & " Timer: " & VBTimer.ToString, 1, False, False, False, False, False)
+            If CBool(gDebug And DEBUG_SCRIPTS) Then
+                WriteDebugLog("Finished running ASP: " & path & " Timer: " & VBTimer.ToString, DEBUG_SCRIPTS, False, False, False, False, False)
             End If
             state.content_type = ""
         End If
@@ -275,7 +275,7 @@ Partial Class Web_Server
                     data = sCmd & "&" & data
                 End If
             End If
-            If (gDebug And 512) = 512 Then
+            If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                 fDEBUG_SERVER("Post: Calling ASP.NET Handler: " & sTEmp)
             End If
             handle_aspnet(state, sTEmp, data, "POST")
@@ -428,7 +428,7 @@ Partial Class Web_Server
                     Exit For
                 Else
                     If state.tPair(idx).Name.ToLower.Contains("ref_page") Then
-                        If (gDebug And 512) = 512 Then
+                        If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                             fDEBUG_SERVER("Possible ref page problem: Name/Value=[" & state.tPair(idx).Name & "/" & state.tPair(idx).Value & "]")
                         End If
                         WriteMon("Warning", "Possible web server page decoding error for page reference: [" & state.tPair(idx).Name & "/" & state.tPair(idx).Value & "]", "", 0, "HomeSeer", 0, True, 0, 0)
@@ -548,13 +548,13 @@ Partial Class Web_Server
                         If Not CheckUserAccess(USER_GUEST) Then tPage = gHSPI.PagePut(wpd.wpdObj.plugInName, data)
                         If tPage Is Nothing Then tPage = ""
                         If tPage.ToUpper.Contains("HTTP/1.0") Or tPage.ToUpper.Contains("HTTP/1.1") Then
-                            If (gDebug And 512) = 512 Then
+                            If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                                 fDEBUG_SERVER("tcp_post->(ConfLinks)Returning RAW plug-in PagePut: " & ipagename)
                             End If
                             tcp_start_send(state, tPage, True)
                             Exit While
                         ElseIf Len(tPage) > 0 Then
-                            If (gDebug And 512) = 512 Then
+                            If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                                 fDEBUG_SERVER("tcp_post->(ConfLinks)Returning plug-in PagePut data: " & ipagename)
                             End If
                             Dim tmp_page As New Scheduler.PageBuilderAndMenu.clsPageBuilder("temp")
@@ -566,13 +566,13 @@ Partial Class Web_Server
                             tmpPage = gHSPI.GenPage(wpd.wpdObj.plugInName, gLastPage)
                             If tmpPage Is Nothing Then tmpPage = ""
                             If tmpPage.ToUpper.Contains("HTTP/1.0") Or tmpPage.ToUpper.Contains("HTTP/1.1") Then
-                                If (gDebug And 512) = 512 Then
+                                If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                                     fDEBUG_SERVER("tcp_post->(ConfLinks)Empty PagePut Return, Returning plug-in GenPage data RAW: " & ipagename)
                                 End If
                                 tcpsend_data(state, tmpPage, "text/html")
                                 Exit While
                             Else
-                                If (gDebug And 512) = 512 Then
+                                If (gDebug And DEBUG_SERVER) = DEBUG_SERVER Then
                                     fDEBUG_SERVER("tcp_post->(ConfLinks)Empty PagePut Return, Returning plug-in GenPage data COOKED: " & ipagename)
                                 End If
                                 Dim tmp_page As New Scheduler.PageBuilderAndMenu.clsPageBuilder("temp")

@@ -385,7 +385,7 @@ Partial Class Web_Server
                     ' There  might be more data, so store the data received so far.    
                     content = ByteArrayToString(state.buffer, bytesRead + state._BytesBuffered)
                     state.bytesRead = bytesRead + state._BytesBuffered
-                    If ((gDebug And 512) <> 0) Then
+                    If ((gDebug And DEBUG_SERVER) <> 0) Then
                         Try
                             Dim b() As Byte = New Byte(bytesRead) {} ''  debug purposes only - see all the server data
                             Array.Copy(state.buffer, b, bytesRead)
@@ -455,7 +455,7 @@ Partial Class Web_Server
                 ' There  might be more data, so store the data received so far.    
                 content = System.Text.Encoding.UTF8.GetString(state.buffer, 0, bytesRead)
                 state.bytesRead = bytesRead
-                If ((gDebug And 512) <> 0) Then
+                If ((gDebug And DEBUG_SERVER) <> 0) Then
                     Try
                         Dim b() As Byte = New Byte(bytesRead) {} ''  debug purposes only - see all the server data
                         Array.Copy(state.buffer, b, bytesRead)
@@ -608,7 +608,7 @@ Partial Class Web_Server
                         state.workSocket.Close()
                     End If
                 Else
-                    If ((gDebug And 512) = 512) Then
+                    If ((gDebug And DEBUG_SERVER) = DEBUG_SERVER) Then
                         fDEBUG_SERVER("In web server Send-2, cannot send - connection is CLOSED")
                     End If
                 End If

@@ -543,7 +543,7 @@ Public Class AlvoTrabaseOld
             strDBFileName = FixPath(mDBFileName)
         End If
 
-        If (gDebug And 256) = 256 Then WriteDebugLog("GetADOConnection: " & strDBFileName, 256)
+        If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("GetADOConnection: " & strDBFileName, DEBUG_DATABASE)
 
         Dim DBG As SQLiteConnection = Nothing
         Dim DBConErrorRetryCount As Integer
@@ -637,7 +637,7 @@ Public Class AlvoTrabaseOld
     ''' Every connection opened without an explicit path uses the normalized name stored here.
     ''' </summary>
     Public Sub SetDB(ByVal sDatapath As String)
-        If (gDebug And 256) = 256 Then WriteDebugLog("SetDB(" & sDatapath & ")", 256)
+        If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("SetDB(" & sDatapath & ")", DEBUG_DATABASE)
         mDBFileName = FixPath(sDatapath)
     End Sub
 
@@ -892,7 +892,7 @@ Public Class AlvoTrabaseOld
     ''' emessage is set only for the exception. Rows that fail to parse are skipped.
     ''' </summary>
     Private Function GetDevices(ByRef emessage As String) As List(Of DeviceClass)
-        If (gDebug And 256) = 256 Then WriteDebugLog("GetDevices", 256)
+        If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("GetDevices", DEBUG_DATABASE)
         Dim DV As DeviceClass = Nothing
         Dim DeviceList As New List(Of DeviceClass)
         Dim DBG As SQLiteConnection = Nothing
@@ -1321,7 +1321,7 @@ Public Class AlvoTrabaseOld
     ''' returns an empty list for an empty table. Rows whose data cannot be read are skipped.
     ''' </summary>
     Private Function GetEvents() As List(Of EventClass)
-        If (gDebug And 256) = 256 Then WriteDebugLog("GetEvents", 256)
+        If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("GetEvents", DEBUG_DATABASE)
         Dim ev As EventClass = Nothing
         Dim DbG As SQLiteConnection = Nothing
         Dim SQLC As SQLiteCommand = Nothing
@@ -1375,7 +1375,7 @@ Public Class AlvoTrabaseOld
     ''' the read throws.
     ''' </summary>
     Private Function GetEvent(ByVal evRef As Integer) As EventClass
-        If (gDebug And 256) = 256 Then WriteDebugLog("GetEvent, evRef=" & evRef.ToString, 256)
+        If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("GetEvent, evRef=" & evRef.ToString, DEBUG_DATABASE)
         Dim ev As EventClass = Nothing
         Dim DbG As SQLiteConnection = Nothing
         Dim SQLC As SQLiteCommand = Nothing
@@ -1943,7 +1943,7 @@ Public Class AlvoTrabaseOld
         If StringIsNullOrEmpty(GroupName) Then
             Return False
         End If
-        If (gDebug And 256) = 256 Then WriteDebugLog("DeleteEventGroup(Group=" & GroupName & ")", 256)
+        If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("DeleteEventGroup(Group=" & GroupName & ")", DEBUG_DATABASE)
 
         Dim DBG As SQLiteConnection = Nothing
         Dim SQLC As SQLiteCommand = Nothing

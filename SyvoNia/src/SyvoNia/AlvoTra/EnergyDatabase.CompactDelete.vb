@@ -426,7 +426,7 @@ Namespace SyvoNia.AlvoTra
         ''' <returns>-1 on failure or exception, or number of records removed</returns>
         ''' <remarks></remarks>
         Public Function DeleteEnergyDetail(EarlierThan As DateTime) As Integer
-            If (gDebug And 256) = 256 Then WriteDebugLog("DeleteEnergy(Date=" & EarlierThan.ToString & ")", 256)
+            If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("DeleteEnergy(Date=" & EarlierThan.ToString & ")", DEBUG_DATABASE)
             Dim sConn As SQLiteConnection = Nothing
             Dim command As SQLiteCommand = Nothing
             ' The connection is opened inside the lock, so these deletes do not overlap each other
@@ -461,7 +461,7 @@ Namespace SyvoNia.AlvoTra
         ''' <returns>-1 on failure or exception, or the number of records removed on success</returns>
         ''' <remarks></remarks>
         Public Function DeleteEnergyDetail(EarlierThan As DateTime, dvRef As Integer) As Integer
-            If (gDebug And 256) = 256 Then WriteDebugLog("DeleteEnergy(Date=" & EarlierThan.ToString & ", dvRef=" & dvRef.ToString & ")", 256)
+            If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("DeleteEnergy(Date=" & EarlierThan.ToString & ", dvRef=" & dvRef.ToString & ")", DEBUG_DATABASE)
             Dim sConn As SQLiteConnection = Nothing
             Dim command As SQLiteCommand = Nothing
             SyncLock DBLock
@@ -492,7 +492,7 @@ Namespace SyvoNia.AlvoTra
         ''' <param name="Direction"></param>
         ''' <returns></returns>
         Public Function DeleteEnergyDetail_CompactUtil(StartDate As DateTime, EndDate As DateTime, dvRef As Integer, Direction As EnergyAPIModule.enumEnergyDirection) As Integer
-            If (gDebug And 256) = 256 Then WriteDebugLog("DeleteEnergyDetail_Compact(Start=" & StartDate.ToString & ", End=" & EndDate.ToString & ", dvRef=" & dvRef.ToString & ", Direction=" & Direction.ToString & ")", 256)
+            If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("DeleteEnergyDetail_Compact(Start=" & StartDate.ToString & ", End=" & EndDate.ToString & ", dvRef=" & dvRef.ToString & ", Direction=" & Direction.ToString & ")", DEBUG_DATABASE)
             Dim sConn As SQLiteConnection = Nothing
             Dim command As SQLiteCommand = Nothing
             SyncLock DBLock

@@ -29,8 +29,8 @@ Partial Friend Class EnergyDatabase
 
         fName = FixPath(mDBFileName)
 
-        If (gDebug And 256) = 256 Then
-            WriteDebugLog("GetADOConnection: " & fName, 256, False, False, False, False, False)
+        If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then
+            WriteDebugLog("GetADOConnection: " & fName, DEBUG_DATABASE, False, False, False, False, False)
         End If
 
         ' Open sequence: a first failure waits 5 s and retries. A second failure waits once more
@@ -147,8 +147,8 @@ Partial Friend Class EnergyDatabase
 
     Public Function CountEnergyDetail() As Integer
 
-        If (gDebug And 256) = 256 Then
-            WriteDebugLog("CountEnergyDetail", 256, False, False, False, False, False)
+        If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then
+            WriteDebugLog("CountEnergyDetail", DEBUG_DATABASE, False, False, False, False, False)
         End If
 
         Dim cmd As SQLiteCommand = Nothing

@@ -527,8 +527,8 @@ Partial Friend Class EnergyDatabase
 
         ' Bit 256 of gDebug gates database debug logging. For example, gDebug = 257 logs and
         ' gDebug = 1 does not.
-        If (gDebug And 256) = 256 Then
-            WriteDebugLog("VacuumEnergyDB)", 256, False, False, False, False, False)
+        If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then
+            WriteDebugLog("VacuumEnergyDB)", DEBUG_DATABASE, False, False, False, False, False)
         End If
 
         Dim SQLConnect As SQLiteConnection = Nothing

@@ -31,8 +31,8 @@ Namespace SyvoNia.AlvoTra
         Public JournalMode As String = ""
 
         Public Sub SetDB(sDatapath As String)
-            If (gDebug And 256) = 256 Then
-                WriteDebugLog("History SetDB(" & sDatapath & ")", 256, False, False, False, False, False)
+            If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then
+                WriteDebugLog("History SetDB(" & sDatapath & ")", DEBUG_DATABASE, False, False, False, False, False)
             End If
             ' The path is stored as given; FixPath is applied at each connect, not here.
             mDBFileName = sDatapath
@@ -246,8 +246,8 @@ Namespace SyvoNia.AlvoTra
 
             dbFile = FixPath(mDBFileName)
 
-            If (gDebug And 256) = 256 Then
-                WriteDebugLog("History GetADOConnection: " & dbFile, 256, False, False, False, False, False)
+            If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then
+                WriteDebugLog("History GetADOConnection: " & dbFile, DEBUG_DATABASE, False, False, False, False, False)
             End If
 
             ' Retry policy: the first four failed opens each sleep 5 seconds and go round again.

@@ -146,7 +146,7 @@ Namespace SyvoNia.AlvoTra
         ''' </summary>
         Public Function GetSizeWithoutFreePages() As Long
             Dim LogSize As Long = 0
-            If (gDebug And 256) = 256 Then WriteDebugLog("GetActualSize)", 256, False, False, False, False, False)
+            If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("GetActualSize)", DEBUG_DATABASE, False, False, False, False, False)
             Dim ADOcmd As SQLiteCommand = Nothing
             Dim ADOcn As SQLiteConnection = Nothing
             Dim ADOdr As SQLiteDataReader = Nothing
@@ -205,7 +205,7 @@ Namespace SyvoNia.AlvoTra
         ''' IDs survive the rebuild. SyncOBJ is held for the whole rewrite.
         ''' </summary>
         Public Function VacuumLogDB() As Boolean
-            If (gDebug And 256) = 256 Then WriteDebugLog("VacuumLogDB)", 256, False, False, False, False, False)
+            If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("VacuumLogDB)", DEBUG_DATABASE, False, False, False, False, False)
             Dim ADOcmd As SQLiteCommand = Nothing
             Dim ADOcn As SQLiteConnection = Nothing
             SyncLock SyncOBJ
@@ -232,7 +232,7 @@ Namespace SyvoNia.AlvoTra
         End Function
 
         Public Function DeleteLog(ByVal EarlierThan As Date) As Boolean
-            If (gDebug And 256) = 256 Then WriteDebugLog("DeleteLog(Date=" & EarlierThan.ToString & ")", 256, False, False, False, False, False)
+            If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("DeleteLog(Date=" & EarlierThan.ToString & ")", DEBUG_DATABASE, False, False, False, False, False)
             Dim ADOcmd As SQLiteCommand = Nothing
             Dim ADOcn As SQLiteConnection = Nothing
             SyncLock SyncOBJ
@@ -261,7 +261,7 @@ Namespace SyvoNia.AlvoTra
         End Function
 
         Public Function DeleteLog(ByVal EarlierThan As Date, ByVal StartPri As Integer, ByVal EndPri As Integer) As Boolean
-            If (gDebug And 256) = 256 Then WriteDebugLog("DeleteLog(Date=" & EarlierThan.ToString & ", StartPri=" & StartPri.ToString & ", EndPri=" & EndPri.ToString & ")", 256, False, False, False, False, False)
+            If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("DeleteLog(Date=" & EarlierThan.ToString & ", StartPri=" & StartPri.ToString & ", EndPri=" & EndPri.ToString & ")", DEBUG_DATABASE, False, False, False, False, False)
             Dim ADOcmd As SQLiteCommand = Nothing
             Dim ADOcn As SQLiteConnection = Nothing
             SyncLock SyncOBJ
@@ -290,7 +290,7 @@ Namespace SyvoNia.AlvoTra
         End Function
 
         Public Function DeleteLog(ByVal EarlierThan As Date, ByVal Log_From As String) As Boolean
-            If (gDebug And 256) = 256 Then WriteDebugLog("DeleteLog(Date=" & EarlierThan.ToString & ", From=" & Log_From & ")", 256, False, False, False, False, False)
+            If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("DeleteLog(Date=" & EarlierThan.ToString & ", From=" & Log_From & ")", DEBUG_DATABASE, False, False, False, False, False)
             Dim ADOcmd As SQLiteCommand = Nothing
             Dim ADOcn As SQLiteConnection = Nothing
             SyncLock SyncOBJ
@@ -340,7 +340,7 @@ Namespace SyvoNia.AlvoTra
                 ReadOnly_Renamed = False
             End If
             DBFile = FixPath(mDBFileName)
-            If (gDebug And 256) = 256 Then WriteDebugLog("GetADOConnection: " & DBFile, 256, False, False, False, False, False)
+            If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("GetADOConnection: " & DBFile, DEBUG_DATABASE, False, False, False, False, False)
             Do
                 Try
                     ADOcn = New SQLiteConnection
@@ -1152,7 +1152,7 @@ Namespace SyvoNia.AlvoTra
         End Function
 
         Private Function GetLogUtil(ByVal sq1 As String) As DataSet
-            If (gDebug And 256) = 256 Then WriteDebugLog("GetLog", 256, False, False, False, False, False)
+            If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("GetLog", DEBUG_DATABASE, False, False, False, False, False)
             ' An empty statement returns Nothing without opening the file.
             If StringIsNullOrEmpty(sq1) Then Return Nothing
 
@@ -1184,7 +1184,7 @@ Namespace SyvoNia.AlvoTra
         End Function
 
         Public Function GetLog() As DataSet
-            If (gDebug And 256) = 256 Then WriteDebugLog("GetLog", 256, False, False, False, False, False)
+            If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("GetLog", DEBUG_DATABASE, False, False, False, False, False)
             SyncLock SyncOBJ
                 Dim ADOcn As SQLiteConnection = Nothing
                 Try
@@ -1264,7 +1264,7 @@ Namespace SyvoNia.AlvoTra
         ''' are unsorted. A NULL in the column makes CStr throw, and the whole call returns Nothing.
         ''' </summary>
         Public Function GetDistinct(ByVal DistinctWhat As eGetDistinct) As List(Of String)
-            If (gDebug And 256) = 256 Then WriteDebugLog("GetDistinct " & DistinctWhat.ToString, 256, False, False, False, False, False)
+            If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("GetDistinct " & DistinctWhat.ToString, DEBUG_DATABASE, False, False, False, False, False)
             Dim sField As String
             Select Case DistinctWhat
                 Case eGetDistinct.Log_ClassColor
@@ -1324,7 +1324,7 @@ Namespace SyvoNia.AlvoTra
         ''' the first database call.
         ''' </summary>
         Public Sub SetDB(ByVal sDatapath As String)
-            If (gDebug And 256) = 256 Then WriteDebugLog("SetDB(" & sDatapath & ")", 256, False, False, False, False, False)
+            If (gDebug And DEBUG_DATABASE) = DEBUG_DATABASE Then WriteDebugLog("SetDB(" & sDatapath & ")", DEBUG_DATABASE, False, False, False, False, False)
             mDBFileName = sDatapath
             NameSet = True
         End Sub
