@@ -340,7 +340,7 @@ ProcessBytes:
                                         Dim usr As New Users
                                         usr.username = user.Trim
                                         usr.password = pass.Trim
-                                        usr.Rights = 8
+                                        usr.Rights = USER_NORMAL
                                         WriteMon("Info", "The user " + user + ", was added to the system due to a login from HSTouch through MyHS. This feature may be disabled in setup.")
                                         AddUser(usr)
                                     End If

@@ -77,8 +77,8 @@ Partial Class WebUISetup
             ' whether it holds the last admin or the only local user.
             For Each de In UserList
                 un = de.Value
-                If (un.Rights And 2) <> 0 Then admins += 1
-                If (un.Rights And 4) <> 0 Then localusrs += 1
+                If (un.Rights And USER_ADMIN) <> 0 Then admins += 1
+                If (un.Rights And USER_LOCAL) <> 0 Then localusrs += 1
             Next
 
             For Each de In UserList
@@ -110,20 +110,20 @@ Partial Class WebUISetup
                 ' The checks run in a fixed order, guest (1), then normal (8), then admin (2), so
                 ' a user with several of these bits shows the first match. Rights 9 shows as
                 ' Guest, and rights 10 shows as Normal.
-                If (un.Rights And 1) > 0 Then
+                If (un.Rights And USER_GUEST) > 0 Then
                     i = 0 'guest
                 Else
-                    If (un.Rights And 8) > 0 Then
+                    If (un.Rights And USER_NORMAL) > 0 Then
                         i = 1 'normal
                     Else
-                        If (un.Rights And 2) > 0 Then
+                        If (un.Rights And USER_ADMIN) > 0 Then
                             i = 2 'admin
                         End If
                     End If
                 End If
                 ' Adding 4 moves Guest, Normal and Admin to their matching "+ Local" entry. For
                 ' example, rights 8+4=12 gives index 1+4=5, which is "Normal + Local".
-                If (un.Rights And 4) > 0 Then
+                If (un.Rights And USER_LOCAL) > 0 Then
                     i = i + 4 '+ local
                 End If
 
@@ -133,10 +133,10 @@ Partial Class WebUISetup
                 dlr.enabled = True
                 ' With exactly one admin, that admin's rights list is disabled so the last admin
                 ' cannot be demoted.
-                If ((admins = 1) And ((un.Rights And 2) <> 0)) Then
+                If ((admins = 1) And ((un.Rights And USER_ADMIN) <> 0)) Then
                     'prevent disabling the last admin
                     dlr.enabled = False
-                ElseIf ((localusrs = 1) And ((un.Rights And 4) <> 0)) Then
+                ElseIf ((localusrs = 1) And ((un.Rights And USER_LOCAL) <> 0)) Then
                     'prevent removing the only local user
                 End If
                 dlr.selectedItemIndex = i
@@ -147,9 +147,9 @@ Partial Class WebUISetup
                 sb.Append(HTML_StartCell(nextvar, 1, HTML_Align.left, True))
                 ' These are the same tests as for the rights list, with admin tested first. A
                 ' protected row gets an explanation instead of a Delete button.
-                If ((admins = 1) And ((un.Rights And 2) <> 0)) Then
+                If ((admins = 1) And ((un.Rights And USER_ADMIN) <> 0)) Then
                     sb.Append("Deleting the last<br>Admin user is not allowed")
-                ElseIf ((localusrs = 1) And ((un.Rights And 4) <> 0)) Then
+                ElseIf ((localusrs = 1) And ((un.Rights And USER_LOCAL) <> 0)) Then
                     sb.Append("Deleting the only<br>Local user is not allowed")
                 Else     ' user is ok to delete
                     Dim dlbtn As New clsJQuery.jqButton("USERDELETE_" & rowIdx.ToString, "Delete", PAGE_NAME, False)
@@ -159,7 +159,7 @@ Partial Class WebUISetup
 
                 ' Page access checkboxes appear only for users with the normal bit (8). Guests and
                 ' admins get none.
-                If (un.Rights And 8) = 8 Then
+                If (un.Rights And USER_NORMAL) = USER_NORMAL Then
                     Dim pa As Boolean
                     If (un.page_access And Users.ePage_Access.VIEW_EVENTS) <> 0 Then
                         pa = True

@@ -66,7 +66,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                 Dim newUser As New Users
                                 newUser.username = username
                                 newUser.password = parts.Item("password")
-                                newUser.Rights = 2
+                                newUser.Rights = USER_ADMIN
 
                                 AddUser(newUser)
                             Case "delete_user"
