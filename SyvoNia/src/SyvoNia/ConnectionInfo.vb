@@ -748,11 +748,11 @@ ProcessBytes:
             ' we shouldn't report it.  We don't want to queue up messages
             ' to MyHS for devices on other systems or other managed HomeSeer
             ' systems.  They will get the reports themselves.
-            If Not dv.dvMISC_Check(8388608) And Not dv.dvMISC_Check(4194304) Then
+            If Not dv.dvMISC_Check(Enums.dvMISC.ECHOSH) And Not dv.dvMISC_Check(Enums.dvMISC.GOOGLE) Then
                 If (dv.HSRelationship = Enums.eRelationship.Child) Then
                     Dim pdev As DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(dv.HSAssociatedDevices(0))
                     If Not pdev Is Nothing Then
-                        If Not pdev.dvMISC_Check(8388608) And Not pdev.dvMISC_Check(4194304) Then
+                        If Not pdev.dvMISC_Check(Enums.dvMISC.ECHOSH) And Not pdev.dvMISC_Check(Enums.dvMISC.GOOGLE) Then
                             ' its a device on another system in most cases, don't report it.
                             Return False
                         End If
