@@ -103,8 +103,8 @@ Module SetupLayout
 						' The label joins MidString pieces 1 and 2, then pieces 3 and 4 in
 						' parentheses. The stored value is the whole raw line, so whatever handles
 						' a posted location must parse it again.
-						Dim foo As New dropPair(MidString(ThisLine, 1, ",") & ", " & MidString(ThisLine, 2, ",") & " (" & MidString(ThisLine, 3, ",") & ", " & MidString(ThisLine, 4, ",") & ")", ThisLine)
-						Out.Add(foo)
+						Dim pair As New dropPair(MidString(ThisLine, 1, ",") & ", " & MidString(ThisLine, 2, ",") & " (" & MidString(ThisLine, 3, ",") & ", " & MidString(ThisLine, 4, ",") & ")", ThisLine)
+						Out.Add(pair)
 					End If
 				End If
 

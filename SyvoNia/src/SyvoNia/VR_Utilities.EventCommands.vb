@@ -146,7 +146,7 @@ Partial Module VR_Utilities
 		Try
 			If id = 92003 Then
 				Dim m9 As Int32 = -1
-				Dim dummy As Integer = -1
+				Dim dd As Integer = -1
 				Dim yy As Integer = Year(Now)
 				If haystack.Contains("mnth:") Then
 					' Only two characters after the marker are read, so values have one or two
@@ -168,23 +168,23 @@ Partial Module VR_Utilities
 				End If
 				If haystack.Contains("day:") Then
 					a = Mid(VCommand, InStr(haystack, "day:") + 4, 2)
-					dummy = CInt(Val(a.Trim))
-					If dummy < 1 Or dummy > 31 Then
+					dd = CInt(Val(a.Trim))
+					If dd < 1 Or dd > 31 Then
 						WriteMon("Warning", "Could not get day of the month from """ & a & """ of """ & VCommand, "", 0, "HomeSeer", 0, True, 0, 0)
 						Exit Try
 					End If
 					' If the target is the current month and that day has already passed, the date
 					' moves to next year.
 					Dim ff As Boolean = (Month(Now) = m9) And (Year(Now) = yy)
-					If ff And (Now.Day > dummy) Then yy += 1
+					If ff And (Now.Day > dd) Then yy += 1
 				End If
 				' Catches dates that pass the 1-31 check but do not exist, such as day 30 in
 				' February.
-				If DateTime.DaysInMonth(yy, m9) < dummy Then
-					WriteMon("Warning", "There is no day " & dummy.ToString & " in the month of " & MonthName(m9) & " of " & yy.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
+				If DateTime.DaysInMonth(yy, m9) < dd Then
+					WriteMon("Warning", "There is no day " & dd.ToString & " in the month of " & MonthName(m9) & " of " & yy.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
 					Exit Try
 				End If
-				s = New Date(yy, m9, dummy)
+				s = New Date(yy, m9, dd)
 			End If
 
 		Catch ex As Exception

@@ -540,16 +540,16 @@ Namespace Scheduler.HSPI_HSTOUCH
             Dim temp_param As String = ""
             Dim current_key As String = ""
 
-            Dim stuff As New IPlugInAPI.strMultiReturn
+            Dim result As New IPlugInAPI.strMultiReturn
 
-            stuff.sResult = ""
+            result.sResult = ""
             ' DataOut starts as DataIn so that every early return leaves the saved settings as
             ' they were.
-            stuff.DataOut = ActInfo.DataIn
-            stuff.TrigActInfo = ActInfo
+            result.DataOut = ActInfo.DataIn
+            result.TrigActInfo = ActInfo
 
-            If PostData Is Nothing Then Return stuff
-            If PostData.Count < 1 Then Return stuff
+            If PostData Is Nothing Then Return result
+            If PostData.Count < 1 Then Return result
 
             action = New Util.action
             Dim consObj As New Object
@@ -630,9 +630,9 @@ Namespace Scheduler.HSPI_HSTOUCH
 
                 ' Serialization runs before the duration check below. DataOut therefore already
                 ' holds the new settings when a bad duration is reported back in sResult.
-                If SyvoNia.Global_Utils.SerializeObject(action, stuff.DataOut) = False Then
-                    stuff.sResult = "HSTouch Server Error, Serialization failed. Signal Action not added."
-                    Return stuff
+                If SyvoNia.Global_Utils.SerializeObject(action, result.DataOut) = False Then
+                    result.sResult = "HSTouch Server Error, Serialization failed. Signal Action not added."
+                    Return result
                 Else
                     'ok, lets validate the data that we were given
                     If current_action_sub_type = ActionSubType.message Then
@@ -641,18 +641,18 @@ Namespace Scheduler.HSPI_HSTOUCH
                         ' days rather than 30 seconds. "0:0:30" is thirty seconds, and "0" is
                         ' zero, meaning shown until cleared.
                         If Not TimeSpan.TryParse(temp_param, t) Then
-                            stuff.sResult = "Duration is not in the correct format, format is 0:0."
-                            Return stuff
+                            result.sResult = "Duration is not in the correct format, format is 0:0."
+                            Return result
                         End If
                     End If
                 End If
             Catch ex As Exception
-                stuff.sResult = "ERROR, Exception in Action UI of HSTouch Server: " & ex.Message
-                Return stuff
+                result.sResult = "ERROR, Exception in Action UI of HSTouch Server: " & ex.Message
+                Return result
             End Try
 
-            stuff.sResult = ""
-            Return stuff
+            result.sResult = ""
+            Return result
         End Function
 
         Function Capabilities() As Integer Implements IPlugInAPI.Capabilities

@@ -357,8 +357,8 @@ Partial Friend Class EnergyDatabase
         ' sqlite_master lists that name.
         Dim newtable As Boolean = True
         Dim istoredata As Boolean = True
-        Dim iusersdb As Boolean = True
-        Dim iverdb As Boolean = True
+        Dim newlinkedgraphs As Boolean = True
+        Dim newgraphs As Boolean = True
 
         Dim sSQL As String
         SyncLock DBLock                             ' Will block on other threads trying to alter or access the database
@@ -455,9 +455,9 @@ Partial Friend Class EnergyDatabase
                         While SQLReader.Read
                             Select Case SQLReader.Item("name")
                                 Case "Rates" : newtable = False
-                                Case "Graphs" : iverdb = False
+                                Case "Graphs" : newgraphs = False
                                 Case "GraphData" : istoredata = False
-                                Case "LinkedGraphs" : iusersdb = False
+                                Case "LinkedGraphs" : newlinkedgraphs = False
                             End Select
                         End While
                     End If
@@ -473,12 +473,12 @@ Partial Friend Class EnergyDatabase
                     processed = processed & "|Added Rates|"
                 End If
 
-                If iverdb Then
+                If newgraphs Then
                     CreateGraphsTable(SQLConnect)
                     processed = processed & "|Added Graphs|"
                 End If
 
-                If iusersdb Then
+                If newlinkedgraphs Then
                     CreateLinkedGraphsTable(SQLConnect)
                     processed = processed & "|Added LinkedGraphs|"
                 End If
