@@ -191,10 +191,10 @@ Namespace Scheduler.HSPI_HSTOUCH
             If p.Length < 4 Then Exit Sub
             Dim dref As Integer
             Select Case CInt(p(0))
-                Case 1024, 2048 ' value change / value set
+                Case HomeSeerAPI.Enums.HSEvent.VALUE_CHANGE, HomeSeerAPI.Enums.HSEvent.VALUE_SET
                     If p.Length < 5 Then Exit Sub
                     dref = CInt(p(4))
-                Case 64 ' string change
+                Case HomeSeerAPI.Enums.HSEvent.STRING_CHANGE
                     dref = CInt(p(3))
                 Case Else
                     Exit Sub
