@@ -300,7 +300,7 @@ Partial Class Web_Server
             Page.PageUserName = state.UserName
             Dim FileName As String = ""
 
-            'Problem #1695: Do not escape the data as it will be done in the modern UI HTTPClient
+            'Do not escape the data as it will be done in the modern UI HTTPClient
 
             'the special ui file upload thing 
             If post.Contains("qqfile") Then
