@@ -4,6 +4,7 @@ using System.IO;
 using System.Linq;
 using System.Runtime.Remoting.Messaging;
 using System.Runtime.Remoting.Proxies;
+using System.Runtime.Serialization;
 using HomeSeer.PluginSdk.Devices;
 using HomeSeer.PluginSdk.Devices.Controls;
 using HomeSeer.PluginSdk.Devices.Identification;
@@ -20,6 +21,7 @@ using ZenmeTo;
 using ZenmeTo.DashboardManager;
 using ZenmeTo.Devices.Util;
 using ZenmeTo.NotificationManager;
+using ZenmeTo.Util;
 using LegacyType = HomeSeerAPI.DeviceTypeInfo_m.DeviceTypeInfo;
 
 // FileHelper.ApplicationPath and DashboardManager._user_dashboards are static: run one test at a time.
@@ -217,6 +219,16 @@ public class ConversionTests
         Assert.Equal("Dim 40%", back.GetPairString(40, "", null));
         Assert.Equal(ePairStatusControl.Control, controls[2].ToLegacyVsPair().ControlStatus);
         Assert.Equal(ePairControlUse._Off, controls[1].ToLegacyVsPair().ControlUse);
+    }
+
+    // A legacy pairs blob decodes back to its pairs; a blob of another type is refused, not built.
+    [Fact]
+    public void LegacyPairsBlob_DecodesPairDataOnly()
+    {
+        var pairs = new System.Collections.Hashtable { ["5"] = new VGPair { Value = 5, Graphic = "on.png" } };
+        var back = DataEncoding.FromBase64String<System.Collections.Hashtable>(pairs.ToBase64String());
+        Assert.Equal("on.png", ((VGPair)back["5"]).Graphic);
+        Assert.Throws<SerializationException>(() => DataEncoding.FromBase64String<System.Collections.Hashtable>(new List<string> { "5" }.ToBase64String()));
     }
 
     [Fact]

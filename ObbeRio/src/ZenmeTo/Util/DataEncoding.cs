@@ -1,7 +1,12 @@
 using System;
+using System.Collections;
+using System.Collections.Specialized;
 using System.IO;
 using System.Linq;
+using System.Reflection;
+using System.Runtime.Serialization;
 using System.Runtime.Serialization.Formatters.Binary;
+using HomeSeerAPI.VSVGPairs;
 
 namespace ZenmeTo.Util
 {
@@ -34,7 +39,7 @@ namespace ZenmeTo.Util
 
             byte[] b = Convert.FromBase64String(encodedData);
 
-            BinaryFormatter bf = new BinaryFormatter();
+            BinaryFormatter bf = new BinaryFormatter { Binder = new PairDataBinder(typeof(TDataType)) };
             using (MemoryStream ms = new MemoryStream())
             {
                 ms.Write(b, 0, b.Length);
@@ -43,6 +48,29 @@ namespace ZenmeTo.Util
             }
 
             return retVal;
+        }
+
+        /// <summary>
+        /// Lets through only what a legacy pairs blob holds: the requested type, the pair types of the
+        /// legacy API and the collections that hold them. Any other type stops the decode.
+        /// </summary>
+        private sealed class PairDataBinder : SerializationBinder
+        {
+            private readonly Type[] _types;
+
+            public PairDataBinder(Type dataType)
+            {
+                _types = new[] { dataType, typeof(OrderedDictionary), typeof(Hashtable), typeof(DictionaryEntry) };
+            }
+
+            public override Type BindToType(string assemblyName, string typeName)
+            {
+                string assembly = new AssemblyName(assemblyName).Name;
+                if (assembly == typeof(VSPair).Assembly.GetName().Name
+                    || _types.Any(t => t.FullName == typeName && t.Assembly.GetName().Name == assembly))
+                    return null;
+                throw new SerializationException("Type not allowed in encoded data: " + typeName);
+            }
         }
     }
 }
