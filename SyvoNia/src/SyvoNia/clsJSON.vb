@@ -927,7 +927,7 @@ Public Class clsJSON
                 While ienum.MoveNext
                     Dim de As DictionaryEntry = ienum.Current
                     Dim dv As DeviceClass = CType(de.Value, DeviceClass)
-                    If dv IsNot Nothing Then
+                    If dv IsNot Nothing AndAlso CheckUserHasAccess(user, dv.HSUserAccess) Then
                         If bLocationFirst Then
                             s1 = dv.HSLocation & " " & dv.HSLocation2 & " " & dv.HSName & dv.HSRef.ToString
                         Else
