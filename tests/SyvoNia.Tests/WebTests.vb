@@ -130,13 +130,16 @@ Public Class WebLoginTests
             Dim tab As String = "action=devprop_tab_html&ref=" & ref & "&tab=status"
             Assert.DoesNotContain("No Access", WebTests.Send(p, "/devprop.html", tab, adm))
             Assert.Contains("No Access", WebTests.Send(p, "/devprop.html", tab, "bob:pw"))
-            ' a device kept from bob is left out of his list of all devices' controls
+            ' a device kept from bob is left out of his lists of all devices' controls and of all devices
             For Each r As Integer In {ref, ref + 1}
                 WebTests.Send(p, "/JSON?request=setdeviceproperty&ref=" & r & "&property=HSUserAccess&value=default", Nothing, adm)
             Next
             Dim feature As String = """ref"":" & (ref + 1) & ","
             Assert.Contains(feature, WebTests.Send(p, "/JSON?request=getcontrol", Nothing, adm))
             Assert.DoesNotContain(feature, WebTests.Send(p, "/JSON?request=getcontrol", Nothing, "bob:pw"))
+            Dim root As String = """ref"":" & ref & ","
+            Assert.Contains(root, WebTests.Send(p, "/JSON?request=getstatus&everything=true", Nothing, adm))
+            Assert.DoesNotContain(root, WebTests.Send(p, "/JSON?request=getstatus&everything=true", Nothing, "bob:pw"))
 
             ' a backup in the web folder is sent only after a login
             Directory.CreateDirectory(Path.Combine(p.Folder, "html", "backups"))

@@ -1152,6 +1152,8 @@ Public Class clsJSON
                         Else
                             de_match = False
                         End If
+                    Else
+                        de_match = CheckUserHasAccess(user, dv.HSUserAccess)
                     End If
                     If de_match Then
                         Select Case dv.HSRelationship
