@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Net
+Imports System.Text.RegularExpressions
 Imports Xunit
 
 ''' <summary>A file upload through the web server to a page's post handler, and logging out, on the shared program.</summary>
@@ -24,6 +25,22 @@ Public Class WebUploadTests
             wc.UploadData("http://127.0.0.1:" & prog.WebPort & "/backup.html?id=upload_backup&qqfile=upl.zip", body)
         End Using
         Assert.Equal(body, File.ReadAllBytes(Path.Combine(prog.Folder, "html", "backups", "upl.zip")))
+    End Sub
+
+    ' The event page's sound upload for a play-audio action lands in Media; a temp-file field naming a file outside the
+    ' temp folder copies nothing.
+    <Fact>
+    Public Sub EventSoundUploadLandsInMedia()
+        Dim ev As String = Regex.Match(prog.Http("/events.html", "action=new_event&groupid=-1&eventname=UploadSound"), "ref=(\d+)").Groups(1).Value
+        Dim f As String = "/event.html?action=action_playaudio_set_file&ref=" & ev & "&index=0&groupindex=0"
+        prog.Http("/event.html", "action=select_action&value=6&ref=" & ev & "&index=0&groupindex=0")
+        Using wc As New WebClient()
+            wc.Headers(HttpRequestHeader.ContentType) = "application/octet-stream"
+            wc.UploadData("http://127.0.0.1:" & prog.WebPort & f & "&id=PlayFileUpload&qqfile=chime.wav", {1, 2, 3})
+            Assert.Equal({1, 2, 3}, File.ReadAllBytes(Path.Combine(prog.Folder, "Media", "chime.wav")))
+            wc.UploadData("http://127.0.0.1:" & prog.WebPort & f & "&PlayFileUpload_Temp_File=" & Uri.EscapeDataString(Path.Combine(prog.Folder, "Config", "settings.ini")) & "&qqfile=settings.txt", {1, 2, 3})
+        End Using
+        Assert.False(File.Exists(Path.Combine(prog.Folder, "Media", "settings.txt")))
     End Sub
 
     ' /logout sends the browser back to the devices page, which then asks for a login once.

@@ -190,7 +190,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     If Not StringIsNullOrEmpty(file_name) Then
                         Try
                             Dim dest_path As String = FixPath(gExePath & "\Media\" & file_name)
-                            If Not PathIsUnderFolder(FixPath(gExePath & "\Media\"), dest_path) Then
+                            If Not PathIsUnderFolder(FixPath(gExePath & "\Media\"), dest_path) OrElse Not PathIsUnderFolder(FixPath(gExePath & "\Temp\"), temp_file_name) Then
                                 Throw New ArgumentException("Invalid file name.")
                             End If
                             System.IO.File.Copy(temp_file_name, dest_path)
