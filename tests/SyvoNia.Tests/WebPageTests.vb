@@ -165,6 +165,12 @@ Public Class WebPageTests
         Assert.Equal(HttpStatusCode.NotFound, CType(ex.Response, HttpWebResponse).StatusCode)
     End Sub
 
+    ' Play on the cameras page's recordings tab shows the recording by its file name.
+    <Fact>
+    Public Sub CamerasPlayShowsTheRecording()
+        Assert.Contains("/captures/Porch &amp; Yard.mp4'", Regex.Unescape(prog.Http("/cameras.html", "action=play&file=" & Uri.EscapeDataString("Porch & Yard.mp4"))))
+    End Sub
+
     ' A global variable made over the plug-in API shows on /GlobalVariables.
     <Fact>
     Public Sub GlobalVariableShowsOnItsPage()

@@ -101,7 +101,7 @@ Namespace SyvoNia
                     Dim file As String = parts("file")
                     Dim dt As String = parts("date")
 
-                    Dim link As String = "/captures/" & file
+                    Dim link As String = "/captures/" & HttpUtility.HtmlAttributeEncode(file)
                     functions._video_to_play = file
                     divToUpdate.Add("video_to_play", "<iframe class='embed-responsive' src='" & link & "'></iframe>")
                 Case "updatecam"
