@@ -103,6 +103,28 @@ Public Class WebTests
         Assert.Contains("""Devices""", prog.Http("/JSON?request=getstatus&location=POST"))
     End Sub
 
+    ' The SSL server (server.pfx, password from gCertPW) serves a client while another has connected and sent nothing.
+    <Fact>
+    Public Sub SslServesAClientWhileAnotherSendsNothing()
+        Dim pfx As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "server.pfx"), key As String = Path.GetTempFileName()
+        Process.Start("openssl", "req -x509 -newkey rsa:2048 -nodes -subj /CN=localhost -days 1 -keyout " & key & " -out " & key & ".crt").WaitForExit()
+        Process.Start("openssl", "pkcs12 -export -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1 -passout pass:test -inkey " & key & " -in " & key & ".crt -out " & pfx).WaitForExit()
+        Dim port As Integer = FreePort(), p As RunningProgram
+        Try
+            p = New RunningProgram("gWebSvrSSLEnabled=True", "gWebSvrSSLPort=" & port)
+        Finally
+            For Each made As String In {pfx, key, key & ".crt"}
+                File.Delete(made)
+            Next
+        End Try
+        Using p
+            RunningProgram.WaitFor(Function() RunningProgram.PortOpen(port), 30)
+            Using idle As New System.Net.Sockets.TcpClient("127.0.0.1", port), c As New System.Net.Sockets.TcpClient("127.0.0.1", port), s As New System.Net.Security.SslStream(c.GetStream(), False, Function(a, b, d, e) True)
+                Assert.True(s.AuthenticateAsClientAsync("localhost", Nothing, System.Security.Authentication.SslProtocols.Tls12, False).Wait(10000))
+            End Using
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Logins and rights, with passwords required on the local network (own program).</summary>

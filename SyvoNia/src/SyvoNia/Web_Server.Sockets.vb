@@ -322,10 +322,13 @@ Partial Class Web_Server
         intMax += 1
         If intMax = 400 Then intMax = 0
 
+        ' The next SSL accept starts now, so a client that never completes its handshake does not
+        ' hold up the others.
+        allDoneSSL.Set()
+
         Try
-            ' This runs synchronously inside the accept callback, before allDoneSSL is set. The
-            ' next SSL accept is not started until this TLS 1.2 handshake completes or fails. No
-            ' client certificate is requested and revocation is not checked.
+            ' This TLS 1.2 handshake runs synchronously inside the accept callback. No client
+            ' certificate is requested and revocation is not checked.
             state._SSLStream.AuthenticateAsServer(serverCertificate, False, SslProtocols.Tls12, False)
 
         Catch ex As Exception
@@ -334,7 +337,6 @@ Partial Class Web_Server
                 WriteMon("Error", "Authenticating SSL stream inner exception: " & ex.InnerException.Message, "", 0, "HomeSeer", 0, True, 0, 0)
             End If
 
-            allDoneSSL.Set()
             Exit Sub
         End Try
 
@@ -347,8 +349,6 @@ Partial Class Web_Server
         Catch ex As Exception
             WriteMon("Warning", "Webserver accept callback: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
         End Try
-
-        allDoneSSL.Set()
     End Sub
 
     Private Shared Sub ReadCallbackSSL(ByVal ar As IAsyncResult)
