@@ -509,6 +509,11 @@ Public Class BackupManager
                     Thread.Sleep(10)
                 Loop While DownloadProcess.busy
 
+                If Not DownloadProcess.done Then
+                    restore_error = "Error downloading backup file"
+                    Exit Sub
+                End If
+
                 RestorePrepProc()
 
             End If

@@ -685,10 +685,10 @@ nextIteration:
 
         Private Sub DownloadCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs)
             Try
-                ' done is set whether the download finished, failed or was cancelled; the result
-                ' is not checked here.
+                ' done is set only when the download finished; a failed or cancelled download
+                ' leaves it False. It is set before busy clears, as callers wait on busy.
+                done = e.Error Is Nothing AndAlso Not e.Cancelled
                 busy = False
-                done = True
             Catch ex As Exception
                 WriteMon(ELogType.Error, "HomeSeer",
                     "Error downloading file: " & ex.Message)
