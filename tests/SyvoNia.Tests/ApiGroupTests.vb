@@ -63,7 +63,7 @@ Public Class ApiGroupTests
         End Using
     End Sub
 
-    ''' <summary>A category is made once per name, holds the device refs added to it, renamed and deleted.</summary>
+    ''' <summary>A category is made once per name (also on renaming), holds the device refs added to it, renamed and deleted.</summary>
     <Fact>
     Public Sub CategoriesHoldDeviceRefs()
         Dim a As Integer = AutomationTests.NewWebDevice(prog, "H7A")
@@ -74,6 +74,13 @@ Public Class ApiGroupTests
             Assert.NotEqual("", id)
             Assert.Equal("", hs.CreateCategory("h7 lights", ""))
             Assert.Equal("H7 Lights", hs.GetAllCategories()(id))
+            ' renaming on setup.html to a name another category holds is refused; both stay
+            Dim fans As String = hs.CreateCategory("H7 Fans", "")
+            prog.Http("/setup.html", "action=change_tab&id=categories")
+            prog.Http("/setup.html", "action=save_category_name&guid=" & fans & "&category_name=h7+lights")
+            prog.Http("/setup.html", "action=change_tab&id=general")
+            Assert.Equal({"H7 Fans", "H7 Lights"}, {hs.GetCategoryNameById(fans), hs.GetCategoryNameById(id)})
+            hs.DeleteCategoryById(fans)
 
             Assert.Equal({a}, hs.AddRefToCategory(id, a).ToArray())
             Assert.Equal({a, b}, hs.AddRefsToCategory(id, New List(Of Integer)({b})).OrderBy(Function(r) r).ToArray())

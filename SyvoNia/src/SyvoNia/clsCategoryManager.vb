@@ -540,6 +540,7 @@ Class clsCategoryManager
                     If kvp.Value.guid.ToLower = guid.ToLower Then
                         ' remove and change the name
                         Dim d As category = Nothing
+                        If newname.ToUpper <> kvp.Key AndAlso AllCategories.ContainsKey(newname.ToUpper) Then Return False
                         ' Finds the entry by its Name upper-cased, so this relies on the key still
                         ' matching Name.
                         AllCategories.TryRemove(kvp.Value.Name.ToUpper, d)
