@@ -514,6 +514,7 @@ Class clsCategoryManager
                     If kvp.Key.ToUpper = oldname.ToUpper Then
                         ' remove and change the name
                         Dim d As category = Nothing
+                        If newname.ToUpper <> oldname.ToUpper AndAlso AllCategories.ContainsKey(newname.ToUpper) Then Return False
                         ' Removing before adding lets a rename that only changes case, such as
                         ' "lights" to "Lights", land on the same key.
                         AllCategories.TryRemove(oldname.ToUpper, d)
