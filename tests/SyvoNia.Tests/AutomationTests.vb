@@ -355,6 +355,11 @@ Public Class AutomationRestartTests
             prog.Http("/events.html", "action=new_event&groupid=-1&eventname=KeptEvent")
             Dim before As String = AutomationTests.Status(prog, lamp)
             Assert.True(prog.Stop())
+            ' an event saved without a trigger list still loads
+            Dim events As String = Directory.GetFiles(Path.Combine(prog.Folder, "Data"), "events.json", SearchOption.AllDirectories).Single()
+            Dim saved As Newtonsoft.Json.Linq.JArray = Newtonsoft.Json.Linq.JArray.Parse(File.ReadAllText(events))
+            saved(0)("Triggers") = Nothing
+            File.WriteAllText(events, saved.ToString())
 
             prog.Start()
             Dim after As String = AutomationTests.Status(prog, lamp)

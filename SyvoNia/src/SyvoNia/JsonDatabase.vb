@@ -752,6 +752,7 @@ Namespace SyvoNia
                             Next
                         End If
                     Else
+                        srEvent.Triggers = New clsTriggersInEvent(srEvent.evRef)
                         Dim srTrgMNL As New EvTrig_MANUAL
                         srTrgMNL.evRef = srEvent.evRef
                         srTrgMNL.TriggerGroupID = 0
@@ -911,6 +912,7 @@ Namespace SyvoNia
                             srEvent.Triggers.Add(srTrgMNL, 0)
                         End If
                     Else
+                        srEvent.Triggers = New clsTriggersInEvent(srEvent.evRef)
                         Dim srTrgMNL As New EvTrig_MANUAL
                         srTrgMNL.evRef = srEvent.evRef
                         srTrgMNL.TriggerGroupID = 0
