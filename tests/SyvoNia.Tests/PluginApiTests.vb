@@ -123,6 +123,18 @@ Public Class PluginApiTests
             Dim cb As String() = plugin.Calls.First(Function(c) c.StartsWith("HsEvent 1024 ")).Split("|"c)
             Assert.Equal({"42", "0", featRef.ToString()}, cb.Skip(2).ToArray())
 
+            ' A status-change script that unregisters itself as it runs: later value changes still reach the plug-in.
+            File.WriteAllText(Path.Combine(prog.Folder, "scripts", "P1Once.vb"), "Sub Main(parm As Object)" & vbLf & "  hs.UnRegisterStatusChangeCB(""P1Once.vb"")" & vbLf & "End Sub")
+            Using legacyClient = Connect(Of IHSApplication)()
+                Assert.True(legacyClient.ServiceProxy.RegisterStatusChangeCB("P1Once.vb", "Main"))
+            End Using
+            Dim v As Integer = 1000
+            RunningProgram.WaitFor(Function()
+                                       v += 1
+                                       hs.UpdateFeatureValueByRef(featRef, v)
+                                       Return plugin.Calls.Any(Function(c) c.StartsWith("HsEvent 1024 ") AndAlso CDbl(c.Split("|"c)(2)) > 1000)
+                                   End Function, 60)
+
             ' A feature may have only one parent: the core's exception reaches the plug-in.
             Dim twoParents As New NewFeatureData()
             twoParents.Feature(EProperty.AssociatedDevices_New) = New HashSet(Of Integer)({devRef, featRef})

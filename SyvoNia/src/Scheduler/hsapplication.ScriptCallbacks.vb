@@ -257,7 +257,7 @@ Namespace Scheduler
 				cbo.Parms = Parms
 				cbqueue.Enqueue(cbo)
 				' The worker thread is created on the first event that reaches the queue and is
-				' reused after that.
+				' reused after that; an error that ends it has it made again at the next event.
 				If cbth Is Nothing Then
 					cbth = New Thread(AddressOf cbthread)
 					cbth.Start()
@@ -310,6 +310,7 @@ Namespace Scheduler
 
 				Loop
 			Catch ex As Exception
+				cbth = Nothing
 			End Try
 		End Sub
 
