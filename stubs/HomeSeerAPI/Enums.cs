@@ -87,7 +87,7 @@ namespace HomeSeerAPI.Enums
         AdditionalDisplayData, Address, AssociatedDevices_Add, AssociatedDevices_ClearAll, AssociatedDevices_Remove, Attention,
         Attention_Location, Buttons, CanDim, Can_Dim = CanDim, Code, DeviceType, Device_Type = DeviceType, Device_Type_String,
         Image, ImageLarge, Image_Large = ImageLarge,
-        Interface, InterfaceName, // each its own: hsapplication.DeviceProperties' DeviceProperty_String sets the code under InterfaceName, the interface under Interface
+        Interface, InterfaceName, // each its own: hsapplication.DeviceProperties' DeviceProperty_String sets the interface under both
         InterfaceInstance,
         Interface_Instance = InterfaceInstance, Last_Change, LinkedDevice, Linked_Device = LinkedDevice, Location, Location2,
         MISC_Clear, Misc_Clear = MISC_Clear, MISC_Set, Misc_Set = MISC_Set, Name, OLD_Values, Old_Values = OLD_Values,

@@ -163,6 +163,11 @@ Public Class PluginApiTests
                 .PairType = VSVGPairs.VSVGPairType.SingleValue, .Value = 1, .Status = "Open", .Render = Enums.CAPIControlType.Button})
             prog.Http("/JSON?request=controldevicebyvalue&ref=" & ref & "&value=1")
             WaitForCall(legacy.Calls, "SetIOMulti " & ref & "=1")
+
+            ' The interface name set as a string property moves the device to another interface and leaves its code.
+            lhs.DeviceProperty_String(ref, Enums.eDeviceProperty.InterfaceName, "P1 Other")
+            Dim moved As Scheduler.Classes.DeviceClass = CType(lhs.GetDeviceByRef(ref), Scheduler.Classes.DeviceClass)
+            Assert.Equal({"P1 Other", ""}, {moved.Interface(Nothing), moved.Code(Nothing)})
         End Using
     End Sub
 

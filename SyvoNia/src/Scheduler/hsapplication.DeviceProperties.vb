@@ -274,7 +274,7 @@ Partial Public Class hsapplication
 			Case Enums.eDeviceProperty.Code
 				dv.HSCode = Value
 			Case Enums.eDeviceProperty.InterfaceName
-				dv.HSCode = Value
+				dv.HSInterface = Value
 			Case Enums.eDeviceProperty.Buttons
 				dv.HSButtons = Value
 			Case Enums.eDeviceProperty.RealDeviceType_AsString
