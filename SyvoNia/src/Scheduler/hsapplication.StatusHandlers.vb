@@ -62,8 +62,8 @@ Partial Public Class hsapplication
         If devClass Is Nothing Then Return False
 
         'Remove control
+        DeleteStatusControlByValue = devClass.VSPairs.ClearValue(value)
         AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, devClass, devClass.HSRef)
-        Return devClass.VSPairs.ClearValue(value)
     End Function
 
     Public Sub ClearStatusControlsByRef(devRef As Integer) Implements HomeSeer.PluginSdk.IHsController.ClearStatusControlsByRef
