@@ -176,8 +176,8 @@ Partial Public Class hsapplication
         If devClass Is Nothing Then Return False
 
         'Remove control
+        DeleteStatusGraphicByValue = devClass.VGPairs.ClearValue(value)
         AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveDevice, devClass, devClass.HSRef)
-        Return devClass.VGPairs.ClearValue(value)
     End Function
 
     Public Sub ClearStatusGraphicsByRef(devRef As Integer) Implements HomeSeer.PluginSdk.IHsController.ClearStatusGraphicsByRef
