@@ -96,7 +96,7 @@ namespace HomeSeerAPI
         string GetScriptPath();
         string GetSource();
         string GetURL(string host_str, string page, bool strip_tags, int port, bool UTF8 = false);
-        object GetURLEx(string Host, string WebPage, string ElapsedTime, int Port = 80, bool Strip_Tags = false, bool ByteArray = false, string FileName = "");
+        object GetURLEx(string Host, string WebPage, ref string ElapsedTime, int Port = 80, bool Strip_Tags = false, bool ByteArray = false, string FileName = "");
         string GetURLIE(string host, bool strip_tags);
         object GetURLImage(string host_str, string page, bool strip_tags, int port, string filename = "");
         string GetURLImageEx(string host_str, string page, string filename, int port = 80);

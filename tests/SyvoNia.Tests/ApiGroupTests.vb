@@ -162,6 +162,9 @@ Public Class ApiGroupTests
                 Dim hs As IHSApplication = client.ServiceProxy
                 Assert.Equal("H14 page /h14.html", hs.GetURL("http://127.0.0.1", "/h14.html", True, port).Trim())
                 Assert.Contains("<b>H14</b>", hs.GetURL("http://127.0.0.1", "/h14.html", False, port))
+                Dim elapsed As String = ""
+                Assert.Contains("<b>H14</b>", CStr(hs.GetURLEx("http://127.0.0.1", "/h14.html", elapsed, port)))
+                Assert.Contains("Milliseconds", elapsed)
                 http.Stop()
                 Assert.StartsWith("ERROR", hs.GetURL("http://127.0.0.1", "/h14.html", True, port))
 

@@ -57,7 +57,7 @@ Namespace Scheduler
 
         End Function
 
-        Public Function GetURLEx(Host As String, WebPage As String, ElapsedTime As String,
+        Public Function GetURLEx(Host As String, WebPage As String, ByRef ElapsedTime As String,
                                  Optional Port As Integer = 80, Optional Strip_Tags As Boolean = False,
                                  Optional ByteArray As Boolean = False, Optional FileName As String = "") As Object _
             Implements IHSApplication.GetURLEx
