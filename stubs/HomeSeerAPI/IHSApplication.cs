@@ -148,7 +148,7 @@ namespace HomeSeerAPI
         int NewDeviceRef(string Name);
         void DeleteAfterTrigger_Set(int evRef);
         void DeleteAfterTrigger_Clear(int evRef);
-        void GetPreviousEventRan(string sEvent, DateTime dtEvent);
+        void GetPreviousEventRan(ref string sEvent, ref DateTime dtEvent);
         bool NoLog { get; set; }
         string OpenComPort(int port, string Config, int mode, string cb_script, string cb_func);
         string OpenComPortTerm(int port, string Config, int mode, string cb_script, string cb_func, string term);

@@ -53,6 +53,11 @@ Public Class ApiGroupTests
             Assert.True(hs.EventEnabled(ev))
             Assert.True(hs.EventSetTimeTrigger(ev, Now.AddSeconds(2)))
             RunningProgram.WaitFor(Function() legacy.DeviceValueEx(lamp) = 100, 10)
+            Dim previous As String = ""
+            Dim previousTime As Date = Date.MinValue
+            legacy.GetPreviousEventRan(previous, previousTime)
+            Assert.Equal("H2 H2Run", previous)
+            Assert.True(previousTime > Date.MinValue)
 
             Dim data As Events.EventData = hs.GetEventByRef(ev)
             Assert.Equal({"H2Run", "H2", "1"}, {data.Event_Name, data.GroupName, data.Action_Count.ToString()})

@@ -39,7 +39,7 @@ Public Interface _hsapplication
     Function NewDeviceRef(ByVal Name As String) As Integer
     Sub DeleteAfterTrigger_Set(ByVal evRef As Integer)
     Sub DeleteAfterTrigger_Clear(ByVal evRef As Integer)
-    Sub GetPreviousEventRan(ByVal sEvent As String, ByVal dtEvent As Date)
+    Sub GetPreviousEventRan(ByRef sEvent As String, ByRef dtEvent As Date)
     Property NoLog() As Boolean
     Function OpenComPort(ByVal port As Integer, ByVal Config As String, ByVal mode As Integer, ByVal cb_script As String, ByVal cb_func As String) As String
     Function OpenComPortTerm(ByVal port As Integer, ByVal Config As String, ByVal mode As Integer, ByVal cb_script As String, ByVal cb_func As String, term As String) As String

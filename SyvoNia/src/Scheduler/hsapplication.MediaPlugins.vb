@@ -174,7 +174,7 @@ Partial Public Class hsapplication
     Public Function NumThreads() As Integer
         Return NumThreadsReal()
     End Function
-    Public Sub GetPreviousEventRan(ByVal sEvent As String, ByVal dtEvent As Date) Implements _hsapplication.GetPreviousEventRan, IHSApplication.GetPreviousEventRan
+    Public Sub GetPreviousEventRan(ByRef sEvent As String, ByRef dtEvent As Date) Implements _hsapplication.GetPreviousEventRan, IHSApplication.GetPreviousEventRan
         sEvent = ""
         Try
             sEvent = gPRELastEventTriggered
