@@ -158,6 +158,14 @@ Public Class PortTests
             t.Send("COMMAND|2|authenticate|default::wrong" & ChrW(2) & "COMMAND|3|getdevicevalue|" & prog.LampRef & ChrW(2))
             Assert.Equal("2|Bad user/pass" & ChrW(2) & "3|Unauthorized" & ChrW(2), t.ReadTo("Unauthorized" & ChrW(2)))
             Assert.Equal("4|", t.Frame("COMMAND|4|getinisetting|Settings|gWebSvrPort|../../etc/passwd"))
+            ' a message to BROADCAST reaches every connected panel
+            Using b As New LineClient(10200), c As New LineClient(10200)
+                b.Frame("CONNECT|1|x|hall:panel")
+                c.Frame("CONNECT|1|x|porch:panel")
+                t.Send("COMMAND|5|message|hello|5|BROADCAST" & ChrW(2))
+                Assert.Equal("BROADCAST|hello|5|" & ChrW(2), b.ReadTo(ChrW(2)))
+                Assert.Equal("BROADCAST|hello|5|" & ChrW(2), c.ReadTo(ChrW(2)))
+            End Using
         End Using
     End Sub
 

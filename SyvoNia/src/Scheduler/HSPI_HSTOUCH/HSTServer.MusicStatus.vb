@@ -513,7 +513,7 @@ Namespace Scheduler.HSPI_HSTOUCH
 
                         targetClient = CType(x.Value, ClientConnection)
 
-                        If targetClient.ReadyToRemove = False And targetClient.Connected And targetClient.Name = Command_Args.dataArray(5) Or Command_Args.dataArray(5) = "BROADCAST" Then
+                        If targetClient.ReadyToRemove = False And targetClient.Connected And (targetClient.Name = Command_Args.dataArray(5) Or Command_Args.dataArray(5) = "BROADCAST") Then
 
                             'Send Message to targetted Client.  This will adjust what Client does next
                             bClientFound = True
@@ -536,7 +536,7 @@ Namespace Scheduler.HSPI_HSTOUCH
                             End If
 
 
-                            Exit For
+                            If Command_Args.dataArray(5) <> "BROADCAST" Then Exit For
                         End If
 
                     Next x
