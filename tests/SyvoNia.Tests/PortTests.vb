@@ -255,6 +255,53 @@ Public Class PortTests
         End Using
     End Sub
 
+    ''' <summary>A legacy music plug-in with one player, playing at a volume.</summary>
+    Public Class MusicPlugin
+        Inherits PluginApiTests.LegacyPlugin
+        Private ReadOnly plugName As String
+        Public ReadOnly Property Volume As Integer
+        Public ReadOnly Property State As player_state_values = player_state_values.playing
+        Public Sub New(name As String, vol As Integer)
+            plugName = name
+            Volume = vol
+        End Sub
+        Public Overrides ReadOnly Property Name As String
+            Get
+                Return plugName
+            End Get
+        End Property
+        Public Function Capabilities() As Integer
+            Return Scheduler.HSPI_HSTOUCH.Util.CA_MUSIC
+        End Function
+    End Class
+
+    ' A touch client lists two music plug-ins and reads the second one's player
+    <Fact>
+    Public Sub TouchClientReadsMusicPlayers()
+        Dim a As New MusicPlugin("P3 Music A", 10), b As New MusicPlugin("P3 Music B", 20)
+        Using ca = Connect(Of IHSApplication)(a), cb = Connect(Of IHSApplication)(b), t As New LineClient(10200)
+            ca.ServiceProxy.Connect(a.Name, "")
+            cb.ServiceProxy.Connect(b.Name, "")
+            RunningProgram.WaitFor(Function() a.Calls.Any() AndAlso b.Calls.Any(), 30)
+            t.Frame("CONNECT|1|x|music:panel")
+            If Not t.Frame("COMMAND|2|authenticate|default::default").Contains("TIMECHANGE|") Then t.ReadTo(ChrW(2))
+            Dim got As String = ""
+            ' the reply to a frame; the frames pushed before it are kept in got
+            Dim ask = Function(f As String) As String
+                          t.Send(f & ChrW(2))
+                          Dim id As String = f.Split("|"c)(1) & "|"
+                          Do Until got.Split(ChrW(2)).Any(Function(x) x.StartsWith(id))
+                              got &= t.ReadTo(ChrW(2))
+                          Loop
+                          Return got.Split(ChrW(2)).First(Function(x) x.StartsWith(id))
+                      End Function
+            Assert.Equal("3|2|2|P3 Music A/1/1/P3 Music A|P3 Music B/2/1/P3 Music B", ask("COMMAND|3|musiccount"))
+            Assert.StartsWith("4|1|20|", ask("COMMAND|4|playerstatus|2|1"))
+        End Using
+        ' the players' polls see them gone and tell the panels; let that pass before the next test's panel
+        Threading.Thread.Sleep(3000)
+    End Sub
+
     ' The port and the ASCII box saved on setup.html take effect at once
     <Fact>
     Public Sub AsciiPortFollowsSetup()

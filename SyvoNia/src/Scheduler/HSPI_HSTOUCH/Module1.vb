@@ -821,6 +821,7 @@ Namespace Scheduler.HSPI_HSTOUCH
                             SyvoNia.Global_Vars2.hsiface.WriteLog(IFACE_NAME, "Found music plugin: " & pi_str)
                             mymus.Name = pi_str
                             mymus.PINum = pi_num
+                            mymus.PI = mypi
                             MusicPlugs.Add("K" & pi_num.ToString, mymus)
 
 
