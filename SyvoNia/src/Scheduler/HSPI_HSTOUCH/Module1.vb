@@ -584,7 +584,7 @@ Namespace Scheduler.HSPI_HSTOUCH
                 End Try
 
                 Try
-                    mypl_len = UBound(mycurrent_playlist)
+                    mypl_len = UBound(mycurrent_playlist) + 1
                 Catch ex As Exception
                     mypl_len = -1
                 End Try
