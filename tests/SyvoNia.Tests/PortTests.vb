@@ -218,7 +218,7 @@ Public Class PortTests
         Assert.False(PortsProgram.Tunnel.Pending())
     End Sub
 
-    ' A touch client asks for an image at a smaller size and gets it resized
+    ' A touch client asks for an image at a smaller size and gets it resized, and for a found camera's picture by name
     <Fact>
     Public Sub TouchImageIsResized()
         Directory.CreateDirectory(Path.Combine(prog.Folder, "html", "images"))
@@ -233,6 +233,27 @@ Public Class PortTests
             Using img As Drawing.Image = Drawing.Image.FromStream(New MemoryStream(Convert.FromBase64String(reply.Substring(6))))
                 Assert.Equal(16, img.Width)
             End Using
+            ' with discovery on, a camera named Gate10 answers the search; its first lens's picture is asked for by name
+            Dim frame As Byte() = {&HFF, &HD8, 1, &HFF, &HD9}
+            Dim cam As HttpListener = ServeHttp(Function(ctx) frame)
+            Try
+                prog.Http("/setup.html", "action=change_tab&id=cameras")
+                prog.Http("/setup.html", "action=save_settings&gFoscamDiscover=on")
+                Dim from As New IPEndPoint(IPAddress.Any, 0)
+                PortsProgram.Discovery.Client.ReceiveTimeout = 10000
+                PortsProgram.Discovery.Receive(from)
+                Dim r(81) As Byte, port As Integer = New Uri(cam.Prefixes.First()).Port
+                Encoding.ASCII.GetBytes("MO_I").CopyTo(r, 0) : r(4) = 1
+                Encoding.ASCII.GetBytes("00626E0A0B0C").CopyTo(r, 23)
+                Encoding.ASCII.GetBytes("Gate10").CopyTo(r, 36)
+                r(57) = 127 : r(60) = 1 : r(80) = CByte(port \ 256) : r(81) = CByte(port Mod 256)
+                PortsProgram.Discovery.Send(r, r.Length, from)
+                RunningProgram.WaitFor(Function() prog.Http("/JSON?request=getcameras").Contains("""Gate10"""), 10)
+                Assert.Equal("4|FILE" & Convert.ToBase64String(frame), t.Frame("COMMAND|4|getimage|CAMNAME=Gate10_0"))
+            Finally
+                prog.Http("/setup.html", "action=save_settings&gFoscamDiscover=False")
+                cam.Stop()
+            End Try
         End Using
     End Sub
 

@@ -83,11 +83,10 @@ Partial Public Class HSTServer
                                         Dim nameOnly As String = camNAme.ToLower()
                                         Dim camInst As Integer = -1
                                         If nameOnly.EndsWith("_0") Then
-                                            nameOnly = nameOnly.TrimEnd("_", "0")
+                                            nameOnly = nameOnly.Substring(0, nameOnly.Length - 2)
                                             camInst = 0
-                                        End If
-                                        If nameOnly.EndsWith("_1") Then
-                                            nameOnly = nameOnly.TrimEnd("_", "1")
+                                        ElseIf nameOnly.EndsWith("_1") Then
+                                            nameOnly = nameOnly.Substring(0, nameOnly.Length - 2)
                                             camInst = 1
                                         End If
 
