@@ -557,7 +557,7 @@ Namespace Scheduler.HSPI_HSTOUCH
                 End Try
                 If mytrack Is Nothing Then mytrack = ""
 
-                If mytrack.Trim <> "" Then
+                If mytrack.Trim = "" Then
                     Try
                         mytrack = MusicAPIHold.API.CurrentStreamTitle
                     Catch ex As Exception
