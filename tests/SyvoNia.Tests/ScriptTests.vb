@@ -210,6 +210,12 @@ End Function"
             say("at 7 p.m. remind me to water the plants")
             say("yes")
             Assert.Equal(19, c.ServiceProxy.GetEventTriggerTime(c.ServiceProxy.GetEventRefByName("Reminder (Delayed Action)")).Hour)
+            say("tomorrow remind me that I am out of milk at 8 p.m.")
+            say("yes")
+            Assert.Equal(20, c.ServiceProxy.GetEventTriggerTime(c.ServiceProxy.GetEventRefByName("Reminder (Delayed Action) - 1")).Hour)
+            say("at 9 p.m. remind me that I am out of bread")
+            say("yes")
+            Assert.Equal(21, c.ServiceProxy.GetEventTriggerTime(c.ServiceProxy.GetEventRefByName("Reminder (Delayed Action) - 2")).Hour)
         End Using
     End Sub
 

@@ -117,7 +117,7 @@ Partial Module VR_Utilities
                 Case "one"
                     Words(n) = "1"
                 Case "a.m.", "am"   '12 pm
-                    If Not Words(n - 1).Contains(":") Then
+                    If Not Words(n - 1).Contains(":") AndAlso IsANumber(Words(n - 1)) Then
                         Words(n - 1) = "HR::" & WordToNumber(Words(n - 1), False)
                     End If
                     Words(n) = "AM"
@@ -296,7 +296,8 @@ Partial Module VR_Utilities
                         IsTheNext = True
                     End If
                 Case "am", "a.m."
-                    ReminderTime = "AM"
+                    ' Taken only after a number or a clock time, so the "am" of "I am" sets no time.
+                    If n > 0 AndAlso (B(n - 1).Contains(":") Or IsANumber(B(n - 1))) Then ReminderTime = "AM"
                 Case "pm", "p.m."
                     ReminderTime = "PM"
             End Select
