@@ -13,18 +13,22 @@ Public Class WebUploadTests
     End Sub
 
     ' The backup page's upload: the server keeps the raw body in a temp file and hands it to BackupPost,
-    ' which puts it in the backup folder under the uploaded name, byte for byte.
+    ' which puts it in the backup folder under the uploaded name, byte for byte. A temp-file field naming a file
+    ' outside the temp folder copies nothing.
     <Fact>
     Public Sub BackupUploadLandsInTheBackupFolder()
         Dim body(2999) As Byte
         For k As Integer = 0 To body.Length - 1
             body(k) = CByte(k Mod 256)
         Next
+        Dim settings As String = Uri.EscapeDataString(Path.Combine(prog.Folder, "Config", "settings.ini"))
         Using wc As New WebClient()
             wc.Headers(HttpRequestHeader.ContentType) = "application/octet-stream"
             wc.UploadData("http://127.0.0.1:" & prog.WebPort & "/backup.html?id=upload_backup&qqfile=upl.zip", body)
+            wc.UploadData("http://127.0.0.1:" & prog.WebPort & "/backup.html?upload_backup_Temp_File=" & settings & "&upload_backup_Original_File=cfg.zip&qqfile=cfg.zip", body)
         End Using
         Assert.Equal(body, File.ReadAllBytes(Path.Combine(prog.Folder, "html", "backups", "upl.zip")))
+        Assert.False(File.Exists(Path.Combine(prog.Folder, "html", "backups", "cfg.zip")))
     End Sub
 
     ' The event page's sound upload for a play-audio action lands in Media; a temp-file field naming a file outside the

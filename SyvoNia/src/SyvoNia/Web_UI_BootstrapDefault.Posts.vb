@@ -20,6 +20,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     pageCommands.Add("popwarningmessage", "Only a backup .zip file can be restored.")
                     Exit Sub
                 End If
+                If Not PathIsUnderFolder(FixPath(gExePath & "\Temp\"), upload) Then Throw New ArgumentException("Invalid file name.")
                 File.Copy(upload, BackupManager.BackupFolder() & origFile, True)
                 BackupManager.upload_file_complete = True
                 BackupManager.RestorePrep(origFile)
