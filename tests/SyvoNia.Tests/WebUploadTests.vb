@@ -14,7 +14,7 @@ Public Class WebUploadTests
 
     ' The backup page's upload: the server keeps the raw body in a temp file and hands it to BackupPost,
     ' which puts it in the backup folder under the uploaded name, byte for byte. A temp-file field naming a file
-    ' outside the temp folder copies nothing.
+    ' outside the temp folder copies nothing, on the backup page nor on the setup page's Restore Config.
     <Fact>
     Public Sub BackupUploadLandsInTheBackupFolder()
         Dim body(2999) As Byte
@@ -26,6 +26,7 @@ Public Class WebUploadTests
             wc.Headers(HttpRequestHeader.ContentType) = "application/octet-stream"
             wc.UploadData("http://127.0.0.1:" & prog.WebPort & "/backup.html?id=upload_backup&qqfile=upl.zip", body)
             wc.UploadData("http://127.0.0.1:" & prog.WebPort & "/backup.html?upload_backup_Temp_File=" & settings & "&upload_backup_Original_File=cfg.zip&qqfile=cfg.zip", body)
+            Assert.Contains("error", Text.Encoding.UTF8.GetString(wc.UploadData("http://127.0.0.1:" & prog.WebPort & "/setup?uploadfile=true&upload_config_Temp_File=" & settings & "&upload_config_Original_File=cfg.zip&qqfile=cfg.zip", body)))
         End Using
         Assert.Equal(body, File.ReadAllBytes(Path.Combine(prog.Folder, "html", "backups", "upl.zip")))
         Assert.False(File.Exists(Path.Combine(prog.Folder, "html", "backups", "cfg.zip")))
