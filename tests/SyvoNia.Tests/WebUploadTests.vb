@@ -48,6 +48,20 @@ Public Class WebUploadTests
         Assert.False(File.Exists(Path.Combine(prog.Folder, "Media", "settings.txt")))
     End Sub
 
+    ' A dashboard image upload lands in the uploaded images folder; a temp-file field naming a file outside the temp
+    ' folder copies nothing.
+    <Fact>
+    Public Sub DashboardImageUploadLandsInUploaded()
+        Dim f As String = "http://127.0.0.1:" & prog.WebPort & "/dashboard.html?action=upload_image_file_action&widget_id=1"
+        Using wc As New WebClient()
+            wc.Headers(HttpRequestHeader.ContentType) = "application/octet-stream"
+            wc.UploadData(f & "&id=ImageFileUpload1&qqfile=lamp.png", {1, 2, 3})
+            Assert.Equal({1, 2, 3}, File.ReadAllBytes(Path.Combine(prog.Folder, "html", "images", "Dashboards", "Uploaded", "lamp.png")))
+            wc.UploadData(f & "&ImageFileUpload1_Temp_File=" & Uri.EscapeDataString(Path.Combine(prog.Folder, "Config", "settings.ini")) & "&qqfile=settings.png", {1, 2, 3})
+        End Using
+        Assert.False(File.Exists(Path.Combine(prog.Folder, "html", "images", "Dashboards", "Uploaded", "settings.png")))
+    End Sub
+
     ' /logout sends the browser back to the devices page, which then asks for a login once.
     <Fact>
     Public Sub LogoutAsksForLoginOnTheNextPage()

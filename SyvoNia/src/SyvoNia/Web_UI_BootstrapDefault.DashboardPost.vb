@@ -560,6 +560,7 @@ Namespace SyvoNia
                         Dim uploadedFile As String = parts("_Temp_File")
 
                         Try
+                            If Not PathIsUnderFolder(FixPath(gExePath & "\Temp\"), uploadedFile) Then Throw New ArgumentException("Invalid file name.")
                             ''Check if this is a zip file
 
                             If Path.GetExtension(uploadFileName).ToLower() = ".zip" Then
@@ -662,7 +663,7 @@ Namespace SyvoNia
                         Dim uploadedFile As String = parts("ImageFileUpload" & widget_id & "_Temp_File")
 
                         Try
-
+                            If Not PathIsUnderFolder(FixPath(gExePath & "\Temp\"), uploadedFile) Then Throw New ArgumentException("Invalid file name.")
                             File.Copy(uploadedFile, PathWithin(gExePath & "\html\images\Dashboards\Uploaded\", uploadFileName), True)
 
                         Catch ex As Exception
@@ -685,7 +686,7 @@ Namespace SyvoNia
                         End If
 
                         Try
-
+                            If Not PathIsUnderFolder(FixPath(gExePath & "\Temp\"), uploadedFile) Then Throw New ArgumentException("Invalid file name.")
                             File.Copy(uploadedFile, PathWithin(gExePath & "\html\images\Dashboards\Uploaded\", uploadFileName))
 
                         Catch ex As Exception
