@@ -165,10 +165,14 @@ Public Class WebPageTests
         Assert.Equal(HttpStatusCode.NotFound, CType(ex.Response, HttpWebResponse).StatusCode)
     End Sub
 
-    ' Play on the cameras page's recordings tab shows the recording by its file name.
+    ' Play on the cameras page's recordings tab shows the recording by its file name, as the tab does for the day's newest.
     <Fact>
     Public Sub CamerasPlayShowsTheRecording()
         Assert.Contains("/captures/Porch &amp; Yard.mp4'", Regex.Unescape(prog.Http("/cameras.html", "action=play&file=" & Uri.EscapeDataString("Porch & Yard.mp4"))))
+        Dim rec As String = IO.Path.Combine(prog.Folder, "html", "captures", "Porch_&_Yard")
+        IO.File.WriteAllText(rec & ".mp4", "")
+        IO.File.WriteAllText(rec & ".json", "{""Filename"":""Porch_&_Yard.mp4"",""StartTime"":""" & Now.ToString("s") & """}")
+        Assert.Contains("/captures/Porch_&amp;_Yard.mp4""", prog.Http("/cameras.html?tab=recordings"))
     End Sub
 
     ' A global variable made over the plug-in API shows on /GlobalVariables.
