@@ -216,6 +216,9 @@ End Function"
             say("at 9 p.m. remind me that I am out of bread")
             say("yes")
             Assert.Equal(21, c.ServiceProxy.GetEventTriggerTime(c.ServiceProxy.GetEventRefByName("Reminder (Delayed Action) - 2")).Hour)
+            say("at 9 a.m. remind me to call the PM")
+            say("yes")
+            Assert.Equal(9, c.ServiceProxy.GetEventTriggerTime(c.ServiceProxy.GetEventRefByName("Reminder (Delayed Action) - 3")).Hour)
         End Using
     End Sub
 

@@ -122,7 +122,7 @@ Partial Module VR_Utilities
                     End If
                     Words(n) = "AM"
                 Case "p.m.", "pm"   '12 pm
-                    If Not Words(n - 1).Contains(":") Then
+                    If Not Words(n - 1).Contains(":") AndAlso IsANumber(Words(n - 1)) Then
                         Words(n - 1) = "HR::" & WordToNumber(Words(n - 1), False)
                     End If
                     Words(n) = "PM"
@@ -299,7 +299,7 @@ Partial Module VR_Utilities
                     ' Taken only after a number or a clock time, so the "am" of "I am" sets no time.
                     If n > 0 AndAlso (B(n - 1).Contains(":") Or IsANumber(B(n - 1))) Then ReminderTime = "AM"
                 Case "pm", "p.m."
-                    ReminderTime = "PM"
+                    If n > 0 AndAlso (B(n - 1).Contains(":") Or IsANumber(B(n - 1))) Then ReminderTime = "PM"
             End Select
         Next
 
