@@ -503,6 +503,7 @@ Class clsCategoryManager
             AllCategories.TryRemove(name.ToUpper, d)
             SaveCategories()
         Catch ex As Exception
+            Return False
         End Try
         Return True
     End Function
