@@ -32,7 +32,7 @@ Partial Friend Class WebUISetup
             End Try
             Try
                 origFile = IO.Path.GetFileName(origFile)
-                If Not IO.Path.GetFullPath(infile).StartsWith(IO.Path.GetFullPath(FixPath(gExePath & "\Temp\")), StringComparison.OrdinalIgnoreCase) Then Throw New ArgumentException("Invalid file name.")
+                If Not Web_UI_BootstrapDefault.PathIsUnderFolder(FixPath(gExePath & "\Temp\"), infile) Then Throw New ArgumentException("Invalid file name.")
                 IO.File.Copy(infile, FixPath(gExePath & "\RestoreConfig\" & origFile), True)
             Catch ex As Exception
                 WriteMon("Error", "Copying restore file to its destination: " & ex.Message)

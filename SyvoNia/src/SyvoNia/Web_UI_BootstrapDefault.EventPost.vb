@@ -2434,7 +2434,7 @@ Partial Public Class Web_UI_BootstrapDefault
         If update_events Then Global_Vars2.HSDB.QueueEventSave(DBDoWhat.Update, ev_ref)
     End Sub
 
-    Private Shared Function PathIsUnderFolder(baseFolder As String, candidate As String) As Boolean
+    Friend Shared Function PathIsUnderFolder(baseFolder As String, candidate As String) As Boolean
         Dim root As String = IO.Path.GetFullPath(baseFolder).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
         Dim target As String = IO.Path.GetFullPath(candidate)
         Return target.StartsWith(root, StringComparison.OrdinalIgnoreCase)
