@@ -53,6 +53,11 @@ Public Class ApiGroupTests
             Assert.True(hs.EventEnabled(ev))
             Assert.True(hs.EventSetTimeTrigger(ev, Now.AddSeconds(2)))
             RunningProgram.WaitFor(Function() legacy.DeviceValueEx(lamp) = 100, 10)
+            Dim previous As String = ""
+            Dim previousTime As Date = Date.MinValue
+            legacy.GetPreviousEventRan(previous, previousTime)
+            Assert.Equal("H2 H2Run", previous)
+            Assert.True(previousTime > Date.MinValue)
 
             Dim data As Events.EventData = hs.GetEventByRef(ev)
             Assert.Equal({"H2Run", "H2", "1"}, {data.Event_Name, data.GroupName, data.Action_Count.ToString()})
@@ -63,7 +68,7 @@ Public Class ApiGroupTests
         End Using
     End Sub
 
-    ''' <summary>A category is made once per name, holds the device refs added to it, renamed and deleted.</summary>
+    ''' <summary>A category is made once per name (also on renaming), holds the device refs added to it, renamed and deleted.</summary>
     <Fact>
     Public Sub CategoriesHoldDeviceRefs()
         Dim a As Integer = AutomationTests.NewWebDevice(prog, "H7A")
@@ -74,6 +79,13 @@ Public Class ApiGroupTests
             Assert.NotEqual("", id)
             Assert.Equal("", hs.CreateCategory("h7 lights", ""))
             Assert.Equal("H7 Lights", hs.GetAllCategories()(id))
+            ' renaming on setup.html to a name another category holds is refused; both stay
+            Dim fans As String = hs.CreateCategory("H7 Fans", "")
+            prog.Http("/setup.html", "action=change_tab&id=categories")
+            prog.Http("/setup.html", "action=save_category_name&guid=" & fans & "&category_name=h7+lights")
+            prog.Http("/setup.html", "action=change_tab&id=general")
+            Assert.Equal({"H7 Fans", "H7 Lights"}, {hs.GetCategoryNameById(fans), hs.GetCategoryNameById(id)})
+            hs.DeleteCategoryById(fans)
 
             Assert.Equal({a}, hs.AddRefToCategory(id, a).ToArray())
             Assert.Equal({a, b}, hs.AddRefsToCategory(id, New List(Of Integer)({b})).OrderBy(Function(r) r).ToArray())
@@ -155,6 +167,9 @@ Public Class ApiGroupTests
                 Dim hs As IHSApplication = client.ServiceProxy
                 Assert.Equal("H14 page /h14.html", hs.GetURL("http://127.0.0.1", "/h14.html", True, port).Trim())
                 Assert.Contains("<b>H14</b>", hs.GetURL("http://127.0.0.1", "/h14.html", False, port))
+                Dim elapsed As String = ""
+                Assert.Contains("<b>H14</b>", CStr(hs.GetURLEx("http://127.0.0.1", "/h14.html", elapsed, port)))
+                Assert.Contains("Milliseconds", elapsed)
                 http.Stop()
                 Assert.StartsWith("ERROR", hs.GetURL("http://127.0.0.1", "/h14.html", True, port))
 

@@ -158,6 +158,14 @@ Public Class PortTests
             t.Send("COMMAND|2|authenticate|default::wrong" & ChrW(2) & "COMMAND|3|getdevicevalue|" & prog.LampRef & ChrW(2))
             Assert.Equal("2|Bad user/pass" & ChrW(2) & "3|Unauthorized" & ChrW(2), t.ReadTo("Unauthorized" & ChrW(2)))
             Assert.Equal("4|", t.Frame("COMMAND|4|getinisetting|Settings|gWebSvrPort|../../etc/passwd"))
+            ' a message to BROADCAST reaches every connected panel
+            Using b As New LineClient(10200), c As New LineClient(10200)
+                b.Frame("CONNECT|1|x|hall:panel")
+                c.Frame("CONNECT|1|x|porch:panel")
+                t.Send("COMMAND|5|message|hello|5|BROADCAST" & ChrW(2))
+                Assert.Equal("BROADCAST|hello|5|" & ChrW(2), b.ReadTo(ChrW(2)))
+                Assert.Equal("BROADCAST|hello|5|" & ChrW(2), c.ReadTo(ChrW(2)))
+            End Using
         End Using
     End Sub
 
@@ -210,7 +218,7 @@ Public Class PortTests
         Assert.False(PortsProgram.Tunnel.Pending())
     End Sub
 
-    ' A touch client asks for an image at a smaller size and gets it resized
+    ' A touch client asks for an image at a smaller size and gets it resized, and for a found camera's picture by name
     <Fact>
     Public Sub TouchImageIsResized()
         Directory.CreateDirectory(Path.Combine(prog.Folder, "html", "images"))
@@ -225,6 +233,27 @@ Public Class PortTests
             Using img As Drawing.Image = Drawing.Image.FromStream(New MemoryStream(Convert.FromBase64String(reply.Substring(6))))
                 Assert.Equal(16, img.Width)
             End Using
+            ' with discovery on, a camera named Gate10 answers the search; its first lens's picture is asked for by name
+            Dim frame As Byte() = {&HFF, &HD8, 1, &HFF, &HD9}
+            Dim cam As HttpListener = ServeHttp(Function(ctx) frame)
+            Try
+                prog.Http("/setup.html", "action=change_tab&id=cameras")
+                prog.Http("/setup.html", "action=save_settings&gFoscamDiscover=on")
+                Dim from As New IPEndPoint(IPAddress.Any, 0)
+                PortsProgram.Discovery.Client.ReceiveTimeout = 10000
+                PortsProgram.Discovery.Receive(from)
+                Dim r(81) As Byte, port As Integer = New Uri(cam.Prefixes.First()).Port
+                Encoding.ASCII.GetBytes("MO_I").CopyTo(r, 0) : r(4) = 1
+                Encoding.ASCII.GetBytes("00626E0A0B0C").CopyTo(r, 23)
+                Encoding.ASCII.GetBytes("Gate10").CopyTo(r, 36)
+                r(57) = 127 : r(60) = 1 : r(80) = CByte(port \ 256) : r(81) = CByte(port Mod 256)
+                PortsProgram.Discovery.Send(r, r.Length, from)
+                RunningProgram.WaitFor(Function() prog.Http("/JSON?request=getcameras").Contains("""Gate10"""), 10)
+                Assert.Equal("4|FILE" & Convert.ToBase64String(frame), t.Frame("COMMAND|4|getimage|CAMNAME=Gate10_0"))
+            Finally
+                prog.Http("/setup.html", "action=save_settings&gFoscamDiscover=False")
+                cam.Stop()
+            End Try
         End Using
     End Sub
 
@@ -245,6 +274,53 @@ Public Class PortTests
             Assert.Contains("PLAYWAV|" & Convert.ToBase64String(Encoding.UTF8.GetBytes("hello panel")) & ChrW(2), got)
             sc.Disconnect()
         End Using
+    End Sub
+
+    ''' <summary>A legacy music plug-in with one player, playing at a volume.</summary>
+    Public Class MusicPlugin
+        Inherits PluginApiTests.LegacyPlugin
+        Private ReadOnly plugName As String
+        Public ReadOnly Property Volume As Integer
+        Public ReadOnly Property State As player_state_values = player_state_values.playing
+        Public Sub New(name As String, vol As Integer)
+            plugName = name
+            Volume = vol
+        End Sub
+        Public Overrides ReadOnly Property Name As String
+            Get
+                Return plugName
+            End Get
+        End Property
+        Public Function Capabilities() As Integer
+            Return Scheduler.HSPI_HSTOUCH.Util.CA_MUSIC
+        End Function
+    End Class
+
+    ' A touch client lists two music plug-ins and reads the second one's player
+    <Fact>
+    Public Sub TouchClientReadsMusicPlayers()
+        Dim a As New MusicPlugin("P3 Music A", 10), b As New MusicPlugin("P3 Music B", 20)
+        Using ca = Connect(Of IHSApplication)(a), cb = Connect(Of IHSApplication)(b), t As New LineClient(10200)
+            ca.ServiceProxy.Connect(a.Name, "")
+            cb.ServiceProxy.Connect(b.Name, "")
+            RunningProgram.WaitFor(Function() a.Calls.Any() AndAlso b.Calls.Any(), 30)
+            t.Frame("CONNECT|1|x|music:panel")
+            If Not t.Frame("COMMAND|2|authenticate|default::default").Contains("TIMECHANGE|") Then t.ReadTo(ChrW(2))
+            Dim got As String = ""
+            ' the reply to a frame; the frames pushed before it are kept in got
+            Dim ask = Function(f As String) As String
+                          t.Send(f & ChrW(2))
+                          Dim id As String = f.Split("|"c)(1) & "|"
+                          Do Until got.Split(ChrW(2)).Any(Function(x) x.StartsWith(id))
+                              got &= t.ReadTo(ChrW(2))
+                          Loop
+                          Return got.Split(ChrW(2)).First(Function(x) x.StartsWith(id))
+                      End Function
+            Assert.Equal("3|2|2|P3 Music A/1/1/P3 Music A|P3 Music B/2/1/P3 Music B", ask("COMMAND|3|musiccount"))
+            Assert.StartsWith("4|1|20|", ask("COMMAND|4|playerstatus|2|1"))
+        End Using
+        ' the players' polls see them gone and tell the panels; let that pass before the next test's panel
+        Threading.Thread.Sleep(3000)
     End Sub
 
     ' The port and the ASCII box saved on setup.html take effect at once

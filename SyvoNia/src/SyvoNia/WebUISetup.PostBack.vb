@@ -32,6 +32,7 @@ Partial Friend Class WebUISetup
             End Try
             Try
                 origFile = IO.Path.GetFileName(origFile)
+                If Not Web_UI_BootstrapDefault.PathIsUnderFolder(FixPath(gExePath & "\Temp\"), infile) Then Throw New ArgumentException("Invalid file name.")
                 IO.File.Copy(infile, FixPath(gExePath & "\RestoreConfig\" & origFile), True)
             Catch ex As Exception
                 WriteMon("Error", "Copying restore file to its destination: " & ex.Message)

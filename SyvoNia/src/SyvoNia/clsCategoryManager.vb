@@ -503,6 +503,7 @@ Class clsCategoryManager
             AllCategories.TryRemove(name.ToUpper, d)
             SaveCategories()
         Catch ex As Exception
+            Return False
         End Try
         Return True
     End Function
@@ -514,6 +515,7 @@ Class clsCategoryManager
                     If kvp.Key.ToUpper = oldname.ToUpper Then
                         ' remove and change the name
                         Dim d As category = Nothing
+                        If newname.ToUpper <> oldname.ToUpper AndAlso AllCategories.ContainsKey(newname.ToUpper) Then Return False
                         ' Removing before adding lets a rename that only changes case, such as
                         ' "lights" to "Lights", land on the same key.
                         AllCategories.TryRemove(oldname.ToUpper, d)
@@ -540,6 +542,7 @@ Class clsCategoryManager
                     If kvp.Value.guid.ToLower = guid.ToLower Then
                         ' remove and change the name
                         Dim d As category = Nothing
+                        If newname.ToUpper <> kvp.Key AndAlso AllCategories.ContainsKey(newname.ToUpper) Then Return False
                         ' Finds the entry by its Name upper-cased, so this relies on the key still
                         ' matching Name.
                         AllCategories.TryRemove(kvp.Value.Name.ToUpper, d)

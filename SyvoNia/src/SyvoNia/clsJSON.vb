@@ -927,7 +927,7 @@ Public Class clsJSON
                 While ienum.MoveNext
                     Dim de As DictionaryEntry = ienum.Current
                     Dim dv As DeviceClass = CType(de.Value, DeviceClass)
-                    If dv IsNot Nothing Then
+                    If dv IsNot Nothing AndAlso CheckUserHasAccess(user, dv.HSUserAccess) Then
                         If bLocationFirst Then
                             s1 = dv.HSLocation & " " & dv.HSLocation2 & " " & dv.HSName & dv.HSRef.ToString
                         Else
@@ -1152,6 +1152,8 @@ Public Class clsJSON
                         Else
                             de_match = False
                         End If
+                    Else
+                        de_match = CheckUserHasAccess(user, dv.HSUserAccess)
                     End If
                     If de_match Then
                         Select Case dv.HSRelationship

@@ -557,7 +557,7 @@ Namespace Scheduler.HSPI_HSTOUCH
                 End Try
                 If mytrack Is Nothing Then mytrack = ""
 
-                If mytrack.Trim <> "" Then
+                If mytrack.Trim = "" Then
                     Try
                         mytrack = MusicAPIHold.API.CurrentStreamTitle
                     Catch ex As Exception
@@ -584,7 +584,7 @@ Namespace Scheduler.HSPI_HSTOUCH
                 End Try
 
                 Try
-                    mypl_len = UBound(mycurrent_playlist)
+                    mypl_len = UBound(mycurrent_playlist) + 1
                 Catch ex As Exception
                     mypl_len = -1
                 End Try
@@ -821,6 +821,7 @@ Namespace Scheduler.HSPI_HSTOUCH
                             SyvoNia.Global_Vars2.hsiface.WriteLog(IFACE_NAME, "Found music plugin: " & pi_str)
                             mymus.Name = pi_str
                             mymus.PINum = pi_num
+                            mymus.PI = mypi
                             MusicPlugs.Add("K" & pi_num.ToString, mymus)
 
 
