@@ -318,6 +318,9 @@ Public Class PortTests
                       End Function
             Assert.Equal("3|2|2|P3 Music A/1/1/P3 Music A|P3 Music B/2/1/P3 Music B", ask("COMMAND|3|musiccount"))
             Assert.StartsWith("4|1|20|", ask("COMMAND|4|playerstatus|2|1"))
+            ' the plug-ins leave one after the other
+            cb.Disconnect()
+            Threading.Thread.Sleep(1000)
         End Using
         ' the players' polls see them gone and tell the panels; let that pass before the next test's panel
         Threading.Thread.Sleep(3000)
