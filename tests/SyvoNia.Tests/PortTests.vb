@@ -120,7 +120,8 @@ Public Class PortTests
             If Not auth.Contains("TIMECHANGE|") Then t.ReadTo(ChrW(2)) ' the clock pushed to a new panel
             Assert.Contains(ChrW(3) & "Lamp" & ChrW(3), t.Frame("COMMAND|3|getalldevices"))
             Assert.Equal("4|ok", t.Frame("COMMAND|4|setdevicevalue|" & prog.LampRef & "|0"))
-            Assert.Equal("5|0", t.Frame("COMMAND|5|getdevicevalue|" & prog.LampRef))
+            ' the control is carried out in the background
+            RunningProgram.WaitFor(Function() t.Frame("COMMAND|5|getdevicevalue|" & prog.LampRef) = "5|0", 10)
             Assert.Equal("6|" & prog.WebPort, t.Frame("COMMAND|6|getinisetting|Settings|gWebSvrPort|settings.ini"))
             ' On, Off and the added Toggle On/Off, each a record of its own
             Assert.Equal(3, t.Frame("COMMAND|7|getdevicecontrol|" & prog.LampRef).Split(ChrW(6)).Length)
