@@ -1,3 +1,4 @@
+#If False Then ' second copy of Web_UI_Log_Globals: the callers use the module in Web_UI_Log_Globals.vb
 Namespace SyvoNia
 Partial Public Class Web_UI_Log_Globals
     ''' <summary>
@@ -43,3 +44,4 @@ Partial Public Class Web_UI_Log_Globals
 
 End Class
 End Namespace
+#End If
