@@ -121,7 +121,20 @@ Public Class WebTests
             RunningProgram.WaitFor(Function() RunningProgram.PortOpen(port), 30)
             Using idle As New System.Net.Sockets.TcpClient("127.0.0.1", port), c As New System.Net.Sockets.TcpClient("127.0.0.1", port), s As New System.Net.Security.SslStream(c.GetStream(), False, Function(a, b, d, e) True)
                 Assert.True(s.AuthenticateAsClientAsync("localhost", Nothing, System.Security.Authentication.SslProtocols.Tls12, False).Wait(10000))
+                ' a post sent as a record of one byte, one of the rest of its headers and one of its body: the body is read as sent
+                Dim body As String = "action=new_device&device_type=virtual&virtual_device_name=SslLamp"
+                For Each part As String In {"P", "OST /devices.html HTTP/1.0" & vbCrLf & "sessionlocal: webtests" & vbCrLf & "Content-Type: application/x-www-form-urlencoded" & vbCrLf & "Content-Length: " & body.Length & vbCrLf & vbCrLf, body}
+                    Dim bytes As Byte() = Text.Encoding.ASCII.GetBytes(part)
+                    s.Write(bytes, 0, bytes.Length)
+                    s.Flush()
+                    Threading.Thread.Sleep(500)
+                Next
+                Try
+                    Dim reply As String = New StreamReader(s).ReadToEnd()
+                Catch ex As IOException
+                End Try
             End Using
+            Assert.Contains("""name"":""SslLamp""", p.Http("/JSON?request=getstatus"))
         End Using
     End Sub
 

@@ -377,7 +377,8 @@ Partial Class Web_Server
             If bytesRead > 0 Then
                 ' A read of a single byte is kept at buffer(0), and the next read continues at
                 ' offset 1. This way ServerRead receives that byte together with the rest of the
-                ' data. _BytesBuffered is added to the count so the byte is included.
+                ' data. _BytesBuffered is added to the count once, so the byte is included, and
+                ' then cleared.
                 If bytesRead = 1 Then
                     state._BytesBuffered = 1
                     state._SSLStream.BeginRead(state.buffer, 1, state.buffer.Length - 1, New AsyncCallback(AddressOf ReadCallbackSSL), state)
@@ -385,6 +386,7 @@ Partial Class Web_Server
                     ' There  might be more data, so store the data received so far.    
                     content = ByteArrayToString(state.buffer, bytesRead + state._BytesBuffered)
                     state.bytesRead = bytesRead + state._BytesBuffered
+                    state._BytesBuffered = 0
                     If ((gDebug And DEBUG_SERVER) <> 0) Then
                         Try
                             Dim b() As Byte = New Byte(bytesRead) {} ''  debug purposes only - see all the server data
