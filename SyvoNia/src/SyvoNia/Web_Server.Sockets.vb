@@ -336,6 +336,8 @@ Partial Class Web_Server
             If (ex.InnerException IsNot Nothing) Then
                 WriteMon("Error", "Authenticating SSL stream inner exception: " & ex.InnerException.Message, "", 0, "HomeSeer", 0, True, 0, 0)
             End If
+            state._SSLStream.Close()
+            handler.Close()
 
             Exit Sub
         End Try
