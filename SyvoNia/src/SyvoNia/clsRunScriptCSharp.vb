@@ -123,14 +123,14 @@ Friend Class clsRunScriptCSharp
                 Exit Sub
             End If
 
+            ExtractParms()
+
             If IO.File.Exists(FixPath(Me._name)) = True Then
                 rpath = ""
             Else
                 rpath = Scheduler.Global_Vars2.gExePath
                 rpath &= "\scripts\"
             End If
-
-            ExtractParms()
 
             fpath = FixPath(rpath & Me._name)
 
