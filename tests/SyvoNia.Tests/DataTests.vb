@@ -354,7 +354,9 @@ Public Class ServicesTests
             Next
         End Using
         svc.Files("TestPlug.zip") = zipBytes.ToArray()
-        svc.Files("updater.txt") = Text.Encoding.ASCII.GetBytes("Domotix Updates File" & vbCrLf)
+        ' a short legacy line (10 fields) under a subcategory is passed over; the other packages still show
+        svc.Files("updater.txt") = Text.Encoding.ASCII.GetBytes("Domotix Updates File" & vbCrLf & "Legacy list" & vbCrLf & "%<HS type=subcat>Extras" & vbCrLf &
+            "Short Plug,HSPI_Short.exe,,1.0.0.0,&h1F,2,,,,999" & vbCrLf)
         svc.Files("updaterv2.json") = Text.Encoding.UTF8.GetBytes("{""Version"":""4.0.0.0"",""Packages"":[{""PackageName"":""Test Plug"",""ID"":""TestPlug"",""Version"":""1.2.0.0"",""UC"":63," &
             """ZipFile"":""http://127.0.0.1:" & svc.HttpPort & "/TestPlug.zip"",""EXEFile"":""HSPI_TestPlug.exe"",""ShortDescription"":""D6 package""}," &
             "{""PackageName"":""Test Plug Local"",""ID"":""TestPlugLocal"",""Version"":""1.2.0.0"",""UC"":63,""ZipFile"":""" & Path.Combine(svc.Prog.Folder, "Config", "TestPlugLocal.zip") & """,""EXEFile"":""HSPI_TestPlugLocal.exe""}]}")

@@ -146,31 +146,34 @@ Partial Module Global_UtilsVALBEDEX
 
                             ' Legacy line fields by position: 0 name, 1 exe, 3 version, 8 zip, 10
                             ' price, 11 author, 14 release notes. A line with fewer than 15 fields
-                            ' throws here, and the outer catch turns the whole call into an empty
-                            ' list.
-                            hpitem.PackageName = CurrentItem.LineSource(0)
-                            hpitem.Version = CurrentItem.LineSource(3)
-                            hpitem.Author = CurrentItem.LineSource(11)
-                            hpitem.ReleaseNotesURL = CurrentItem.LineSource(14)
-                            hpitem.ZipFile = CurrentItem.LineSource(8)
-                            hpitem.EXEFile = CurrentItem.LineSource(1)
-                            hpitem.Price = CurrentItem.LineSource(10)
-                            hpitem.StoreURL = hpitem.Price
-                            If hpitem.StoreURL.Contains("href=") Then
-                                hpitem.StoreURL = hpitem.StoreURL.Substring(hpitem.StoreURL.IndexOf("href=") + 6)
-                                Dim q As Integer = hpitem.StoreURL.IndexOfAny(New Char() {"'"c, """"c})
-                                hpitem.StoreURL = If(q >= 0, hpitem.StoreURL.Substring(0, q), "")
-                            Else
-                                hpitem.StoreURL = ""
-                            End If
-                            If hpitem.Price.Contains("$") Then
-                                ' Keeps up to five characters after the first "$". Example: "$12.50
-                                ' each" gives "12.50".
-                                Dim p As Integer = hpitem.Price.IndexOf("$") + 1
-                                hpitem.Price = hpitem.Price.Substring(p, Math.Min(5, hpitem.Price.Length - p))
-                            Else
-                                hpitem.Price = "Free"
-                            End If
+                            ' or a malformed price field is skipped.
+                            Try
+                                hpitem.PackageName = CurrentItem.LineSource(0)
+                                hpitem.Version = CurrentItem.LineSource(3)
+                                hpitem.Author = CurrentItem.LineSource(11)
+                                hpitem.ReleaseNotesURL = CurrentItem.LineSource(14)
+                                hpitem.ZipFile = CurrentItem.LineSource(8)
+                                hpitem.EXEFile = CurrentItem.LineSource(1)
+                                hpitem.Price = CurrentItem.LineSource(10)
+                                hpitem.StoreURL = hpitem.Price
+                                If hpitem.StoreURL.Contains("href=") Then
+                                    hpitem.StoreURL = hpitem.StoreURL.Substring(hpitem.StoreURL.IndexOf("href=") + 6)
+                                    Dim q As Integer = hpitem.StoreURL.IndexOfAny(New Char() {"'"c, """"c})
+                                    hpitem.StoreURL = If(q >= 0, hpitem.StoreURL.Substring(0, q), "")
+                                Else
+                                    hpitem.StoreURL = ""
+                                End If
+                                If hpitem.Price.Contains("$") Then
+                                    ' Keeps up to five characters after the first "$". Example: "$12.50
+                                    ' each" gives "12.50".
+                                    Dim p As Integer = hpitem.Price.IndexOf("$") + 1
+                                    hpitem.Price = hpitem.Price.Substring(p, Math.Min(5, hpitem.Price.Length - p))
+                                Else
+                                    hpitem.Price = "Free"
+                                End If
+                            Catch ex As Exception
+                                Continue For
+                            End Try
 
 
                             If gHSPI.PluginIsInstalled(hpitem.EXEFile, hpitem) Then hpitem.installed = True
