@@ -564,12 +564,12 @@ namespace ObbeRio.Model.Devices
             if (ReferenceEquals(this, obj)) return true;
             if (obj.GetType() != GetType()) return false;
             var other = (HsDevice)obj;
-            // Ref, Status and StatusImage must all match. ControlPairs are compared only when both
-            // devices have a list.
+            // Ref, Status and StatusImage must all match. ControlPairs are compared by content only
+            // when both devices have a list.
             bool isEqual = other.Ref.Equals(Ref) && string.Equals(other.Status, Status) && string.Equals(other.StatusImage, StatusImage);
             if (ControlPairs != null && other.ControlPairs != null)
             {
-                isEqual = isEqual && other.ControlPairs.Equals(ControlPairs);
+                isEqual = isEqual && JsonConvert.SerializeObject(other.ControlPairs) == JsonConvert.SerializeObject(ControlPairs);
             }
 
             return isEqual;
