@@ -85,6 +85,8 @@ Public Class ApiGroupTests
             prog.Http("/setup.html", "action=save_category_name&guid=" & fans & "&category_name=h7+lights")
             prog.Http("/setup.html", "action=change_tab&id=general")
             Assert.Equal({"H7 Fans", "H7 Lights"}, {hs.GetCategoryNameById(fans), hs.GetCategoryNameById(id)})
+            hs.SetNameForCategoryById(fans, "h7 lights")
+            Assert.Equal({"H7 Fans", "H7 Lights"}, {hs.GetCategoryNameById(fans), hs.GetCategoryNameById(id)})
             hs.DeleteCategoryById(fans)
 
             Assert.Equal({a}, hs.AddRefToCategory(id, a).ToArray())
@@ -94,6 +96,7 @@ Public Class ApiGroupTests
 
             hs.SetNameForCategoryById(id, "H7 Lamps")
             Assert.Equal("H7 Lamps", hs.GetCategoryNameById(id))
+            Assert.Equal("", hs.CreateCategory("h7 lamps", ""))
             hs.DeleteCategoryById(id)
             Assert.False(hs.GetAllCategories().ContainsKey(id))
         End Using

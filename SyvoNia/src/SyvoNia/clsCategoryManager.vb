@@ -290,10 +290,14 @@ Class clsCategoryManager
             For Each kvp As KeyValuePair(Of String, category) In AllCategories
                 Dim c As clsCategoryManager.category = kvp.Value
                 If c.guid = guid Then
-                    ' Only Name changes here. The dictionary key stays the old upper-cased name,
-                    ' so lookups by name still find the old name, not the new one.
+                    ' Re-keyed under the new name, as in RenameCategoryUsingGUID; refused when
+                    ' another category holds that name.
+                    If name.ToUpper <> kvp.Key AndAlso AllCategories.ContainsKey(name.ToUpper) Then Return False
+                    AllCategories.TryRemove(kvp.Key, c)
                     c.Name = name
+                    AllCategories.TryAdd(name.ToUpper, c)
                     found = True
+                    Exit For
                 End If
             Next
         Catch ex As Exception
