@@ -359,9 +359,9 @@ Class clsCategoryManager
             End Try
         Else
 
-            ' A category created here keeps the field defaults, an empty guid and an empty image,
-            ' unlike one made by AddCategoryByName.
-            Dim c As New category
+            ' A category created here gets its own guid and the default image, as in
+            ' AddCategoryByName.
+            Dim c As New category With {.guid = System.Guid.NewGuid.ToString("N"), .image = "folder.svg"}
             c.Name = CategoryName
             Try
                 c.ExplicitIncludeList.Add(ref)
