@@ -71,6 +71,12 @@ Public Class WebPageTests
     Public Sub DeviceUtilityAddsARangePair()
         Dim f As Integer = AutomationTests.NewWebDevice(prog, "PageLampR")
         Assert.Contains("setrangestart_", prog.Http("/deviceutility", "ref=" & f & "&id=addvsprange"))
+        ' the "New" category dialog makes the category and puts the device in it
+        prog.Http("/deviceutility", "action=newcategory&ref=" & f & "&category=PageNewCat")
+        Using client = Connect(Of IHsController)()
+            Dim id As String = client.ServiceProxy.GetAllCategories().Single(Function(c) c.Value = "PageNewCat").Key
+            Assert.Equal({f}, client.ServiceProxy.GetRefsByCategoryId(id).ToArray())
+        End Using
     End Sub
 
     ' A status range and a control range over the same values (as a dimmer has) are both listed on the status tab.

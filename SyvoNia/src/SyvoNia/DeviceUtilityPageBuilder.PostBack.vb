@@ -825,7 +825,7 @@ Partial Public Class DeviceUtilityPageBuilder
 					If collection("category") Is Nothing Then Exit Select
 					Dim nc As String = collection("category")
 					If nc = "" Then Exit Select
-					If gCategories.AddCategoryByName(collection("category"), "") Then
+					If gCategories.AddCategoryByName(collection("category"), "") <> "" Then
 						' we added the category, add it to the device
 						gCategories.AddCategoryToDevice(dv.HSRef, nc)
 						pageCommands.Add("newpage", "deviceutility?ref=" & dv.HSRef.ToString & "&edit=1")
