@@ -79,6 +79,10 @@ Public Class ApiGroupTests
             Assert.NotEqual("", id)
             Assert.Equal("", hs.CreateCategory("h7 lights", ""))
             Assert.Equal("H7 Lights", hs.GetAllCategories()(id))
+            ' a name given with a trailing space is kept, and found, without it
+            Dim porch As String = hs.CreateCategory("H7 Porch ", "")
+            Assert.Equal({"H7 Porch", ""}, {hs.GetCategoryNameById(porch), hs.CreateCategory("h7 porch", "")})
+            hs.DeleteCategoryById(porch)
             ' renaming on setup.html to a name another category holds is refused; both stay
             Dim fans As String = hs.CreateCategory("H7 Fans", "")
             prog.Http("/setup.html", "action=change_tab&id=categories")

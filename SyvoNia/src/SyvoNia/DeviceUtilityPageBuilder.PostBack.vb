@@ -823,7 +823,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
 				Case "newcategory"
 					If collection("category") Is Nothing Then Exit Select
-					Dim nc As String = collection("category")
+					Dim nc As String = collection("category").Trim
 					If nc = "" Then Exit Select
 					If gCategories.AddCategoryByName(collection("category"), "") <> "" Then
 						' we added the category, add it to the device

@@ -457,7 +457,7 @@ Class clsCategoryManager
         Try
             For Each kvp As KeyValuePair(Of String, category) In AllCategories
                 Try
-                    If kvp.Key.ToUpper = CategoryName.ToUpper Then
+                    If kvp.Key.ToUpper = C.Name.ToUpper Then
                         found = True
                         Exit For
                     End If
@@ -467,7 +467,7 @@ Class clsCategoryManager
 
             ' Returns "" when the name is already taken. SaveCategories still runs.
             If Not found Then
-                AllCategories.TryAdd(CategoryName.ToUpper, C)
+                AllCategories.TryAdd(C.Name.ToUpper, C)
                 new_guid = C.guid
             End If
         Catch ex As Exception
