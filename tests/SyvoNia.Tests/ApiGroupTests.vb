@@ -97,7 +97,8 @@ Public Class ApiGroupTests
             Assert.Equal({a, b}, hs.AddRefsToCategory(id, New List(Of Integer)({b})).OrderBy(Function(r) r).ToArray())
             Assert.Equal({b}, hs.RemoveRefFromCategory(id, a).ToArray())
             Assert.Equal({b}, hs.GetRefsByCategoryId(id).ToArray())
-            ' categories made by adding a device to new names on the device utility page each get their own id
+            ' the device utility page, still listing two categories deleted meanwhile, makes them again, each with its own id
+            For Each n As String In {"H7 New A", "H7 New B"} : hs.DeleteCategoryById(hs.CreateCategory(n, "")) : Next
             prog.Http("/deviceutility", "ref=" & a & "&action=edit_device&categoryselect=H7+New+A%7CH7+New+B&categoryselect.close=H7+New+A%7CH7+New+B")
             Dim made = hs.GetAllCategories().Where(Function(c) c.Value.StartsWith("H7 New")).ToList()
             Assert.Equal({"H7 New A", "H7 New B"}, made.Select(Function(c) c.Value).OrderBy(Function(n) n).ToArray())
