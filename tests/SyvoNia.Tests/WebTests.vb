@@ -103,6 +103,19 @@ Public Class WebTests
         Assert.Contains("""Devices""", prog.Http("/JSON?request=getstatus&location=POST"))
     End Sub
 
+    ' getstatus with voiceonly lists only the devices enabled for voice (for the source asked for)
+    <Fact>
+    Public Sub GetStatusVoiceOnlyAndRootOfAGoneFeature()
+        Dim ref As Integer = NewDevice(prog, "WebVoiceA")
+        Dim root As String = """ref"":" & ref & ","
+        Assert.DoesNotContain(root, prog.Http("/JSON?request=getstatus&voiceonly=true"))
+        Using c = Connect(Of IHSApplication)()
+            c.ServiceProxy.DeviceProperty_dvMISC(ref, Enums.eDeviceProperty.MISC_Set, Enums.dvMISC.GOOGLE)
+            Assert.Contains(root, prog.Http("/JSON?request=getstatus&voiceonly=true&source=google"))
+            Assert.DoesNotContain(root, prog.Http("/JSON?request=getstatus&voiceonly=true&source=echosh"))
+        End Using
+    End Sub
+
     ' The SSL server (server.pfx, password from gCertPW) serves a client while another has connected and sent nothing.
     <Fact>
     Public Sub SslServesAClientWhileAnotherSendsNothing()

@@ -1299,11 +1299,14 @@ Public Class clsJSON
                                 If dv.dvMISC_Check(Enums.dvMISC.GOOGLE) Or dv.dvMISC_Check(Enums.dvMISC.ECHOSH) Then
                                     de_match = True
                                     If source <> "" Then
+                                        de_match = False
                                         If (source.ToLower = "google") And dv.dvMISC_Check(Enums.dvMISC.GOOGLE) Then de_match = True
                                         If (source.ToLower = "echosh") And dv.dvMISC_Check(Enums.dvMISC.ECHOSH) Then de_match = True
                                     Else
                                         de_match = True
                                     End If
+                                Else
+                                    de_match = False
                                 End If
                             Else
                                 de_match = True
