@@ -103,16 +103,23 @@ Public Class WebTests
         Assert.Contains("""Devices""", prog.Http("/JSON?request=getstatus&location=POST"))
     End Sub
 
-    ' getstatus with voiceonly lists only the devices enabled for voice (for the source asked for)
+    ' getstatus with voiceonly lists only the devices enabled for voice (for the source asked for); a root whose
+    ' feature is gone is still listed with everything
     <Fact>
     Public Sub GetStatusVoiceOnlyAndRootOfAGoneFeature()
         Dim ref As Integer = NewDevice(prog, "WebVoiceA")
         Dim root As String = """ref"":" & ref & ","
+        Dim feature As Integer = CInt(Regex.Match(prog.Http("/JSON?request=getstatus&ref=" & ref), """associated_devices"":\[(\d+)\]").Groups(1).Value)
         Assert.DoesNotContain(root, prog.Http("/JSON?request=getstatus&voiceonly=true"))
         Using c = Connect(Of IHSApplication)()
             c.ServiceProxy.DeviceProperty_dvMISC(ref, Enums.eDeviceProperty.MISC_Set, Enums.dvMISC.GOOGLE)
             Assert.Contains(root, prog.Http("/JSON?request=getstatus&voiceonly=true&source=google"))
             Assert.DoesNotContain(root, prog.Http("/JSON?request=getstatus&voiceonly=true&source=echosh"))
+            ' the root goes on listing its feature's ref after the feature is deleted
+            c.ServiceProxy.DeleteDevice(feature)
+            c.ServiceProxy.DeviceProperty_Int(ref, Enums.eDeviceProperty.AssociatedDevices_Add, feature)
+            Assert.Contains(root, prog.Http("/JSON?request=getstatus&everything=true"))
+            c.ServiceProxy.DeleteDevice(ref)
         End Using
     End Sub
 

@@ -1223,8 +1223,8 @@ Public Class clsJSON
                                 If dv.HSDeviceType.Device_API = DeviceTypeInfo_m.DeviceTypeInfo.eDeviceAPI.Z_Wave Or dv.HSDeviceType.Device_Type = 8 Then bIncludeChildren = True       'include all children
                                 For Each sd As Integer In dv.HSAssociatedDevices
                                     Dim dv1 As DeviceClass = GetDeviceByRef(sd)
-                                    If dv1.HSDevice_Type_String <> "Scene Activation" Then
-                                        If dv1 IsNot Nothing Then
+                                    If dv1 IsNot Nothing Then
+                                        If dv1.HSDevice_Type_String <> "Scene Activation" Then
                                             If bIncludeChildren Then
                                                 Dim cd As device_datav2 = BuildDeviceV2(dv1)
                                                 d.children.Add(cd)
@@ -1759,6 +1759,7 @@ Public Class clsJSON
     Private Shared Function GetHeatSetDevice(ByRef dvRoot As DeviceClass) As DeviceClass
         For Each si As Integer In dvRoot.AssociatedDevices(Nothing)
             Dim dv As DeviceClass = GetDeviceByRef(si)
+            If dv Is Nothing Then Continue For
             Select Case dv.DeviceType_Get(Nothing).Device_Type
                 Case Enums.eDeviceType.Thermostat
                     Select Case dv.DeviceType_Get(Nothing).Device_SubType
@@ -1772,6 +1773,7 @@ Public Class clsJSON
     Private Shared Function GetCoolSetDevice(ByRef dvRoot As DeviceClass) As DeviceClass
         For Each si As Integer In dvRoot.AssociatedDevices(Nothing)
             Dim dv As DeviceClass = GetDeviceByRef(si)
+            If dv Is Nothing Then Continue For
             Select Case dv.DeviceType_Get(Nothing).Device_Type
                 Case Enums.eDeviceType.Thermostat
                     Select Case dv.DeviceType_Get(Nothing).Device_SubType
