@@ -121,7 +121,7 @@ Namespace SyvoNia
                     '''''''''''''''''
                     Case "myhslog" 'myhs creates an action that basically writes a string to homeseer log
                         Dim sMsg As String = collection.Item("message")
-                        Dim sLogType As String = collection.Item("logtype")
+                        Dim sLogType As String = If(collection.Item("logtype"), "")
                         If sMsg IsNot Nothing AndAlso Global_Vars2.myhs IsNot Nothing AndAlso Global_Vars2.myhs.MyHSConnection IsNot Nothing Then
                             Select Case sLogType.ToLower
                                 Case "error"
