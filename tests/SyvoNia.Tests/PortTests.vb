@@ -236,7 +236,19 @@ Public Class PortTests
             End Using
             ' with discovery on, a camera named Gate10 answers the search; its first lens's picture is asked for by name
             Dim frame As Byte() = {&HFF, &HD8, 1, &HFF, &HD9}
-            Dim cam As HttpListener = ServeHttp(Function(ctx) frame)
+            ' the camera's settings calls ask for a login and are recorded with the login given
+            Dim cgi As New Concurrent.ConcurrentQueue(Of String)
+            Dim cam As HttpListener = ServeHttp(Function(ctx)
+                                                    If Not ctx.Request.RawUrl.StartsWith("/hy-cgi/") Then Return frame
+                                                    Dim auth As String = ctx.Request.Headers("Authorization")
+                                                    If auth Is Nothing Then
+                                                        ctx.Response.StatusCode = 401
+                                                        ctx.Response.AddHeader("WWW-Authenticate", "Basic realm=""cam""")
+                                                    Else
+                                                        cgi.Enqueue(Encoding.ASCII.GetString(Convert.FromBase64String(auth.Substring(6))) & " " & ctx.Request.RawUrl)
+                                                    End If
+                                                    Return {}
+                                                End Function)
             Try
                 prog.Http("/setup.html", "action=change_tab&id=cameras")
                 prog.Http("/setup.html", "action=save_settings&gFoscamDiscover=on")
@@ -251,6 +263,12 @@ Public Class PortTests
                 PortsProgram.Discovery.Send(r, r.Length, from)
                 RunningProgram.WaitFor(Function() prog.Http("/JSON?request=getcameras").Contains("""Gate10"""), 10)
                 Assert.Equal("4|FILE" & Convert.ToBase64String(frame), t.Frame("COMMAND|4|getimage|CAMNAME=Gate10_0"))
+                ' its password is changed with the one it has, and the new one is used and kept from then on
+                Assert.Contains("ok", prog.Http("/JSON", "{""action"":""configurecamera"",""user"":""default"",""pass"":""default"",""camera_id"":""00626E0A0B0C"",""camera_name"":""Gate10"",""username"":""admin"",""password"":""old1"",""newpassword"":""new2""}"))
+                Assert.StartsWith("admin:old1 /hy-cgi/user.cgi?cmd=edituser&at_username=admin&at_newpassword=new2&", cgi.First())
+                Assert.Equal(3, cgi.Count)
+                Assert.All(cgi.Skip(1), Sub(q) Assert.StartsWith("admin:new2 ", q))
+                Assert.Contains("pass_00626E0A0B0C=new2", File.ReadAllText(Path.Combine(prog.Folder, "Config", "hspi_HSTouch.ini")))
             Finally
                 prog.Http("/setup.html", "action=save_settings&gFoscamDiscover=False")
                 cam.Stop()

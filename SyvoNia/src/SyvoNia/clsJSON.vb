@@ -143,10 +143,11 @@ Public Class clsJSON
                                 If Global_Utils.StringIsNullOrEmpty(newpassword) = False Then
                                     'set the password
                                     wClient = New Net.WebClient()
-                                    wClient.Credentials = New Net.NetworkCredential(cameraUsername, newpassword)
+                                    wClient.Credentials = New Net.NetworkCredential(cameraUsername, Camerapassword)
                                     wClient.Headers.Add(System.Net.HttpRequestHeader.UserAgent, "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.1)")
                                     Try
-                                        wClient.DownloadString("http://" & foc.CamIPAdd & "/hy-cgi/user.cgi?cmd=edituser&at_username=admin&at_newpassword=" & Camerapassword & "&at_newrolename=admin&at_userid=1")
+                                        wClient.DownloadString("http://" & foc.CamIPAdd & "/hy-cgi/user.cgi?cmd=edituser&at_username=admin&at_newpassword=" & newpassword & "&at_newrolename=admin&at_userid=1")
+                                        SaveSettingWithFile("Cameras", "pass_" & foc.CamMAC, newpassword, "hspi_HSTouch.ini")
                                     Catch ex As Exception
                                         Global_Utils.WriteMon("Error", "Attempting to set password to camera: " & ex.Message)
                                         Continue For
@@ -227,7 +228,7 @@ Public Class clsJSON
 
                                 If Global_Utils.StringIsNullOrEmpty(CameraName) = False Then
                                     wClient = New Net.WebClient()
-                                    wClient.Credentials = New Net.NetworkCredential(cameraUsername, Camerapassword)
+                                    wClient.Credentials = New Net.NetworkCredential(cameraUsername, newpassword)
                                     wClient.Headers.Add(System.Net.HttpRequestHeader.UserAgent, "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.1)")
                                     Try
                                         wClient.DownloadString("http://" & foc.CamIPAdd & "/hy-cgi/device.cgi?cmd=chgdevicename&devname=" & CameraName)
