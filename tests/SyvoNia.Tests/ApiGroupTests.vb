@@ -79,11 +79,17 @@ Public Class ApiGroupTests
             Assert.NotEqual("", id)
             Assert.Equal("", hs.CreateCategory("h7 lights", ""))
             Assert.Equal("H7 Lights", hs.GetAllCategories()(id))
+            ' a name given with a trailing space is kept, and found, without it
+            Dim porch As String = hs.CreateCategory("H7 Porch ", "")
+            Assert.Equal({"H7 Porch", ""}, {hs.GetCategoryNameById(porch), hs.CreateCategory("h7 porch", "")})
+            hs.DeleteCategoryById(porch)
             ' renaming on setup.html to a name another category holds is refused; both stay
             Dim fans As String = hs.CreateCategory("H7 Fans", "")
             prog.Http("/setup.html", "action=change_tab&id=categories")
             prog.Http("/setup.html", "action=save_category_name&guid=" & fans & "&category_name=h7+lights")
             prog.Http("/setup.html", "action=change_tab&id=general")
+            Assert.Equal({"H7 Fans", "H7 Lights"}, {hs.GetCategoryNameById(fans), hs.GetCategoryNameById(id)})
+            hs.SetNameForCategoryById(fans, "h7 lights")
             Assert.Equal({"H7 Fans", "H7 Lights"}, {hs.GetCategoryNameById(fans), hs.GetCategoryNameById(id)})
             hs.DeleteCategoryById(fans)
 
@@ -91,9 +97,17 @@ Public Class ApiGroupTests
             Assert.Equal({a, b}, hs.AddRefsToCategory(id, New List(Of Integer)({b})).OrderBy(Function(r) r).ToArray())
             Assert.Equal({b}, hs.RemoveRefFromCategory(id, a).ToArray())
             Assert.Equal({b}, hs.GetRefsByCategoryId(id).ToArray())
+            ' the device utility page, still listing two categories deleted meanwhile, makes them again, each with its own id
+            For Each n As String In {"H7 New A", "H7 New B"} : hs.DeleteCategoryById(hs.CreateCategory(n, "")) : Next
+            prog.Http("/deviceutility", "ref=" & a & "&action=edit_device&categoryselect=H7+New+A%7CH7+New+B&categoryselect.close=H7+New+A%7CH7+New+B")
+            Dim made = hs.GetAllCategories().Where(Function(c) c.Value.StartsWith("H7 New")).ToList()
+            Assert.Equal({"H7 New A", "H7 New B"}, made.Select(Function(c) c.Value).OrderBy(Function(n) n).ToArray())
+            Assert.All(made, Sub(c) Assert.Equal({a}, hs.GetRefsByCategoryId(c.Key).ToArray()))
+            made.ForEach(Sub(c) hs.DeleteCategoryById(c.Key))
 
             hs.SetNameForCategoryById(id, "H7 Lamps")
             Assert.Equal("H7 Lamps", hs.GetCategoryNameById(id))
+            Assert.Equal("", hs.CreateCategory("h7 lamps", ""))
             hs.DeleteCategoryById(id)
             Assert.False(hs.GetAllCategories().ContainsKey(id))
         End Using

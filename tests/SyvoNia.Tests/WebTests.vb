@@ -103,6 +103,26 @@ Public Class WebTests
         Assert.Contains("""Devices""", prog.Http("/JSON?request=getstatus&location=POST"))
     End Sub
 
+    ' getstatus with voiceonly lists only the devices enabled for voice (for the source asked for); a root whose
+    ' feature is gone is still listed with everything
+    <Fact>
+    Public Sub GetStatusVoiceOnlyAndRootOfAGoneFeature()
+        Dim ref As Integer = NewDevice(prog, "WebVoiceA")
+        Dim root As String = """ref"":" & ref & ","
+        Dim feature As Integer = CInt(Regex.Match(prog.Http("/JSON?request=getstatus&ref=" & ref), """associated_devices"":\[(\d+)\]").Groups(1).Value)
+        Assert.DoesNotContain(root, prog.Http("/JSON?request=getstatus&voiceonly=true"))
+        Using c = Connect(Of IHSApplication)()
+            c.ServiceProxy.DeviceProperty_dvMISC(ref, Enums.eDeviceProperty.MISC_Set, Enums.dvMISC.GOOGLE)
+            Assert.Contains(root, prog.Http("/JSON?request=getstatus&voiceonly=true&source=google"))
+            Assert.DoesNotContain(root, prog.Http("/JSON?request=getstatus&voiceonly=true&source=echosh"))
+            ' the root goes on listing its feature's ref after the feature is deleted
+            c.ServiceProxy.DeleteDevice(feature)
+            c.ServiceProxy.DeviceProperty_Int(ref, Enums.eDeviceProperty.AssociatedDevices_Add, feature)
+            Assert.Contains(root, prog.Http("/JSON?request=getstatus&everything=true"))
+            c.ServiceProxy.DeleteDevice(ref)
+        End Using
+    End Sub
+
     ' The SSL server (server.pfx, password from gCertPW) serves a client while another has connected and sent nothing.
     <Fact>
     Public Sub SslServesAClientWhileAnotherSendsNothing()
@@ -121,7 +141,20 @@ Public Class WebTests
             RunningProgram.WaitFor(Function() RunningProgram.PortOpen(port), 30)
             Using idle As New System.Net.Sockets.TcpClient("127.0.0.1", port), c As New System.Net.Sockets.TcpClient("127.0.0.1", port), s As New System.Net.Security.SslStream(c.GetStream(), False, Function(a, b, d, e) True)
                 Assert.True(s.AuthenticateAsClientAsync("localhost", Nothing, System.Security.Authentication.SslProtocols.Tls12, False).Wait(10000))
+                ' a post sent as a record of one byte, one of the rest of its headers and one of its body: the body is read as sent
+                Dim body As String = "action=new_device&device_type=virtual&virtual_device_name=SslLamp"
+                For Each part As String In {"P", "OST /devices.html HTTP/1.0" & vbCrLf & "sessionlocal: webtests" & vbCrLf & "Content-Type: application/x-www-form-urlencoded" & vbCrLf & "Content-Length: " & body.Length & vbCrLf & vbCrLf, body}
+                    Dim bytes As Byte() = Text.Encoding.ASCII.GetBytes(part)
+                    s.Write(bytes, 0, bytes.Length)
+                    s.Flush()
+                    Threading.Thread.Sleep(500)
+                Next
+                Try
+                    Dim reply As String = New StreamReader(s).ReadToEnd()
+                Catch ex As IOException
+                End Try
             End Using
+            Assert.Contains("""name"":""SslLamp""", p.Http("/JSON?request=getstatus"))
         End Using
     End Sub
 

@@ -290,10 +290,14 @@ Class clsCategoryManager
             For Each kvp As KeyValuePair(Of String, category) In AllCategories
                 Dim c As clsCategoryManager.category = kvp.Value
                 If c.guid = guid Then
-                    ' Only Name changes here. The dictionary key stays the old upper-cased name,
-                    ' so lookups by name still find the old name, not the new one.
+                    ' Re-keyed under the new name, as in RenameCategoryUsingGUID; refused when
+                    ' another category holds that name.
+                    If name.ToUpper <> kvp.Key AndAlso AllCategories.ContainsKey(name.ToUpper) Then Return False
+                    AllCategories.TryRemove(kvp.Key, c)
                     c.Name = name
+                    AllCategories.TryAdd(name.ToUpper, c)
                     found = True
+                    Exit For
                 End If
             Next
         Catch ex As Exception
@@ -355,9 +359,9 @@ Class clsCategoryManager
             End Try
         Else
 
-            ' A category created here keeps the field defaults, an empty guid and an empty image,
-            ' unlike one made by AddCategoryByName.
-            Dim c As New category
+            ' A category created here gets its own guid and the default image, as in
+            ' AddCategoryByName.
+            Dim c As New category With {.guid = System.Guid.NewGuid.ToString("N"), .image = "folder.svg"}
             c.Name = CategoryName
             Try
                 c.ExplicitIncludeList.Add(ref)
@@ -453,7 +457,7 @@ Class clsCategoryManager
         Try
             For Each kvp As KeyValuePair(Of String, category) In AllCategories
                 Try
-                    If kvp.Key.ToUpper = CategoryName.ToUpper Then
+                    If kvp.Key.ToUpper = C.Name.ToUpper Then
                         found = True
                         Exit For
                     End If
@@ -463,7 +467,7 @@ Class clsCategoryManager
 
             ' Returns "" when the name is already taken. SaveCategories still runs.
             If Not found Then
-                AllCategories.TryAdd(CategoryName.ToUpper, C)
+                AllCategories.TryAdd(C.Name.ToUpper, C)
                 new_guid = C.guid
             End If
         Catch ex As Exception

@@ -143,10 +143,11 @@ Public Class clsJSON
                                 If Global_Utils.StringIsNullOrEmpty(newpassword) = False Then
                                     'set the password
                                     wClient = New Net.WebClient()
-                                    wClient.Credentials = New Net.NetworkCredential(cameraUsername, newpassword)
+                                    wClient.Credentials = New Net.NetworkCredential(cameraUsername, Camerapassword)
                                     wClient.Headers.Add(System.Net.HttpRequestHeader.UserAgent, "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.1)")
                                     Try
-                                        wClient.DownloadString("http://" & foc.CamIPAdd & "/hy-cgi/user.cgi?cmd=edituser&at_username=admin&at_newpassword=" & Camerapassword & "&at_newrolename=admin&at_userid=1")
+                                        wClient.DownloadString("http://" & foc.CamIPAdd & "/hy-cgi/user.cgi?cmd=edituser&at_username=admin&at_newpassword=" & newpassword & "&at_newrolename=admin&at_userid=1")
+                                        SaveSettingWithFile("Cameras", "pass_" & foc.CamMAC, newpassword, "hspi_HSTouch.ini")
                                     Catch ex As Exception
                                         Global_Utils.WriteMon("Error", "Attempting to set password to camera: " & ex.Message)
                                         Continue For
@@ -227,7 +228,7 @@ Public Class clsJSON
 
                                 If Global_Utils.StringIsNullOrEmpty(CameraName) = False Then
                                     wClient = New Net.WebClient()
-                                    wClient.Credentials = New Net.NetworkCredential(cameraUsername, Camerapassword)
+                                    wClient.Credentials = New Net.NetworkCredential(cameraUsername, newpassword)
                                     wClient.Headers.Add(System.Net.HttpRequestHeader.UserAgent, "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.1)")
                                     Try
                                         wClient.DownloadString("http://" & foc.CamIPAdd & "/hy-cgi/device.cgi?cmd=chgdevicename&devname=" & CameraName)
@@ -1223,8 +1224,8 @@ Public Class clsJSON
                                 If dv.HSDeviceType.Device_API = DeviceTypeInfo_m.DeviceTypeInfo.eDeviceAPI.Z_Wave Or dv.HSDeviceType.Device_Type = 8 Then bIncludeChildren = True       'include all children
                                 For Each sd As Integer In dv.HSAssociatedDevices
                                     Dim dv1 As DeviceClass = GetDeviceByRef(sd)
-                                    If dv1.HSDevice_Type_String <> "Scene Activation" Then
-                                        If dv1 IsNot Nothing Then
+                                    If dv1 IsNot Nothing Then
+                                        If dv1.HSDevice_Type_String <> "Scene Activation" Then
                                             If bIncludeChildren Then
                                                 Dim cd As device_datav2 = BuildDeviceV2(dv1)
                                                 d.children.Add(cd)
@@ -1299,11 +1300,14 @@ Public Class clsJSON
                                 If dv.dvMISC_Check(Enums.dvMISC.GOOGLE) Or dv.dvMISC_Check(Enums.dvMISC.ECHOSH) Then
                                     de_match = True
                                     If source <> "" Then
+                                        de_match = False
                                         If (source.ToLower = "google") And dv.dvMISC_Check(Enums.dvMISC.GOOGLE) Then de_match = True
                                         If (source.ToLower = "echosh") And dv.dvMISC_Check(Enums.dvMISC.ECHOSH) Then de_match = True
                                     Else
                                         de_match = True
                                     End If
+                                Else
+                                    de_match = False
                                 End If
                             Else
                                 de_match = True
@@ -1756,6 +1760,7 @@ Public Class clsJSON
     Private Shared Function GetHeatSetDevice(ByRef dvRoot As DeviceClass) As DeviceClass
         For Each si As Integer In dvRoot.AssociatedDevices(Nothing)
             Dim dv As DeviceClass = GetDeviceByRef(si)
+            If dv Is Nothing Then Continue For
             Select Case dv.DeviceType_Get(Nothing).Device_Type
                 Case Enums.eDeviceType.Thermostat
                     Select Case dv.DeviceType_Get(Nothing).Device_SubType
@@ -1769,6 +1774,7 @@ Public Class clsJSON
     Private Shared Function GetCoolSetDevice(ByRef dvRoot As DeviceClass) As DeviceClass
         For Each si As Integer In dvRoot.AssociatedDevices(Nothing)
             Dim dv As DeviceClass = GetDeviceByRef(si)
+            If dv Is Nothing Then Continue For
             Select Case dv.DeviceType_Get(Nothing).Device_Type
                 Case Enums.eDeviceType.Thermostat
                     Select Case dv.DeviceType_Get(Nothing).Device_SubType
